@@ -1,0 +1,25 @@
+#!/usr/bin/env bash
+# Builds every project that compiles today, in dependency order, then lays out the install root run/.
+# A project joins the lists below when it compiles; the README says what is not in the build yet and why.
+set -euo pipefail
+cd "$(dirname "$0")"
+
+# Libraries and programs, in dependency order (stubs <- 002 <- 001; stubs <- 004; stubs, 005 <- 003).
+PROJECTS=(
+)
+
+# Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
+TESTS_NET10=(
+)
+TESTS_NET48=(
+)
+
+for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
+  echo "== build $p"
+  dotnet build "$p" -c Release -nologo -v q -clp:ErrorsOnly
+done
+
+# The install root (gExePath): the server, the plugins and the default files that ship in the repo.
+mkdir -p run
+[ -x layout.sh ] && ./layout.sh run
+exit 0

@@ -1,0 +1,34 @@
+#!/usr/bin/env bash
+# Builds everything (build.sh), runs every test project, and ends with the totals: "N passed, N failed".
+set -uo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+bash build.sh || exit 1
+source <(sed -n '/^TESTS_NET10=(/,/^)/p;/^TESTS_NET48=(/,/^)/p' build.sh)
+results=$(mktemp -d)
+rc=0
+i=0
+for p in "${TESTS_NET10[@]}"; do
+  i=$((i+1))
+  echo "== test $p"
+  dotnet test "$p" -c Release --no-build -nologo --logger "trx;LogFileName=$results/$i.trx" || rc=1
+done
+XUNIT=$(find ~/.nuget/packages/xunit.runner.console -path '*tools/net48/xunit.console.exe' | sort | tail -1)
+for p in "${TESTS_NET48[@]}"; do
+  i=$((i+1))
+  dll=$(find "$(dirname "$p")/bin/Release" -name "$(basename "${p%.*}").dll" | head -1)
+  echo "== test $dll"
+  (cd "$(dirname "$dll")" && mono "$XUNIT" "$(basename "$dll")" -nologo -noshadow -xml "$results/$i.xml") || rc=1
+done
+python3 - "$results" <<'PY'
+import glob, sys, xml.etree.ElementTree as ET
+p = f = 0
+for t in glob.glob(sys.argv[1] + '/*.trx'):
+    c = ET.parse(t).getroot().find('.//{*}Counters')
+    p += int(c.get('passed', 0)); f += int(c.get('failed', 0)) + int(c.get('error', 0))
+for x in glob.glob(sys.argv[1] + '/*.xml'):
+    for a in ET.parse(x).getroot().iter('assembly'):
+        p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0))
+print(f'{p} passed, {f} failed')
+PY
+exit $rc
