@@ -4,7 +4,6 @@ using System.Collections.Concurrent;
 using System.Linq;
 using System.Threading.Tasks;
 using MQTTnet;
-using MQTTnet.Client;
 using MQTTnet.Extensions.ManagedClient;
 using MQTTnet.Packets;
 using Zigbee2MqttNet.Events;
@@ -122,7 +121,7 @@ namespace Zigbee2MqttNet
                 .WithAutoReconnectDelay(TimeSpan.FromSeconds(60))
                 .WithClientOptions(mqttClientOptions.Build())
                 .Build();
-            _mqttClient = new MqttFactory().CreateManagedMqttClient();
+            _mqttClient = new MqttClientFactory().CreateManagedMqttClient();
 
             // Setup handlers
             _mqttClient.ConnectedAsync += ConnectedHandler;
