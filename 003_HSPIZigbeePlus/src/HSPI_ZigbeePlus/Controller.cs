@@ -15,7 +15,6 @@ using HomeSeer.PluginSdk.Systems;
 using HSPI_ZigbeePlus.DeviceMappings;
 using HSPI_ZigbeePlus.FeaturePages;
 using HSPI_ZigbeePlus.Util;
-using MQTTnet.Client;
 using MQTTnet.Protocol;
 using MqttBroker;
 using Zigbee2MqttNet;
@@ -1049,7 +1048,7 @@ namespace HSPI_ZigbeePlus
 			}
 		}
 
-		private void MqttBrokerLoggingEventHandler(object sender, MQTTnet.Diagnostics.MqttNetLogMessagePublishedEventArgs e)
+		private void MqttBrokerLoggingEventHandler(object sender, MQTTnet.Diagnostics.Logger.MqttNetLogMessagePublishedEventArgs e)
 		{
 			try
 			{
@@ -1064,16 +1063,16 @@ namespace HSPI_ZigbeePlus
 					switch (e.LogMessage.Level)
 					{
 						// Only Verbose is mapped to Debug. Any other MQTTnet level is dropped.
-						case MQTTnet.Diagnostics.MqttNetLogLevel.Verbose:
+						case MQTTnet.Diagnostics.Logger.MqttNetLogLevel.Verbose:
 							Logger.LogDebug(message);
 							break;
-						case MQTTnet.Diagnostics.MqttNetLogLevel.Info:
+						case MQTTnet.Diagnostics.Logger.MqttNetLogLevel.Info:
 							Logger.LogInfo(message);
 							break;
-						case MQTTnet.Diagnostics.MqttNetLogLevel.Warning:
+						case MQTTnet.Diagnostics.Logger.MqttNetLogLevel.Warning:
 							Logger.LogWarning(message);
 							break;
-						case MQTTnet.Diagnostics.MqttNetLogLevel.Error:
+						case MQTTnet.Diagnostics.Logger.MqttNetLogLevel.Error:
 							Logger.LogError(message);
 							break;
 					}

@@ -96,7 +96,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
             return dev.Features.Find(f => Utils.GetExtraData(f, (_compositeParent != null) ? "subproperty" : "property") == _expose.Property);
         }
 
-        protected int CreateHsFeature(HsDevice dev, double defaultValue)
+        protected int CreateHsFeature(HsDevice dev, double defaultValue = 0)
         {
             PlugExtraData extraData = new PlugExtraData();
             extraData.AddNamed("ieee_address", _ieeeAddress);

@@ -5,6 +5,7 @@ using System;
 using System.Collections.Generic;
 using Utils = HSPI_ZigbeePlus.Util.Utils;
 
+using Newtonsoft.Json.Linq;
 using Zigbee2MqttNet.Models.Devices.Exposes;
 
 namespace HSPI_ZigbeePlus.DeviceMappings
@@ -40,6 +41,35 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                 foreach (var feat in _subFeatures.Values)
                 {
                     feat.CreateUpdateHsFeatures(dev, forceUpdate);
+                }
+            }
+            catch (Exception ex)
+            {
+                Logger.LogError(ex.Message);
+                Logger.LogDebug(ex.ToString());
+            }
+        }
+
+        /// <summary>
+        /// The value is the nested object of the parent property, e.g. { "x": 0.3, "y": 0.4 }; each
+        /// entry goes to the mapping of its sub-property.
+        /// </summary>
+        public override void UpdateFeatureValues(object value)
+        {
+            try
+            {
+                var values = value as IDictionary<string, object> ?? (value as JObject)?.ToObject<Dictionary<string, object>>();
+                if (values == null)
+                {
+                    Logger.LogDebug($"Cannot read value {value} of composite property {_expose.Property}.");
+                    return;
+                }
+                foreach (var kv in values)
+                {
+                    if (kv.Value != null && _subFeatures.ContainsKey(kv.Key) && _subFeatures[kv.Key] != null)
+                    {
+                        _subFeatures[kv.Key].UpdateFeatureValues(kv.Value);
+                    }
                 }
             }
             catch (Exception ex)

@@ -148,7 +148,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                         (_expose.Name == "position" && _specificParent?.Type == EExposeType.Switch))
                     {
                         // Show slider
-                        _hs.UpdatePropertyByRef(_featRef, EProperty.DisplayType, EFeatureDisplayType.ShowSlider);
+                        _hs.UpdatePropertyByRef(_featRef, EProperty.FeatureDisplayType, EFeatureDisplayType.ShowSlider);
                     }
 
                     // Zero type and category apply to every feature that is not a thermostat
@@ -512,7 +512,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
         {
             // Applies only when the plugin is set to show Kelvin and the device reports mired;
             // otherwise colour temperature passes through unchanged.
-            return _controller.ColorTemperatureUnit == ColorTemperatureUnitType.Kelvin 
+            return _controller.ColorTemperatureUnit == EColorTemperatureUnit.Kelvin 
                    && _exposeNumeric.Name.ToLower().Contains("color_temp") 
                    && !string.IsNullOrEmpty(_exposeNumeric.Unit) && _exposeNumeric.Unit.ToLower() == "mired";
         }

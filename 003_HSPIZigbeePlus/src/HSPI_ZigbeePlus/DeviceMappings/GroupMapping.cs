@@ -1,7 +1,7 @@
 using HomeSeer.PluginSdk.Devices;
 using System;
 using System.Collections.Generic;
-using static Zigbee2MqttNet.Models.Device;
+using static Zigbee2MqttNet.Models.Devices.Device;
 using Zigbee2MqttNet.Models;
 using HomeSeer.PluginSdk.Devices.Controls;
 using HomeSeer.PluginSdk.Devices.Identification;
