@@ -1,0 +1,101 @@
+// Device stand-in: zwave-js's in-process mock controller with four mock nodes, served by a Z-Wave JS server on 127.0.0.1.
+// Usage: node mock.js [port]   (default 3000). Prints "READY <port>" once the server listens.
+// Lines on stdin make a mock node send a report, as a real device would:
+//   sensor <nodeId> <value>      multilevel sensor report (air temperature, Celsius)
+//   switch <nodeId> <on|off>     binary switch report
+"use strict";
+const os = require("node:os");
+const path = require("node:path");
+const readline = require("node:readline");
+const { createAndStartDriverWithMockPort, createDefaultMockControllerBehaviors, createDefaultMockNodeBehaviors } = require("zwave-js/Testing");
+const { MockController, MockNode, createMockZWaveRequestFrame } = require("@zwave-js/testing");
+const { CommandClasses } = require("@zwave-js/core");
+const { MultilevelSensorCCReport, BinarySwitchCCReport } = require("@zwave-js/cc");
+const { ZwavejsServer } = require("@zwave-js/server");
+
+const port = Number(process.argv[2] || process.env.ZWAVE_MOCK_PORT || 3000);
+const HOME_ID = 0xC0FFEE01;
+
+const config = {
+    "#": 1, valueSize: 1, name: "LED mode", minValue: 0, maxValue: 2, defaultValue: 0, format: 0,
+};
+
+// id, device classes, CCs: binary switch, multilevel switch, multilevel sensor, door lock
+const nodes = [
+    { id: 2, generic: 0x10, specific: 0x01, ccs: [
+        { ccId: CommandClasses["Binary Switch"], version: 2 },
+        { ccId: CommandClasses.Configuration, version: 4, parameters: [config] },
+    ] },
+    { id: 3, generic: 0x11, specific: 0x01, ccs: [
+        { ccId: CommandClasses["Multilevel Switch"], version: 4, primarySwitchType: 0x02 },
+    ] },
+    { id: 4, generic: 0x21, specific: 0x01, ccs: [
+        { ccId: CommandClasses["Multilevel Sensor"], version: 11, sensors: { 1: { supportedScales: [0] } },
+          getValue: () => sensorValues[4] ?? 21.5 },
+    ] },
+    { id: 5, generic: 0x40, specific: 0x03, ccs: [
+        { ccId: CommandClasses["Door Lock"], version: 4, supportedOperationTypes: [1], supportedDoorLockModes: [0, 0xff] },
+        { ccId: CommandClasses["User Code"], version: 1, numUsers: 3 },
+    ] },
+];
+const sensorValues = {};
+
+async function main() {
+    const cacheDir = path.join(os.tmpdir(), `zwave-mock-${process.pid}`);
+    const { driver, continueStartup, mockPort, serial } = await createAndStartDriverWithMockPort({
+        storage: { cacheDir, lockDir: cacheDir },
+        logConfig: { enabled: false },
+        securityKeys: {},
+    });
+    const controller = await MockController.create({ homeId: HOME_ID, ownNodeId: 1, mockPort, serial });
+    controller.defineBehavior(...createDefaultMockControllerBehaviors());
+    const mockNodes = {};
+    for (const n of nodes) {
+        const node = await MockNode.create({
+            id: n.id,
+            controller,
+            capabilities: {
+                genericDeviceClass: n.generic,
+                specificDeviceClass: n.specific,
+                manufacturerId: 0x7fff,
+                productType: 1,
+                productId: n.id,
+                commandClasses: [
+                    CommandClasses.Version,
+                    CommandClasses["Manufacturer Specific"],
+                    ...n.ccs,
+                ],
+            },
+        });
+        controller.addNode(node);
+        node.defineBehavior(...createDefaultMockNodeBehaviors());
+        mockNodes[n.id] = node;
+    }
+
+    driver.once("driver ready", async () => {
+        const server = new ZwavejsServer(driver, { port, host: "127.0.0.1", enableDNSServiceDiscovery: false });
+        await server.start(true);
+        console.log(`READY ${port}`);
+    });
+    continueStartup();
+
+    readline.createInterface({ input: process.stdin }).on("line", async (line) => {
+        const [cmd, id, value] = line.trim().split(/\s+/);
+        const node = mockNodes[Number(id)];
+        if (!node) return;
+        let cc;
+        if (cmd === "sensor") {
+            sensorValues[node.id] = Number(value);
+            cc = new MultilevelSensorCCReport({ nodeId: node.id, type: 1, scale: 0, value: Number(value) });
+        } else if (cmd === "switch") {
+            cc = new BinarySwitchCCReport({ nodeId: node.id, currentValue: value === "on" });
+        }
+        if (cc) await node.sendToController(createMockZWaveRequestFrame(cc, { ackRequested: false }));
+    });
+
+    const stop = async () => { try { await driver.destroy(); } finally { process.exit(0); } };
+    process.on("SIGTERM", stop);
+    process.on("SIGINT", stop);
+}
+
+main().catch((e) => { console.error(e); process.exit(1); });
