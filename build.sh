@@ -7,6 +7,7 @@ cd "$(dirname "$0")"
 # Libraries and programs, in dependency order (stubs <- 002 <- 001; stubs <- 004; stubs, 005 <- 003).
 PROJECTS=(
   stubs/LegacyApi/LegacyApi.csproj
+  stubs/Mail/Mail.csproj
 )
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
