@@ -6,12 +6,18 @@ cd "$(dirname "$0")"
 
 # Libraries and programs, in dependency order (stubs <- 002 <- 001; stubs <- 004; stubs, 005 <- 003).
 PROJECTS=(
+  stubs/ManagedMqttClient/ManagedMqttClient.csproj
+  stubs/Zigbee2MqttBridge/Zigbee2MqttBridge.csproj
   stubs/LegacyApi/LegacyApi.csproj
   stubs/Mail/Mail.csproj
+  stubs/CSScriptLibrary/CSScriptLibrary.csproj
+  005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
+  005_Zigbee2MqttNet/example/Example.csproj
 )
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
 TESTS_NET10=(
+  005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
 )
 TESTS_NET48=(
 )
