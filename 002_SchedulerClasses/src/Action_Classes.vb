@@ -27,7 +27,7 @@ Public Class EvACT_PLAYAUDIOFILE
     Public audio_wait As Boolean
     Private mvarMessage As String = ""
     <JsonIgnore()>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -322,7 +322,7 @@ Public Class EvACT_PLAYAUDIOFILE
         Dim fileFull As String = IO.Path.GetFullPath(filePath)
         Return fileFull.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase) AndAlso fileFull.Length > baseFull.Length
     End Function
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         FormatUIBS = FormatUI()
     End Function
     Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI
@@ -464,7 +464,7 @@ Public Class EvACT_LAUNCH
     Private mvarActionAdvanced As Boolean
     Private mvarMessage As String = ""
     <JsonIgnore()>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -662,7 +662,7 @@ Public Class EvACT_LAUNCH
         Return stb.ToString
 
     End Function
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         FormatUIBS = FormatUI()
     End Function
     Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI

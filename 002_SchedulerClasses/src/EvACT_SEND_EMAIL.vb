@@ -74,19 +74,19 @@ Imports HomeSeerAPI
         End Get
     End Property
 
-    Public Function MiscCheck(ByVal CheckMisc As HomeSeerAPI.evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
+    Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         ' Returns True when any bit of CheckMisc is set in the mask, not only when all of them
         ' are.
         If (mvar_aMisc And CheckMisc) Then Return (True) Else Return (False)
     End Function
 
-    Public Sub Misc_Set(ByVal Misc As HomeSeerAPI.evActMISC) Implements EvAct_BASE.Misc_Set
+    Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         ' Setting only adds bits and clearing only removes them. For example, a mask of 5
         ' after Misc_Clear(4) is 1.
         mvar_aMisc = (mvar_aMisc Or Misc)
     End Sub
 
-    Public Sub Misc_Clear(ByVal Misc As HomeSeerAPI.evActMISC) Implements EvAct_BASE.Misc_Clear
+    Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         mvar_aMisc = (mvar_aMisc And Not Misc)
     End Sub
 
@@ -125,9 +125,9 @@ Imports HomeSeerAPI
         End Set
     End Property
 
-    Public ReadOnly Property Action_Type As HomeSeerAPI.ACTION_TYPE Implements EvAct_BASE.Action_Type
+    Public ReadOnly Property Action_Type As ACTION_TYPE Implements EvAct_BASE.Action_Type
         Get
-            Return (HomeSeerAPI.ACTION_TYPE.ACTION_SEND_EMAIL)
+            Return (ACTION_TYPE.ACTION_SEND_EMAIL)
         End Get
     End Property
 

@@ -43,7 +43,7 @@ Public Class EvACT_SPEAK
     ''' <summary>
     ''' Never returns Nothing; a Nothing value is stored as "".
     ''' </summary>
-    <JsonIgnore()> Public Property UIMessage() As String
+    <JsonIgnore()> Public Property UIMessage() As String Implements EvAct_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -77,7 +77,7 @@ Public Class EvACT_SPEAK
     ''' <summary>
     ''' Set the Misc bit
     ''' </summary>
-    Public Sub Misc_Set(ByVal Misc As evActMISC)
+    Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         ' CheckMisc-style values may combine several bits; all of them are set together.
         mvar_aMisc = mvar_aMisc Or Misc
     End Sub
@@ -85,7 +85,7 @@ Public Class EvACT_SPEAK
     ''' <summary>
     ''' Clear the Misc bit
     ''' </summary>
-    Public Sub Misc_Clear(ByVal Misc As evActMISC)
+    Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         ' Clears every bit given in Misc and leaves the others unchanged.
         mvar_aMisc = mvar_aMisc And Not (Misc)
     End Sub
@@ -93,7 +93,7 @@ Public Class EvACT_SPEAK
     ''' <summary>
     ''' Get all of the Misc bits (at once)
     ''' </summary>
-    Public Property Misc() As UInteger
+    Public Property Misc() As UInteger Implements EvAct_BASE.Misc
         Get
             Return mvar_aMisc
         End Get
@@ -102,7 +102,7 @@ Public Class EvACT_SPEAK
         End Set
     End Property
 
-    Public Property evRef() As Integer
+    Public Property evRef() As Integer Implements EvAct_BASE.evRef
         Get
             Return mvarevref
         End Get
@@ -111,7 +111,7 @@ Public Class EvACT_SPEAK
         End Set
     End Property
 
-    <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Populate), DefaultValue(0)> Public Property Action_Order() As Integer
+    <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Populate), DefaultValue(0)> Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
         Get
             Return Me.mvaraction_order
         End Get
@@ -363,7 +363,7 @@ Public Class EvACT_SPEAK
 
     End Function
 
-    Function FormatUIBS() As String
+    Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Return FormatUI()
     End Function
 

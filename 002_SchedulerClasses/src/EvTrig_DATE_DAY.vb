@@ -45,7 +45,7 @@ Imports System.Web.UI
     Public mvarNumValue As Integer = -1
 
     <Newtonsoft.Json.JsonIgnore> _
-    Public Property UIMessage() As String
+    Public Property UIMessage() As String Implements EvTrig_BASE.UIMessage
         Get
             ' Never returns Nothing. The setter also stores "" in place of Nothing.
             If mvarMessage Is Nothing Then mvarMessage = ""
@@ -65,13 +65,13 @@ Imports System.Web.UI
     ''' Always True regardless of TriggerNumber. Together with HasTriggers returning False, this
     ''' type acts only as a condition.
     ''' </summary>
-    Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean
+    Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean Implements EvTrig_BASE.HasConditions
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property HasTriggers As Boolean
+    Public ReadOnly Property HasTriggers As Boolean Implements EvTrig_BASE.HasTriggers
         Get
             Return False
         End Get

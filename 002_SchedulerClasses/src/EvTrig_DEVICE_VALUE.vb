@@ -151,7 +151,7 @@ Imports Scheduler.Util.Devices
 #Region "Public Routines"
 
     <JsonIgnore>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvTrig_BASE.UIMessage
         Get
             ' Never returns Nothing.
             If mvarMessage Is Nothing Then mvarMessage = ""
@@ -170,19 +170,19 @@ Imports Scheduler.Util.Devices
     ''' Reported True for any trigger number; support per subtype shows up as empty names and empty
     ''' UI instead.
     ''' </summary>
-    Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean
+    Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean Implements EvTrig_BASE.HasConditions
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property HasTriggers As Boolean
+    Public ReadOnly Property HasTriggers As Boolean Implements EvTrig_BASE.HasTriggers
         Get
             Return True
         End Get
     End Property
 
-    Public Property TriggerSubType As Integer
+    Public Property TriggerSubType As Integer Implements EvTrig_BASE.TriggerSubType
         Get
             Return mvarTriggerSubType
         End Get
@@ -206,13 +206,13 @@ Imports Scheduler.Util.Devices
     ''' <summary>
     ''' Matches the ten subtypes named in SubTriggerName.
     ''' </summary>
-    Public ReadOnly Property SubTriggerCount As Integer
+    Public ReadOnly Property SubTriggerCount As Integer Implements EvTrig_BASE.SubTriggerCount
         Get
             Return 10
         End Get
     End Property
 
-    Public ReadOnly Property SubTriggerName As String
+    Public ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
         Get
             Return Me.SubTriggerName(-1)
         End Get
@@ -223,7 +223,7 @@ Imports Scheduler.Util.Devices
     ''' named in the current trigger/condition mode; for example, the equals subtype only has a name
     ''' as a condition.
     ''' </summary>
-    Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+    Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
         Get
             Dim lngTemp As Integer
             If iSubTrig < 0 Then
@@ -320,7 +320,7 @@ Imports Scheduler.Util.Devices
     ''' Reading this property changes state. It may write ValEnd_Spec from the matching range's
     ''' maximum, and it sets or clears the TRIGGER_CONFIGURED misc bit.
     ''' </summary>
-    Public ReadOnly Property TriggerConfigured As Boolean
+    Public ReadOnly Property TriggerConfigured As Boolean Implements EvTrig_BASE.TriggerConfigured
 
         Get
             'The trigger is not configured unless a device is selected or the trigger type is ANY DEVICE (-2)
@@ -480,7 +480,7 @@ Imports Scheduler.Util.Devices
             Return bTrigConf
         End Get
     End Property
-    Public ReadOnly Property TriggerName As String
+    Public ReadOnly Property TriggerName As String Implements EvTrig_BASE.TriggerName
         Get
             Return "A Device's Value is..."
         End Get
@@ -490,7 +490,7 @@ Imports Scheduler.Util.Devices
     ''' </summary>
     <DefaultValue(0)>
     <JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-    Public Property TriggerGroupID As Int16
+    Public Property TriggerGroupID As Int16 Implements EvTrig_BASE.TriggerGroupID
         Get
             TriggerGroupID = mvarTriggerGroupID
         End Get
@@ -501,7 +501,7 @@ Imports Scheduler.Util.Devices
     ''' <summary>
     ''' Ref of the owning event; TriggerTrue and TriggerConfigured look the event up by it.
     ''' </summary>
-    Public Property evRef As Integer
+    Public Property evRef As Integer Implements EvTrig_BASE.evRef
         Get
             evRef = mvarRef
         End Get
@@ -509,7 +509,7 @@ Imports Scheduler.Util.Devices
             mvarRef = value
         End Set
     End Property
-    Public ReadOnly Property TriggerType As TRIGGER_TYPE
+    Public ReadOnly Property TriggerType As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
         Get
             Return TRIGGER_TYPE.TYPE_VALUE_CHANGE
         End Get
@@ -521,7 +521,7 @@ Imports Scheduler.Util.Devices
     ''' is read.
     ''' </summary>
     <JsonIgnore>
-    Public Property iTrigMisc As UInt32
+    Public Property iTrigMisc As UInt32 Implements EvTrig_BASE.iTrigMisc
         Get
             Return mvarTrigMISC
         End Get
@@ -533,7 +533,7 @@ Imports Scheduler.Util.Devices
     ''' True when any bit of CheckMisc is set, so a mask of several flags tests for any one of them,
     ''' not all.
     ''' </summary>
-    Public Function Misc(CheckMisc As evTrigMISC) As Boolean
+    Public Function Misc(CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
 
         If mvarTrigMISC And CheckMisc Then
             Return True
@@ -542,10 +542,10 @@ Imports Scheduler.Util.Devices
         End If
 
     End Function
-    Public Sub Misc_Set(Misc As evTrigMISC)
+    Public Sub Misc_Set(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
         mvarTrigMISC = (mvarTrigMISC Or Misc)
     End Sub
-    Public Sub Misc_Clear(Misc As evTrigMISC)
+    Public Sub Misc_Clear(Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
         mvarTrigMISC = (mvarTrigMISC And Not Misc)
     End Sub
 
@@ -2414,7 +2414,7 @@ Imports Scheduler.Util.Devices
     ''' </summary>
     <DefaultValue(False)>
     <JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-    Public Property Condition As Boolean
+    Public Property Condition As Boolean Implements EvTrig_BASE.Condition
         Get
             Condition = mvarCondition
         End Get

@@ -1,0 +1,18 @@
+Imports Newtonsoft.Json
+
+''' <summary>
+''' An event group: its name, its reference and the conditions and actions that every event in
+''' the group shares.
+''' </summary>
+<Serializable()> Public Class EventGroup
+    Public Group As String = ""
+    Public Ref As Integer
+    Public GlobalActions As clsActionsInEvent
+    Public GlobalConditions As clsTriggersInEvent
+    <JsonIgnore()> Public EditAll As Boolean
+
+    Public Sub New()
+        GlobalActions = New clsActionsInEvent(-1)
+        GlobalConditions = New clsTriggersInEvent(TriggerGroupID:=-1, GlobalCondition:=True)
+    End Sub
+End Class

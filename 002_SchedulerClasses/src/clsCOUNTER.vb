@@ -1,0 +1,52 @@
+Imports Newtonsoft.Json
+
+''' <summary>
+''' A named counter. A change marks New_Value_Set so that counter triggers see it; the trigger
+''' check clears the mark. The plain forms mark only a change of value, the Always forms mark every call.
+''' </summary>
+<Serializable()> Public Class clsCOUNTER
+    Public CounterName As String = ""
+    Public DeviceRef As Integer
+    Public Value As Double
+    <JsonIgnore()> Public New_Value_Set As Boolean
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(Name As String)
+        CounterName = Name
+    End Sub
+
+    Private Sub SetValue(NewValue As Double, Always As Boolean)
+        If Always OrElse NewValue <> Value Then New_Value_Set = True
+        Value = NewValue
+    End Sub
+
+    Public Sub Increment(Optional Amount As Double = 1)
+        SetValue(Value + Amount, False)
+    End Sub
+
+    Public Sub Decrement(Optional Amount As Double = 1)
+        SetValue(Value - Amount, False)
+    End Sub
+
+    Public Sub Reset(Optional ToValue As Double = 0)
+        SetValue(ToValue, False)
+    End Sub
+
+    Public Sub IncrementAlways()
+        SetValue(Value + 1, True)
+    End Sub
+
+    Public Sub DecrementAlways()
+        SetValue(Value - 1, True)
+    End Sub
+
+    Public Sub ResetAlways()
+        SetValue(0, True)
+    End Sub
+
+    Public Sub Clear_New_Value_Set()
+        New_Value_Set = False
+    End Sub
+End Class
