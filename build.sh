@@ -11,6 +11,7 @@ PROJECTS=(
   stubs/LegacyApi/LegacyApi.csproj
   stubs/Mail/Mail.csproj
   stubs/CSScriptLibrary/CSScriptLibrary.csproj
+  stubs/NReco.VideoConverter/NReco.VideoConverter.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
 )
