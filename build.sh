@@ -12,6 +12,7 @@ PROJECTS=(
   stubs/Mail/Mail.csproj
   stubs/CSScriptLibrary/CSScriptLibrary.csproj
   stubs/NReco.VideoConverter/NReco.VideoConverter.csproj
+  stubs/ASPHost/ASPHost.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
 )
