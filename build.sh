@@ -22,6 +22,7 @@ TESTS_NET10=(
   005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
 )
 TESTS_NET48=(
+  stubs/LegacyApi/tests/LegacyApi.Tests.csproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
