@@ -10,6 +10,7 @@ using System.Threading.Tasks;
 
 using HomeSeer.PluginSdk;
 using HomeSeer.PluginSdk.Constants;
+using Constants = HomeSeer.PluginSdk.Constants;
 using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Controls;
 using HomeSeer.PluginSdk.Features;
@@ -229,7 +230,7 @@ namespace HSPI_ZWavePlus
             foreach(NetworkController nc in _networkControllers)
             {
               nc.Init();
-              nc.Start(silent: false);
+              nc.Start(waitForClientInit: false, restart: false);
             }
           }
           catch(Exception e)
@@ -548,7 +549,7 @@ namespace HSPI_ZWavePlus
                 int nodeId = Convert.ToInt32(Util.Utils.GetExtraData(dvRef, Controller.PED_KEY_NODE_ID));
                 if(networkController.DeviceMappings.ContainsKey(nodeId))
                 {
-                  Devices.HsDevice hsd = HS.GetDeviceWithFeaturesByRef(networkController.DeviceMappings[nodeId].HsDeviceRef);
+                  HsDevice hsd = HS.GetDeviceWithFeaturesByRef(networkController.DeviceMappings[nodeId].HsDeviceRef);
                   if(hsd != null)
                   {
                     networkController.DeviceMappings[nodeId].UpdateHsDeviceAndFeatures(hsd, HS.IsRefDevice(dvRef));
@@ -697,7 +698,7 @@ namespace HSPI_ZWavePlus
         {
           // Same blocking pattern. False means the network or node was not found, or the node call
           // returned false.
-          return Task.Run(async () => await network.DeviceMappings[nodeId].SetConfigParameterValue(parameter, value)).GetAwaiter().GetResult();
+          return Task.Run(async () => await network.DeviceMappings[nodeId].SetConfigParameterValue(parameter, value, 1)).GetAwaiter().GetResult();
         }
         else
         {

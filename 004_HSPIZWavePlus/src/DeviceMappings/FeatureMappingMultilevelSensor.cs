@@ -2,7 +2,6 @@ using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Identification;
 using HSPI_ZWavePlus.Util;
 using HSPI_ZWavePlus.ZWave;
-using HSPI_ZWavePlus.ZWave.Events;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Collections.Generic;
@@ -10,7 +9,6 @@ using System;
 using System.Linq;
 using System.Reflection;
 using ZWaveJS.NET;
-using HSPI_ZWavePlus.Devices.DeviceComponents;
 using static HSPI_ZWavePlus.ZWave.ZWaveNodeExtensions;
 using HomeSeer.PluginSdk.Devices.Controls;
 

@@ -2,14 +2,12 @@ using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Identification;
 using HSPI_ZWavePlus.Util;
 using HSPI_ZWavePlus.ZWave;
-using HSPI_ZWavePlus.ZWave.Events;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Collections.Generic;
 using System;
 using System.Reflection;
 using ZWaveJS.NET;
-using HSPI_ZWavePlus.Devices.DeviceComponents;
 using static HSPI_ZWavePlus.ZWave.ZWaveNodeExtensions;
 using NLog;
 using System.Threading.Tasks;
@@ -371,10 +369,10 @@ namespace HSPI_ZWavePlus.DeviceMappings
 		private bool IsWindowCovering()
 		{
 			// Compares the specific class key with generic class enum values.
-			return _node.deviceClass?.specific?.key == (int)EGenericDeviceClass.Window_Covering
-				|| _node.deviceClass?.specific?.key == (int)EGenericDeviceClass.Remote_Switch_Type_5
-				|| _node.deviceClass?.specific?.key == (int)EGenericDeviceClass.Remote_Switch_Type_6
-				|| _node.deviceClass?.specific?.key == (int)EGenericDeviceClass.Remote_Switch_Type_7;
+			return _node.deviceClass?.specific?.key == (int)EGenericDeviceClass.WindowCovering
+				|| _node.deviceClass?.specific?.key == (int)EMultiLevelSwitchSpecificDeviceClass.MotorControlClassA
+				|| _node.deviceClass?.specific?.key == (int)EMultiLevelSwitchSpecificDeviceClass.MotorControlClassB
+				|| _node.deviceClass?.specific?.key == (int)EMultiLevelSwitchSpecificDeviceClass.MotorControlClassC;
 		}
 	}
 }

@@ -153,7 +153,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 actions.Add(new FeaturePageAction("add_class", "#sec-key-lr-s2ac-label-" + network.Id, "active"));
             }
 
-            if (ifaceConType == ZWave.EInterfaceConnectionType.None)
+            if (ifaceConType == ZWave.EInterfaceConnectionType.Unknown)
             {
                 if (selectedPort != null && selectedPort.Contains("://"))
                 {
@@ -687,7 +687,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                     // The flag is cleared before Start so the network stays enabled even if the
                     // start fails. The user is told of this partial result in the message below.
                     networkController.Disabled = false;
-                    if (networkController.Start(restartAsNeeded: true, keepProcessRunning: true))
+                    if (networkController.Start(waitForClientInit: true, restart: true))
                     {
                         actions.Add(new FeaturePageAction("popsuccessmessage", "", networkController.FriendlyName + " has been enabled and started successfully."));
                     }
@@ -758,7 +758,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 string networkId = saveSettingsRequest.NetworkId;
                 NetworkController networkController = _controller.GetNetworkControllerByNetworkId(networkId);
 
-                if (networkController.Start(restartAsNeeded: true, keepProcessRunning: true))
+                if (networkController.Start(waitForClientInit: true, restart: true))
                 {
                     actions.Add(new FeaturePageAction("popsuccessmessage", "", networkController.FriendlyName + " restarted successfully."));
                 }
@@ -874,7 +874,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 }
                 else
                 {
-                    if (networkController.Start(restartAsNeeded: true, keepProcessRunning: true))
+                    if (networkController.Start(waitForClientInit: true, restart: true))
                     {
                         actions.Add(new FeaturePageAction("popsuccessmessage", "", "Interface settings have been saved, and ZWave JS has been restarted successfully."));
                     }
@@ -1035,7 +1035,7 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                 if (restart)
                 {
-                    if (networkController.Start(restartAsNeeded: true, keepProcessRunning: true))
+                    if (networkController.Start(waitForClientInit: true, restart: true))
                     {
                         actions.Add(new FeaturePageAction("popsuccessmessage", "", "Settings have been saved, and ZWave JS has been restarted successfully."));
                     }

@@ -4,8 +4,8 @@ using HSPI_ZWavePlus.ZWave;
 using ZWaveJS.NET;
 
 namespace HSPI_ZWavePlus.Util {
-    internal class TaskUtils {
-	    public static async Task<ZWaveJsCmdResult> WaitCmdAsync(Task<CMDResult> task, TimeSpan timeout) {
+    internal static class TaskUtils {
+	    public static async Task<ZWaveJsCmdResult> WaitCmdAsync(this Task<CMDResult> task, TimeSpan timeout) {
 		    // A zero timeout waits for the driver for as long as it takes.
 		    if (timeout == TimeSpan.Zero) {
 			    return new ZWaveJsCmdResult(await task);

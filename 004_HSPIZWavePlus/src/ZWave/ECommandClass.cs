@@ -19,6 +19,7 @@ namespace HSPI_ZWavePlus.ZWave
         /// </summary>
         ALARM = 0x71,
         ALARM_V2 = 0x71,
+        NOTIFICATION = 0x71,
         NOTIFICATION_V3 = 0x71,
         NOTIFICATION_V4 = 0x71,
         NOTIFICATION_V5 = 0x71,
