@@ -139,7 +139,7 @@ Namespace Global.Scheduler
                 Dim sCommon As String = CommonAttrs(id, name, Trim("jqbutton " & className), sStyle, toolTip, enabled)
                 Dim sInner As String = If(label, "")
                 If imagePathNormal <> "" Then
-                    sInner = "<img" & HtmlAttr("src", imagePathNormal) & HtmlAttr("data-pressed", imagePathPressed) & HtmlAttr("alt", label) & " border=""0""" &
+                    sInner = "<img" & HtmlAttr("src", imagePathNormal.Replace("\", "/")) & HtmlAttr("data-pressed", If(imagePathPressed, "").Replace("\", "/")) & HtmlAttr("alt", label) & " border=""0""" &
                              If(width > 0, " width=""" & width.ToString & """", "") & If(height > 0, " height=""" & height.ToString & """", "") & ">"
                 End If
                 Dim sNav As String = HtmlAttr("data-url", url) & If(urlNewWindow, " data-newwindow=""1""", "")
@@ -595,10 +595,10 @@ Namespace Global.Scheduler
         End Class
 
         ''' <summary>
-        ''' A tab whose head opens and closes its content. A click posts &lt;name&gt;=&lt;tab
-        ''' name&gt;_open or _close; with callGetOnOpenClose the opening also gets the content from
-        ''' &lt;page&gt;?&lt;name&gt;=&lt;tab name&gt;_open into &lt;id&gt;_content. The head texts
-        ''' sit in &lt;id&gt;_sel and &lt;id&gt;_unsel.
+        ''' A tab whose head (&lt;id&gt;_span) opens and closes its content. A click posts
+        ''' &lt;name&gt;=&lt;tab name&gt;_open or _close; with callGetOnOpenClose the opening also
+        ''' gets the content from &lt;page&gt;?&lt;name&gt;=&lt;tab name&gt;_open into
+        ''' &lt;id&gt;_content. The head texts sit in &lt;id&gt;_sel and &lt;id&gt;_unsel.
         ''' </summary>
         Public Class jqSlidingTab
             Public name As String
@@ -621,7 +621,7 @@ Namespace Global.Scheduler
             Public Function Build() As String
                 Dim sOpen As String = If(String.IsNullOrEmpty(tab.tabName.Selected), tab.tabName.Unselected, tab.tabName.Selected)
                 Dim sb As New StringBuilder("<div" & HtmlAttr("id", id) & " class=""jqslidingtab""" & If(width > 0, " style=""width:" & width.ToString & "px;""", "") & ">")
-                sb.Append("<div" & HtmlAttr("id", If(tab.ID = "", id & "_head", tab.ID)) & " class=""jqslidingtab_head""" & HtmlAttr("title", toolTip) &
+                sb.Append("<div" & HtmlAttr("id", If(tab.ID = "", id & "_span", tab.ID)) & " class=""jqslidingtab_head""" & HtmlAttr("title", toolTip) &
                           PostAttrs("slide", pageName, submitForm) & HtmlAttr("data-for", id) & HtmlAttr("data-name", name) & HtmlAttr("data-tab", tab.name) &
                           If(callGetOnOpenClose, " data-get=""1""", "") & If(initiallyOpen, " data-open=""1""", "") & OnEvent("onclick", "") & ">")
                 sb.Append("<span" & HtmlAttr("id", id & "_sel") & If(initiallyOpen, "", " style=""display:none;""") & ">" & sOpen & "</span>")

@@ -207,7 +207,7 @@ Public Class clsJQueryTests
         st.tab.AddContent("<p>two</p>")
         Dim html As String = st.Build
         ' The events page answers <name>=tab_open (GET and post) and updates these ids.
-        Dim sHead As String = Tag(html, "EventTabGroup_5_head")
+        Dim sHead As String = Tag(html, "EventTabGroup_5_span")
         Assert.Contains("data-name=""EventTabGroup_5"" data-tab=""tab""", sHead)
         Assert.Contains("data-get=""1""", sHead)
         Assert.Matches("id=""EventTabGroup_5_content""[^>]*style=""display:none;"">" & Regex.Escape("<p>one</p><p>two</p>"), html)
