@@ -13,6 +13,7 @@ PROJECTS=(
   stubs/CSScriptLibrary/CSScriptLibrary.csproj
   stubs/NReco.VideoConverter/NReco.VideoConverter.csproj
   stubs/ASPHost/ASPHost.csproj
+  stubs/HomeSeerMobile/HomeSeerMobile.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
 )

@@ -232,10 +232,5 @@ namespace HomeSeerAPI
             DevString = 2,
             Both = 3
         }
-
-        public enum NOTIFICATION_TYPE
-        {
-            Any = 0
-        }
     }
 }
