@@ -68,10 +68,9 @@ namespace HomeSeerAPI.EnergyAPIModule
 
     public enum enumEnergyDevice
     {
-        Not_Set = 0,
         Consumer = 1,
         Producer = 2,
-        Meter = 3
+        Both = 3
     }
 
     public enum eGraphInterval

@@ -128,11 +128,10 @@ namespace HomeSeerAPI
         public string Event_Type;
         public string Event_Group;
         public int GroupID;
-        public DateTime Last_Time_Triggered;
-        public bool Enabled;
-        public bool Log;
-        public string VoiceCommand;
         public string UserNote;
+        public DateTime Last_Time_Triggered;
+        public bool Flag_Enabled;
+        public bool Flag_Do_Not_Log;
     }
 
     /// <summary>One event group as the legacy API describes it.</summary>
