@@ -1756,7 +1756,7 @@ Imports System.Web.UI
             If IsNumeric(sMMM) Then ' must be m, mm, or mmm, ok, m wasn't handled before...
                 Try
                     Dim sFmtS() As String = {"m", "mm", "mmm"} ' one month string formats
-                    datemonth = Date.ParseExact(sMMM, sFmtS, Globalization.CultureInfo.CurrentCulture, DateTimeStyles.NoCurrentDateDefault)
+                    datemonth = Date.ParseExact(sMMM, sFmtS, CultureInfo.CurrentCulture, DateTimeStyles.NoCurrentDateDefault)
                 Catch ex As Exception
                     If sMMM = "" Then
                         datemonth = DateAdd(DateInterval.Minute, 0, TimeSpan.Zero)

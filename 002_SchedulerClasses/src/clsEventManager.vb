@@ -660,7 +660,7 @@ rerand:
                     For Each ev As EventClass In GetEvents(sEvGrp.Group, "All Types")
                         If ev Is Nothing Then Continue For
                         m = New Pair
-                        m.Name = EventName(ev.Name) : m.Value = ev.evRef.ToString
+                        m.Name = EventName(ev) : m.Value = ev.evRef.ToString
                         ts.Add(m)
                     Next
                 End If
@@ -674,7 +674,7 @@ rerand:
                         ev = colEventsRaw.GetByIndex(i)
                         If ev Is Nothing Then Continue For
                         m = New Pair
-                        m.Name = EventName(ev.Name) : m.Value = ev.evRef.ToString
+                        m.Name = EventName(ev) : m.Value = ev.evRef.ToString
                         ts.Add(m)
                     Next
 
@@ -710,7 +710,7 @@ rerand:
         Dim dupecounter As Integer = 0
         Dim UngroupedGrp As EventGroup = Nothing
 
-        UngroupedGrp = Scheduler.Classes.Global_Vars2.EventManager.GetEvGroup("Orphans")
+        UngroupedGrp = Scheduler.Global_Vars2.EventManager.GetEvGroup("Orphans")
 
         ' This first pass repairs group links before anything is listed. Events with no group, or
         ' with a Ref below 1, are pointed at a real group and saved. The "Orphans" group is
@@ -738,10 +738,10 @@ rerand:
                         If UngroupedGrp Is Nothing Then
                             UngroupedGrp = New EventGroup
                             UngroupedGrp.Group = "Orphans"
-                            UngroupedGrp.Ref = Scheduler.Classes.Global_Vars2.EventManager.GetUniqueEvGroupID()
+                            UngroupedGrp.Ref = Scheduler.Global_Vars2.EventManager.GetUniqueEvGroupID()
                             UngroupedGrp.GlobalActions = New clsActionsInEvent(UngroupedGrp.Ref)
                             UngroupedGrp.GlobalConditions = New clsTriggersInEvent(UngroupedGrp.Ref)
-                            Scheduler.Classes.Global_Vars2.EventManager.AddGroup(UngroupedGrp)
+                            Scheduler.Global_Vars2.EventManager.AddGroup(UngroupedGrp)
                         End If
                     End If
 
@@ -758,7 +758,7 @@ rerand:
 
                         If ev.EvGroup.Group Is Nothing Then ev.EvGroup.Group = " "
 
-                        evg = Scheduler.Classes.Global_Vars2.EventManager.GetEvGroup(ev.EvGroup.Group)
+                        evg = Scheduler.Global_Vars2.EventManager.GetEvGroup(ev.EvGroup.Group)
 
                         If evg Is Nothing Then
                             'group of that name did not exist either
@@ -1078,7 +1078,7 @@ rerand:
                 For Each ev In GetEvents("All Groups", sEvTyp)
                     If ev Is Nothing Then Continue For
                     m = New Pair
-                    m.Name = EventName(ev.Name) : m.Value = ev.evRef.ToString
+                    m.Name = EventName(ev) : m.Value = ev.evRef.ToString
                     ts.Add(m)
                 Next
             Next
@@ -1086,7 +1086,7 @@ rerand:
             For Each ev In GetEvents("All Groups", "All Types")
                 If ev Is Nothing Then Continue For
                 m = New Pair
-                m.Name = EventName(ev.Name) : m.Value = ev.evRef.ToString
+                m.Name = EventName(ev) : m.Value = ev.evRef.ToString
                 ts.Add(m)
             Next
         End If
@@ -1750,7 +1750,7 @@ rerand:
                 'the ungrouped event does not exist. we have to create it.
                 Dim UngroupedGrp As EventGroup = Nothing
                 Try
-                    UngroupedGrp = Scheduler.Classes.Global_Vars2.EventManager.GetEvGroup("Ungrouped")
+                    UngroupedGrp = Scheduler.Global_Vars2.EventManager.GetEvGroup("Ungrouped")
                 Catch ex As Exception
                     UngroupedGrp = Nothing
                 End Try
@@ -1758,7 +1758,7 @@ rerand:
                     UngroupedGrp = New EventGroup
                     UngroupedGrp.Group = "Ungrouped"
                     Try
-                        Scheduler.Classes.Global_Vars2.EventManager.AddGroup(UngroupedGrp)
+                        Scheduler.Global_Vars2.EventManager.AddGroup(UngroupedGrp)
                     Catch ex As Exception
 
                     End Try
@@ -1836,14 +1836,14 @@ rerand:
                 ' failure here is only logged and the event stays added.
                 AddTrigRefsFromEvent(ev)
             Catch ex As Exception
-                fDEBUG_EVENTS("Error, exception adding event trigger reference from event " & EventName(ev.Name) & ": " & ex.Message)
+                fDEBUG_EVENTS("Error, exception adding event trigger reference from event " & EventName(ev) & ": " & ex.Message)
             End Try
 
             'add event reference to action reference collection
             Try
                 AddActRefsFromEvent(ev)
             Catch ex As Exception
-                fDEBUG_EVENTS("Error, exception adding event action reference from event " & EventName(ev.Name) & ": " & ex.Message)
+                fDEBUG_EVENTS("Error, exception adding event action reference from event " & EventName(ev) & ": " & ex.Message)
             End Try
 
             If SaveToFile = True Then
@@ -2419,14 +2419,14 @@ rerand:
             Try
                 RemoveTrigRefsFromEvent(ev)
             Catch ex As Exception
-                fDEBUG_EVENTS("Error, exception removing event trigger reference from event " & EventName(ev.Name) & ": " & ex.Message)
+                fDEBUG_EVENTS("Error, exception removing event trigger reference from event " & EventName(ev) & ": " & ex.Message)
             End Try
 
             'remove references from action reference collection
             Try
                 RemoveActRefsFromEvent(ev)
             Catch ex As Exception
-                fDEBUG_EVENTS("Error, exception removing event action reference from event " & EventName(ev.Name) & ": " & ex.Message)
+                fDEBUG_EVENTS("Error, exception removing event action reference from event " & EventName(ev) & ": " & ex.Message)
             End Try
 
             Dim e As EventClass = Nothing
@@ -3538,11 +3538,11 @@ Again2:
 
         Try
             If isGroupCond Then
-                r = Scheduler.Classes.Global_Vars2.EventManager.GetEvGroup(ref).GlobalConditions.GetOne(index, groupIndex)
+                r = Scheduler.Global_Vars2.EventManager.GetEvGroup(ref).GlobalConditions.GetOne(index, groupIndex)
             ElseIf isActionCond Then
-                r = Scheduler.Classes.Global_Vars2.EventManager.GetEvent(ref).ConditionalActions(groupIndex).GetOneCondition(index)
+                r = Scheduler.Global_Vars2.EventManager.GetEvent(ref).ConditionalActions(groupIndex).GetOneCondition(index)
             Else
-                r = Scheduler.Classes.Global_Vars2.EventManager.GetEvent(ref).Triggers.GetOne(index, groupIndex)
+                r = Scheduler.Global_Vars2.EventManager.GetEvent(ref).Triggers.GetOne(index, groupIndex)
             End If
         Catch ex As Exception
 

@@ -518,9 +518,6 @@ Public Module Global_Vars
     Friend vres As String = ""
     Friend gFrameRate As Integer = 10
     Friend gSMTPServer As String = ""
-    Friend gSMTPTo As String = ""
-    Friend gSMTPDefSubj As String = ""
-    Friend gSMTPDefMess As String = ""
     Friend gSMTPUserName As String = ""
     Friend gSMTPDomain As String = ""
     Friend gSMTPFrom As String = ""

@@ -5,33 +5,6 @@ Imports Scheduler.Classes
 Namespace SyvoNia
 Partial Module Global_Utils 'MODULE holding needed utility functions
 
-    ''' <summary>
-    ''' A pattern is valid only if Regex.CompileToAssembly accepts it. Any exception counts as
-    ''' invalid, not only a parse error. Nothing, empty or whitespace-only patterns are rejected
-    ''' before compiling, and Pattern is never modified.
-    ''' </summary>
-    Friend Function RegExPatternValid(ByRef Pattern As String) As Boolean
-
-        If Pattern Is Nothing Then Return False
-        If String.IsNullOrEmpty(Pattern) Then Return False
-        If String.IsNullOrEmpty(Pattern.Trim) = True Then Return False
-
-        Try
-            Dim regexNetInfo As New RegexCompilationInfo(Pattern, RegexOptions.Compiled, "RegExTest", "HomeSeer.Scheduler.Events.RegExTest", False)
-            Dim regexNetCompilationInfo(0) As RegexCompilationInfo
-            regexNetCompilationInfo(0) = regexNetInfo
-            ' The assembly name is built once and reused by later calls through the module field.
-            If assemName Is Nothing Then
-                assemName = New System.Reflection.AssemblyName("HomeSeerRegexLib, Version=1.0.0.1001, Culture=neutral, PublicKeyToken=null")
-            End If
-            Regex.CompileToAssembly(regexNetCompilationInfo, assemName)
-        Catch ex As ArgumentException   ' pattern is not compiled
-            Return False
-        Catch ex As Exception
-            Return False
-        End Try
-        Return True
-    End Function
 
     ''' <summary>
     ''' Nothing is reported as not virtual, and so is any device DeviceIsIO reports as I/O. Every
@@ -445,31 +418,6 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
 
     End Function
 
-    ''' <summary>
-    ''' Builds the group name, a space, then the event name, e.g. group "Lights" and event "Night"
-    ''' -&gt; "Lights Night".
-    ''' </summary>
-    Public Function EventName(ByVal ev As EventClass) As String
-        ' this returns the name of a given event object
-
-        If ev Is Nothing Then Return "(Event Not Found)"
-        Return (ev.EvGroup.Group & " " & ev.Name)
-
-    End Function
-
-    ''' <summary>
-    ''' Returns a placeholder text instead of throwing when EventManager is unset or the reference
-    ''' is unknown.
-    ''' </summary>
-    Public Function EventName(ByVal evRef As Integer) As String
-        ' this returns the name of a given event object
-        If EventManager Is Nothing Then Return "(Could not determine name)"
-        Dim ev As EventClass = Nothing
-        ev = EventManager.GetEvent(evRef)
-        If ev Is Nothing Then Return "(Event Not Found)"
-        Return (ev.EvGroup.Group & " " & ev.Name)
-
-    End Function
 
     Public Function DeviceAddress(ByRef dv As DeviceClass) As String
         If dv Is Nothing Then Return ""

@@ -567,22 +567,6 @@ Partial Module Global_Utils
 #End Region
 #Region "Media Speakers"
 
-    ''' <summary>
-    ''' A blank host or instance is written back as "*" on the passed object itself, so the caller's
-    ''' instance is changed. Host " pc1 " with an empty instance gives "pc1:*".
-    ''' </summary>
-    Friend Function SCString(ByVal SC As clsSpeakerClientInfo) As String
-        SCString = ""
-        If SC Is Nothing Then Exit Function
-
-        If SC.Host Is Nothing Then SC.Host = ""
-        If String.IsNullOrEmpty(SC.Host.Trim) Then SC.Host = "*"
-
-        If SC.Instance Is Nothing Then SC.Instance = ""
-        If String.IsNullOrEmpty(SC.Instance.Trim) Then SC.Instance = "*"
-
-        Return SC.Host.Trim & ":" & SC.Instance.Trim
-    End Function
 
 
     Friend Function SCStringWithTouch(ByVal sc As clsSpeakerClientInfo) As String
@@ -601,56 +585,6 @@ Partial Module Global_Utils
         SCStringWithTouch = s & IIf(sc.HSTouch = True, ":hst", "")
     End Function
 
-    ''' <summary>
-    ''' Blank input gives Nothing. "pc1" and "pc1:2" give HSTouch False, while "pc1:2:HST" gives
-    ''' True because the third part is lower-cased. Four or more parts give Nothing, so a host or
-    ''' instance containing ":" cannot round-trip.
-    ''' </summary>
-    Friend Function SCStringDecode(ByVal sIN As String) As clsSpeakerClientInfo
-
-        Dim sc As clsSpeakerClientInfo = Nothing
-        If sIN Is Nothing Then Return sc
-        If String.IsNullOrEmpty(sIN.Trim) Then Return sc
-
-        sc = New clsSpeakerClientInfo
-
-        If sIN.Contains(":") = False Then
-            sc.Host = sIN.Trim
-            sc.Instance = "*"
-            sc.HSTouch = False
-            Return sc
-        End If
-
-        Dim args() As String = Split(sIN, ":")
-        If args Is Nothing Then Return Nothing
-
-        If args.Length = 1 Then
-            sc.Host = args(0).Trim
-            sc.Instance = "*"
-            sc.HSTouch = False
-            Return sc
-        End If
-
-        ' Unlike SCString, an empty part is not turned into "*", so "pc1:" yields an empty
-        ' Instance.
-        If args.Length = 2 Then
-            sc.Host = args(0).Trim
-            sc.Instance = args(1).Trim
-            sc.HSTouch = False
-            Return sc
-        End If
-
-        If args.Length = 3 Then
-            sc.Host = args(0).Trim
-            sc.Instance = args(1).Trim
-            If args(2) Is Nothing Then args(2) = ""
-            sc.HSTouch = IIf(args(2).Trim.ToLower = "hst", True, False)
-            Return sc
-        End If
-
-        Return Nothing
-
-    End Function
 
 #End Region
 

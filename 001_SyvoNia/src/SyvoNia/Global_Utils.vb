@@ -30,7 +30,6 @@ Namespace SyvoNia
         Public Declare Ansi Function GetKeyboardState Lib "user32" (ByRef pbKeyState As Byte) As Integer
 
         Public HS4SentryProcessID As Integer
-        Private assemName As AssemblyName
         Public CommitBusy As Boolean
 
         Private whth As Thread
@@ -172,102 +171,6 @@ Namespace SyvoNia
             Return Result
         End Function
 
-        ''' <summary>
-        ''' Example without scales and with seconds: 1 h 2 m 3 s gives "1:02:03", and 45 s gives
-        ''' "45". With long scales, 90 minutes gives "1 Hour, 30 Minutes". A zero span without
-        ''' seconds gives "".
-        ''' </summary>
-        Public Function FormatTimeSpan(ByVal TS As TimeSpan, ByVal IncludeSeconds As Boolean, ByVal Scales As Boolean, ByVal LongScales As Boolean) As String
-            Dim Result As String = ""
-            Dim ShowDay As Boolean = False
-
-            If TS.Days > 0 Then
-                ' Years are whole days divided by 365.25 and rounded down, so 400 days count as
-                ' one year.
-                Dim TSYears As Integer = Convert.ToInt32(Math.Floor(TS.Days / 365.25))
-                Dim TSDays As Integer
-                If TSYears > 0 Then
-                    ShowDay = True
-                    TSDays = Convert.ToInt32(TS.Days Mod 365.25)
-
-                    Result = TSYears.ToString
-                    If Scales Then
-                        If LongScales Then
-                            If TSYears = 1 Then
-                                Result &= " Year"
-                            Else
-                                Result &= " Years"
-                            End If
-                        Else
-                            Result &= "y"
-                        End If
-                    Else
-                        ' Without scales the year is followed by "-", and the days after it are
-                        ' padded to two digits.
-                        Result &= "-"
-                    End If
-                Else
-                    TSDays = TS.Days
-                End If
-                If (ShowDay = True) Or (TSDays > 0) Then
-                    If Scales Then
-                        Result &= IIf(ShowDay, ", ", "") & TSDays.ToString & IIf(LongScales, IIf(TSDays = 1, " Day", " Days"), "d")
-                        ShowDay = True
-                    Else
-                        If ShowDay = True Then
-                            Result &= TSDays.ToString("00") & "."
-                        Else
-                            ShowDay = True
-                            Result &= TSDays.ToString & "."
-                        End If
-                    End If
-                End If
-            End If
-
-            ' ShowDay means a larger unit has already been written. From then on every smaller
-            ' unit is written even when it is zero, and it gets a separator or zero padding.
-            ' Leading zero units are dropped.
-            If (ShowDay = True) Or (TS.Hours > 0) Then
-                If Scales Then
-                    Result &= IIf(ShowDay, ", ", "") & TS.Hours.ToString & IIf(LongScales, IIf(TS.Hours = 1, " Hour", " Hours"), "h")
-                    ShowDay = True
-                Else
-                    Result &= TS.Hours.ToString & ":"
-                    ShowDay = True
-                End If
-            End If
-
-            If (ShowDay = True) Or (TS.Minutes > 0) Then
-                If Scales Then
-                    Result &= IIf(ShowDay, ", ", "") & TS.Minutes.ToString & IIf(LongScales, IIf(TS.Minutes = 1, " Minute", " Minutes"), "m")
-                    ShowDay = True
-                Else
-                    If ShowDay = True Then
-                        ' Without seconds the minutes get no trailing colon, so 1 h 5 m reads
-                        ' "1:05".
-                        Result &= TS.Minutes.ToString("00") & IIf(IncludeSeconds, ":", "")
-                    Else
-                        ShowDay = True
-                        Result &= TS.Minutes.ToString & IIf(IncludeSeconds, ":", "")
-                    End If
-                End If
-            End If
-
-            If IncludeSeconds = True Then
-                If Scales Then
-                    Result &= IIf(ShowDay, ", ", "") & TS.Seconds.ToString & IIf(LongScales, IIf(TS.Seconds = 1, " Second", " Seconds"), "s")
-                    ShowDay = True
-                Else
-                    If ShowDay = True Then
-                        Result &= TS.Seconds.ToString("00")
-                    Else
-                        Result &= TS.Seconds.ToString
-                    End If
-                End If
-            End If
-            Return Result
-
-        End Function
 
         ''' <summary>
         ''' Returns False for Nothing or when serialization fails, and logs the failure. bteOut
@@ -815,23 +718,6 @@ Namespace SyvoNia
         End Sub
 
 
-        Friend Function ValidEmailAddress(ByRef eAddress As String) As Boolean
-
-            If eAddress Is Nothing Then Return False
-            If String.IsNullOrEmpty(eAddress) Then Return False
-            If String.IsNullOrEmpty(eAddress.Trim) Then Return False
-
-            Dim regexString As String = "^([0-9a-zA-Z]([-\.\w]*[0-9a-zA-Z])*@([0-9a-zA-Z][-\w]*[0-9a-zA-Z]\.)+[a-zA-Z]{2,9})$"
-
-            If System.Text.RegularExpressions.Regex.IsMatch(eAddress, regexString) Then
-
-                Return True
-
-            End If
-
-            Return False
-
-        End Function
 
     End Module
 

@@ -133,7 +133,6 @@ Module Global_Vars2
     Friend gFTPError As String
 
     Friend Const MAX_SCRIPTS As Integer = 40
-    Friend gDebug As Integer
 
 #Region "Main Server Declarations"
 
@@ -164,7 +163,6 @@ Module Global_Vars2
 #Region "Command Line Declarations"
 
     Friend gSpeakProxy As Boolean
-    Friend gCatchingUp As Boolean
     Friend gCookiePairs() As HomeSeerAPI.Pair
 
 #End Region
@@ -211,7 +209,6 @@ Module Global_Vars2
     Friend gAutomationEnginePaused As Boolean
 
     '-1 = use script to send, 0 = none, 1 = pop from history
-    Friend gMailTrigger As Integer
 
     ''' <summary>
     ''' TEMP_NO_ACTION is -99 so that it can never be mistaken for TEMP_OFF, which is 0.

@@ -52,48 +52,6 @@ Namespace SyvoNia
             Public sGroupID As String
         End Structure
 
-        ''' <summary>
-        ''' Unknown is 0, so an unset value reads as an unknown reference type.
-        ''' </summary>
-        Public Enum enumTAG
-            Unknown = 0 ' Event ref type is not known (ID).
-            Trigger = 1
-            [Action] = 2
-            Group = 3
-            ActionCondition = 4
-        End Enum
-
-        ''' <summary>
-        ''' Structure EventWebControlInfo
-        ''' Holds encoded tag for returning back from IDs, classes on the web page, etc...
-        ''' </summary>
-        Public Structure EventWebControlInfo
-            '''<summary>Action, Trigger, Group </summary>
-            Public TrigActGroup As enumTAG
-
-            ''' <summary>Meaning varies (EventTriggerGroupActionID in DB.Groups table, DB.Action table, etc...) </summary>'''
-            Public GroupID As Integer
-
-            ''' <summary>TriggerID or ACTION Number</summary>'''
-            Public TriggerORActionID As Integer
-
-
-            ''' <summary>EventTrigger or EventGroup reference for This group or trigger</summary>'''
-            Public EventTriggerGroupID As Integer
-
-            ''' <summary>Name of Trigger or Action</summary>'''
-            Public Name_or_ID As String
-
-            ''' <summary>Sub number or additional DOM ID info passed on web page</summary>'''
-            Public Additional As String
-
-            ''' <summary>EventTrigger Action or Event reference object. Used to build this page from this page.</summary>'''
-            Public EvRef As Integer
-
-            ''' <summary>Set to True if the information above is set from decoding this struct from a web page.</summary>'''
-            Public Decoded As Boolean
-
-        End Structure
 
 
         ''' <summary>

@@ -475,42 +475,6 @@ Partial Public Class eventsPageBuilder
 
     End Function
 
-    ''' <summary>
-    ''' Returns one toggle button. Its id records the incoming bAdvanced value, for example
-    ''' "AdvancedMode_L" + "5" + "_False" gives "AdvancedMode_L5_False".
-    ''' </summary>
-    Public Shared Function AddAdvancedButton(ByVal id As String, ByVal bAdvanced As Boolean, ByVal sGroupID As String, ByVal bFromActions As Boolean) As String
-        Dim ebutton As jqButton = Nothing
-
-        'action advanced buttons id's are reversed....
-        ebutton = New jqButton(id & sGroupID & "_" & bAdvanced.ToString, "", "Events", False)
-
-        ' For actions the flag is inverted after the id is built, so True from actions shows the
-        ' basic image and its tooltip.
-        If bFromActions Then
-            bAdvanced = Not bAdvanced
-        End If
-
-        If bAdvanced Then
-
-            ebutton.imagePathNormal = "\images\HomeSeer\ui\advanced.png"
-
-            If bFromActions Then
-                ebutton.toolTip = "Advanced Options are Available, Click to Enable"
-            Else
-                ebutton.toolTip = "Advanced Editing Mode is Enabled"
-            End If
-
-        Else
-            ebutton.imagePathNormal = "\images\HomeSeer\ui\basic.png"
-
-            ebutton.toolTip = "Standard Editing Mode is Enabled"
-        End If
-
-
-        Return ebutton.Build
-
-    End Function
 
     ''' <summary>
     ''' Builds the group header and separator line. A missing or blank UName returns error text in

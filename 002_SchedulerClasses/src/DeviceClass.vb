@@ -1,0 +1,214 @@
+Imports HomeSeerAPI
+Imports Newtonsoft.Json
+
+''' <summary>
+''' The server's record of a device: its names and address, value and status, status/graphic
+''' pairs, flags, relationship to other devices and plug-in data. Saved as JSON. The legacy
+''' accessors take the host as first argument, which they do not need.
+''' </summary>
+<Serializable()> Public Class DeviceClass
+    Public HSRef As Integer
+    Public HSName As String = ""
+    Public HSLocation As String = ""
+    Public HSLocation2 As String = ""
+    Public HSmvarAddress As String = ""
+    Public HSCode As String = ""
+    Public HSInterface As String = ""
+    Public HSInterfaceInstance As String = ""
+    Public HSDevice_Type_String As String = ""
+    Public HSDeviceType As New DeviceTypeInfo_m.DeviceTypeInfo
+    Public HSUserNote As String = ""
+    Public HSUserAccess As String = "Any"
+    Public HSVoiceCommand As String = ""
+    Public HSScriptName As String = ""
+    Public HSScriptFunc As String = ""
+    Public HSImage As String = ""
+    Public HSImageLarge As String = ""
+    Public HSAttention As String = ""
+    Public HSButtons As String = ""
+    Public HSScaleText As String = ""
+    Public HSAdditionalDisplayData As String()
+    Public HSStringSelected As New List(Of String)
+    Public ButtonScripts As New Hashtable
+    Public HSStatus_Support As Boolean
+    Public HSCan_Dim As Boolean
+    Public HSdevValue As Double
+    Public HSdevString As String = ""
+    Public HSLast_Change As Date = Now
+    Public HSRelationshipRaw As Enums.eRelationship = Enums.eRelationship.Not_Set
+    Public HSAssociatedDevices As Integer() = New Integer() {}
+    Public HSLinkedDevice As Integer
+    Public HSPlugExtraData As New PlugExtraData.clsPlugExtraData
+    ''' <summary>The dvMISC flags.</summary>
+    Public Misc As UInteger
+    Public InvalidValue As Boolean
+    Public Version As Double
+    Public VSPairs As New clsVSPairs
+    Public VGPairs As New clsVGPairs
+
+    ' The value and status being set, before the change is applied and the triggers see it.
+    <JsonIgnore()> Public NewDevValue As Double
+    <JsonIgnore()> Public NewDevString As String = ""
+    <JsonIgnore()> Public NEW_InvalidValue As Boolean
+    <JsonIgnore()> Public ChangedValueORString As Boolean
+    <JsonIgnore()> Public HSTimeSinceChange As TimeSpan
+
+    <JsonIgnore()> Public Property HSAddress As String
+        Get
+            Return HSmvarAddress
+        End Get
+        Set(value As String)
+            HSmvarAddress = If(value, "")
+        End Set
+    End Property
+
+    <JsonIgnore()> Public Property HSRelationship As Enums.eRelationship
+        Get
+            Return HSRelationshipRaw
+        End Get
+        Set(value As Enums.eRelationship)
+            HSRelationshipRaw = value
+        End Set
+    End Property
+
+    Public Function dvMISC_Check(m As Enums.dvMISC) As Boolean
+        Return (Misc And CUInt(m)) <> 0
+    End Function
+
+    Public Sub dvMISC_Set(m As Enums.dvMISC)
+        Misc = Misc Or CUInt(m)
+    End Sub
+
+    Public Sub dvMISC_Clear(m As Enums.dvMISC)
+        Misc = Misc And Not CUInt(m)
+    End Sub
+
+#Region "Relationships"
+
+    ''' <summary>
+    ''' The parent of a child device: the first of its associated devices.
+    ''' </summary>
+    Public Function HSGetParent() As DeviceClass
+        If HSRelationshipRaw <> Enums.eRelationship.Child OrElse HSAssociatedDevices Is Nothing OrElse HSAssociatedDevices.Length = 0 Then Return Nothing
+        Return Global_Utils.GetDeviceByRef(HSAssociatedDevices(0))
+    End Function
+
+    Public Sub HSAssociatedDevice_Add(dvRef As Integer)
+        If HSAssociatedDevices Is Nothing Then HSAssociatedDevices = New Integer() {}
+        If HSAssociatedDevices.Contains(dvRef) Then Exit Sub
+        HSAssociatedDevices = HSAssociatedDevices.Concat({dvRef}).ToArray
+    End Sub
+
+    Public Sub HSAssociatedDevice_Remove(dvRef As Integer)
+        If HSAssociatedDevices IsNot Nothing Then HSAssociatedDevices = HSAssociatedDevices.Where(Function(r) r <> dvRef).ToArray
+    End Sub
+
+    Public Sub HSAssociatedDevice_ClearAll()
+        HSAssociatedDevices = New Integer() {}
+    End Sub
+
+    Public Function HSAssociatedDevices_Count() As Integer
+        Return If(HSAssociatedDevices Is Nothing, 0, HSAssociatedDevices.Length)
+    End Function
+
+#End Region
+
+#Region "Legacy accessors (host argument)"
+
+    Public ReadOnly Property Ref(hs As Object) As Integer
+        Get
+            Return HSRef
+        End Get
+    End Property
+
+    Public ReadOnly Property Name(Optional hs As Object = Nothing) As String
+        Get
+            Return HSName
+        End Get
+    End Property
+
+    Public ReadOnly Property Location(hs As Object) As String
+        Get
+            Return HSLocation
+        End Get
+    End Property
+
+    Public ReadOnly Property Location2(hs As Object) As String
+        Get
+            Return HSLocation2
+        End Get
+    End Property
+
+    Public ReadOnly Property [Interface](hs As Object) As String
+        Get
+            Return HSInterface
+        End Get
+    End Property
+
+    Public ReadOnly Property Image(hs As Object) As String
+        Get
+            Return HSImage
+        End Get
+    End Property
+
+    Public ReadOnly Property Device_Type_String(hs As Object) As String
+        Get
+            Return HSDevice_Type_String
+        End Get
+    End Property
+
+    Public ReadOnly Property Can_Dim(hs As Object) As Boolean
+        Get
+            Return HSCan_Dim
+        End Get
+    End Property
+
+    Public ReadOnly Property Last_Change(hs As Object) As Date
+        Get
+            Return HSLast_Change
+        End Get
+    End Property
+
+    Public Property Relationship(hs As Object) As Enums.eRelationship
+        Get
+            Return HSRelationshipRaw
+        End Get
+        Set(value As Enums.eRelationship)
+            HSRelationshipRaw = value
+        End Set
+    End Property
+
+    Public ReadOnly Property AssociatedDevices(hs As Object) As Integer()
+        Get
+            Return If(HSAssociatedDevices, New Integer() {})
+        End Get
+    End Property
+
+    Public Function DeviceType_Get(hs As Object) As DeviceTypeInfo_m.DeviceTypeInfo
+        Return HSDeviceType
+    End Function
+
+    Public Function PlugExtraData_Get(hs As Object) As PlugExtraData.clsPlugExtraData
+        Return HSPlugExtraData
+    End Function
+
+    Public WriteOnly Property PlugExtraData_Set(hs As Object) As PlugExtraData.clsPlugExtraData
+        Set(value As PlugExtraData.clsPlugExtraData)
+            HSPlugExtraData = value
+        End Set
+    End Property
+
+    Public Function MISC_Check(hs As Object, m As Enums.dvMISC) As Boolean
+        Return dvMISC_Check(m)
+    End Function
+
+    Public Sub MISC_Set(hs As Object, m As Enums.dvMISC)
+        dvMISC_Set(m)
+    End Sub
+
+    Public Sub MISC_Clear(hs As Object, m As Enums.dvMISC)
+        dvMISC_Clear(m)
+    End Sub
+
+#End Region
+End Class
