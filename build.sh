@@ -24,6 +24,7 @@ TESTS_NET10=(
 )
 TESTS_NET48=(
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
+  stubs/Mail/tests/Mail.Tests.csproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
