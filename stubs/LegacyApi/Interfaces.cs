@@ -404,6 +404,7 @@ namespace HomeSeerAPI
         mute_modes Muted { get; }
         string Name { get; }
         string PagePut(string data);
+        string GenPage(string link);
         void Pause();
         void Play(Lib_Entry_Key Key);
         int PlayerPosition { get; }
