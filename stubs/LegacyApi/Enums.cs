@@ -86,37 +86,38 @@ namespace HomeSeerAPI
         }
 
         /// <summary>
-        /// Licence state. Each unlicensed spelling (none, trial, expired, ready to register) has a value of
-        /// its own apart from the licensed ones, so no comparison can take one for the other.
+        /// Licence state. The numbers are those the host's own code passes around as plain codes (1 unlicensed,
+        /// 2 trial, 3 licensed, 4 ready to license; 0 means no plug-in found and is no state), so a code never
+        /// reads as a better state than it stands for. Spellings of one state share its value.
         /// </summary>
         public enum REGISTRATION_MODES
         {
-            REG_UNREG = 0,
-            NOT_REGISTERED = 0,
-            NO_REGISTRATION = 0,
-            NoLicence = 0,
-            eUnregistered = 0,
-            REG_TRIAL = 1,
-            TRIAL_MODE = 1,
-            Trial = 1,
-            RMM_Trial = 1,
-            MODE_TRIAL_VALID = 1,
-            REGISTERED_TRIAL = 1,
-            RegistrationStatusTrial = 1,
-            REG_REGISTERED = 2,
-            REGISTERED = 2,
-            USUAL_MODE = 2,
-            RegistrationStatusRegistered = 2,
-            REG_READY_TO_REGISTER = 3,
-            REG_LICENSED = 4,
-            MODE_LICENSED = 4,
-            Purchashed = 4,
-            RMM_Commercial = 4,
+            REG_UNREG = 1,
+            NOT_REGISTERED = 1,
+            NO_REGISTRATION = 1,
+            NoLicence = 1,
+            eUnregistered = 1,
+            REG_TRIAL = 2,
+            TRIAL_MODE = 2,
+            Trial = 2,
+            RMM_Trial = 2,
+            MODE_TRIAL_VALID = 2,
+            REGISTERED_TRIAL = 2,
+            RegistrationStatusTrial = 2,
+            REG_REGISTERED = 3,
+            REGISTERED = 3,
+            USUAL_MODE = 3,
+            RegistrationStatusRegistered = 3,
+            REG_LICENSED = 3,
+            MODE_LICENSED = 3,
+            Purchashed = 3,
+            RMM_Commercial = 3,
+            REG_READY_TO_REGISTER = 4,
+            REG_READY_TO_LICENSE = 4,
             REG_KEYED = 5,
-            REG_READY_TO_LICENSE = 6,
-            MODE_TRIAL_EXPIRED = 7,
-            MODE_TRIAL_NOT_USED = 8,
-            HSPlusMaker = 9
+            MODE_TRIAL_EXPIRED = 6,
+            MODE_TRIAL_NOT_USED = 7,
+            HSPlusMaker = 8
         }
 
         public enum editions
