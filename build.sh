@@ -6,6 +6,8 @@ cd "$(dirname "$0")"
 
 # Libraries and programs, in dependency order (stubs <- 002 <- 001; stubs <- 004; stubs, 005 <- 003).
 PROJECTS=(
+  stubs/HSCF/HSCF.csproj
+  stubs/PluginSdk/PluginSdk.csproj
   stubs/ManagedMqttClient/ManagedMqttClient.csproj
   stubs/Zigbee2MqttBridge/Zigbee2MqttBridge.csproj
   stubs/LegacyApi/LegacyApi.csproj
