@@ -16,6 +16,7 @@ PROJECTS=(
   stubs/NReco.VideoConverter/NReco.VideoConverter.csproj
   stubs/ASPHost/ASPHost.csproj
   stubs/HomeSeerMobile/HomeSeerMobile.csproj
+  stubs/HomeSeerUtil/HomeSeerUtil.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
 )
@@ -27,6 +28,7 @@ TESTS_NET10=(
 TESTS_NET48=(
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
   stubs/Mail/tests/Mail.Tests.csproj
+  stubs/HomeSeerUtil/tests/HomeSeerUtil.Tests.csproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do

@@ -18,6 +18,8 @@ namespace HomeSeerAPI.CAPI
     {
         public CAPIControl() { }
         public CAPIControl(int dvRef) { Ref = dvRef; }
+        /// <summary>A control for the feature (its ref).</summary>
+        public CAPIControl(HomeSeer.PluginSdk.Devices.HsFeature feature) { Ref = feature.Ref; }
 
         public int Ref;
         public int CCIndex;

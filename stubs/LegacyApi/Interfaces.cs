@@ -124,6 +124,7 @@ namespace HomeSeerAPI
         string GetCategoryNameById(string id);
         int GetComPortCount(int port);
         object GetComPortData(int port);
+        HomeSeer.PluginSdk.Devices.HsDevice GetDeviceByAddress(string devAddress);
         object GetDeviceByRef(int @ref);
         string GetDeviceCode(string Name);
         object GetDeviceEnumerator();
