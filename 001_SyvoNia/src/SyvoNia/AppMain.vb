@@ -1,0 +1,34 @@
+' The program's start: what SC_Main expects of its host (install root as the working directory, Logs and
+' Config, path and version, PreInit, Init, the shutdown request), then it waits for the shutdown.
+Namespace SyvoNia
+
+Module AppMain
+
+    Private sc As SC_Main
+
+    ''' <summary>
+    ''' The install root is the first argument, else the folder of the program.
+    ''' </summary>
+    Sub Main(ByVal args() As String)
+        Dim root As String = IO.Path.GetFullPath(If(args.Length > 0, args(0), AppDomain.CurrentDomain.BaseDirectory)).TrimEnd(IO.Path.DirectorySeparatorChar)
+        IO.Directory.SetCurrentDirectory(root)
+        IO.Directory.CreateDirectory(IO.Path.Combine(root, "Logs"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(root, "Config"))
+
+        sc = New SC_Main
+        sc.SetPath(root)
+        sc.SetEXEVersion(GetAssemblyFileVersion())
+        If Console.IsInputRedirected Then sc.SetLogToConsole(False)
+        AddHandler sc.StartShutdown, Sub() sc.ShutDown(False, False)
+        sc.PreInit()
+        sc.Init()
+
+        Do Until sc.IsShutdown
+            Threading.Thread.Sleep(250)
+        Loop
+        Environment.Exit(0)
+    End Sub
+
+End Module
+
+End Namespace
