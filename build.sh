@@ -23,6 +23,7 @@ PROJECTS=(
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
 TESTS_NET10=(
+  stubs/HSCF/tests/HSCF.Tests.csproj
   005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
 )
 TESTS_NET48=(

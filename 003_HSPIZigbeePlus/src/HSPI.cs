@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 
 using HomeSeer.PluginSdk;
+using HomeSeer.PluginSdk.Constants;
 using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Controls;
 using HomeSeer.Jui.Views;

@@ -15,6 +15,7 @@ using System.Threading.Tasks;
 using YamlDotNet.Core;
 using YamlDotNet.Serialization;
 using YamlDotNet.Serialization.EventEmitters;
+using Version = System.Version;
 
 namespace HSPI_ZigbeePlus
 {

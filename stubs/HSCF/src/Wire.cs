@@ -142,45 +142,50 @@ namespace HSCF.Communication.Scs.Communication
     }
 
     /// <summary>
-    /// Writes "Type.FullName, AssemblyName" and resolves it on the other runtime, where framework
-    /// types may live in other assemblies (System.Private.CoreLib on .NET, mscorlib on Mono).
+    /// Writes type names without assemblies (generic arguments too) and finds them by name among the
+    /// loaded assemblies: framework types live in other assemblies on Mono and on .NET, and the shared
+    /// types in whichever assembly each end loaded.
     /// </summary>
     internal class PortableBinder : ISerializationBinder
     {
-        private static readonly Assembly[] Fallback =
+        private static readonly Assembly[] Framework =
         {
             typeof(object).Assembly, typeof(Uri).Assembly, typeof(Enumerable).Assembly, typeof(HashSet<>).Assembly
         };
 
+        private static readonly System.Collections.Concurrent.ConcurrentDictionary<string, Type> Cache =
+            new System.Collections.Concurrent.ConcurrentDictionary<string, Type>();
+
+        public static string NameOf(Type t)
+        {
+            if (t.IsArray) return NameOf(t.GetElementType()) + "[" + new string(',', t.GetArrayRank() - 1) + "]";
+            if (t.IsGenericType && !t.IsGenericTypeDefinition)
+                return t.GetGenericTypeDefinition().FullName + "[" + string.Join(",", t.GetGenericArguments().Select(a => "[" + NameOf(a) + "]")) + "]";
+            return t.FullName;
+        }
+
         public void BindToName(Type serializedType, out string assemblyName, out string typeName)
         {
-            assemblyName = serializedType.Assembly.GetName().Name;
-            typeName = serializedType.FullName;
+            assemblyName = null;
+            typeName = NameOf(serializedType);
         }
 
         public Type BindToType(string assemblyName, string typeName)
         {
-            var name = assemblyName == null ? typeName : typeName + ", " + assemblyName;
-            var t = Type.GetType(name, LoadAssembly, FindType, false);
-            if (t == null) throw new JsonSerializationException("Unknown type " + name);
+            var t = Cache.GetOrAdd(typeName, n => Type.GetType(n, an => null, FindType, false));
+            if (t == null)
+            {
+                Cache.TryRemove(typeName, out _);
+                throw new JsonSerializationException("Unknown type " + typeName);
+            }
             return t;
-        }
-
-        private static Assembly LoadAssembly(AssemblyName an)
-        {
-            var loaded = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == an.Name);
-            if (loaded != null) return loaded;
-            try { return Assembly.Load(new AssemblyName(an.Name)); }
-            catch { return null; }
         }
 
         private static Type FindType(Assembly asm, string name, bool ignoreCase)
         {
-            Type t = null;
-            try { t = asm?.GetType(name, false, ignoreCase); } catch { }
-            if (t != null) return t;
-            foreach (var a in Fallback.Concat(AppDomain.CurrentDomain.GetAssemblies()))
+            foreach (var a in Framework.Concat(AppDomain.CurrentDomain.GetAssemblies()))
             {
+                Type t = null;
                 try { t = a.GetType(name, false, ignoreCase); } catch { }
                 if (t != null) return t;
             }
@@ -242,7 +247,7 @@ namespace HSCF.Communication.Scs.Communication
             if (t.IsPrimitive || t.IsEnum || t == typeof(decimal) || t == typeof(DateTime) || t == typeof(TimeSpan) || t == typeof(Guid) || t == typeof(DateTimeOffset))
             {
                 serializer.SerializationBinder.BindToName(t, out var asm, out var name);
-                return new JObject { ["$type"] = name + ", " + asm, ["$value"] = JToken.FromObject(value) };
+                return new JObject { ["$type"] = asm == null ? name : name + ", " + asm, ["$value"] = JToken.FromObject(value) };
             }
             using (var w = new JTokenWriter())
             {

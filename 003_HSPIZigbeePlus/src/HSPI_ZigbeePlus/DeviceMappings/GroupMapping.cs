@@ -1,3 +1,4 @@
+using HomeSeer.PluginSdk;
 using HomeSeer.PluginSdk.Devices;
 using System;
 using System.Collections.Generic;

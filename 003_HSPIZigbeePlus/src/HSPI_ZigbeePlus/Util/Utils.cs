@@ -32,7 +32,7 @@ namespace HSPI_ZigbeePlus.Util
             return GetExtraData(ped, key);
         }
 
-        public static string GetExtraData(this HsFeature feature, string key)
+        public static string GetExtraData(HsFeature feature, string key)
         {
             return GetExtraData(feature?.PlugExtraData, key);
         }

@@ -27,23 +27,23 @@ function zbApply(actions) {
     switch (a.action) {
       case 'show': if (e) e.style.display = ''; break;
       case 'hide': if (e) e.style.display = 'none'; break;
-      case 'set_text': if (e) e.textContent = a.data; break;
-      case 'set_html': if (e) e.innerHTML = a.data; break;
-      case 'set_value': if (e) e.value = a.data; break;
-      case 'add_class': if (e) e.classList.add(a.data); break;
-      case 'remove_class': if (e) e.classList.remove(a.data); break;
-      case 'add_prop': if (e) e[a.data] = true; break;
-      case 'remove_prop': if (e) e[a.data] = false; break;
+      case 'set_text': if (e) e.textContent = a.value; break;
+      case 'set_html': if (e) e.innerHTML = a.value; break;
+      case 'set_value': if (e) e.value = a.value; break;
+      case 'add_class': if (e) e.classList.add(a.value); break;
+      case 'remove_class': if (e) e.classList.remove(a.value); break;
+      case 'add_prop': if (e) e[a.value] = true; break;
+      case 'remove_prop': if (e) e[a.value] = false; break;
       case 'scroll_bot': if (e && e.closest('div')) e.closest('div').scrollTop = 1e9; break;
       case 'next_step': zbStep(a.selector, +e.dataset.step + 1); break;
       case 'prev_step': zbStep(a.selector, +e.dataset.step - 1); break;
-      case 'set_step': zbStep(a.selector, +a.data); break;
-      case 'popwarningmessage': case 'popsuccessmessage': case 'alert': alert(a.data); break;
-      case 'callback': setTimeout(function () { zbPost(JSON.parse(a.data)); }, +a.selector); break;
+      case 'set_step': zbStep(a.selector, +a.value); break;
+      case 'popwarningmessage': case 'popsuccessmessage': case 'alert': alert(a.value); break;
+      case 'callback': setTimeout(function () { zbPost(JSON.parse(a.value)); }, +a.selector); break;
       case 'download_file':
-        var l = document.createElement('a'); l.href = a.selector; l.download = a.data; document.body.appendChild(l); l.click(); l.remove(); break;
-      case 'set_src_attr': if (e) e.src = a.data; break;
-      case 'set_scrolling_attr': if (e) e.setAttribute('scrolling', a.data); break;
+        var l = document.createElement('a'); l.href = a.selector; l.download = a.value; document.body.appendChild(l); l.click(); l.remove(); break;
+      case 'set_src_attr': if (e) e.src = a.value; break;
+      case 'set_scrolling_attr': if (e) e.setAttribute('scrolling', a.value); break;
       // init_select, init_tooltips, destroy_feedback: the plain widgets need no set-up.
     }
   });

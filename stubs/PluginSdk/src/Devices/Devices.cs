@@ -159,12 +159,20 @@ namespace HomeSeer.PluginSdk.Devices
             {
                 var v = Value;
                 var c = StatusControls.GetControlForValue(v);
-                if (c != null && !c.IsInvalidStatusTarget) return c.GetLabelForValue(v);
+                var extra = AdditionalStatusData.ToArray();
+                if (c != null && !c.IsInvalidStatusTarget) return c.GetLabelForValue(v, extra);
                 var g = StatusGraphics.GetGraphicForValue(v);
-                if (g != null) return g.GetLabelForValue(v);
+                if (g != null) return g.GetLabelForValue(v, extra);
                 return string.IsNullOrEmpty(Status) ? v.ToString(System.Globalization.CultureInfo.InvariantCulture) : Status;
             }
         }
+
+        [JsonIgnore] public List<string> AdditionalStatusData { get => Get<List<string>>(EProperty.AdditionalStatusData) ?? new List<string>(); set => Set(EProperty.AdditionalStatusData, value); }
+
+        public bool HasControlForUse(EControlUse use) => StatusControls.Any(c => c.ControlUse == use);
+
+        public StatusControl GetFirstControlForUse(EControlUse use) =>
+            StatusControls.FirstOrDefault(c => c.ControlUse == use) ?? throw new KeyNotFoundException($"Feature {Ref} has no control for {use}.");
 
         public string GetExtraData(string key) => PlugExtraData.ContainsNamed(key) ? PlugExtraData.GetNamed(key) : null;
     }

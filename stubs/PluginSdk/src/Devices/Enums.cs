@@ -35,6 +35,7 @@ namespace HomeSeer.PluginSdk.Devices
         DisplayErrorValues,
         FeaturePriorityList,
         CacheStatus,
+        AdditionalStatusData,
     }
 
     /// <summary>Flags stored in a device's or feature's Misc value.</summary>

@@ -33,6 +33,15 @@ namespace HomeSeer.PluginSdk.Devices
             return value >= Min && value <= Max;
         }
 
+        /// <summary>Puts the feature's additional status strings in for "@%N@" (N from 0).</summary>
+        internal static string Substitute(string text, string[] additionalData)
+        {
+            if (text == null || additionalData == null) return text;
+            for (int i = 0; i < additionalData.Length; i++)
+                text = text.Replace("@%" + i + "@", additionalData[i] ?? "");
+            return text;
+        }
+
         public string GetStringForValue(double value)
         {
             var places = Math.Max(0, DecimalPlaces);
@@ -83,12 +92,21 @@ namespace HomeSeer.PluginSdk.Devices
             return IsRange ? TargetRange.IsValueInRange(value) : value == Value;
         }
 
-        /// <summary>The label; for a range without a label, the value written with the range's prefix, decimals and suffix.</summary>
-        public string GetLabelForValue(double value)
+        /// <summary>
+        /// The label; for a range without a label, the value written with the range's prefix, decimals and
+        /// suffix. With HasAdditionalData, "@%N@" becomes the N-th additional status string.
+        /// </summary>
+        public string GetLabelForValue(double value, string[] additionalData = null)
         {
             if (!IsValueInRange(value)) throw new ArgumentOutOfRangeException(nameof(value), "The value is not covered by this graphic.");
-            if (!IsRange) return Label;
-            return string.IsNullOrEmpty(Label) ? TargetRange.GetStringForValue(value) : Label;
+            var label = !IsRange || !string.IsNullOrEmpty(Label) ? Label : TargetRange.GetStringForValue(value);
+            return HasAdditionalData ? ValueRange.Substitute(label, additionalData) : label;
+        }
+
+        public bool TryGetLabelForValue(out string label, double value, string[] additionalData = null)
+        {
+            label = IsValueInRange(value) ? GetLabelForValue(value, additionalData) : null;
+            return label != null;
         }
     }
 
@@ -124,6 +142,9 @@ namespace HomeSeer.PluginSdk.Devices
         public bool ContainsValue(double value) => _graphics.Any(g => g.IsValueInRange(value));
 
         public StatusGraphic GetGraphicForValue(double value) => _graphics.FirstOrDefault(g => g.IsValueInRange(value));
+
+        /// <summary>The graphic that covers the value.</summary>
+        public StatusGraphic this[double value] => GetGraphicForValue(value) ?? throw new KeyNotFoundException($"No graphic for value {value}.");
 
         /// <summary>Every graphic that covers some value between min and max.</summary>
         public List<StatusGraphic> GetGraphicsForRange(double min, double max)
@@ -221,6 +242,7 @@ namespace HomeSeer.PluginSdk.Devices.Controls
         public List<string> ControlStates { get; set; } = new List<string>();
         /// <summary>True when the control's value may be sent but is not shown as a status.</summary>
         public bool IsInvalidStatusTarget { get; set; }
+        public bool HasAdditionalData { get; set; }
 
         public StatusControl()
         {
@@ -237,11 +259,21 @@ namespace HomeSeer.PluginSdk.Devices.Controls
             return IsRange ? TargetRange.IsValueInRange(value) : value == TargetValue;
         }
 
-        /// <summary>The label for a single value; for a range, the value written with the range's prefix, decimals and suffix.</summary>
-        public string GetLabelForValue(double value)
+        /// <summary>
+        /// The label for a single value; for a range, the value written with the range's prefix, decimals
+        /// and suffix. With HasAdditionalData, "@%N@" becomes the N-th additional status string.
+        /// </summary>
+        public string GetLabelForValue(double value, string[] additionalData = null)
         {
             if (!IsValueInRange(value)) throw new ArgumentOutOfRangeException(nameof(value), "The value is not covered by this control.");
-            return IsRange ? TargetRange.GetStringForValue(value) : Label;
+            var label = IsRange ? TargetRange.GetStringForValue(value) : Label;
+            return HasAdditionalData ? ValueRange.Substitute(label, additionalData) : label;
+        }
+
+        public bool TryGetLabelForValue(out string label, double value, string[] additionalData = null)
+        {
+            label = IsValueInRange(value) ? GetLabelForValue(value, additionalData) : null;
+            return label != null;
         }
     }
 
@@ -277,6 +309,9 @@ namespace HomeSeer.PluginSdk.Devices.Controls
         public bool ContainsValue(double value) => _controls.Any(c => c.IsValueInRange(value));
 
         public StatusControl GetControlForValue(double value) => _controls.FirstOrDefault(c => c.IsValueInRange(value));
+
+        /// <summary>The control that covers the value.</summary>
+        public StatusControl this[double value] => GetControlForValue(value) ?? throw new KeyNotFoundException($"No control for value {value}.");
 
         public StatusControl GetControlForLabel(string label) =>
             _controls.FirstOrDefault(c => string.Equals(c.Label, label, StringComparison.OrdinalIgnoreCase));
