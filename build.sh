@@ -30,6 +30,7 @@ TESTS_NET48=(
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
   stubs/Mail/tests/Mail.Tests.csproj
   stubs/HomeSeerUtil/tests/HomeSeerUtil.Tests.csproj
+  stubs/CSScriptLibrary/tests/CSScriptLibrary.Tests.csproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
