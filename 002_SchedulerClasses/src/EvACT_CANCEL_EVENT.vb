@@ -121,6 +121,7 @@ Public Class EvACT_CANCEL_EVENT
     Private Function IsConfigured() As Boolean
         If Cancel_ANY_Event Then Return True
         If Cancel_evRef < 1 Then Return False
+        If Global_Vars2.EventManager Is Nothing Then Return False
         Return Global_Vars2.EventManager.GetEvent(Cancel_evRef) IsNot Nothing
     End Function
 
@@ -176,7 +177,7 @@ Public Class EvACT_CANCEL_EVENT
         Dim sel As String = Web_UI_Util.HTML_Font("", "", "event_Txt_Selection")
         If Cancel_ANY_Event Then Return "Cancel " & sel & "any running event</font>"
         Dim ev As EventClass = Nothing
-        If Cancel_evRef > 0 Then ev = Global_Vars2.EventManager.GetEvent(Cancel_evRef)
+        If Global_Vars2.EventManager IsNot Nothing AndAlso Cancel_evRef > 0 Then ev = Global_Vars2.EventManager.GetEvent(Cancel_evRef)
         If ev Is Nothing Then Return "Cancel an event: " & Web_UI_Util.HTML_Font("", "", "event_Txt_Error") & "(No event has been selected, or it no longer exists.)</font>"
         Return "Cancel event " & sel & ev.Name & "</font>"
     End Function

@@ -128,6 +128,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' <summary>
     ''' AudioEvent as the number the event page posts.
     ''' </summary>
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property audio_value As Integer
         Get
             Return AudioEvent

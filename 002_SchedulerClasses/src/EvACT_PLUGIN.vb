@@ -119,6 +119,7 @@ Public Class EvACT_PLUGIN
     Public mvarPlugName As String = ""
     Public mvarInstance As String = ""
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property pi_Name As String
         Get
             If mvarPlugName Is Nothing Then mvarPlugName = ""
@@ -126,6 +127,7 @@ Public Class EvACT_PLUGIN
         End Get
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property pi_Instance As String
         Get
             If mvarInstance Is Nothing Then mvarInstance = ""
@@ -137,6 +139,7 @@ Public Class EvACT_PLUGIN
         Return TryCast(EvTrig_PLUGIN.FindPlugin(pi_Name, pi_Instance), HomeSeerAPI.IPlugInAPI)
     End Function
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property IsJUIPlugin As Boolean
         Get
             Dim p As Object = EvTrig_PLUGIN.FindPlugin(pi_Name, pi_Instance)

@@ -118,6 +118,7 @@ Public Class EvACT_REM_DEL_EVENT
 
     Private Function IsConfigured() As Boolean
         If evRef_Remove < 1 Then Return False
+        If Global_Vars2.EventManager Is Nothing Then Return False
         Return Global_Vars2.EventManager.GetEvent(evRef_Remove) IsNot Nothing
     End Function
 
@@ -167,7 +168,7 @@ Public Class EvACT_REM_DEL_EVENT
 
     Public Function FormatUI() As String Implements EvAct_BASE.FormatUI
         Dim ev As EventClass = Nothing
-        If evRef_Remove > 0 Then ev = Global_Vars2.EventManager.GetEvent(evRef_Remove)
+        If Global_Vars2.EventManager IsNot Nothing AndAlso evRef_Remove > 0 Then ev = Global_Vars2.EventManager.GetEvent(evRef_Remove)
         If ev Is Nothing Then Return "Remove delayed event: " & Web_UI_Util.HTML_Font("", "", "event_Txt_Error") & "(No event has been selected, or it no longer exists.)</font>"
         Return "Remove the delayed runs of event " & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & ev.Name & "</font>"
     End Function

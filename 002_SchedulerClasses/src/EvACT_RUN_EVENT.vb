@@ -123,6 +123,7 @@ Public Class EvACT_RUN_EVENT
 
     Private Function IsConfigured() As Boolean
         If run_event_ref < 1 Then Return False
+        If Global_Vars2.EventManager Is Nothing Then Return False
         Return Global_Vars2.EventManager.GetEvent(run_event_ref) IsNot Nothing
     End Function
 
@@ -198,7 +199,7 @@ Public Class EvACT_RUN_EVENT
     Public Function FormatUI() As String Implements EvAct_BASE.FormatUI
         Dim sel As String = Web_UI_Util.HTML_Font("", "", "event_Txt_Selection")
         Dim ev As EventClass = Nothing
-        If run_event_ref > 0 Then ev = Global_Vars2.EventManager.GetEvent(run_event_ref)
+        If Global_Vars2.EventManager IsNot Nothing AndAlso run_event_ref > 0 Then ev = Global_Vars2.EventManager.GetEvent(run_event_ref)
         If ev Is Nothing Then Return "Run another event: " & Web_UI_Util.HTML_Font("", "", "event_Txt_Error") & "(No event has been selected, or it no longer exists.)</font>"
         Dim s As String = "Run another event: " & sel & ev.Name & "</font>"
         If Delay_Time.TotalSeconds > 0 Then s &= " after " & sel & Global_Utils.FormatTimeSpan(Delay_Time, True, True, False) & "</font>"

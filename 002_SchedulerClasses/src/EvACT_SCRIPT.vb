@@ -122,6 +122,7 @@ Public Class EvACT_SCRIPT
     Public script_wait As Boolean = False
     Public script_single_instance As Boolean = False
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property Script As String
         Get
             If mvarScript Is Nothing Then mvarScript = ""
@@ -136,6 +137,7 @@ Public Class EvACT_SCRIPT
     ''' <summary>
     ''' The script as a file (never an immediate statement).
     ''' </summary>
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property ScriptFileOnly As String
         Get
             If IsImmediate Then Return ""
@@ -148,6 +150,7 @@ Public Class EvACT_SCRIPT
         End Set
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property ScriptMethod As String
         Get
             If mvarMethod Is Nothing Then mvarMethod = ""
@@ -159,6 +162,7 @@ Public Class EvACT_SCRIPT
         End Set
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property ScriptParms As String
         Get
             If mvarParams Is Nothing Then mvarParams = ""
@@ -170,6 +174,7 @@ Public Class EvACT_SCRIPT
         End Set
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property IsImmediate As Boolean
         Get
             Return Script.Trim.StartsWith("&")

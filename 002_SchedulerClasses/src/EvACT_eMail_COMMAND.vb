@@ -116,6 +116,7 @@ Public Class EvACT_eMail_COMMAND
     ''' </summary>
     Public mvarEnabled As Boolean = True
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property Enabled As Boolean
         Get
             Return mvarEnabled

@@ -164,6 +164,7 @@ Public Class EvTrig_COUNTER
     Public mvarCounterName As String = ""
     Public Value_Trigger As Double = 0
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property CounterName As String
         Get
             If mvarCounterName Is Nothing Then mvarCounterName = ""
@@ -182,13 +183,15 @@ Public Class EvTrig_COUNTER
 
     ''' <summary>
     ''' The named counter's value compared with Value_Trigger: 1 equal, 2 greater, 3 less, 4 not
-    ''' equal. A missing counter never holds.
+    ''' equal. As a trigger it also needs the counter to have just been set (New_Value_Set). A
+    ''' missing counter never holds.
     ''' </summary>
     Public Function TriggerTrue() As Boolean
         Try
             If Not TriggerConfigured Then Return False
             Dim C As clsCOUNTER = Global_Vars2.EventManager.CounterGet(CounterName)
             If C Is Nothing Then Return False
+            If Not mvarCondition AndAlso Not C.New_Value_Set Then Return False
             Select Case mvarTriggerSubType
                 Case 1 : Return C.Value = Value_Trigger
                 Case 2 : Return C.Value > Value_Trigger

@@ -174,6 +174,7 @@ Public Class EvTrig_PLUGIN
     Public mvarPIInstance As String = ""
     Public mvarPlugName As String = ""
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property pi_Name As String
         Get
             If Not Global_Utils.StringIsNullOrEmpty(mvarPIName) Then Return mvarPIName
@@ -183,6 +184,7 @@ Public Class EvTrig_PLUGIN
         End Get
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property pi_Instance As String
         Get
             If mvarPIInstance Is Nothing Then mvarPIInstance = ""
@@ -190,6 +192,7 @@ Public Class EvTrig_PLUGIN
         End Get
     End Property
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property PlugTriggerType As Integer
         Get
             Return mvarTI.TANumber
@@ -214,6 +217,7 @@ Public Class EvTrig_PLUGIN
     ''' True when the plug-in runs on the newer SDK, whose trigger pages the events page builds
     ''' itself.
     ''' </summary>
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property IsJUIPlugin As Boolean
         Get
             Dim p As Object = FindPlugin(pi_Name, pi_Instance)

@@ -187,6 +187,7 @@ Public Class EvTrig_RECURRING
         Return RecurringInterval
     End Function
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property RecurringimeSpanFormatted As String
         Get
             Return Global_Utils.FormatTimeSpan(RecurringInterval, True, True, False)

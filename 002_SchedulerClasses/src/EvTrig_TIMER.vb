@@ -162,9 +162,13 @@ Public Class EvTrig_TIMER
         End Set
     End Property
 
-    Private mvarTimerName As String = ""
-    Private mvarTimerTimespan As TimeSpan = New TimeSpan(0)
+    Public mvarTimerName As String = ""
+    ''' <summary>
+    ''' The time span the timer's value is compared with.
+    ''' </summary>
+    Public mvarTimerTimespan As TimeSpan = New TimeSpan(0)
 
+    <Newtonsoft.Json.JsonIgnore()>
     Public Property TimerName As String
         Get
             If mvarTimerName Is Nothing Then mvarTimerName = ""
@@ -191,15 +195,17 @@ Public Class EvTrig_TIMER
     Private Function IsConfigured() As Boolean
         If Global_Utils.StringIsNullOrEmpty(TimerName) Then Return False
         Select Case mvarTriggerSubType
-            Case 1 To 3 : Return True
-            Case 4, 5 : Return mvarCondition
+            Case 1, 2 : Return True
+            Case 3 To 5 : Return mvarCondition
             Case Else : Return False
         End Select
     End Function
 
     ''' <summary>
     ''' The named timer's elapsed time (whole seconds) compared with the time span: 1 equal, 2
-    ''' greater, 3 less; 4 the timer is running, 5 it is stopped. A missing timer never holds.
+    ''' greater, 3 less; 4 the timer is running, 5 it is stopped. As a trigger, 1 fires in the
+    ''' second the running timer reaches the span and 2 in the second it passes it; 3 to 5 are
+    ''' conditions only. A missing timer never holds.
     ''' </summary>
     Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean
         Try
@@ -210,7 +216,9 @@ Public Class EvTrig_TIMER
             Dim tgt As Double = Math.Floor(mvarTimerTimespan.TotalSeconds)
             Select Case mvarTriggerSubType
                 Case 1 : Return T.Running And el = tgt
-                Case 2 : Return el > tgt
+                Case 2
+                    If mvarCondition Then Return el > tgt
+                    Return T.Running And el = tgt + 1
                 Case 3 : Return el < tgt
                 Case 4 : Return T.Running
                 Case 5 : Return Not T.Running
@@ -237,7 +245,7 @@ Public Class EvTrig_TIMER
             sb.Append("Timer: " & dn.Build)
             Dim dd As New clsJQuery.jqDropList("TimerSubType" & sUnique, "Events", True)
             For i As Integer = 1 To SubTriggerCount
-                If i > 3 And Not mvarCondition Then Continue For
+                If i > 2 And Not mvarCondition Then Continue For
                 dd.AddItem(SubTriggerName(i), i.ToString, i = mvarTriggerSubType)
             Next
             sb.Append(Web_UI_Util.AddNBSP(1) & dd.Build)

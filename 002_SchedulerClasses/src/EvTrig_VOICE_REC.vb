@@ -183,6 +183,7 @@ Public Class EvTrig_VOICE_REC
     ''' <summary>
     ''' True when the phrase is to be confirmed before the event runs.
     ''' </summary>
+    <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property VRConfirm As Boolean
         Get
             Return Misc(evTrigMISC.BUILD_WITH_CONFIRM)
