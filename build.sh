@@ -17,6 +17,8 @@ PROJECTS=(
   stubs/ASPHost/ASPHost.csproj
   stubs/HomeSeerMobile/HomeSeerMobile.csproj
   stubs/HomeSeerUtil/HomeSeerUtil.csproj
+  stubs/ZWaveJS.NET/ZWaveJS.NET.csproj
+  004_HSPIZWavePlus/src/HSPI_ZWavePlus.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
 )

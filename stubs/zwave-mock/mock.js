@@ -3,6 +3,7 @@
 // Lines on stdin make a mock node send a report, as a real device would:
 //   sensor <nodeId> <value>      multilevel sensor report (air temperature, Celsius)
 //   switch <nodeId> <on|off>     binary switch report
+//   pending <nodeId>             a binary switch node waits to join at the next inclusion
 "use strict";
 const os = require("node:os");
 const path = require("node:path");
@@ -10,7 +11,8 @@ const readline = require("node:readline");
 const { createAndStartDriverWithMockPort, createDefaultMockControllerBehaviors, createDefaultMockNodeBehaviors } = require("zwave-js/Testing");
 const { MockController, MockNode, createMockZWaveRequestFrame } = require("@zwave-js/testing");
 const { CommandClasses } = require("@zwave-js/core");
-const { MultilevelSensorCCReport, BinarySwitchCCReport } = require("@zwave-js/cc");
+const cc = require("@zwave-js/cc");
+const { MultilevelSensorCCReport, BinarySwitchCCReport } = cc;
 const { ZwavejsServer } = require("@zwave-js/server");
 
 const port = Number(process.argv[2] || process.env.ZWAVE_MOCK_PORT || 3000);
@@ -25,6 +27,7 @@ const nodes = [
     { id: 2, generic: 0x10, specific: 0x01, ccs: [
         { ccId: CommandClasses["Binary Switch"], version: 2 },
         { ccId: CommandClasses.Configuration, version: 4, parameters: [config] },
+        { ccId: CommandClasses.Association, version: 2 },
     ] },
     { id: 3, generic: 0x11, specific: 0x01, ccs: [
         { ccId: CommandClasses["Multilevel Switch"], version: 4, primarySwitchType: 0x02 },
@@ -39,6 +42,37 @@ const nodes = [
     ] },
 ];
 const sensorValues = {};
+
+// Association CC (zwave-js has no default mock behaviour for it): two groups of up to 5 nodes.
+const GROUPS = 2, MAX_NODES = 5;
+const associationBehavior = {
+    handleCC(controller, self, received) {
+        const groups = self.state.get("associations") ?? new Map();
+        self.state.set("associations", groups);
+        const report = (groupId) => new cc.AssociationCCReport({
+            nodeId: controller.ownNodeId, groupId, maxNodes: MAX_NODES, nodeIds: [...(groups.get(groupId) ?? [])], reportsToFollow: 0,
+        });
+        if (received instanceof cc.AssociationCCSupportedGroupingsGet) {
+            return { action: "sendCC", cc: new cc.AssociationCCSupportedGroupingsReport({ nodeId: controller.ownNodeId, groupCount: GROUPS }) };
+        }
+        if (received instanceof cc.AssociationCCGet) {
+            return { action: "sendCC", cc: report(received.groupId) };
+        }
+        if (received instanceof cc.AssociationCCSet) {
+            const set = groups.get(received.groupId) ?? new Set();
+            received.nodeIds.forEach((n) => set.add(n));
+            groups.set(received.groupId, set);
+            return { action: "ok" };
+        }
+        if (received instanceof cc.AssociationCCRemove) {
+            for (const [g, set] of groups) {
+                if (received.groupId && received.groupId !== g) continue;
+                (received.nodeIds?.length ? received.nodeIds : [...set]).forEach((n) => set.delete(n));
+            }
+            return { action: "ok" };
+        }
+    },
+};
 
 async function main() {
     const cacheDir = path.join(os.tmpdir(), `zwave-mock-${process.pid}`);
@@ -68,7 +102,7 @@ async function main() {
             },
         });
         controller.addNode(node);
-        node.defineBehavior(...createDefaultMockNodeBehaviors());
+        node.defineBehavior(...createDefaultMockNodeBehaviors(), associationBehavior);
         mockNodes[n.id] = node;
     }
 
@@ -81,6 +115,15 @@ async function main() {
 
     readline.createInterface({ input: process.stdin }).on("line", async (line) => {
         const [cmd, id, value] = line.trim().split(/\s+/);
+        if (cmd === "pending") {
+            controller.nodePendingInclusion = {
+                id: Number(id),
+                capabilities: { genericDeviceClass: 0x10, specificDeviceClass: 0x01, manufacturerId: 0x7fff, productType: 1, productId: Number(id),
+                    commandClasses: [CommandClasses.Version, CommandClasses["Manufacturer Specific"], { ccId: CommandClasses["Binary Switch"], version: 2 }] },
+                setup: (node) => { mockNodes[node.id] = node; },
+            };
+            return;
+        }
         const node = mockNodes[Number(id)];
         if (!node) return;
         let cc;

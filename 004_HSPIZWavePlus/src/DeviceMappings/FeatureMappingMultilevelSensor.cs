@@ -165,7 +165,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					// the global scale.
 					if (!_featRefs.ContainsKey(prop) || !_hs.DoesRefExist(_featRefs[prop]))
 					{
-						var value = _node.GetValueFromCache<double>(vid, EValueTransform.PreferFloat).GetValueOrDefault();
+						var value = _node.GetValueFromCache<double>(vid).GetValueOrDefault();
 						value = ConvertToHSScale(prop, value);
 						_featRefs[prop] = CreateHsFeature(dev, name, value, prop);
 					}

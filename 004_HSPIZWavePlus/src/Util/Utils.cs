@@ -28,7 +28,7 @@ namespace HSPI_ZWavePlus.Util
         /// <summary>
         /// Returns null when the device or feature has no extra data under that key.
         /// </summary>
-        public static string GetExtraData(int devOrFeatRef, string key)
+        public static string GetExtraData(this int devOrFeatRef, string key)
         {
             var ped = HS.GetPropertyByRef(devOrFeatRef, EProperty.PlugExtraData) as PlugExtraData;
             return GetExtraData(ped, key);
