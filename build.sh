@@ -25,6 +25,7 @@ PROJECTS=(
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
 TESTS_NET10=(
+  stubs/PluginSdk/tests/PluginSdk.Tests.csproj
   stubs/HSCF/tests/HSCF.Tests.csproj
   005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
 )
