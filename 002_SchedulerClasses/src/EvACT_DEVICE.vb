@@ -124,7 +124,23 @@ Public Class EvACT_DEVICE
         Public dvString As String = ""
         Public LegacyCheck As Integer = -5
 
+        ''' <summary>
+        ''' The label is what the device shows for the value: its control text, else its status
+        ''' text, else the number.
+        ''' </summary>
         Public Sub SetControlLabelFromControlValue()
+            Try
+                Dim dv As DeviceClass = GetDeviceByRef(dvRef)
+                If dv IsNot Nothing Then
+                    Dim s As String = dv.VSPairs.GetStringControl(ControlValue, dv.HSScaleText, dv.HSAdditionalDisplayData)
+                    If Global_Utils.StringIsNullOrEmpty(s) Then s = dv.VSPairs.GetString(ControlValue, dv.HSScaleText, dv.HSAdditionalDisplayData)
+                    If Not Global_Utils.StringIsNullOrEmpty(s) Then
+                        ControlLabel = s
+                        Exit Sub
+                    End If
+                End If
+            Catch ex As Exception
+            End Try
             ControlLabel = ControlValue.ToString
         End Sub
     End Class
@@ -257,6 +273,31 @@ Public Class EvACT_DEVICE
         Return CInt(s)
     End Function
 
+    ''' <summary>
+    ''' A drop list of the device's control values (single values; a range shows its start), or a
+    ''' text box when it has none.
+    ''' </summary>
+    Private Shared Function ValueControl(sName As String, d As clsDevAction) As String
+        Try
+            Dim dv As DeviceClass = GetDeviceByRef(d.dvRef)
+            If dv IsNot Nothing AndAlso dv.VSPairs.CountControl > 0 Then
+                Dim dd As New clsJQuery.jqDropList(sName, "Events", True)
+                Dim found As Boolean = False
+                For Each p As HomeSeerAPI.VSVGPairs.VSPair In dv.VSPairs.GetControlPairs
+                    Dim v As Double = If(p.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range, p.RangeStart, p.Value)
+                    Dim lbl As String = dv.VSPairs.GetStringControl(v, dv.HSScaleText, dv.HSAdditionalDisplayData)
+                    If Global_Utils.StringIsNullOrEmpty(lbl) Then lbl = v.ToString
+                    dd.AddItem(lbl, v.ToString, v = d.ControlValue)
+                    If v = d.ControlValue Then found = True
+                Next
+                If Not found Then dd.AddItem(d.ControlLabel, d.ControlValue.ToString, True)
+                Return dd.Build
+            End If
+        Catch ex As Exception
+        End Try
+        Return New clsJQuery.jqTextBox(sName, "text", d.ControlValue.ToString, "Events", 8, True).Build
+    End Function
+
     Public Function BuildUI(sUnique As String) As String Implements EvAct_BASE.BuildUI
         Dim sb As New Text.StringBuilder
         Try
@@ -268,8 +309,7 @@ Public Class EvACT_DEVICE
                 sb.Append("Set " & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & DeviceNameByRef(d.dvRef) & "</font> to ")
                 sb.Append("</td>")
                 sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NONE, 0, ""))
-                Dim tv As New clsJQuery.jqTextBox("DevValue" & sUnique & sRef, "text", d.ControlValue.ToString, "Events", 8, True)
-                sb.Append(tv.Build & " status text " & New clsJQuery.jqTextBox("DevString" & sUnique & sRef, "text", d.dvString, "Events", 20, True).Build)
+                sb.Append(ValueControl("DevValue" & sUnique & sRef, d) & " status text " & New clsJQuery.jqTextBox("DevString" & sUnique & sRef, "text", d.dvString, "Events", 20, True).Build)
                 sb.Append("</td>")
                 sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NONE, 0, ""))
                 Dim cb As New clsJQuery.jqCheckBox("DevRemove" & sUnique & sRef, "Remove", "Events", True, True)

@@ -10,6 +10,7 @@ Public Class TriggerActionTests
         Global_Vars2.EventManager = New clsEventManager
         Global_Vars2.gCatchingUp = False
         Global_Vars2.gCreateVirtDevicesForCountersTimers = False
+        Global_Lists.DeviceListSL.Clear()
     End Sub
 
     ''' <summary>A control id as the events page builds it: name, event ref, group, T(rigger) or A(ction) index.</summary>
@@ -309,6 +310,10 @@ Public Class TriggerActionTests
 
     <Fact>
     Public Sub DeviceAction_FormAddsSetsAndRemovesDevices_SavedAsJson()
+        Dim door As New DeviceClass With {.HSRef = 42, .HSName = "Garage Door"}
+        door.VSPairs.SetValue(New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 0, .Status = "Closed"})
+        door.VSPairs.SetValue(New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 255, .Status = "Open"})
+        Global_Lists.DeviceListSL("K42") = door
         Dim a As New EvACT_DEVICE
         a.ProcessPostUI(Post(Id("DeviceAdd", "A", 2), "41"), 2)
         a.ProcessPostUI(Post(Id("DeviceAdd", "A", 2), "42"), 2)
@@ -322,7 +327,10 @@ Public Class TriggerActionTests
         Assert.Equal("open", d42.dvString)
         Assert.Equal(New TimeSpan(0, 0, 10), a.delay)
         Assert.True(a.DVRefsContain(41))
-        Assert.Contains("255", a.FormatUI)
+        Assert.Equal("Open", d42.ControlLabel)
+        Assert.Contains("Garage Door", a.FormatUI)
+        Assert.Contains("Open", a.FormatUI)
+        Assert.Contains("Closed", a.BuildUI("_12_G0_A2"))
 
         a.DVInsert(0, New EvACT_DEVICE.clsDevAction With {.dvRef = 40})
         Assert.Equal(40, CType(a.devices(0), EvACT_DEVICE.clsDevAction).dvRef)
