@@ -21,6 +21,7 @@ PROJECTS=(
   004_HSPIZWavePlus/src/HSPI_ZWavePlus.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
+  003_HSPIZigbeePlus/src/HSPI_ZigbeePlus.csproj
 )
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
@@ -28,6 +29,7 @@ TESTS_NET10=(
   stubs/PluginSdk/tests/PluginSdk.Tests.csproj
   stubs/HSCF/tests/HSCF.Tests.csproj
   005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
+  003_HSPIZigbeePlus/tests/HSPI_ZigbeePlus.Tests.csproj
 )
 TESTS_NET48=(
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
