@@ -17,6 +17,7 @@ PROJECTS=(
   stubs/ASPHost/ASPHost.csproj
   stubs/HomeSeerMobile/HomeSeerMobile.csproj
   stubs/HomeSeerUtil/HomeSeerUtil.csproj
+  002_SchedulerClasses/src/SchedulerClasses.vbproj
   stubs/ZWaveJS.NET/ZWaveJS.NET.csproj
   004_HSPIZWavePlus/src/HSPI_ZWavePlus.csproj
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
@@ -32,6 +33,7 @@ TESTS_NET10=(
   003_HSPIZigbeePlus/tests/HSPI_ZigbeePlus.Tests.csproj
 )
 TESTS_NET48=(
+  002_SchedulerClasses/tests/SchedulerClasses.Tests.vbproj
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
   stubs/Mail/tests/Mail.Tests.csproj
   stubs/HomeSeerUtil/tests/HomeSeerUtil.Tests.csproj
