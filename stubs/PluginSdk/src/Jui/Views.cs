@@ -59,6 +59,7 @@ namespace HomeSeer.Jui.Views
     public abstract class AbstractView
     {
         [JsonProperty("id")] public string Id { get; set; } = "";
+        /// <summary>The title shown with the view; it may hold markup (e.g. "&lt;b&gt;Parameters&lt;/b&gt;"), values are encoded.</summary>
         [JsonProperty("name")] public string Name { get; set; } = "";
         [JsonProperty("type")] public EViewType Type { get; protected set; }
 
@@ -158,7 +159,7 @@ namespace HomeSeer.Jui.Views
                 case EInputType.Password: t = "password"; break;
                 default: t = "text"; break;
             }
-            return Pad(indent) + $"<div class=\"jui-view jui-input\"><label for=\"{E(Id)}\">{E(Name)}</label>" +
+            return Pad(indent) + $"<div class=\"jui-view jui-input\"><label for=\"{E(Id)}\">{Name}</label>" +
                    $"<input type=\"{t}\" class=\"form-control\" id=\"{E(Id)}\" name=\"{E(Id)}\" value=\"{E(Value)}\"></div>\n";
         }
     }
@@ -208,7 +209,7 @@ namespace HomeSeer.Jui.Views
         public override string ToHtml(int indent = 0)
         {
             var sb = new StringBuilder();
-            sb.Append(Pad(indent)).Append($"<div class=\"jui-view jui-select\"><label for=\"{E(Id)}\">{E(Name)}</label>");
+            sb.Append(Pad(indent)).Append($"<div class=\"jui-view jui-select\"><label for=\"{E(Id)}\">{Name}</label>");
             sb.Append($"<select class=\"form-control\" id=\"{E(Id)}\" name=\"{E(Id)}\"{(Style == ESelectListType.SearchableDropDown ? " searchable" : "")}>");
             for (int i = 0; i < Options.Count; i++)
             {
@@ -243,7 +244,7 @@ namespace HomeSeer.Jui.Views
         public override string ToHtml(int indent = 0)
         {
             return Pad(indent) + $"<div class=\"jui-view jui-toggle\"><input type=\"checkbox\" id=\"{E(Id)}\" name=\"{E(Id)}\"{(IsEnabled ? " checked" : "")}>" +
-                   $"<label for=\"{E(Id)}\">{E(Name)}</label></div>\n";
+                   $"<label for=\"{E(Id)}\">{Name}</label></div>\n";
         }
     }
 
@@ -265,7 +266,7 @@ namespace HomeSeer.Jui.Views
 
         public override string ToHtml(int indent = 0)
         {
-            return Pad(indent) + $"<div class=\"jui-view jui-timespan\"><label for=\"{E(Id)}\">{E(Name)}</label>" +
+            return Pad(indent) + $"<div class=\"jui-view jui-timespan\"><label for=\"{E(Id)}\">{Name}</label>" +
                    $"<input type=\"text\" class=\"form-control\" id=\"{E(Id)}\" name=\"{E(Id)}\" value=\"{E(GetStringValue())}\" placeholder=\"d.hh:mm:ss\"></div>\n";
         }
     }
@@ -283,7 +284,7 @@ namespace HomeSeer.Jui.Views
 
         public override string ToHtml(int indent = 0)
         {
-            return Pad(indent) + $"<div class=\"jui-view jui-button\"><a class=\"btn btn-secondary\" id=\"{E(Id)}\" href=\"{E(Url)}\">{E(Name)}</a></div>\n";
+            return Pad(indent) + $"<div class=\"jui-view jui-button\"><a class=\"btn btn-secondary\" id=\"{E(Id)}\" href=\"{E(Url)}\">{Name}</a></div>\n";
         }
     }
 
@@ -448,7 +449,7 @@ namespace HomeSeer.Jui.Views
         {
             var sb = new StringBuilder();
             sb.Append($"<div class=\"jui-page\" id=\"{WebUtility.HtmlEncode(Id)}\">\n");
-            if (!string.IsNullOrEmpty(Name)) sb.Append($"  <h4 class=\"jui-page-title\">{WebUtility.HtmlEncode(Name)}</h4>\n");
+            if (!string.IsNullOrEmpty(Name)) sb.Append($"  <h4 class=\"jui-page-title\">{Name}</h4>\n");
             foreach (var v in Views) sb.Append(v.ToHtml(1));
             return sb.Append("</div>\n").ToString();
         }
