@@ -139,6 +139,18 @@ Public Class EvACT_PLUGIN
         Return TryCast(EvTrig_PLUGIN.FindPlugin(pi_Name, pi_Instance), HomeSeerAPI.IPlugInAPI)
     End Function
 
+    ''' <summary>
+    ''' A plug-in of the newer SDK, and the action data in its form.
+    ''' </summary>
+    Private Function SdkPlugin() As HomeSeer.PluginSdk.IPlugin
+        Return TryCast(EvTrig_PLUGIN.FindPlugin(pi_Name, pi_Instance), HomeSeer.PluginSdk.IPlugin)
+    End Function
+
+    Private Function SdkInfo() As HomeSeer.PluginSdk.Events.TrigActInfo
+        If mvarAI.evRef < 1 Then mvarAI.evRef = mvarevref
+        Return New HomeSeer.PluginSdk.Events.TrigActInfo With {.evRef = mvarAI.evRef, .UID = mvarAI.UID, .TANumber = mvarAI.TANumber, .SubTANumber = mvarAI.SubTANumber, .DataIn = mvarAI.DataIn}
+    End Function
+
     <Newtonsoft.Json.JsonIgnore()>
     Public ReadOnly Property IsJUIPlugin As Boolean
         Get
@@ -151,6 +163,8 @@ Public Class EvACT_PLUGIN
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
             If p IsNot Nothing Then Return p.ActionReferencesDevice(mvarAI, dvRef)
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then Return sp.ActionReferencesDevice(SdkInfo, dvRef)
         Catch ex As Exception
         End Try
         Return False
@@ -161,17 +175,21 @@ Public Class EvACT_PLUGIN
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
             If p IsNot Nothing Then Return p.ActionConfigured(mvarAI)
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then Return sp.ActionConfigured(SdkInfo)
         Catch ex As Exception
         End Try
         Return mvarAI.DataIn IsNot Nothing
     End Function
 
     ''' <summary>
-    ''' Carries out the action: the plug-in is handed its action data.
+    ''' Carries out the action: the plug-in (legacy or newer SDK) is handed its action data.
     ''' </summary>
     Public Function Handle(voice_command As String, Phone_Line As Integer) As Boolean
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then Return sp.HandleAction(SdkInfo)
             If p Is Nothing Then
                 Global_Utils.WriteMon("Error", "The plug-in " & pi_Name & " is not running, its action in event " & Global_Utils.EventName(mvarevref) & " was not carried out.", "", 0, "HomeSeer", 0, True)
                 Return False
@@ -187,6 +205,8 @@ Public Class EvACT_PLUGIN
     Public Function BuildUI(sUnique As String) As String Implements EvAct_BASE.BuildUI
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then Return sp.ActionBuildUI(SdkInfo)
             If p Is Nothing Then Return FormatUI()
             If mvarAI.evRef < 1 Then mvarAI.evRef = mvarevref
             Return p.ActionBuildUI(sUnique, mvarAI)
@@ -199,6 +219,21 @@ Public Class EvACT_PLUGIN
         If Global_Utils.StringIsNullOrEmpty(Data) Then Return ""
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then
+                Dim nv As Specialized.NameValueCollection = System.Web.HttpUtility.ParseQueryString(Data)
+                Dim d As New Dictionary(Of String, String)
+                For Each k As String In nv.AllKeys
+                    If k IsNot Nothing Then d(k) = nv(k)
+                Next
+                Dim r2 As HomeSeer.PluginSdk.Events.TrigActInfo = sp.ActionProcessPostUI(d, SdkInfo)
+                If r2 IsNot Nothing Then
+                    mvarAI.DataIn = r2.DataIn
+                    If r2.TANumber > 0 Then mvarAI.TANumber = r2.TANumber
+                    mvarAI.SubTANumber = r2.SubTANumber
+                End If
+                Return ""
+            End If
             If p Is Nothing Then Return "The plug-in " & pi_Name & " is not running."
             If mvarAI.evRef < 1 Then mvarAI.evRef = mvarevref
             Dim r As HomeSeerAPI.IPlugInAPI.strMultiReturn = p.ActionProcessPostUI(System.Web.HttpUtility.ParseQueryString(Data), mvarAI)
@@ -217,6 +252,8 @@ Public Class EvACT_PLUGIN
         Try
             Dim p As HomeSeerAPI.IPlugInAPI = Plugin()
             If p IsNot Nothing Then Return p.ActionFormatUI(mvarAI)
+            Dim sp As HomeSeer.PluginSdk.IPlugin = SdkPlugin()
+            If sp IsNot Nothing Then Return sp.ActionFormatUI(SdkInfo)
         Catch ex As Exception
         End Try
         Return "Plug-in action " & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & pi_Name & IIf(pi_Instance = "", "", ":" & pi_Instance) & "</font> " & Web_UI_Util.HTML_Font("", "", "event_Txt_Error") & "(the plug-in is not running)</font>"

@@ -308,6 +308,75 @@ Public Class TriggerActionTests
         End Try
     End Sub
 
+    ''' <summary>A plug-in of the newer SDK with one action that records the text it was given.</summary>
+    Private Class SayPlugin
+        Inherits HomeSeer.PluginSdk.AbstractPlugin
+        Public Sub New()
+            ActionTypes.AddActionType(GetType(SayAction))
+        End Sub
+        Public Overrides ReadOnly Property Id As String = "Tester"
+        Public Overrides ReadOnly Property Name As String = "Tester"
+        Protected Overrides Sub Initialize()
+        End Sub
+        Protected Overrides Sub OnShutdown()
+        End Sub
+    End Class
+
+    Private Class SayAction
+        Inherits HomeSeer.PluginSdk.Events.AbstractActionType2
+        Public Shared Said As New List(Of String)
+        Private sText As String
+        Protected Sub New()
+        End Sub
+        Protected Sub New(id As Integer, subTypeNumber As Integer, eventRef As Integer, dataIn As Byte(), listener As HomeSeer.PluginSdk.Events.ActionTypeCollection.IActionTypeListener)
+            MyBase.New(id, subTypeNumber, eventRef, dataIn, listener)
+        End Sub
+        Protected Overrides Function GetName() As String
+            Return "Say"
+        End Function
+        Protected Overrides Sub OnInstantiateAction(values As Dictionary(Of String, String))
+            sText = ""
+            If values.ContainsKey("text") Then sText = values("text")
+            ConfigPage = HomeSeer.Jui.Views.PageFactory.CreateEventActionPage(PageId, "Say").WithView(New HomeSeer.Jui.Views.InputView("text", "Text", sText)).Page
+        End Sub
+        Public Overrides Function IsFullyConfigured() As Boolean
+            Return sText <> ""
+        End Function
+        Protected Overrides Function OnConfigItemUpdate(configViewChange As HomeSeer.Jui.Views.AbstractView) As Boolean
+            Return True
+        End Function
+        Public Overrides Function GetPrettyString() As String
+            Return "Say " & sText
+        End Function
+        Public Overrides Function OnRunAction() As Boolean
+            Said.Add(sText)
+            Return True
+        End Function
+        Public Overrides Function ReferencesDeviceOrFeature(devOrFeatRef As Integer) As Boolean
+            Return False
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub PluginAction_NewerSdkPluginTakesThePostAndRunsTheAction()
+        Dim plug As New SayPlugin
+        Try
+            EvTrig_PLUGIN.PluginLookup = Function(n, i) If(n = "Tester", plug, Nothing)
+            Dim a As New EvACT_PLUGIN With {.mvarPlugName = "Tester", .evRef = 7}
+            a.mvarAI.TANumber = 1
+            Assert.True(a.IsJUIPlugin)
+            Assert.False(a.ActionConfigured)
+            Assert.Equal("", a.ProcessPostUI("text=hello", 1))
+            Assert.True(a.ActionConfigured)
+            Assert.Equal("Say hello", a.FormatUI)
+            SayAction.Said.Clear()
+            Assert.True(a.Handle("", 0))
+            Assert.Equal({"hello"}, SayAction.Said.ToArray)
+        Finally
+            EvTrig_PLUGIN.PluginLookup = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DeviceAction_FormAddsSetsAndRemovesDevices_SavedAsJson()
         Dim door As New DeviceClass With {.HSRef = 42, .HSName = "Garage Door"}
