@@ -69,7 +69,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         Dim testname As String = ""
 
         'Get list of running plugins
-        If Global_Vars2.gHSPI Is Nothing Then Return Nothing
+        If SyvoNia.Global_Vars2.gHSPI Is Nothing Then Return Nothing
         If PluginUtil.IOobjs Is Nothing Then Return Nothing
         If PluginUtil.IOobjs.Count < 1 Then Return Nothing
 
@@ -181,7 +181,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
     End Sub
 
     Sub RemoveDelayedEvent(dvRef As Integer, event_name As String)
-        Global_Utils.RemoveDelayedTimer(dvRef, event_name)
+        SyvoNia.Global_Utils.RemoveDelayedTimer(dvRef, event_name)
     End Sub
 
     ''' <summary>
@@ -387,7 +387,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         Dim host As System.Net.IPHostEntry = New System.Net.IPHostEntry
 
         Try
-            new_ip = Global_Utils.GetMyWANIP()
+            new_ip = SyvoNia.Global_Utils.GetMyWANIP()
             If Not new_ip.Trim.Length > 0 Then Exit Try
             new_ip2 = ""
             For i = 1 To Len(new_ip)
@@ -438,7 +438,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
     End Sub
 
     Public Sub SaveINISetting(section As String, key As String, Value As String, FileName As String) Implements IHSApplication.SaveINISetting, IHsController.SaveINISetting
-        Global_Utils.SaveSettingWithFile(section, key, Value, FileName)
+        SyvoNia.Global_Utils.SaveSettingWithFile(section, key, Value, FileName)
     End Sub
 
     Public Property ScheduleFile As String Implements IHSApplication.ScheduleFile

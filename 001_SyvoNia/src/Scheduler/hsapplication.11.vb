@@ -29,8 +29,8 @@ Partial Public Class hsapplication
 			' A failure in the web UI queue is swallowed here so that plug-in and script callbacks
 			' still run for this event.
 			Try
-				If Global_Vars2.HST_Server IsNot Nothing AndAlso gHSTouchEnabled = True Then
-					Global_Vars2.HST_Server.EventQueueAddEvent(Parms)
+				If SyvoNia.Global_Vars2.HST_Server IsNot Nothing AndAlso gHSTouchEnabled = True Then
+					SyvoNia.Global_Vars2.HST_Server.EventQueueAddEvent(Parms)
 				End If
 			Catch ex As Exception
 
@@ -42,8 +42,8 @@ Partial Public Class hsapplication
 			Dim kvp As DictionaryEntry
             ' The lock is held for the whole loop, including every plug-in and script call, so a
             ' slow callback delays any other thread that waits on this SyncRoot.
-            SyncLock Global_Vars2.CBObjList.SyncRoot
-                For Each kvp In Global_Vars2.CBObjList
+            SyncLock SyvoNia.Global_Vars2.CBObjList.SyncRoot
+                For Each kvp In SyvoNia.Global_Vars2.CBObjList
                     key = kvp.Key
                     event_cb = CType(kvp.Value, objcb)
                     If event_cb IsNot Nothing Then
@@ -473,7 +473,7 @@ Partial Public Class hsapplication
 Again:
             If gStatusChangeCBScript.Count < 1 Then Exit Sub
 
-            Dim o As Global_Vars2.StatusChangeItem
+            Dim o As SyvoNia.Global_Vars2.StatusChangeItem
             For i2 As Integer = 0 To gStatusChangeCBScript.Count - 1
                 o = gStatusChangeCBScript.Item(i2)
                 If o.script Is Nothing Then

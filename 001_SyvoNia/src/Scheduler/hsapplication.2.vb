@@ -205,7 +205,7 @@ Partial Public Class hsapplication
 	Public Function GetFeatureByCode(featCode As String) As HomeSeer.PluginSdk.Devices.HsFeature _
 	 Implements HomeSeer.PluginSdk.IHsController.GetFeatureByCode
 		Try
-			Dim dv = Global_Utils.GetDeviceByCode(featCode)
+			Dim dv = SyvoNia.Global_Utils.GetDeviceByCode(featCode)
 			If dv Is Nothing Then
 				' A missing code is logged at Info level. The address lookup below returns Nothing
 				' without logging.
@@ -228,7 +228,7 @@ Partial Public Class hsapplication
 	Public Function GetFeatureByAddress(featAddress As String) As HomeSeer.PluginSdk.Devices.HsFeature _
 	 Implements HomeSeer.PluginSdk.IHsController.GetFeatureByAddress
 		Try
-			Dim dv = Global_Utils.GetDeviceByAddress(featAddress)
+			Dim dv = SyvoNia.Global_Utils.GetDeviceByAddress(featAddress)
 			If dv Is Nothing Then
 				Return Nothing
 			End If

@@ -242,7 +242,7 @@ Partial Public Class hsapplication
     End Function
 
     Public Function GetIpAddress() As String Implements IHSApplication.GetIpAddress
-        Return Global_Utils.GetIPAddress()
+        Return SyvoNia.Global_Utils.GetIPAddress()
     End Function
 
     Private Sub HsController_PlayWavFile(ByVal FileName As String, ByVal Host As String, ByVal Wait As Boolean) Implements HomeSeer.PluginSdk.IHsController.PlayWavFile

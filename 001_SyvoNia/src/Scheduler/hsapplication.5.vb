@@ -89,7 +89,7 @@ Partial Public Class hsapplication
     ''' </summary>
     Public Function CAPIControlHandler(CC As CAPI.CAPIControl) As CAPI.CAPIControlResponse Implements IHSApplication.CAPIControlHandler
         Try
-            Global_Utils.fDEBUG_PI_CALLS("Calling CAPIControlHandler: Name: " & CC.Ref.ToString & " Label: " & CC.Label)
+            SyvoNia.Global_Utils.fDEBUG_PI_CALLS("Calling CAPIControlHandler: Name: " & CC.Ref.ToString & " Label: " & CC.Label)
         Catch ex As Exception
 
         End Try
@@ -101,7 +101,7 @@ Partial Public Class hsapplication
     ''' </summary>
     Public Function CAPIControlsHandler(CC() As CAPI.CAPIControl) As CAPI.CAPIControlResponse Implements IHSApplication.CAPIControlsHandler
         Try
-            Global_Utils.fDEBUG_PI_CALLS("Calling CAPIControlsHandler")
+            SyvoNia.Global_Utils.fDEBUG_PI_CALLS("Calling CAPIControlsHandler")
         Catch ex As Exception
 
         End Try
@@ -240,11 +240,11 @@ Partial Public Class hsapplication
     End Sub
 
     Public Function [GetVar](ByVal Name As String) As Object Implements IHSApplication.GetVar
-        Return Global_Utils.GetVar_Real(Name)
+        Return SyvoNia.Global_Utils.GetVar_Real(Name)
     End Function
 
     Public Function SaveVar(ByVal Name As String, ByVal obj As Object) As String Implements IHSApplication.SaveVar
-        Return Global_Utils.SaveVar_Real(Name, obj)
+        Return SyvoNia.Global_Utils.SaveVar_Real(Name, obj)
     End Function
 
     Public ReadOnly Property DayLightSavings() As Boolean Implements IHSApplication.DayLightSavings
@@ -265,57 +265,57 @@ Partial Public Class hsapplication
             Console.WriteLine("Setting debug mode to " & Value.ToString)
             Dim s As String = ""
             If (Value And 1) = 1 Then s &= "Scripts "
-            If (Value And 1) = 1 Then Global_Utils.WriteDebugLog("===============================", 1, True, False, False, False, False)
-            If (Value And 1) = 1 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 1, True, False, False, False, False)
-            If (Value And 1) = 1 Then Global_Utils.WriteDebugLog("===============================", 1, True, False, False, False, False)
+            If (Value And 1) = 1 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 1, True, False, False, False, False)
+            If (Value And 1) = 1 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 1, True, False, False, False, False)
+            If (Value And 1) = 1 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 1, True, False, False, False, False)
             If (Value And 2) = 2 Then s &= "Events "
-            If (Value And 2) = 2 Then Global_Utils.WriteDebugLog("===============================", 2, True, False, False, False, False)
-            If (Value And 2) = 2 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 2, True, False, False, False, False)
-            If (Value And 2) = 2 Then Global_Utils.WriteDebugLog("===============================", 2, True, False, False, False, False)
+            If (Value And 2) = 2 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 2, True, False, False, False, False)
+            If (Value And 2) = 2 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 2, True, False, False, False, False)
+            If (Value And 2) = 2 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 2, True, False, False, False, False)
             If (Value And 4) = 4 Then s &= "Conditions "
-            If (Value And 4) = 4 Then Global_Utils.WriteDebugLog("===============================", 4, True, False, False, False, False)
-            If (Value And 4) = 4 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 4, True, False, False, False, False)
-            If (Value And 4) = 4 Then Global_Utils.WriteDebugLog("===============================", 4, True, False, False, False, False)
+            If (Value And 4) = 4 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4, True, False, False, False, False)
+            If (Value And 4) = 4 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 4, True, False, False, False, False)
+            If (Value And 4) = 4 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4, True, False, False, False, False)
             If (Value And 8) = 8 Then s &= "Status_Change "
-            If (Value And 8) = 8 Then Global_Utils.WriteDebugLog("===============================", 8, True, False, False, False, False)
-            If (Value And 8) = 8 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 8, True, False, False, False, False)
-            If (Value And 8) = 8 Then Global_Utils.WriteDebugLog("===============================", 8, True, False, False, False, False)
+            If (Value And 8) = 8 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 8, True, False, False, False, False)
+            If (Value And 8) = 8 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 8, True, False, False, False, False)
+            If (Value And 8) = 8 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 8, True, False, False, False, False)
             If (Value And 16) = 16 Then s &= "Procedure_Trace "
-            If (Value And 16) = 16 Then Global_Utils.WriteDebugLog("===============================", 16, True, False, False, False, False)
-            If (Value And 16) = 16 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 16, True, False, False, False, False)
-            If (Value And 16) = 16 Then Global_Utils.WriteDebugLog("===============================", 16, True, False, False, False, False)
+            If (Value And 16) = 16 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 16, True, False, False, False, False)
+            If (Value And 16) = 16 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 16, True, False, False, False, False)
+            If (Value And 16) = 16 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 16, True, False, False, False, False)
             If (Value And 128) = 128 Then s &= "Plug-In_Calls "
-            If (Value And 128) = 128 Then Global_Utils.WriteDebugLog("===============================", 128, True, False, False, False, False)
-            If (Value And 128) = 128 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 128, True, False, False, False, False)
-            If (Value And 128) = 128 Then Global_Utils.WriteDebugLog("===============================", 128, True, False, False, False, False)
+            If (Value And 128) = 128 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 128, True, False, False, False, False)
+            If (Value And 128) = 128 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 128, True, False, False, False, False)
+            If (Value And 128) = 128 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 128, True, False, False, False, False)
             If (Value And 256) = 256 Then s &= "Database_Activity "
-            If (Value And 256) = 256 Then Global_Utils.WriteDebugLog("===============================", 256, True, False, False, False, False)
-            If (Value And 256) = 256 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 256, True, False, False, False, False)
-            If (Value And 256) = 256 Then Global_Utils.WriteDebugLog("===============================", 256, True, False, False, False, False)
+            If (Value And 256) = 256 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 256, True, False, False, False, False)
+            If (Value And 256) = 256 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 256, True, False, False, False, False)
+            If (Value And 256) = 256 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 256, True, False, False, False, False)
             If (Value And 512) = 512 Then s &= "Server_Activity "
-            If (Value And 512) = 512 Then Global_Utils.WriteDebugLog("===============================", 512, True, False, False, False, False)
-            If (Value And 512) = 512 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 512, True, False, False, False, False)
-            If (Value And 512) = 512 Then Global_Utils.WriteDebugLog("===============================", 512, True, False, False, False, False)
+            If (Value And 512) = 512 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 512, True, False, False, False, False)
+            If (Value And 512) = 512 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 512, True, False, False, False, False)
+            If (Value And 512) = 512 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 512, True, False, False, False, False)
             If (Value And 1024) = 1024 Then s &= "Voice Recognition "
-            If (Value And 1024) = 1024 Then Global_Utils.WriteDebugLog("===============================", 1024, True, False, False, False, False)
-            If (Value And 1024) = 1024 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 1024, True, False, False, False, False)
-            If (Value And 1024) = 1024 Then Global_Utils.WriteDebugLog("===============================", 1024, True, False, False, False, False)
+            If (Value And 1024) = 1024 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 1024, True, False, False, False, False)
+            If (Value And 1024) = 1024 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 1024, True, False, False, False, False)
+            If (Value And 1024) = 1024 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 1024, True, False, False, False, False)
             If (Value And 2048) = 2048 Then s &= "JSON "
-            If (Value And 2048) = 2048 Then Global_Utils.WriteDebugLog("===============================", 2048, True, False, False, False, False)
-            If (Value And 2048) = 2048 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 2048, True, False, False, False, False)
-            If (Value And 2048) = 2048 Then Global_Utils.WriteDebugLog("===============================", 2048, True, False, False, False, False)
+            If (Value And 2048) = 2048 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 2048, True, False, False, False, False)
+            If (Value And 2048) = 2048 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 2048, True, False, False, False, False)
+            If (Value And 2048) = 2048 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 2048, True, False, False, False, False)
             If (Value And 64) = 64 Then s &= "THREADPOOL "
-            If (Value And 64) = 64 Then Global_Utils.WriteDebugLog("===============================", 64, True, False, False, False, False)
-            If (Value And 64) = 64 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 64, True, False, False, False, False)
-            If (Value And 64) = 64 Then Global_Utils.WriteDebugLog("===============================", 64, True, False, False, False, False)
+            If (Value And 64) = 64 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 64, True, False, False, False, False)
+            If (Value And 64) = 64 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 64, True, False, False, False, False)
+            If (Value And 64) = 64 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 64, True, False, False, False, False)
             If (Value And 4096) = 4096 Then s &= "EMAIL "
-            If (Value And 4096) = 4096 Then Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
-            If (Value And 4096) = 4096 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
-            If (Value And 4096) = 4096 Then Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
+            If (Value And 4096) = 4096 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
+            If (Value And 4096) = 4096 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
+            If (Value And 4096) = 4096 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
             If (Value And 8192) = 8192 Then s &= "EMAIL "
-            If (Value And 8192) = 8192 Then Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
-            If (Value And 8192) = 8192 Then Global_Utils.WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
-            If (Value And 8192) = 8192 Then Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
+            If (Value And 8192) = 8192 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
+            If (Value And 8192) = 8192 Then SyvoNia.Global_Utils.WriteDebugLog("=========== STARTED ===========", 4096, True, False, False, False, False)
+            If (Value And 8192) = 8192 Then SyvoNia.Global_Utils.WriteDebugLog("===============================", 4096, True, False, False, False, False)
             ' The whole Value is stored unmasked, so a bit with no branch above, such as 32, is
             ' kept but never named in the summary.
             gDebug = Value

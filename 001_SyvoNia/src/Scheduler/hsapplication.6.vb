@@ -515,7 +515,7 @@ Partial Public Class hsapplication
         Try
             ' GetDeviceRefUsingName hands back the device object, not a reference number; no
             ' device by that name gives "".
-            tdv = Global_Utils.GetDeviceRefUsingName(Name)
+            tdv = SyvoNia.Global_Utils.GetDeviceRefUsingName(Name)
             If tdv Is Nothing Then Return ""
             If tdv.HSdevString Is Nothing Then tdv.HSdevString = ""
             Return tdv.HSdevString
@@ -572,7 +572,7 @@ Partial Public Class hsapplication
         Dim tdv As DeviceClass
         Try
             ' As in DeviceTime, 0 covers both an unknown name and an error.
-            tdv = Global_Utils.GetDeviceRefUsingName(dev_name)
+            tdv = SyvoNia.Global_Utils.GetDeviceRefUsingName(dev_name)
             If tdv Is Nothing Then Return 0
             Return GetDeviceTimeSinceChange(tdv, Now)
         Catch
@@ -612,13 +612,13 @@ Partial Public Class hsapplication
         If tdv Is Nothing Then Return -1
         ' The stored value goes through SetDecPlacesForDouble with the device reference rather
         ' than being returned as stored.
-        Return Global_Utils.SetDecPlacesForDouble(dvRef, tdv.HSdevValue)
+        Return SyvoNia.Global_Utils.SetDecPlacesForDouble(dvRef, tdv.HSdevValue)
     End Function
 
     Public Function DeviceValueByName(ByVal devname As String) As Integer Implements IHSApplication.DeviceValueByName
         Dim tdv As DeviceClass
         Try
-            tdv = Global_Utils.GetDeviceRefUsingName(devname)
+            tdv = SyvoNia.Global_Utils.GetDeviceRefUsingName(devname)
             If tdv Is Nothing Then Return -1
             Return Convert.ToInt32(tdv.HSdevValue)
         Catch
@@ -628,10 +628,10 @@ Partial Public Class hsapplication
     Public Function DeviceValueByNameEx(ByVal devname As String) As Double Implements IHSApplication.DeviceValueByNameEx
         Dim tdv As DeviceClass
         Try
-            tdv = Global_Utils.GetDeviceRefUsingName(devname)
+            tdv = SyvoNia.Global_Utils.GetDeviceRefUsingName(devname)
             If tdv Is Nothing Then Return -1
             ' The device's own reference is used here because only the name was passed in.
-            Return Global_Utils.SetDecPlacesForDouble(tdv.HSRef, tdv.HSdevValue)
+            Return SyvoNia.Global_Utils.SetDecPlacesForDouble(tdv.HSRef, tdv.HSdevValue)
         Catch
         End Try
     End Function

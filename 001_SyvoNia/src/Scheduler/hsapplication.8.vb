@@ -439,7 +439,7 @@ Partial Public Class hsapplication
     Public Function GetDeviceCode(ByVal Name As String) As String Implements HomeSeerAPI.IHSApplication.GetDeviceCode
         Dim dev As DeviceClass = Nothing
         Try
-            dev = Global_Utils.GetDeviceRefUsingName(Name)
+            dev = SyvoNia.Global_Utils.GetDeviceRefUsingName(Name)
             ' "" means no device has this name or the lookup failed.
             If dev Is Nothing Then Return ""
             Return dev.HSAddress
@@ -496,7 +496,7 @@ TryAgain:
     Public Function GetDeviceRef(ByVal sAddress As String) As Integer Implements HomeSeerAPI.IHSApplication.GetDeviceRef
         Dim device As DeviceClass = Nothing
         Try
-            device = Global_Utils.GetDeviceByAddress(sAddress)
+            device = SyvoNia.Global_Utils.GetDeviceByAddress(sAddress)
             ' -1 means no device has this address or the lookup failed.
             If device Is Nothing Then Return -1
             Return device.HSRef
@@ -509,7 +509,7 @@ TryAgain:
     Public Function GetDeviceRefByName(ByVal device_name As String) As Integer Implements HomeSeerAPI.IHSApplication.GetDeviceRefByName
         Dim dev As DeviceClass = Nothing
         Try
-            dev = Global_Utils.GetDeviceRefUsingName(device_name)
+            dev = SyvoNia.Global_Utils.GetDeviceRefUsingName(device_name)
             If dev Is Nothing Then Return -1
             Return dev.HSRef
         Catch ex As Exception
@@ -621,7 +621,7 @@ TryAgain:
 
     Public Function GetINISetting(ByVal section As String, ByVal key As String, ByVal default_val As String, Optional ByVal FileName As String = "") As String _
         Implements HomeSeerAPI.IHSApplication.GetINISetting, IHsController.GetINISetting
-        Return Global_Utils.GetSettingWithFile("", section, key, default_val, FileName)
+        Return SyvoNia.Global_Utils.GetSettingWithFile("", section, key, default_val, FileName)
     End Function
 
     Public Function GetInstanceList() As String Implements HomeSeerAPI.IHSApplication.GetInstanceList

@@ -35,7 +35,7 @@ Partial Public Class hsapplication
     Public gLastX10 As String
 
     'any user added status change callback strings
-    Friend Shared gStatusChangeCBScript As List(Of Global_Vars2.StatusChangeItem)
+    Friend Shared gStatusChangeCBScript As List(Of SyvoNia.Global_Vars2.StatusChangeItem)
 
 
     Public Event dummy()
@@ -301,7 +301,7 @@ Partial Public Class hsapplication
     End Function
 
     Public Function GetOsType() As Integer Implements HomeSeerAPI.IHSApplication.GetOsType
-        Return Convert.ToInt32(Global_Utils.GetOSType())
+        Return Convert.ToInt32(SyvoNia.Global_Utils.GetOSType())
     End Function
 
     Public Function CreateDevice(deviceData As HomeSeer.PluginSdk.Devices.NewDeviceData) As Integer Implements HomeSeer.PluginSdk.IHsController.CreateDevice
@@ -474,7 +474,7 @@ Partial Public Class hsapplication
     ''' <returns>Reference to the device object, or null if not found</returns>
     Public Function GetDeviceByAddress(devAddress As String) As HomeSeer.PluginSdk.Devices.HsDevice Implements HomeSeerAPI.IHSApplication.GetDeviceByAddress
         Try
-            Dim device = Global_Utils.GetDeviceByAddress(devAddress)
+            Dim device = SyvoNia.Global_Utils.GetDeviceByAddress(devAddress)
             If device Is Nothing Then Return Nothing
             Return Converters.ToModernDevice(device)
         Catch ex As Exception
@@ -490,7 +490,7 @@ Partial Public Class hsapplication
     ''' <returns>Reference to the device object, or null if not found</returns>
     Public Function GetDeviceByCode(devCode As String) As HomeSeer.PluginSdk.Devices.HsDevice
         Try
-            Dim device = Global_Utils.GetDeviceByCode(devCode)
+            Dim device = SyvoNia.Global_Utils.GetDeviceByCode(devCode)
             If device Is Nothing Then
                 ' A missing code is logged only at debug level and returns Nothing; exceptions are
                 ' logged as errors.

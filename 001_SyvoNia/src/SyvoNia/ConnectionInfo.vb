@@ -95,7 +95,7 @@ Public Class ConnectionInfo
             Dim tz = TimeZone.CurrentTimeZone
             Dim tspan = tz.GetUtcOffset(Now)
 
-            Dim servers As String = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim()
+            Dim servers As String = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim()
             If servers.Contains(".") Then
                 serveraddress = servers
             End If
@@ -104,7 +104,7 @@ Public Class ConnectionInfo
             registerdata = registerdata & "|" & serveraddress & ":" & gWebSvrPort.ToString
             registerdata = registerdata & "|" & servername
             registerdata = registerdata & "|" & Scheduler.PluginUtil.pluginSetting.GetList
-            registerdata = registerdata & "|" & Scheduler.clsRegister.GetHSEditionString() & " Edition " & Scheduler.Global_Vars.EXEVersion
+            registerdata = registerdata & "|" & Scheduler.clsRegister.GetHSEditionString() & " Edition " & SyvoNia.Global_Vars.EXEVersion
             registerdata = registerdata & "|" & tspan.Hours.ToString
             If Global_Vars.gHideFeaturesBar Or Global_Vars.gDetailedLog Or Global_Vars.gStartPluginsInBackground Or
                Global_Vars.gDisableFindService Or Global_Vars.gDisableWindowsUpdates Or Not gServerAddressBind = "" Or
@@ -426,7 +426,7 @@ Public Class ConnectionInfo
                                         Dim dv = Scheduler.Global_Utils.GetDeviceByRef(dvref)
                                         If dv IsNot Nothing Then
                                             dv.dvMISC_Set(Scheduler.HomeSeerAPI.Enums.dvMISC.SHOW_URL_EVENTS)
-                                            If (Global_Vars2.gDebug And 2048) = 2048 Then
+                                            If (Scheduler.Global_Vars2.gDebug And 2048) = 2048 Then
                                                 Global_Utils.WriteMon("JSON", "A URL callback has been registered through MyHS, dvref: " & dvref.ToString)
                                             End If
                                         Else
@@ -710,7 +710,7 @@ Public Class ConnectionInfo
             ElseIf RegisteredLicenseOK And Not ErrorConnecting Then
                 Dim pend As IEnumerable(Of String)
                 Try
-                    pend = IO.Directory.EnumerateFiles(Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\uploads\"), "*.json")
+                    pend = IO.Directory.EnumerateFiles(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\uploads\"), "*.json")
                     If pend.Count > 0 Then
                         BackupUploadStatus = "Syncing with Cloud"
                         For Each jsonname In pend
@@ -720,9 +720,9 @@ Public Class ConnectionInfo
                                 Dim ssettings As New JsonSerializerSettings
                                 ssettings.TypeNameHandling = TypeNameHandling.Auto
                                 Dim fdesc As Scheduler.VELBEVAN.FoscamFinder.FileDesc = JsonConvert.DeserializeObject(Of Scheduler.VELBEVAN.FoscamFinder.FileDesc)(j, ssettings)
-                                Dim fname As String = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\uploads\" & fdesc.Filename)
+                                Dim fname As String = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\uploads\" & fdesc.Filename)
                                 If IO.File.Exists(fname) Then
-                                    If Scheduler.Global_Vars2.PluginDebug Then Global_Utils.WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Uploading file to MyHS: " & fname)
+                                    If SyvoNia.Global_Vars2.PluginDebug Then Global_Utils.WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Uploading file to MyHS: " & fname)
                                     If FileUpload(fname, fdesc.md5sum) = True Then
                                         If FileUpload(jsonname, fdesc.md5sum) = False Then
                                             FileUpload(jsonname, fdesc.md5sum)

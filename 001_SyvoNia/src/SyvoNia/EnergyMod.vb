@@ -250,7 +250,7 @@ Module EnergyMod
 
                 Do
                     ' While the system is paused, queued readings and totals are left untouched.
-                    If Scheduler.Global_Vars.gPauseSystem = False Then
+                    If SyvoNia.Global_Vars.gPauseSystem = False Then
 
                         bDBError = False
 

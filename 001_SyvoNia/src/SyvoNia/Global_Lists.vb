@@ -20,7 +20,7 @@ Friend Module Global_Lists
             If tb.Length < 1 Then Exit Sub
             ' Deserialize into a fresh instance so the copy shares no object references with src.
             des = New Scheduler.Classes.EventClass
-            Scheduler.Global_Utils.DeSerializeObject(tb, des)
+            SyvoNia.Global_Utils.DeSerializeObject(tb, des)
 
             'get new ref ids
             des.evRef = EventManager.GenEvRef
@@ -114,7 +114,7 @@ Friend Module Global_Lists
             If tb Is Nothing Then Exit Sub
             If tb.Length < 1 Then Exit Sub
             des = New Scheduler.Classes.DeviceClass
-            Scheduler.Global_Utils.DeSerializeObject(tb, des)
+            SyvoNia.Global_Utils.DeSerializeObject(tb, des)
         Catch ex As Exception
             WriteMon("Warning", "Error in CopyDeviceClass: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
         End Try

@@ -588,7 +588,7 @@ Partial Module Global_Utils
             If ipHostInfo.AddressList(i) Is Nothing Then Continue For
             If ipHostInfo.AddressList(i).AddressFamily = AddrFamily Then
                 ' Logging happens only when bit 512 of gDebug is set.
-                If (Global_Vars2.gDebug And 512) <> 0 Then fDEBUG_SERVER("Found IP Address: " & ipHostInfo.AddressList(i).ToString)
+                If (Scheduler.Global_Vars2.gDebug And 512) <> 0 Then fDEBUG_SERVER("Found IP Address: " & ipHostInfo.AddressList(i).ToString)
                 ' check to ensure only a valid IPV4 or V6 (same as address family)
                 If AddrFamily = Sockets.AddressFamily.InterNetwork Then
                     ' IPV4 Checks
@@ -603,7 +603,7 @@ Partial Module Global_Utils
                     Exit For
                 End If
             Else
-                If (Global_Vars2.gDebug And 512) <> 0 Then fDEBUG_SERVER("Found IP Address (Out of Family): " & ipHostInfo.AddressList(i).ToString)
+                If (Scheduler.Global_Vars2.gDebug And 512) <> 0 Then fDEBUG_SERVER("Found IP Address (Out of Family): " & ipHostInfo.AddressList(i).ToString)
             End If
         Next
         ' For IPv4, only an address that passes IPV4AppearsValid is used. If none does, the result

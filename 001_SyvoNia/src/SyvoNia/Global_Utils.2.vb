@@ -12,7 +12,7 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
     ''' </summary>
     Public Function DeviceIsVirtual(ByRef dv As DeviceClass) As Boolean
         If dv Is Nothing Then Return False
-        If Scheduler.Global_Utils.DeviceIsIO(dv) Then Return False   'not virtual if it's a module
+        If SyvoNia.Global_Utils.DeviceIsIO(dv) Then Return False   'not virtual if it's a module
         Return True
 
     End Function

@@ -633,7 +633,7 @@ Partial Module Global_Utils
         '     options, SECURITY_ATTRIBUTES secAttrs, String msgPath, Boolean bFromProxy) at System.IO.FileStream..ctor(
         '     String path, FileMode mode, FileAccess access, FileShare share, Int32 bufferSize, FileOptions options) at 
         '     System.IO.StreamWriter..ctor(String path, Boolean append, Encoding encoding, Int32 bufferSize) at 
-        '     System.IO.StreamWriter..ctor(String path) at Scheduler.Global_Utils.SaveUsers() at 
+        '     System.IO.StreamWriter..ctor(String path) at SyvoNia.Global_Utils.SaveUsers() at 
         '     Scheduler.clsData.addUser(String user, String pass, UserRights rights) at Scheduler.clsData.addUser(String 
         '     user, String pass, UserRights rights) at Scheduler.clsData.sUnlearnIndigo_Callback(Int32 jpwid, Int32 
         '     armed_state) at Scheduler.Plugins.WriteMessage(Int32 ID, Byte[] buf, Int32 nBytes, CONNECTION type) in 

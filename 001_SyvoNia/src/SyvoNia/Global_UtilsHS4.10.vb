@@ -159,11 +159,11 @@ Partial Module Global_UtilsHS4
 
 		Public Shared Function speaker_clients() As List(Of Classes.clsSpeakerClientInfo)
 
-			Dim speaker_client_list As List(Of Classes.clsSpeakerClientInfo) = Global_Utils.GetSpeakerClientList
+			Dim speaker_client_list As List(Of Classes.clsSpeakerClientInfo) = Scheduler.Global_Utils.GetSpeakerClientList
 
 			' This also overwrites the shared gDefaultSpeakerClients with the current setting on
 			' every call.
-			gDefaultSpeakerClients = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gDefaultSpeakerClients", "").Trim
+			gDefaultSpeakerClients = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gDefaultSpeakerClients", "").Trim
 
 			If gDefaultSpeakerClients <> "" Then
 

@@ -587,9 +587,9 @@ Partial Module Global_UtilsHS4
             Try
                 ' Manual cameras are loaded inside this check as well, so without FoscamAccess the
                 ' list stays empty.
-                If Scheduler.Global_Vars2.HST_Server.FoscamAccess Is Nothing = False Then
-                    If Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count() > 0 Then
-                        For Each kvp As DictionaryEntry In Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList
+                If SyvoNia.Global_Vars2.HST_Server.FoscamAccess Is Nothing = False Then
+                    If SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList.Count() > 0 Then
+                        For Each kvp As DictionaryEntry In SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList
                             Dim c As Scheduler.VELBEVAN.FoscamFinder.CamDesc = kvp.Value
                             Dim cam As New cam
                             cam.ismanual = False
@@ -601,21 +601,21 @@ Partial Module Global_UtilsHS4
 
                             Try
                                 ' A missing or unparseable setting leaves myhscam at its default.
-                                cam.myhscam = Convert.ToBoolean(Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "myhscam_" & c.CamMAC, "False", "velbeVan.ini"))
+                                cam.myhscam = Convert.ToBoolean(SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "myhscam_" & c.CamMAC, "False", "velbeVan.ini"))
                             Catch ex As Exception
                             End Try
 
                             ' Credentials are looked up by MAC first, falling back to the camera
                             ' name when that value is empty. The password below uses the same
                             ' order.
-                            cam.user = Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "user_" & c.CamMAC, "", "velbeVan.ini")
+                            cam.user = SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "user_" & c.CamMAC, "", "velbeVan.ini")
                             If cam.user = "" Then
-                                cam.user = Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "user_" & c.CamName, "", "velbeVan.ini")
+                                cam.user = SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "user_" & c.CamName, "", "velbeVan.ini")
                             End If
 
-                            cam.pass = Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & c.CamMAC, "", "velbeVan.ini")
+                            cam.pass = SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & c.CamMAC, "", "velbeVan.ini")
                             If cam.pass = "" Then
-                                cam.pass = Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & c.CamName, "", "velbeVan.ini")
+                                cam.pass = SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & c.CamName, "", "velbeVan.ini")
                             End If
 
                             camera_list.Add(cam)
@@ -623,9 +623,9 @@ Partial Module Global_UtilsHS4
                     End If
 
                     ' The manual camera list is reloaded on every call.
-                    Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.LoadCameras()
-                    For loopcount As Integer = 0 To Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.CamList.Count - 1
-                        Dim c As Scheduler.VELBEVAN.ManualCamera.CamDescManual = Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.CamList.GetByIndex(loopcount)
+                    SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.LoadCameras()
+                    For loopcount As Integer = 0 To SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList.Count - 1
+                        Dim c As Scheduler.VELBEVAN.ManualCamera.CamDescManual = SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList.GetByIndex(loopcount)
                         Dim cam As New cam
                         cam.ismanual = True
                         cam.camurl = c.CamURL

@@ -18,15 +18,15 @@ Partial Module Global_UtilsHS4
         ''' </summary>
         Public Shared Function camera_supports_panning(ByVal camid As String) As Boolean
             Try
-                If Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
-                    For Each kvp As System.Collections.DictionaryEntry In Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList
+                If SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
+                    For Each kvp As System.Collections.DictionaryEntry In SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList
                         Dim cd As VELBEVAN.FoscamFinder.CamDesc = kvp.Value
                         If cd.CamMAC = camid Then
                             If cd.CamSupportsPanTilt = True Then Return True
                         End If
                     Next
                 End If
-                For Each kvp As System.Collections.DictionaryEntry In Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.CamList
+                For Each kvp As System.Collections.DictionaryEntry In SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList
                     Dim cd As VELBEVAN.ManualCamera.CamDescManual = kvp.Value
                     If cd.CamID = camid Then
                         Return True
@@ -41,10 +41,10 @@ Partial Module Global_UtilsHS4
         Public Shared Function camera_snapshots() As List(Of cam_item)
             Dim camlist As New List(Of cam_item)
             Try
-                If Not Scheduler.Global_Vars2.HST_Server Is Nothing Then
-                    If Not Scheduler.Global_Vars2.HST_Server.FoscamAccess Is Nothing Then
-                        If Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
-                            For Each kvp As System.Collections.DictionaryEntry In Scheduler.Global_Vars2.HST_Server.FoscamAccess.CamList
+                If Not SyvoNia.Global_Vars2.HST_Server Is Nothing Then
+                    If Not SyvoNia.Global_Vars2.HST_Server.FoscamAccess Is Nothing Then
+                        If SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList.Count > 0 Then
+                            For Each kvp As System.Collections.DictionaryEntry In SyvoNia.Global_Vars2.HST_Server.FoscamAccess.CamList
                                 Dim cd As VELBEVAN.FoscamFinder.CamDesc = kvp.Value
                                 Dim cd_item As New cam_item
                                 cd_item.name = cd.CamName
@@ -53,7 +53,7 @@ Partial Module Global_UtilsHS4
 
                                 ' A Foscam camera is listed only when a password is saved for its
                                 ' MAC in velbeVan.ini. Manual cameras are always listed.
-                                Dim password As String = Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & cd.CamMAC, "", "velbeVan.ini")
+                                Dim password As String = SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "pass_" & cd.CamMAC, "", "velbeVan.ini")
                                 If password = "" Then
                                     'skip this camera
                                 Else
@@ -63,7 +63,7 @@ Partial Module Global_UtilsHS4
                         End If
                         ' Manual cameras are read only when FoscamAccess exists. Any exception
                         ' returns whatever has been collected so far.
-                        For Each kvp As System.Collections.DictionaryEntry In Scheduler.Global_Vars2.HST_Server.ManualCameraAccess.CamList
+                        For Each kvp As System.Collections.DictionaryEntry In SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList
                             Dim cd As VELBEVAN.ManualCamera.CamDescManual = kvp.Value
                             Dim cd_item As New cam_item
                             cd_item.name = cd.CamName
@@ -118,7 +118,7 @@ Partial Module Global_UtilsHS4
                 ' The key is "COMPort_" plus the trimmed plugin name, ":" and the instance. For
                 ' example, name "Z-Wave " with instance "" reads "COMPort_Z-Wave:". It defaults to
                 ' COM1 when unset.
-                curr_port = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "COMPort_" & plugin_name.Trim & ":" & plugin_instance, "COM1")
+                curr_port = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "COMPort_" & plugin_name.Trim & ":" & plugin_instance, "COM1")
 
                 For Each s As String In My.Computer.Ports.SerialPortNames
                     If s Is Nothing Then

@@ -214,7 +214,7 @@ Partial Module Global_UtilsVALBEDEX
                                     'dropups triggers, simple 1 col:
                                     For Each cc_check As CAPI.CAPIControl In ccs
                                         If (Not cc_check Is Nothing AndAlso cc_check.ControlString Is Nothing) Then cc_check.ControlString = ""
-                                        If Not cc_check Is Nothing AndAlso Global_Utils.StringIsNullOrEmpty(cc_check.Label) Then cc_check.Label = ""
+                                        If Not cc_check Is Nothing AndAlso Scheduler.Global_Utils.StringIsNullOrEmpty(cc_check.Label) Then cc_check.Label = ""
 
 
                                         If (Not cc_check Is Nothing) Then

@@ -539,7 +539,7 @@ Class GVars_Timers_Counters_PageBuilder
                 Dim gvType As Classes.GlobalVariableTypes = Nothing
 
                 Try
-                    objGVar = Scheduler.Global_Utils.GetVar_Real(GVarName)
+                    objGVar = SyvoNia.Global_Utils.GetVar_Real(GVarName)
                     If objGVar IsNot Nothing Then
                         gvType = GlobalVariableType(objGVar)
                         GlobalVarUpdate(sres, objGVar, gvType, GVarValue, GVarName)
@@ -573,7 +573,7 @@ Class GVars_Timers_Counters_PageBuilder
             Dim gvType As Classes.GlobalVariableTypes = Nothing
 
             Try
-                objGVar = Scheduler.Global_Utils.GetVar_Real(GVarName)
+                objGVar = SyvoNia.Global_Utils.GetVar_Real(GVarName)
                 If objGVar IsNot Nothing Then
                     gvType = GlobalVariableType(objGVar)
 
@@ -702,7 +702,7 @@ Class GVars_Timers_Counters_PageBuilder
             sRes = ""
 
             Try
-                sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, obj)
+                sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, obj)
 
             Catch ex As Exception
                 sRes = ex.Message
@@ -728,7 +728,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Boolean
                             If Boolean.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -740,7 +740,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Byte
                             If Byte.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -752,7 +752,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As DateTime
                             If DateTime.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -764,7 +764,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Decimal
                             If Decimal.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -776,7 +776,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Double
                             If Double.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -788,7 +788,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Integer
                             If Integer.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -800,7 +800,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Long
                             If Long.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -812,7 +812,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As SByte
                             If SByte.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -824,7 +824,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Short
                             If Short.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -836,7 +836,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As Single
                             If Single.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -846,7 +846,7 @@ Class GVars_Timers_Counters_PageBuilder
                             End If
                         Case Classes.GlobalVariableTypes.System_String
                             Try
-                                sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, VarValueHold)
+                                sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, VarValueHold)
                             Catch ex As Exception
                                 sRes = ex.Message
                             End Try
@@ -854,7 +854,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As UInt32
                             If UInt32.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -866,7 +866,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As UInt64
                             If UInt64.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -878,7 +878,7 @@ Class GVars_Timers_Counters_PageBuilder
                             Dim bOut As UInt16
                             If UInt16.TryParse(VarValueHold, bOut) Then
                                 Try
-                                    sRes = Scheduler.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
+                                    sRes = SyvoNia.Global_Utils.SaveVar_Real(VarName.Trim, bOut)
 
                                 Catch ex As Exception
                                     sRes = ex.Message
@@ -1014,14 +1014,14 @@ Class GVars_Timers_Counters_PageBuilder
         '1 = Guests (Not Web-Based) (cannot see items here)
         '8 = Access Page (not guests)
         Dim iPageAccess As Integer = 1
-        If Scheduler.Global_Utils.CheckUserAccess(iPageAccess) Then
+        If SyvoNia.Global_Utils.CheckUserAccess(iPageAccess) Then
             stb.Append("<b>Web guests cannot access this page</b>")
             pg.AddBody(stb.ToString())
             Return Me.BuildPage
         End If
 
         iPageAccess = 8
-        If Scheduler.Global_Utils.CheckUserAccess(iPageAccess) Then
+        If SyvoNia.Global_Utils.CheckUserAccess(iPageAccess) Then
             If CheckUserPageAccess(state.UserName, Users.ePAGE_ACCESS.EVENTS) Then
             Else
                 stb.Append("<b>User " & state.UserName & " does not have access to this page</b>")

@@ -274,8 +274,8 @@ Namespace SyvoNia
             _ffmpeg_path = "/usr/local/bin/"
          ElseIf File.Exists("/usr/bin/ffmpeg") Then
             _ffmpeg_path = "/usr/bin/"
-         ElseIf File.Exists(Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "/bin/homeseer/ffmpeg")) Then
-            _ffmpeg_path = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "/bin/homeseer/")
+         ElseIf File.Exists(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "/bin/homeseer/ffmpeg")) Then
+            _ffmpeg_path = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "/bin/homeseer/")
          Else
             Global_Utils.WriteMon("4", "Cannot find FFMPEG process is it installed?", "", 0, "HomeSeer", 0, True, 0, 0)
             Return

@@ -6,7 +6,7 @@ Module Labs
    Public Sub FixParentChild()
       Try
          ' This global flag is set here and cleared after the Try block.
-         Scheduler.Global_Vars.gParentChildFixEnable = True
+         SyvoNia.Global_Vars.gParentChildFixEnable = True
 
          Dim enumerator As Scheduler.Classes.clsDeviceEnumeration = Scheduler.Global_Utils.DV_Request(Scheduler.Classes.DeviceList_Request.All_Devices, "")
          Dim dev As Scheduler.Classes.DeviceClass
@@ -36,7 +36,7 @@ Module Labs
 
       End Try
 
-      Scheduler.Global_Vars.gParentChildFixEnable = False
+      SyvoNia.Global_Vars.gParentChildFixEnable = False
    End Sub
 End Module
 End Namespace

@@ -24,7 +24,7 @@ Public Class MYHS_Client
     Public Function GetTunnelServerAddress() As String
         Dim add As String = ""
         Try
-            add = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "TunnelServer", "")
+            add = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "TunnelServer", "")
 
             If add <> "" Then
                 Global_Utils.WriteMon(ELogType.Warning, "HomeSeer", "MyHS tunnel server is set to " & add)

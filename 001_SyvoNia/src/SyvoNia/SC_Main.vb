@@ -1108,7 +1108,7 @@ Partial Public Class SC_Main
         ' One-time upgrade guarded by a setting. If the stored value cannot be read as a Boolean,
         ' CBool throws and the upgrade is skipped.
         Try
-            gUpgradedTo42 = CBool(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gUpgradedTo42", "False").Trim)
+            gUpgradedTo42 = CBool(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gUpgradedTo42", "False").Trim)
             If gUpgradedTo42 = False Then
                 UpgradeTo42()
             End If
@@ -1144,7 +1144,7 @@ Partial Public Class SC_Main
                 WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Configuration has been upgraded for version 4.2.X.X")
             End If
 
-            Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gUpgradedTo42", "True", False, "")
+            SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gUpgradedTo42", "True", False, "")
         Catch
         End Try
     End Sub
@@ -1231,7 +1231,7 @@ Partial Public Class SC_Main
         Dim be As Scheduler.Classes.EventClass = Nothing
         last_event_time = DateTime.Now.ToString
         Try
-            last_event_time = Scheduler.Global_Utils.GetSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(Now), "powerfail.ini")
+            last_event_time = SyvoNia.Global_Utils.GetSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(Now), "powerfail.ini")
         Catch ex As Exception
             last_event_time = DateToStringHSFormat(Now)
         End Try
@@ -1441,9 +1441,9 @@ Partial Public Class SC_Main
     ''' </summary>
     Private Sub StartUp_StartSADThread()
         Try
-            Dim tResult As Boolean = CBool(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "SADProc", "False").Trim)
+            Dim tResult As Boolean = CBool(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "SADProc", "False").Trim)
             If tResult = False Then
-                Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "SADProc", "True", False, "")
+                SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "SADProc", "True", False, "")
                 Try
                     SAD_Thread = New Thread(AddressOf SAD_Proc)
                     SAD_Thread.Name = "HS SAD Proc"
@@ -1624,7 +1624,7 @@ Partial Public Class SC_Main
 
                 ' Read from velbeVan.ini. Text that is not a Boolean throws on assignment, and
                 ' the remaining cleanup in this block is skipped.
-                gKeepRecordings = Trim(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gKeepRecordings", "False", "velbeVan.ini"))
+                gKeepRecordings = Trim(SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "gKeepRecordings", "False", "velbeVan.ini"))
                 If gKeepRecordings = False Then
                     i = Directory.GetFiles(FixPath(gExePath & "\html\captures"), "*")
                     If i.Length > 0 Then
@@ -1690,7 +1690,7 @@ Partial Public Class SC_Main
     ''' </summary>
     Private Sub EventDeviceActionControlValueMigration()
         Try
-            Dim Done As Boolean = Convert.ToBoolean(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Migration", "EventDeviceActionControlValueMigrationDone", "False").Trim)
+            Dim Done As Boolean = Convert.ToBoolean(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Migration", "EventDeviceActionControlValueMigrationDone", "False").Trim)
 
             If Not Done Then
                 WriteMon("Info", "Migrating control values for event device actions...")
@@ -1703,7 +1703,7 @@ Partial Public Class SC_Main
 
                 AlvoTra.DoDBConfigItem(Classes.DBDoWhat.EventModified, Nothing, 0)
 
-                Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Migration", "EventDeviceActionControlValueMigrationDone", "True", False, "")
+                SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Migration", "EventDeviceActionControlValueMigrationDone", "True", False, "")
                 WriteMon("Info", "Migration done.")
             End If
         Catch ex As Exception
@@ -1797,20 +1797,20 @@ Partial Public Class SC_Main
     Private Sub StartUp_PowerFailRecovery()
         Dim last_event_time As DateTime
         Try
-            EnablePowerfail = Convert.ToBoolean(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "EnablePowerfail", False))
-            PowerfailHours = CInt(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailHours", 12))
-            PowerfailNoScripts = Convert.ToBoolean(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailNoScripts", True))
-            PowerfailDelay = Convert.ToInt32(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailDelay", "30"))
+            EnablePowerfail = Convert.ToBoolean(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "EnablePowerfail", False))
+            PowerfailHours = CInt(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailHours", 12))
+            PowerfailNoScripts = Convert.ToBoolean(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailNoScripts", True))
+            PowerfailDelay = Convert.ToInt32(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "PowerfailDelay", "30"))
             ' Capped at 600 s (10 minutes), and the capped value is written back to the settings.
             If PowerfailDelay > 600 Then
                 PowerfailDelay = 600
                 WriteMon("Warning", "Maximum time for power failure recovery delay is 10 minutes.  The setting has been changed.")
-                Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "PowerfailDelay", PowerfailDelay.ToString, False, "")
+                SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "PowerfailDelay", PowerfailDelay.ToString, False, "")
             End If
             Try
                 Dim last_event_time_string As String = ""
                 Try
-                    last_event_time_string = Scheduler.Global_Utils.GetSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(Now), "powerfail.ini")
+                    last_event_time_string = SyvoNia.Global_Utils.GetSettingWithFile("HomeSeer", "Settings", "last_event_time", DateToStringHSFormat(Now), "powerfail.ini")
                 Catch ex As Exception
                     last_event_time_string = DateToStringHSFormat(Now)
                 End Try
@@ -1925,7 +1925,7 @@ Partial Public Class SC_Main
 
                         Dim myIPHost As IPHostEntry = Dns.GetHostEntry(Dns.GetHostName())
                         Dim myIP As String = GetIPv4_6(myIPHost, AddressFamily.InterNetwork).ToString()
-                        Dim tempbind As String = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
+                        Dim tempbind As String = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
                         ' A bind address containing "." replaces the resolved IPv4 address.
                         If tempbind.Contains(".") Then
                             myIP = tempbind
@@ -1997,7 +1997,7 @@ Partial Public Class SC_Main
                 Try
                     ' Waits ShutdownScriptWaitSecs seconds (default 5) after starting the script;
                     ' an unreadable value skips the wait.
-                    Dim wait As Integer = Convert.ToInt32(Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ShutdownScriptWaitSecs", "5"))
+                    Dim wait As Integer = Convert.ToInt32(SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ShutdownScriptWaitSecs", "5"))
                     Thread.Sleep(wait * 1000)
                 Catch ex As Exception
                     WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Error reading INI file setting ShutdownScriptWaitSecs: " & ex.Message)
@@ -2047,12 +2047,12 @@ Partial Public Class SC_Main
 
 
         Try
-            Dim v As String = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gLastRunVersion", "")
+            Dim v As String = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gLastRunVersion", "")
             If v <> EXEVersion Then
             End If
             ' Saved on every shutdown; at the next start StartUp_CheckMoney compares it with
             ' EXEVersion to detect an upgrade.
-            Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gLastRunVersion", EXEVersion, False, "")
+            SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gLastRunVersion", EXEVersion, False, "")
         Catch
         End Try
 
@@ -2135,7 +2135,7 @@ Partial Public Class SC_Main
 
         ' indicate to the next startup that were we called a clean shutdown
 
-        Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gLastShutdownOK", "True", False, "shutdown.ini")
+        SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gLastShutdownOK", "True", False, "shutdown.ini")
 
 
         Try
@@ -2231,8 +2231,8 @@ Partial Public Class SC_Main
 
     Public Sub StartUp_MYHS()
         ' The setting is read as a string and converted to Boolean on assignment.
-        gMyHomeSeerEnabled = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHomeSeerEnabled", "True")
-        gMyHSAutoCreateHSTouchUsers = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHSAutoCreateHSTouchUsers", "True")
+        gMyHomeSeerEnabled = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHomeSeerEnabled", "True")
+        gMyHSAutoCreateHSTouchUsers = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHSAutoCreateHSTouchUsers", "True")
         If gMyHomeSeerEnabled Then
             MyHSThread = New System.Threading.Thread(AddressOf MYHS_ConnectionThread)
             MyHSThread.Start()
@@ -2246,7 +2246,7 @@ Partial Public Class SC_Main
     ''' </summary>
     Public Sub MyHSStartStop(start As Boolean, WaitForConnect As Boolean)
 
-        gMyHomeSeerEnabled = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHomeSeerEnabled", "True")
+        gMyHomeSeerEnabled = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gMyHomeSeerEnabled", "True")
         If gMyHomeSeerEnabled = False And start = True Then
             Return
         End If

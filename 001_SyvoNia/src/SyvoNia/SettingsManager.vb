@@ -79,7 +79,7 @@ Public Class SettingsManager
                     ' Only the saved copy is encrypted and hex-encoded; the field keeps the plain
                     ' text.
                     Case "gSMTPPassword", "gGmailPass", "gPOPPassword", "speakerpass"
-                        Dim temp As String = Scheduler.CryptoAPI.EncryptData(CStr(varValue), Scheduler.Global_Vars.CRYPTO_PW, "", "")
+                        Dim temp As String = Scheduler.CryptoAPI.EncryptData(CStr(varValue), SyvoNia.Global_Vars.CRYPTO_PW, "", "")
                         varValue = Global_Utils.EncodeHex(temp, Nothing)
                     Case "gLongitude"
                         varValue = varValue.Trim
@@ -93,7 +93,7 @@ Public Class SettingsManager
                 End Select
                 ' Any exception, including a failed save, is swallowed, so the field may already
                 ' hold the new value when saving fails.
-                Scheduler.Global_Utils.SaveConfigSetting("", section, var, varValue, True, inifile)
+                SyvoNia.Global_Utils.SaveConfigSetting("", section, var, varValue, True, inifile)
             End If
         Catch ex As Exception
 

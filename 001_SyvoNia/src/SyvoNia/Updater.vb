@@ -51,7 +51,7 @@ Friend Class UpdaterV2
                 S = File.ReadAllText(FixPath(Scheduler.Global_Vars2.gExePath & "\updater_override.json"))
                 WriteMon("Warning", "Using updater override file: updater_override.json for updates!")
             Else
-                S = WC.DownloadString(UpdaterV2URL & "?license=" + clsRegister.GetLicenseID("hs4").ToString & "&ver=" & Scheduler.Global_Vars.EXEVersion)
+                S = WC.DownloadString(UpdaterV2URL & "?license=" + clsRegister.GetLicenseID("hs4").ToString & "&ver=" & SyvoNia.Global_Vars.EXEVersion)
             End If
 
             If S <> "" Then

@@ -1317,8 +1317,8 @@ next_entry:
 							Else
 								inidir = ""
 							End If
-							sArg = Scheduler.Global_Utils.GetSettingWithFile("", seckey, secval, "", inidir)
-							If InStr(1, sArg, stmp) = 0 Then Scheduler.Global_Utils.SaveSettingWithFile("", seckey, secval, sArg & stmp, inidir)
+							sArg = SyvoNia.Global_Utils.GetSettingWithFile("", seckey, secval, "", inidir)
+							If InStr(1, sArg, stmp) = 0 Then SyvoNia.Global_Utils.SaveSettingWithFile("", seckey, secval, sArg & stmp, inidir)
 
 						Case "[INIADDPARM]"
 							seckey = arr_ln(0)
@@ -1329,12 +1329,12 @@ next_entry:
 							Else
 								inidir = ""
 							End If
-							sArg = Scheduler.Global_Utils.GetSettingWithFile("", seckey, secval, "", inidir)
+							sArg = SyvoNia.Global_Utils.GetSettingWithFile("", seckey, secval, "", inidir)
 							If InStr(1, sArg, stmp) = 0 Then
 								If sArg.Trim.Length = 0 Then
-									Scheduler.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, inidir)
+									SyvoNia.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, inidir)
 								Else
-									Scheduler.Global_Utils.SaveSettingWithFile("", seckey, secval, sArg & "," & stmp, inidir)
+									SyvoNia.Global_Utils.SaveSettingWithFile("", seckey, secval, sArg & "," & stmp, inidir)
 								End If
 							End If
 
@@ -1343,9 +1343,9 @@ next_entry:
 							secval = arr_ln(3)
 							stmp = Replace(arr_ln(4), "%2C", ",")
 							If UBound(arr_ln) >= 5 Then
-								Scheduler.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, arr_ln(5).Trim())
+								SyvoNia.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, arr_ln(5).Trim())
 							Else
-								Scheduler.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, "")
+								SyvoNia.Global_Utils.SaveSettingWithFile("", seckey, secval, stmp, "")
 							End If
 
 						Case "[DELFILES]"

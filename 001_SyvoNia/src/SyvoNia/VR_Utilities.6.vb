@@ -59,7 +59,7 @@ Partial Module VR_Utilities
                             Exit Sub
                         End If
                         Try
-                            SEvent = Global_Vars2.EventManager.GetEvent(ref)
+                            SEvent = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                         Catch ex As Exception
                             SEvent = Nothing
                         End Try

@@ -20,7 +20,7 @@ Partial Module VR_Utilities
   ''' </summary>
   Public Sub DeleteGRMFiles()
     ' delete any grammar files in the grammar folder, otherwise it grows.
-    Dim gdir As String = Global_Vars2.gExePath & "\Grammar"
+    Dim gdir As String = Scheduler.Global_Vars2.gExePath & "\Grammar"
     Dim theDir As DirectoryInfo = Nothing
     Try
       theDir = New DirectoryInfo(gdir)

@@ -110,7 +110,7 @@ Class WebUIEnergyPageBuilder
     Private MobileGraphPath As String = "./images/Energy/" & MobileGraphImage
     Private HTMLPath As String = "./images/Energy/"
     Private HTMLGraphPath As String = HTMLPath & GraphImage
-    Private DirGraphPath As String = Global_Utils.FixPath(gExePath & "\html\images\Energy\")
+    Private DirGraphPath As String = Scheduler.Global_Utils.FixPath(gExePath & "\html\images\Energy\")
     Private AppGraphPath As String = DirGraphPath & GraphImage
     Private MobileAppPath As String = DirGraphPath & MobileGraphImage
     Public Graph As EnergyGraph

@@ -1186,7 +1186,7 @@ Friend Class WebUIInterfaces
 
                 If ldebugging Then
                     Try
-                        Plug.PlugVersion = Global_Utils.GetVersionInfo(Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\" & Plug.FileName))
+                        Plug.PlugVersion = Global_Utils.GetVersionInfo(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\" & Plug.FileName))
                     Catch
                     End Try
                 End If
@@ -2180,9 +2180,9 @@ Friend Class WebUIInterfaces
             ' version of the local copy
             IType = item_parts(9).Trim
             If IType = "5" Or IType = "3" Then
-                avail = GetScriptsVersion(FixPath(Global_Vars2.gExePath), item_parts(0).Trim)
+                avail = GetScriptsVersion(FixPath(Scheduler.Global_Vars2.gExePath), item_parts(0).Trim)
             Else
-                avail = GetFileVersion(FixPath(Global_Vars2.gExePath & "\" & item_parts(1).Trim))
+                avail = GetFileVersion(FixPath(Scheduler.Global_Vars2.gExePath & "\" & item_parts(1).Trim))
             End If
             If StringIsNullOrEmpty(avail) Then avail = ""
 

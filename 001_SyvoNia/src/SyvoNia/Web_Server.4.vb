@@ -267,8 +267,8 @@ Partial Class Web_Server
                     If tDevice.HSLocation2 Is Nothing Then tDevice.HSLocation2 = ""
                     If tDevice.HSName Is Nothing Then tDevice.HSName = ""
 
-                    If Scheduler.Global_Vars.bUseLocation2 Then
-                        If Scheduler.Global_Vars.bLocationFirst Then
+                    If SyvoNia.Global_Vars.bUseLocation2 Then
+                        If SyvoNia.Global_Vars.bLocationFirst Then
                             If tDevice.HSLocation.Trim = "" Then
                                 st &= "        "
                             Else

@@ -45,7 +45,7 @@ Partial Friend Class Web_Server
                     post_data = ""
                     ' Check user's access level to see if they should be allowed to perform this action
                     Dim access_level As Integer = 1
-                    If Scheduler.Global_Utils.CheckUserAccess(access_level) Then
+                    If SyvoNia.Global_Utils.CheckUserAccess(access_level) Then
                         post_data = gHSPI.PagePut(pRegLinks.wpdObj.plugInName, data)
                     End If
 

@@ -63,9 +63,9 @@ Partial Friend Class Web_Server
 
             RunStatus = Web_Server.run_status_values.RUN_STATUS_RUNNING   ' now running
             ' save the port in the config file in case it changed
-            Dim cf = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "")
+            Dim cf = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "")
             ' The setting is written only when the stored value differs from the port in use.
-            If CDbl(cf) <> gWebSvrPort Then Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", gWebSvrPort)
+            If CDbl(cf) <> gWebSvrPort Then SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", gWebSvrPort)
             ' allDone is reset before BeginAccept. If the reset came after it, a callback that
             ' finished at once could have its Set cleared, and WaitOne would block with no accept
             ' pending. Only one accept is outstanding at a time.

@@ -15,7 +15,7 @@ Partial Public Class Web_UI_BootstrapDefault
         Dim sData As String = ""
         Try
 
-            sData = gWebServer.TemplateFile(state, File.ReadAllText(Global_Utils.FixPath(gExePath & "\html\includes\devices_main.html")), querystring, "")
+            sData = gWebServer.TemplateFile(state, File.ReadAllText(Scheduler.Global_Utils.FixPath(gExePath & "\html\includes\devices_main.html")), querystring, "")
 
             ' Added only after the template renders, so a missing file or template error skips
             ' this entry and the page keeps its current devices section.
@@ -30,7 +30,7 @@ Partial Public Class Web_UI_BootstrapDefault
         Dim sData As String = ""
         Try
 
-            sData = gWebServer.TemplateFile(state, File.ReadAllText(Global_Utils.FixPath(gExePath & "\html\includes\devices_filters.html")), querystring, "")
+            sData = gWebServer.TemplateFile(state, File.ReadAllText(Scheduler.Global_Utils.FixPath(gExePath & "\html\includes\devices_filters.html")), querystring, "")
 
             ' As above, no entry is added when reading or rendering fails.
             divToUpdate.Add("devices-filters-html", sData)

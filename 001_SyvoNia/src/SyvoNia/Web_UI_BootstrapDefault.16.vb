@@ -45,7 +45,7 @@ Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
             ' Users at access level 2 pass directly. Everyone else needs the control page access
             ' right.
             Dim accessLevel As Integer = 2
-            If Scheduler.Global_Utils.CheckUserAccess(accessLevel, Global_UtilsHS4.functions.state.UserName) Then
+            If SyvoNia.Global_Utils.CheckUserAccess(accessLevel, Global_UtilsHS4.functions.state.UserName) Then
             Else
                 If Not Global_Utils.CheckUserPageAccess(Global_UtilsHS4.functions.state.UserName, Scheduler.Users.ePAGE_ACCESS.ePAGE_ACCESS_CONTROL_ACCESS) Then
                     pageCommands.Add("popwarningmessage", "User does Not have control access, enable it In setup, users tab.")
@@ -63,11 +63,11 @@ Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
                 ' falls through to the ccindex handling below.
                 Select Case parts("action_thermostat")
                     Case "heatup", "heatdown"
-                        dv = Scheduler.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.HeatingSetPoint, -1)
+                        dv = SyvoNia.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.HeatingSetPoint, -1)
                     Case "coolup", "cooldown"
-                        dv = Scheduler.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.CoolingSetPoint, -1)
+                        dv = SyvoNia.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.CoolingSetPoint, -1)
                     Case "autochangeup", "autochangedown"
-                        dv = Scheduler.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.AutoChangeOverSetPoint, -1)
+                        dv = SyvoNia.Global_Vars2.HST_Server.GetThermChildDevice(Scheduler.Global_Utils.GetDeviceByRef(ref), EFeatureType.Thermostat, EThermostatControlFeatureSubType.AutoChangeOverSetPoint, -1)
                 End Select
                 If dv IsNot Nothing Then
 
@@ -184,7 +184,7 @@ Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
             Else
                 ' Without a ccindex, the value is matched to one of the device's controls. A ref
                 ' of 0 is skipped.
-                If Not Global_Utils.StringIsNullOrEmpty(parts("value")) Then
+                If Not Scheduler.Global_Utils.StringIsNullOrEmpty(parts("value")) Then
                     Dim val As Double = Convert.ToDouble(parts("value"))
 
                     If [ref] <> 0 Then

@@ -40,8 +40,8 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     Dim widget_id As String = "widget_id=" & request_args("widget_id")
                     Dim fileName = request_args("file")
-                    Dim htmlPath = Global_Utils.FixPath(v5GlobalVars.gExePath & fileName)
-                    If Not IsPathInsideFolder(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\"), htmlPath) Then
+                    Dim htmlPath = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & fileName)
+                    If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\"), htmlPath) Then
                         Throw New ArgumentException("Invalid file name")
                     End If
                     Dim final_html = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(htmlPath), widget_id, "")
@@ -53,15 +53,15 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     Dim card_file = request_args("card_file")
                     Dim dbid = request_args("dbid")
-                    Dim tFile = Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\" & card_file & ".html")
-                    If IsPathInsideFolder(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), tFile) AndAlso File.Exists(tFile) Then
+                    Dim tFile = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\" & card_file & ".html")
+                    If IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), tFile) AndAlso File.Exists(tFile) Then
                         File.Delete(tFile)
                         pageCommands.Add("popsuccessmessage", "Card has been deleted successfully")
                     Else
                         pageCommands.Add("popwarningmessage", "Card was not found in the Custom folder")
                     End If
                     'update card list to remove deleted card
-                    Dim tHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\cards_list.html")), "dashboardid=" & dbid, "")
+                    Dim tHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\cards_list.html")), "dashboardid=" & dbid, "")
                     divToUpdate.Add("cards-list", tHtml)
                 Catch ex As Exception
                     pageCommands.Add("popwarningmessage", "There was an error deleting the card: " & ex.Message)
@@ -125,7 +125,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim bNewDashboard = False
                 Dim newname As String = ""
                 'Add a new dashboard
-                If Not Global_Utils.StringIsNullOrEmpty(request_args("new_dashboard")) Then
+                If Not Scheduler.Global_Utils.StringIsNullOrEmpty(request_args("new_dashboard")) Then
                     Try
                         If Global_Vars.gDashboardManager.GetUserDashboards(Global_Utils.GetUserID(Global_UtilsHS4.functions.user)).DashboardNameExists(request_args("new_dashboard")) Then
                             pageCommands.Add("popwarningmessage", "Unable to create dashboard as a dashboard with the choosen name already exists")
@@ -152,7 +152,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     For Each sr In sRefs
                         Dim dv As Scheduler.Classes.DeviceClass = Nothing
                         Try
-                            If Not Global_Utils.StringIsNullOrEmpty(sr) Then
+                            If Not Scheduler.Global_Utils.StringIsNullOrEmpty(sr) Then
                                 dv = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(sr))
                             End If
                         Catch ex As Exception
@@ -171,7 +171,7 @@ Partial Public Class Web_UI_BootstrapDefault
             Case "device_status_value"
                 Try
                     Dim refs = request_args("refs")
-                    If Not Global_Utils.StringIsNullOrEmpty(refs) Then
+                    If Not Scheduler.Global_Utils.StringIsNullOrEmpty(refs) Then
                         Dim rfs As New refsList()
                         Dim sb As New StringBuilder
 
@@ -287,7 +287,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If refid <> 0 Then
                         Dim dv As Scheduler.Classes.DeviceClass = CType(Scheduler.Global_Lists.DeviceListSync.Item("K" & refid.ToString), Scheduler.Classes.DeviceClass)
                         If dv IsNot Nothing Then
-                            If Not Scheduler.Global_Utils.CheckUserHasAccess(Global_UtilsHS4.functions.user, dv.HSUserAccess) Then
+                            If Not SyvoNia.Global_Utils.CheckUserHasAccess(Global_UtilsHS4.functions.user, dv.HSUserAccess) Then
                                 action = "Error, controlling device, user does not have access to device"
                             Else
                                 Dim ctrlmatch = Global_Utils.GetDeviceCAPIControlMatch(dv, value)
@@ -371,7 +371,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     dashWidget.StretchBackground = dash.FormatStretchBackground
 
                     Dim widgetHtml As String = ""
-                    widgetHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\dashboard_grid_item.html")), "widget_id=" & widId & "&dashboard=" & dash.Name, "")
+                    widgetHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\dashboard_grid_item.html")), "widget_id=" & widId & "&dashboard=" & dash.Name, "")
 
                     If dash.Layout = DASHBOARD_LAYOUT.CUSTOM Then
                         pageCommands.Add("ADD_GRID_ITEM_FIXED", widgetHtml)
@@ -427,8 +427,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dbid = request_args("dbid")
                     Dim tfile = request_args("_Temp_File")
                     Try
-                        Dim newfile = Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\" & card)
-                        If Not IsPathInsideFolder(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), newfile) Then
+                        Dim newfile = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\" & card)
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), newfile) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         If File.Exists(newfile) Then
@@ -441,7 +441,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             If newFileList.name <> "" And newFileList.file <> "" And newFileList.version <> "" And newFileList.author <> "" Then
                                 divToUpdate.Add("card_upload_message", "Card uploaded successfully")
                                 'update cards list here
-                                Dim tHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\cards_list.html")), "dashboardid=" & dbid, "")
+                                Dim tHtml = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\includes\cards_list.html")), "dashboardid=" & dbid, "")
                                 divToUpdate.Add("cards-list", tHtml)
                             Else
                                 divToUpdate.Add("card_upload_message", "Unable to upload card, card is not formatted correctly")
@@ -460,8 +460,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim tfile = request_args("ImageFileUpload" & widget_id & "_Temp_File")
 
                     Try
-                        Dim imagePath = Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\" & card)
-                        If Not IsPathInsideFolder(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\"), imagePath) Then
+                        Dim imagePath = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\" & card)
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\"), imagePath) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         File.Copy(tfile, imagePath, True)
@@ -479,8 +479,8 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     If tfile Is Nothing Then tfile = request_args("FormatImageFileUpload_Temp_File")
                     Try
-                        Dim imagePath = Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\" + card)
-                        If Not IsPathInsideFolder(Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\"), imagePath) Then
+                        Dim imagePath = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\" + card)
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\"), imagePath) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         File.Copy(tfile, imagePath)
@@ -564,7 +564,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Else
                         Dim newDiv = ""
 
-                        newDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\" & dashWidget.CardFile)), "widget_id=" & dashWidget.Id, "")
+                        newDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\" & dashWidget.CardFile)), "widget_id=" & dashWidget.Id, "")
                         divToUpdate.Add("card_update_" & dashWidget.Id, newDiv)
                     End If
 
@@ -694,7 +694,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         ' set background opacity
                         Dim backgroundopacity As String = request_args("background_opacity")
-                        If Global_Utils.StringIsNullOrEmpty(backgroundopacity) Then
+                        If Scheduler.Global_Utils.StringIsNullOrEmpty(backgroundopacity) Then
                             backgroundopacity = ""
                         End If
                         dash.BackgroundOpacity = backgroundopacity
@@ -702,7 +702,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         'rename dashboard
                         Dim renameDashName = request_args("rename_dashboard")
-                        If Not Global_Utils.StringIsNullOrEmpty(renameDashName) AndAlso Not dbname.ToLower() = renameDashName.ToLower() Then
+                        If Not Scheduler.Global_Utils.StringIsNullOrEmpty(renameDashName) AndAlso Not dbname.ToLower() = renameDashName.ToLower() Then
                             If userDash.DashboardNameExists(renameDashName) Then
                                 pageCommands.Add("popwarningmessage", "Dashboard name already exists, please choose another")
                                 Exit Sub
@@ -870,7 +870,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim widget_id = "widget_id=" + request_args("widget_id")
 
-                    Dim dialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
+                    Dim dialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
 
                     divToUpdate.Add("edit_device_dialog_features_" & widgetId, dialogFeatures)
                 Catch
@@ -902,7 +902,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim widget_id = "widget_id=" + request_args("widget_id")
 
-                    Dim dialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
+                    Dim dialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
 
                     divToUpdate.Add("edit_device_dialog_features_" & widgetId, dialogFeatures)
                 Catch
@@ -930,7 +930,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     OrderBy(Function(p) p.Order).ToList()
 
 
-                    Dim newDialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
+                    Dim newDialogFeatures = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device_dialogs_features.html")), widget_id, "")
 
                     divToUpdate.Add("edit_device_dialog_features_" & widgetId, newDialogFeatures)
                 Catch ex As Exception
@@ -1105,7 +1105,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If bCardRedraw Then
                             pageCommands.Add("REFRESH", "TRUE")
                         Else
-                            Dim newDeviceDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
+                            Dim newDeviceDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_device.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
                             divToUpdate.Add("card_update_" & currwidget.Id, newDeviceDiv)
                         End If
                     End If
@@ -1230,7 +1230,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If bCardRedraw Then
                         pageCommands.Add("REFRESH", "TRUE")
                     Else
-                        Dim newThermostatDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\Dashboards\Cards\Internal\card_thermostat.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
+                        Dim newThermostatDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\Dashboards\Cards\Internal\card_thermostat.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
                         divToUpdate.Add("card_update_" & currwidget.Id, newThermostatDiv)
                     End If
 
@@ -1305,7 +1305,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("REFRESH", "TRUE")
                         Else
 
-                            Dim newMediaDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_media.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
+                            Dim newMediaDiv = Global_Vars.gWebServer.TemplateFile(state, IO.File.ReadAllText(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Internal\card_media.html")), "ref=" & currwidget.DeviceRef.ToString() & "&widget_id=" & currwidget.Id, "")
                             divToUpdate.Add("card_update_" & currwidget.Id, newMediaDiv)
                         End If
                     Catch ex As Exception

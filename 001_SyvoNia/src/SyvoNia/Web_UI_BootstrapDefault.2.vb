@@ -323,7 +323,7 @@ Partial Public Class Web_UI_BootstrapDefault
         If fromDefaultRoot Then
             Dim parts As System.Collections.Specialized.NameValueCollection = Nothing
             parts = HttpUtility.ParseQueryString(QueryString)
-            If Not Global_Utils.StringIsNullOrEmpty(parts("id")) Then
+            If Not Scheduler.Global_Utils.StringIsNullOrEmpty(parts("id")) Then
                 ' These ids redirect to the cameras page before the per-page dispatch, whatever
                 ' page posted them.
                 Select Case parts("id")

@@ -28,7 +28,7 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 						' anything is saved, and the empty Catch drops the whole request, refresh
 						' included.
 						gShowBetaPlugins = Convert.ToBoolean(parts("value"))
-						Scheduler.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gShowBetaPlugins", parts("value"), False, "")
+						SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gShowBetaPlugins", parts("value"), False, "")
 					End If
 
 					Me.pageCommands.Add("refresh", "true")
@@ -116,7 +116,7 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 
 							Dim plugin_running_name As String
 							Dim re_run As Boolean
-							If Scheduler.Global_Utils.IsEXERunning(hs3updateline.filename) Then
+							If SyvoNia.Global_Utils.IsEXERunning(hs3updateline.filename) Then
 
 								WriteMon(ELogType.Info, "HomeSeer Updater", "Plugin is loaded, unloading before updating.")
 								Dim pi As Classes.clsPlugInfo = Nothing

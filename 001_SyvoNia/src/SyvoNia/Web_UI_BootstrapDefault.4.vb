@@ -56,7 +56,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Exit Sub
                     End Try
                 End If
-                If Global_Utils.StringIsNullOrEmpty(webuser) = False And Global_Utils.StringIsNullOrEmpty(password) = False Then
+                If Scheduler.Global_Utils.StringIsNullOrEmpty(webuser) = False And Scheduler.Global_Utils.StringIsNullOrEmpty(password) = False Then
                     Dim newuser1 As New Scheduler.Users()
                     newuser1.username = webuser
                     newuser1.password = password
@@ -91,8 +91,8 @@ Partial Public Class Web_UI_BootstrapDefault
 
                 'change system password for HSTouch
                 Dim allowChgSysPass As Boolean = True
-                If allowChgSysPass = True Or Scheduler.Global_Vars.gIsHomeTroller = True Then
-                    If Not Global_Utils.StringIsNullOrEmpty(coll("newsyspass")) And Not Global_Utils.StringIsNullOrEmpty(coll("confirmnewsyspass")) Then
+                If allowChgSysPass = True Or SyvoNia.Global_Vars.gIsHomeTroller = True Then
+                    If Not Scheduler.Global_Utils.StringIsNullOrEmpty(coll("newsyspass")) And Not Scheduler.Global_Utils.StringIsNullOrEmpty(coll("confirmnewsyspass")) Then
                         If coll("newsyspass") <> coll("confirmnewsyspass") Then
                             pageCommands.Add("popwarningmessage", "System passwords do not match.")
                             pageCommands.Add("data", "step5")
@@ -105,7 +105,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             Dim AddDefualtHS3Login As Boolean
                             Dim passchanged As Boolean
                             If File.Exists("/home/homeseer/system_password_changed") Then
-                                If Global_Utils.StringIsNullOrEmpty(coll("oldsyspass")) Then
+                                If Scheduler.Global_Utils.StringIsNullOrEmpty(coll("oldsyspass")) Then
                                     pageCommands.Add("popwarningmessage", "You need to provide your current system password.")
                                     pageCommands.Add("data", "step5")
                                     Exit Sub

@@ -2029,7 +2029,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                                 Dim da As Classes.EvACT_DEVICE.clsDevAction = CType(colorAct.devices(devIndex), Classes.EvACT_DEVICE.clsDevAction)
                                                 If Not da Is Nothing Then
                                                     da.ControlLabel = "Custom Color"
-                                                    da.ControlValue = Scheduler.Global_Utils.HexToDec(valString.Substring(1))
+                                                    da.ControlValue = SyvoNia.Global_Utils.HexToDec(valString.Substring(1))
                                                 End If
                                             End If
                                         Catch ex As Exception

@@ -274,7 +274,7 @@ Namespace SyvoNia
 
                                             'check if this camera is available for MyHomeSeer
                                             Try
-                                                c.MyHSCam = Convert.ToBoolean(Scheduler.Global_Utils.GetSettingWithFile("", "Cameras", "myhscam_" & cc.CamMAC, "False", "velbeVan.ini"))
+                                                c.MyHSCam = Convert.ToBoolean(SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "myhscam_" & cc.CamMAC, "False", "velbeVan.ini"))
                                             Catch ex As Exception
 
                                             End Try
@@ -524,7 +524,7 @@ Namespace SyvoNia
                     Case "setdeviceproperty"
                         Return clsJSON.JSONSetDeviceProperty(sIncomingDeviceValue, aQuery.Item("property"), aQuery.Item("value")) & vbCrLf
                     Case "hsversion"
-                        Return "{ ""Response"":""" & Scheduler.Global_Vars.EXEVersion & """ }"
+                        Return "{ ""Response"":""" & SyvoNia.Global_Vars.EXEVersion & """ }"
                     Case "pluginversion"
                         Dim sPlug As String = aQuery.Item("plugin")
                         Dim ver As String = ""

@@ -29,7 +29,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     Dim name As String = parts("name")
 
-                    If Not Global_Utils.StringIsNullOrEmpty(name) Then
+                    If Not Scheduler.Global_Utils.StringIsNullOrEmpty(name) Then
 
                         Dim value As String = parts("checked")
                         ' Only the exact lowercase "true" stores True. Any other value, or a
@@ -59,7 +59,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Global_UtilsHS4.functions.selected_group_filter.Clear()
                         For Each grp As String In selected_groups
                             ' Skips the empty entries that "a,,b" or a trailing comma produce.
-                            If Not Global_Utils.StringIsNullOrEmpty(grp) Then
+                            If Not Scheduler.Global_Utils.StringIsNullOrEmpty(grp) Then
                                 Global_UtilsHS4.functions.selected_group_filter.Add(grp)
                             End If
                         Next
@@ -180,7 +180,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Dim groupId As Integer = Convert.ToInt32(parts("groupid"))
 
-                    If Global_Utils.StringIsNullOrEmpty(newgroupname) Then
+                    If Scheduler.Global_Utils.StringIsNullOrEmpty(newgroupname) Then
                         pageCommands.Add("popwarningmessage", "No group name was entered!")
                     Else
                         Dim group As EventGroup = EventManager.GetEvGroup(groupId)
@@ -354,7 +354,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             Dim ev As Classes.EventClass = EventManager.GetEvent(EventRef)
             If ev IsNot Nothing Then
-                WriteMon("Event", "Event " & Global_Utils.EventName(ev.evRef) & " triggered by " & from)
+                WriteMon("Event", "Event " & Scheduler.Global_Utils.EventName(ev.evRef) & " triggered by " & from)
 
                 Dim condEval As New Classes.clsEventTriggerEval_MANUAL
                 condEval.evRef = ev.evRef
@@ -381,7 +381,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             ' The template is read from disk under gExePath on every call. A read or template
             ' failure is swallowed and the section stays as it was.
-            Dim R As String = Global_Vars.gWebServer.TemplateFile(state, File.ReadAllText(Global_Utils.FixPath(gExePath & "\html\includes\trigger_div.html")), param_list)
+            Dim R As String = Global_Vars.gWebServer.TemplateFile(state, File.ReadAllText(Scheduler.Global_Utils.FixPath(gExePath & "\html\includes\trigger_div.html")), param_list)
 
 
             divToUpdate.Add("event_trigger_html", R)
@@ -405,7 +405,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             ' The template is read from disk under gExePath on every call. A read or template
             ' failure is swallowed and the section stays as it was.
-            Dim R As String = Global_Vars.gWebServer.TemplateFile(state, File.ReadAllText(Global_Utils.FixPath(gExePath & "\html\includes\action_div.html")), param_list)
+            Dim R As String = Global_Vars.gWebServer.TemplateFile(state, File.ReadAllText(Scheduler.Global_Utils.FixPath(gExePath & "\html\includes\action_div.html")), param_list)
 
 
             divToUpdate.Add("event_action_html", R)

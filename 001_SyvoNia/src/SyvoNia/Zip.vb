@@ -7,13 +7,13 @@ Imports ICSharpCode.SharpZipLib
 Namespace SyvoNia
     Friend Module Zip
         Public Sub RecurseDirectories(SourceDir As String, ByRef FileList() As String)
-            Dim d As DirectoryInfo = New DirectoryInfo(Global_Utils.FixPath(SourceDir))
+            Dim d As DirectoryInfo = New DirectoryInfo(Scheduler.Global_Utils.FixPath(SourceDir))
             Dim recurseDir As DirectoryInfo
             Dim FName As String = ""
             Dim Files() As String
 
             Try
-                Files = IO.Directory.GetFiles(Global_Utils.FixPath(SourceDir))
+                Files = IO.Directory.GetFiles(Scheduler.Global_Utils.FixPath(SourceDir))
                 For Each FName In Files
                     ' The array must already exist when passed in. Each file grows it by one slot
                     ' and lands after its current last element, so whatever the caller put there
@@ -57,7 +57,7 @@ Namespace SyvoNia
             Line = "\"
             Line = "/"
 
-            filename = Global_Utils.FixPath(filename)
+            filename = Scheduler.Global_Utils.FixPath(filename)
 
             If Not System.IO.File.Exists(filename) Then
                 Global_Utils.WriteMon("Error", "Bad filename of " & filename & " passed to UnZip function.")
@@ -75,18 +75,18 @@ Namespace SyvoNia
                         If Right(destination.Trim, 1) = Line Then
                             ' The trailing separator makes GetDirectoryName keep the last folder
                             ' name instead of dropping it as if it were a file.
-                            DDir = Path.GetDirectoryName(Global_Utils.FixPath(FDir & Line & destination.Trim))
+                            DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & Line & destination.Trim))
                         Else
-                            DDir = Path.GetDirectoryName(Global_Utils.FixPath(FDir & Line & (destination.Trim & Line)))
+                            DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & Line & (destination.Trim & Line)))
                         End If
                     Else
                         ' Only a drive form like "C:\" or a leading "/" counts as absolute.
                         ' Anything else is taken relative to the archive's folder.
                         If InStr(destination, ":\") = 0 And Not destination.StartsWith("/") Then ' relative path
                             If Right(destination.Trim, 1) = "\" Then
-                                DDir = Path.GetDirectoryName(Global_Utils.FixPath(FDir & "\" & destination.Trim))
+                                DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & "\" & destination.Trim))
                             Else
-                                DDir = Path.GetDirectoryName(Global_Utils.FixPath(FDir & "\" & destination.Trim & "\"))
+                                DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & "\" & destination.Trim & "\"))
                             End If
                         Else                                                        ' assume absolute path start
                             If Right(destination.Trim, 1) = Line Then
@@ -102,8 +102,8 @@ Namespace SyvoNia
             End Try
 
             Try
-                If Not System.IO.Directory.Exists(Global_Utils.FixPath(DDir)) Then
-                    System.IO.Directory.CreateDirectory(Global_Utils.FixPath(DDir))
+                If Not System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(DDir)) Then
+                    System.IO.Directory.CreateDirectory(Scheduler.Global_Utils.FixPath(DDir))
                 End If
 
             Catch ex As Exception
@@ -151,15 +151,15 @@ Namespace SyvoNia
                     ' Entry names can contain ".." or rooted parts. Any entry that would resolve
                     ' outside DDir is logged and skipped, and extraction continues with the next
                     ' one.
-                    If Not IsInsideFolder(Global_Utils.FixPath(DDir), Global_Utils.FixPath(DDir & FDir & "\" & FName)) Then
+                    If Not IsInsideFolder(Scheduler.Global_Utils.FixPath(DDir), Scheduler.Global_Utils.FixPath(DDir & FDir & "\" & FName)) Then
                         Global_Utils.WriteMon("Error", "Zip entry '" & ZipEntry.Name & "' resolves outside of output directory (" & DDir & "), entry skipped.")
                         GoTo 1000
                     End If
 
                     ' create any directory in the zip spec
-                    If Not System.IO.Directory.Exists(Global_Utils.FixPath(DDir & FDir)) Then
+                    If Not System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(DDir & FDir)) Then
                         Try
-                            System.IO.Directory.CreateDirectory(Global_Utils.FixPath(DDir & FDir))
+                            System.IO.Directory.CreateDirectory(Scheduler.Global_Utils.FixPath(DDir & FDir))
                         Catch ex As Exception
                             Global_Utils.WriteMon("Error", "Error creating zip file output directory (" & DDir & FDir & "), " & ex.Message)
                             Instream.Close()
@@ -177,19 +177,19 @@ Namespace SyvoNia
                         ' uncompress a file
                         Try
 
-                            If File.Exists(Global_Utils.FixPath(DDir & FDir & "\" & FName)) Then
+                            If File.Exists(Scheduler.Global_Utils.FixPath(DDir & FDir & "\" & FName)) Then
                                 ' With OverWrite off, an existing file is left untouched and the
                                 ' jump goes straight to fetching the next entry.
                                 If OverWrite = True Then
                                     ' create output file
-                                    Outstream = New System.IO.BinaryWriter(System.IO.File.Create(Global_Utils.FixPath(DDir & FDir & "\" & FName)))
+                                    Outstream = New System.IO.BinaryWriter(System.IO.File.Create(Scheduler.Global_Utils.FixPath(DDir & FDir & "\" & FName)))
                                 Else
                                     ' don't overwrite the file
                                     GoTo 1000
                                 End If
                             Else
                                 ' create output file it doesn't exist
-                                Outstream = New System.IO.BinaryWriter(System.IO.File.Create(Global_Utils.FixPath(DDir & FDir & "\" & FName)))
+                                Outstream = New System.IO.BinaryWriter(System.IO.File.Create(Scheduler.Global_Utils.FixPath(DDir & FDir & "\" & FName)))
                             End If
                         Catch ex As Exception
                             Global_Utils.WriteMon("Error", "Error creating zip output file (" & DDir & FDir & "\" & FName & "), " & ex.Message)
@@ -230,7 +230,7 @@ Namespace SyvoNia
                         Try
                             ' Timestamps are applied after the writer has closed, so the write
                             ' does not replace the archive's time.
-                            Dim fi As New FileInfo(Global_Utils.FixPath(DDir & FDir & "\" & FName))
+                            Dim fi As New FileInfo(Scheduler.Global_Utils.FixPath(DDir & FDir & "\" & FName))
                             fi.LastWriteTime = ZipEntry.DateTime
                             fi.CreationTime = ZipEntry.DateTime
                         Catch ex As Exception

@@ -50,9 +50,9 @@ Class clsCategoryManager
     Public Sub LoadCategories()
         Dim bCreateDefaults As Boolean
         Try
-            Dim fname = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json")
+            Dim fname = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json")
             If File.Exists(fname) Then
-                Dim json = File.ReadAllText(Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json"))
+                Dim json = File.ReadAllText(Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json"))
 
                 Dim settings = New JsonSerializerSettings()
                 settings.TypeNameHandling = TypeNameHandling.Auto
@@ -90,7 +90,7 @@ Class clsCategoryManager
             settings.TypeNameHandling = TypeNameHandling.Auto
 
             json = JsonConvert.SerializeObject(AllCategories, settings)
-            Dim fname = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json")
+            Dim fname = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\Data\Categories.json")
 
             File.WriteAllText(fname, json)
         Catch ex As Exception
@@ -454,7 +454,7 @@ Class clsCategoryManager
         cat.guid = Guid.NewGuid.ToString("N")
         ' An empty image makes this path the folder itself, which File.Exists reports as missing,
         ' so it falls back to folder.svg like any missing file.
-        Dim path = Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\images\Categories\" & image)
+        Dim path = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "\html\images\Categories\" & image)
         If Not File.Exists(path) Then image = ""
         If image = "" Then image = "folder.svg"
         cat.image = image

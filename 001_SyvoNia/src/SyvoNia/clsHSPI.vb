@@ -1446,7 +1446,7 @@ load_next:
                             Dim user As String = state.UserName
                             Dim user_group_admin As Integer = 1 ' we always need to check admin rights before a plug-in that runs a page.
                             Dim user_group_other As Integer = 8
-                            If Scheduler.Global_Utils.CheckUserAccess(user_group_admin, user) Or Scheduler.Global_Utils.CheckUserAccess(user_group_other, user) Then
+                            If SyvoNia.Global_Utils.CheckUserAccess(user_group_admin, user) Or SyvoNia.Global_Utils.CheckUserAccess(user_group_other, user) Then
                                 state.htmlpage = "error.html"
                                 Global_UtilsHS4.functions.error_page_message = "Access Denied"
                             Else
@@ -1454,7 +1454,7 @@ load_next:
                                 Dim coll = HomeSeer.Jui.Views.SettingsCollection.FromJsonString(settingsStr)
                                 pio.SettingsCollectionCache = coll
 
-                                If Scheduler.Global_Vars2.PluginDebug Then
+                                If SyvoNia.Global_Vars2.PluginDebug Then
                                     For Each page In coll
                                         For Each view In page.Views
                                             If view.IdContainsNonAllowedCharacters Then
@@ -1560,7 +1560,7 @@ load_next:
                     If String.IsNullOrWhiteSpace(ID) Then
                         newiotmp = New PluginHolder
                     Else
-                        If Scheduler.Global_Vars2.PluginDebug Then
+                        If SyvoNia.Global_Vars2.PluginDebug Then
                             If Not Regex.IsMatch(ID, "^[a-zA-Z0-9\-\.]+$") Then
                                 WriteMon(ELogType.Warning, "HomeSeer", $"Plugin Id ({ID}) should not contain any special characters or spaces.")
                             End If
@@ -1855,7 +1855,7 @@ load_next:
                         If cc Is Nothing Then Continue For
                         If cc.Ref <= 0 Then Continue For
                         Try
-                            tdv = Global_Lists.DeviceListSync("K" & cc.Ref.ToString)
+                            tdv = Scheduler.Global_Lists.DeviceListSync("K" & cc.Ref.ToString)
                         Catch ex As Exception
                             tdv = Nothing
                         End Try
@@ -3095,7 +3095,7 @@ load_next:
                     End If
 
                     If worker.sHSOwned <> "" Then
-                        Dim s As String = CryptoAPI.DecryptData(worker.sHSOwned, Scheduler.Global_Vars.s1 & Scheduler.Global_Vars.s2 & Scheduler.Global_Vars.s3 & Scheduler.Global_Vars.s4 & Scheduler.Global_Vars.s5 & Scheduler.Global_Vars.s6 & Scheduler.Global_Vars.s7 & Scheduler.Global_Vars.s8 & Scheduler.Global_Vars.s9, "", "")
+                        Dim s As String = CryptoAPI.DecryptData(worker.sHSOwned, SyvoNia.Global_Vars.s1 & SyvoNia.Global_Vars.s2 & SyvoNia.Global_Vars.s3 & SyvoNia.Global_Vars.s4 & SyvoNia.Global_Vars.s5 & SyvoNia.Global_Vars.s6 & SyvoNia.Global_Vars.s7 & SyvoNia.Global_Vars.s8 & SyvoNia.Global_Vars.s9, "", "")
                         If s = plugname Then
                             HSOwned = True
                         End If

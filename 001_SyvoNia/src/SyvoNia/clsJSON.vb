@@ -338,10 +338,10 @@ Public Class clsJSON
                 If (user1.Rights And 2) <> 0 Then TopLevel.cameraAdd = True
             End If
             thesettings.hsVersion = GetAssemblyFileVersion()
-            thesettings.isLocation1First = Scheduler.Global_Vars.bLocationFirst
+            thesettings.isLocation1First = SyvoNia.Global_Vars.bLocationFirst
             thesettings.location1Label = gLocLabel
             thesettings.location2Label = gLocLabel2
-            thesettings.useLocation2 = Scheduler.Global_Vars.bUseLocation2
+            thesettings.useLocation2 = SyvoNia.Global_Vars.bUseLocation2
             thesettings.userPermissions = TopLevel
             Dim JSettings As New JsonSerializerSettings
             JSettings.DateFormatHandling = DateFormatHandling.MicrosoftDateFormat
@@ -1105,7 +1105,7 @@ Public Class clsJSON
                 For Each de In DeviceListSync
                     hs = de.Value
                     If Not (hs Is Nothing) Then
-                        If Scheduler.Global_Vars.bLocationFirst Then
+                        If SyvoNia.Global_Vars.bLocationFirst Then
                             l = hs.HSLocation & " " & hs.HSLocation2 & " " & hs.HSName & hs.HSRef.ToString
                         Else
                             l = hs.HSLocation2 & " " & hs.HSLocation & " " & hs.HSName & hs.HSRef.ToString
@@ -1170,8 +1170,8 @@ Public Class clsJSON
         Try
             Dim di As New DeviceInformation
             di.Count = DeviceListSync.Count
-            di.TimeLastDeviceAdded = Scheduler.Global_Vars.gTimeLastDeviceAdded
-            di.TimeLastDeviceRemoved = Scheduler.Global_Vars.gTimeLastDeviceRemoved
+            di.TimeLastDeviceAdded = SyvoNia.Global_Vars.gTimeLastDeviceAdded
+            di.TimeLastDeviceRemoved = SyvoNia.Global_Vars.gTimeLastDeviceRemoved
             Dim serializer As New JavaScriptSerializer
             serializer.MaxJsonLength = 50000000
             result = serializer.Serialize(di)
@@ -1254,7 +1254,7 @@ Public Class clsJSON
             Dim sArr() As String = sref.Split(",")
 
             'Initialize our information here
-            toplevel.LocationFirst = Scheduler.Global_Vars.bLocationFirst
+            toplevel.LocationFirst = SyvoNia.Global_Vars.bLocationFirst
 
             'Parse our devices to verify that on high-level devices (thermostats, etc.) that
             'the "ref" has been converted to the device that is "parent"
@@ -1494,7 +1494,7 @@ Public Class clsJSON
 
                     If val Then
 
-                        If Scheduler.Global_Vars.bLocationFirst Then
+                        If SyvoNia.Global_Vars.bLocationFirst Then
                             l = hs.HSLocation & " " & hs.HSLocation2 & " " & hs.HSName & hs.HSRef.ToString
                         Else
                             l = hs.HSLocation2 & " " & hs.HSLocation & " " & hs.HSName & hs.HSRef.ToString
@@ -2085,7 +2085,7 @@ Public Class clsJSON
                 End If
 
                 If hs IsNot Nothing Then
-                    If Scheduler.Global_Vars.bLocationFirst Then
+                    If SyvoNia.Global_Vars.bLocationFirst Then
                         l = hs.HSLocation & " " & hs.HSLocation2 & " " & hs.HSName & hs.HSRef.ToString
                     Else
                         l = hs.HSLocation2 & " " & hs.HSLocation & " " & hs.HSName & hs.HSRef.ToString
@@ -2169,7 +2169,7 @@ Public Class clsJSON
                                         hs1 = CType(de1.Value, DeviceClass)
                                         If hs1.HSRef <> hs.HSRef Then
                                             'Get our location bar
-                                            If (Scheduler.Global_Vars.bLocationFirst) Then
+                                            If (SyvoNia.Global_Vars.bLocationFirst) Then
                                                 If (hs.HSLocation2.Trim & " " & hs.HSName.Trim = hs1.HSLocation2.Trim & " " & hs1.HSName.Trim) Then
                                                     existsalready = True
                                                     Exit For
@@ -2185,13 +2185,13 @@ Public Class clsJSON
 
                                     'Check our exists flag previously set for our location + name checking
                                     If existsalready = False Then
-                                        If Scheduler.Global_Vars.bLocationFirst Then
+                                        If SyvoNia.Global_Vars.bLocationFirst Then
                                             sname = hs.HSLocation2 & " " & hs.HSName
                                         Else
                                             sname = hs.HSLocation & " " & hs.HSName
                                         End If
                                     Else
-                                        If Scheduler.Global_Vars.bLocationFirst Then
+                                        If SyvoNia.Global_Vars.bLocationFirst Then
                                             sname = hs.HSLocation & " " & hs.HSLocation2 & " " & hs.HSName
                                         Else
                                             sname = hs.HSLocation2 & " " & hs.HSLocation & " " & hs.HSName
@@ -2201,7 +2201,7 @@ Public Class clsJSON
                             End If
 
                             'Set our location now for the description
-                            If Scheduler.Global_Vars.bLocationFirst Then
+                            If SyvoNia.Global_Vars.bLocationFirst Then
                                 slocation = hs.HSLocation & " " & hs.HSLocation2
                             Else
                                 slocation = hs.HSLocation2 & " " & hs.HSLocation

@@ -269,7 +269,7 @@ Public Class clsREMSpeech
                     ConnectLocal = "A speaker client connection was attempted from address " & ipaddr & " with an empty/null user name specified."
                     Exit Function
                 End If
-                enumer = Scheduler.Global_Lists.UserList.GetEnumerator
+                enumer = SyvoNia.Global_Lists.UserList.GetEnumerator
 
                 While enumer.MoveNext
                     l = enumer.Current
@@ -393,7 +393,7 @@ Public Class clsREMSpeech
                     WriteMon("Error", "A speaker client connection was attempted from address " & ipaddr & " with an empty/null user name specified.")
                     Return "A speaker client connection was attempted from address " & ipaddr & " with an empty/null user name specified."
                 End If
-                enumer = Scheduler.Global_Lists.UserList.GetEnumerator
+                enumer = SyvoNia.Global_Lists.UserList.GetEnumerator
 
                 While enumer.MoveNext
                     l = enumer.Current

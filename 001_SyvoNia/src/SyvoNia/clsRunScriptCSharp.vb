@@ -173,7 +173,7 @@ Namespace SyvoNia
             coding.Append("using Newtonsoft.Json;" & vbCrLf)
 
             'read additional references from the settings.ini file
-            Dim sReferences = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ScriptingReferences", "")
+            Dim sReferences = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ScriptingReferences", "")
             Dim sScriptingReferences As String() = Split(sReferences, ",")
             Dim oneNameSpace As String = ""
             For i = 0 To UBound(sScriptingReferences)

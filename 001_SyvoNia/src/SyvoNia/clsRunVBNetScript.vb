@@ -113,7 +113,7 @@ Namespace SyvoNia
                     prms.ReferencedAssemblies.Add(FixPath(gExePath & "/Scheduler.dll"))
                     prms.ReferencedAssemblies.Add(FixPath(gExePath & "/SyvoNia.dll"))
 
-                    Dim szRefs As String = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ScriptingReferences", "")
+                    Dim szRefs As String = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "ScriptingReferences", "")
                     ' The setting is a comma list of entries, and the part after the first ";" is
                     ' the assembly path. An entry without ";" throws at RRef(1) and is skipped
                     ' with a warning.

@@ -359,7 +359,7 @@ Partial Public Class clsVR
         ' Returns 92005 for the first event whose voice trigger matches the phrase.
         Dim evl As Scheduler.Classes.EventClass
         Dim events As List(Of Scheduler.Classes.EventClass) = _
-            Global_Vars2.EventManager.GetEvents("All Groups", "All Types")
+            Scheduler.Global_Vars2.EventManager.GetEvents("All Groups", "All Types")
 
         If Not events Is Nothing Then
             For Each evl In events

@@ -406,7 +406,7 @@ Partial Public Class clsVR
                                 strCommand = TVoiceRef.VoiceCommand
 
                                 If strCommand Is Nothing Then Continue For
-                                If Global_Utils.StringIsNullOrEmpty(strCommand) Then Continue For
+                                If Scheduler.Global_Utils.StringIsNullOrEmpty(strCommand) Then Continue For
 
                                 ' Phrases are keyed trimmed and lowercased, so " Lights On" and
                                 ' "lights on" count as the same command.

@@ -155,11 +155,11 @@ Partial Public Class clsVR
 
                             ' Three layouts: both locations in one fixed order (drill-down), both
                             ' locations in both orders, or location 1 only.
-                            If Scheduler.Global_Vars.bUseLocation2 Then
+                            If SyvoNia.Global_Vars.bUseLocation2 Then
                                 If Global_Vars.bUseLocDrillDown Then
 
                                     ' rule to refer to the device with short versions
-                                    If Scheduler.Global_Vars.bLocationFirst = True Then
+                                    If SyvoNia.Global_Vars.bLocationFirst = True Then
                                         ' IIf adds a space only after a non-empty location, so an
                                         ' empty location leaves no double space. With "?Living
                                         ' ?Room", "?Upstairs" and "Lamp" this gives "?Living ?Room
@@ -304,9 +304,9 @@ Partial Public Class clsVR
 
                             ' had to build the commands which may lead to a dupe -- if that is the case don't add to the dim list
                             If .HSCan_Dim And Not bHasDupeProb Then
-                                If Scheduler.Global_Vars.bUseLocation2 Then
+                                If SyvoNia.Global_Vars.bUseLocation2 Then
                                     If Global_Vars.bUseLocDrillDown Then
-                                        If Scheduler.Global_Vars.bLocationFirst = True Then
+                                        If SyvoNia.Global_Vars.bLocationFirst = True Then
                                             sList2Rule.Append("<P PROPNAME=""TYPE_STRING"" VALSTR=""DVREF:" & xHSDevice.HSRef.ToString & """>" & sLocation1 & IIf(sLocation1 = "", "", " ") & sLocation2 & IIf(sLocation2 = "", "", " ") & sDev1Name & "</P>" & vbCrLf)
                                             gGotVRDimDevices = True
                                         Else

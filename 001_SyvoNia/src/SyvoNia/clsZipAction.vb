@@ -197,7 +197,7 @@ Public Class clsZipAction
         'dimension all variables locally to avoid threading collisions with 
         'other threads running the same function!
 
-        sFN = Global_Utils.FixPath(m_sFilename)
+        sFN = Scheduler.Global_Utils.FixPath(m_sFilename)
         sDDir = m_sDestination
         bIgnoreZipDirs = m_bIgnoreZipDirs
         bOver = m_bOverWrite
@@ -254,7 +254,7 @@ Public Class clsZipAction
 
         'Create Destination directory 
         Try
-            If System.IO.Directory.Exists(Global_Utils.FixPath(DDir)) = False Then System.IO.Directory.CreateDirectory(Global_Utils.FixPath(DDir))
+            If System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(DDir)) = False Then System.IO.Directory.CreateDirectory(Scheduler.Global_Utils.FixPath(DDir))
         Catch ex2 As Exception
             Global_Utils.WriteMon("Error", "Error creating output directory (" & DDir & ") for UnZip function: " & ex2.Message)
             mvarZipError = "Error creating output directory (" & DDir & ") for UnZip function: " & ex2.Message
@@ -269,7 +269,7 @@ Public Class clsZipAction
 
         'Create input stream for file
         Try
-            stream = System.IO.File.OpenRead(Global_Utils.FixPath(sFN))
+            stream = System.IO.File.OpenRead(Scheduler.Global_Utils.FixPath(sFN))
         Catch ex3 As Exception
             Global_Utils.WriteMon("Error", "Error setting up input stream for " & sFN & ", " & ex3.Message)
             mvarZipError = "Error setting up input stream for " & sFN & ", " & ex3.Message
@@ -328,9 +328,9 @@ Public Class clsZipAction
                     Continue While
                 End If
 
-                If Not System.IO.Directory.Exists(Global_Utils.FixPath(DDir & FDir)) Then
+                If Not System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(DDir & FDir)) Then
                     Try
-                        System.IO.Directory.CreateDirectory(Global_Utils.FixPath(DDir & FDir))
+                        System.IO.Directory.CreateDirectory(Scheduler.Global_Utils.FixPath(DDir & FDir))
                     Catch ex7 As Exception
                         Global_Utils.WriteMon("Error", "Error creating zip file output directory (" & DDir & FDir & "), " & ex7.Message)
                         mvarZipError = "Error creating zip file output directory (" & DDir & FDir & "), " & ex7.Message
@@ -501,9 +501,9 @@ Public Class clsZipAction
 
             ' For a folder, its path becomes the root that RemoveBase strips. A single file has an
             ' empty root and is stored under its own path.
-            If System.IO.File.Exists(Global_Utils.FixPath(sToZip)) Or System.IO.Directory.Exists(Global_Utils.FixPath(sToZip)) Then
+            If System.IO.File.Exists(Scheduler.Global_Utils.FixPath(sToZip)) Or System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(sToZip)) Then
                 'file or directory probably exists
-                If System.IO.Directory.Exists(Global_Utils.FixPath(sToZip)) And Not System.IO.File.Exists(Global_Utils.FixPath(sToZip)) Then
+                If System.IO.Directory.Exists(Scheduler.Global_Utils.FixPath(sToZip)) And Not System.IO.File.Exists(Scheduler.Global_Utils.FixPath(sToZip)) Then
                     'must be a directory
                     sRootPath = sToZip
                     Zip.RecurseDirectories(sToZip, arFiles)
@@ -547,10 +547,10 @@ Public Class clsZipAction
                 Try
                     ' Files that vanished after the folder was listed are skipped without any
                     ' error being recorded.
-                    If Global_Utils.FileExists(Global_Utils.FixPath(sFN)) = False Then Continue For
+                    If Global_Utils.FileExists(Scheduler.Global_Utils.FixPath(sFN)) = False Then Continue For
 
                     Try
-                        fs = System.IO.File.OpenRead(Global_Utils.FixPath(sFN))
+                        fs = System.IO.File.OpenRead(Scheduler.Global_Utils.FixPath(sFN))
                     Catch ex As Exception
                         Global_Utils.WriteMon("Warning", "In ZipFile, exception opening " & sFN & " : " & ex.Message)
                         Continue For

@@ -371,7 +371,7 @@ Partial Public Class eventsPageBuilder
                     If state.tPair(intLoopCount).Name = "dvRef" Then
                         dvRef = CInt(Val(state.tPair(intLoopCount).Value.Trim))
                         If dvRef > 0 Then
-                            DevClx = Global_Lists.DeviceListSL.Item("K" &  dvRef.ToString)
+                            DevClx = Scheduler.Global_Lists.DeviceListSL.Item("K" &  dvRef.ToString)
                             If DevClx IsNot Nothing Then gSelectedGroupWeb = "(Device Reference)"
                         End If
                     ElseIf state.tPair(intLoopCount).Name = "group" Then
@@ -395,7 +395,7 @@ Partial Public Class eventsPageBuilder
                 End If
                 If IsNumeric(strdvRef) Then
                     If Val(strdvRef) > 0 Then
-                        DevClx = Global_Lists.DeviceListSL.Item("K" &  strdvRef)
+                        DevClx = Scheduler.Global_Lists.DeviceListSL.Item("K" &  strdvRef)
                         If DevClx IsNot Nothing Then gSelectedGroupWeb = "(Device Reference)"
                     End If
                 End If

@@ -170,7 +170,7 @@ Namespace SyvoNia
                             Try
                                 t.Text = p.SubTriggerName(tPlug.PlugTriggerType, j)
                                 If t.Text Is Nothing Then t.Text = ""
-                                If Global_Utils.StringIsNullOrEmpty(t.Text.Trim) Then Continue For
+                                If Scheduler.Global_Utils.StringIsNullOrEmpty(t.Text.Trim) Then Continue For
                                 t.PlugIn = p.PluginName
                                 If t.PlugIn Is Nothing Then t.PlugIn = ""
                                 t.PlugInInst = p.InstanceName
@@ -197,7 +197,7 @@ Namespace SyvoNia
                     For i As Integer = 1 To Trig.SubTriggerCount
                         t = New structTNUI
                         t.Text = Trig.SubTriggerName(i)
-                        If Global_Utils.StringIsNullOrEmpty(t.Text) Then Continue For
+                        If Scheduler.Global_Utils.StringIsNullOrEmpty(t.Text) Then Continue For
                         t.Trigger = Trig.TriggerType
                         t.SubTrigger = i
                         TNUI.Add(t)
@@ -222,7 +222,7 @@ Namespace SyvoNia
             DL.id = "ID_" & DL.name
             ' An empty DLName, TNUI or Trig yields a drop list with no items. It still has the id
             ' "ID_" plus the name.
-            If Global_Utils.StringIsNullOrEmpty(DLName) Then Return DL
+            If Scheduler.Global_Utils.StringIsNullOrEmpty(DLName) Then Return DL
 
             If TNUI Is Nothing Then Return DL
             If TNUI.Count < 1 Then Return DL
@@ -264,7 +264,7 @@ Namespace SyvoNia
             Dim p As Pair
             Dim nothingSel As Boolean = False
             For Each item As structTNUI In TNUI
-                If Global_Utils.StringIsNullOrEmpty(item.Text) Then Continue For
+                If Scheduler.Global_Utils.StringIsNullOrEmpty(item.Text) Then Continue For
                 p = New Pair
                 ' Only the first Trigger = -1 entry is used as the placeholder. Any later ones are
                 ' treated as ordinary entries.

@@ -12,7 +12,7 @@ Partial Public Class eventsPageBuilder
     ''' </summary>
     Public Overrides Function postBackProc(ByRef state As Scheduler.StateObject, ByVal Data As String) As String
         ' An empty submission has no fields to act on and goes straight to the base handler.
-        If Global_Utils.StringIsNullOrEmpty(Data) Then Return MyBase.postBackProc(state, Data)
+        If Scheduler.Global_Utils.StringIsNullOrEmpty(Data) Then Return MyBase.postBackProc(state, Data)
         ' Fallback order for the user name: the page's own value, then the session's user, then
         ' "default". A blank or space-only name counts as missing.
         If PageUserName Is Nothing Then
@@ -87,7 +87,7 @@ Partial Public Class eventsPageBuilder
             thisData = Parts.Item(key) ' assume there is only one item with this key
             thisData = thisData.Trim
 
-            If Global_Utils.StringIsNullOrEmpty(key) Then Continue For
+            If Scheduler.Global_Utils.StringIsNullOrEmpty(key) Then Continue For
             Try
                 If key.Trim = "id" Then Continue For ' should never submit an id
 
@@ -104,7 +104,7 @@ Partial Public Class eventsPageBuilder
                             ' switches the user to basic mode and one with "_false" switches to
                             ' advanced mode.
                             If key.ToLower.Contains("_true") Then
-                                If Not Global_Utils.StringIsNullOrEmpty(PageUserName) Then
+                                If Not Scheduler.Global_Utils.StringIsNullOrEmpty(PageUserName) Then
                                     If Global_Vars2.WebUserInformation IsNot Nothing Then
                                         ' A failure in this lookup is caught by the loop's Try,
                                         ' and the next field is then processed.
@@ -113,7 +113,7 @@ Partial Public Class eventsPageBuilder
                                     End If
                                 End If
                             ElseIf key.ToLower.Contains("_false") Then
-                                If Not Global_Utils.StringIsNullOrEmpty(PageUserName) Then
+                                If Not Scheduler.Global_Utils.StringIsNullOrEmpty(PageUserName) Then
                                     If Global_Vars2.WebUserInformation IsNot Nothing Then
                                         Global_Vars2.WebUserInformation.Data(PageUserName).ActionModeAdvanced = True
                                         DIV_Refresh_Events_Slider_Selected(evTrig.EvGroup.Group, evTrig.EvGroup.Ref) 'need refresh
@@ -183,9 +183,9 @@ Partial Public Class eventsPageBuilder
             ' something reach the handlers below.
             For I = 0 To Parts.Count - 1
                 key = Parts.GetKey(I)
-                If Global_Utils.StringIsNullOrEmpty(key) Then Continue For
+                If Scheduler.Global_Utils.StringIsNullOrEmpty(key) Then Continue For
                 thisData = Parts.Item(key).Trim
-                If Global_Utils.StringIsNullOrEmpty(thisData) Then Continue For
+                If Scheduler.Global_Utils.StringIsNullOrEmpty(thisData) Then Continue For
                 Try
                     thisData = Parts.Item(key).Trim
                     If key.Trim = "id" Then Continue For ' should never submit an id
@@ -412,7 +412,7 @@ Partial Public Class eventsPageBuilder
 
                                                             ClientData2 = ""
                                                             ClientData2 = Action.ProcessPostUI(Data, CInfo.TriggerORActionID)
-                                                            If Global_Utils.StringIsNullOrEmpty(ClientData2) Then ClientData2 = ""
+                                                            If Scheduler.Global_Utils.StringIsNullOrEmpty(ClientData2) Then ClientData2 = ""
 
                                                             EvChanged = True
                                                             Action.UIMessage = ClientData2

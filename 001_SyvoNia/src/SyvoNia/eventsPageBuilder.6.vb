@@ -496,7 +496,7 @@ Partial Public Class eventsPageBuilder
 											Case "Run"
 												' Run does not change the event. It queues a manual
 												' trigger stamped with the current time.
-												WriteMon("Event", "Event " & Global_Utils.EventName(EWCI.EvRef) & " triggered by the event page 'Run' button.")
+												WriteMon("Event", "Event " & Scheduler.Global_Utils.EventName(EWCI.EvRef) & " triggered by the event page 'Run' button.")
 												Dim ManualEvent As New Classes.clsEventTriggerEval_MANUAL
 												ManualEvent.evRef = EWCI.EvRef
 												ManualEvent.TimeVal = Now

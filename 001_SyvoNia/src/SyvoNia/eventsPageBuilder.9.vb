@@ -54,7 +54,7 @@ Partial Public Class eventsPageBuilder
             sValue = Parts.Item(sPart).Trim
             If sValue Is Nothing Then sValue = ""
 
-            If Global_Utils.StringIsNullOrEmpty(sPart) Then Continue For
+            If Scheduler.Global_Utils.StringIsNullOrEmpty(sPart) Then Continue For
 
             If sPart.Trim.ToLower = "event_filter_reset" Then
                 'reset request
@@ -108,7 +108,7 @@ Partial Public Class eventsPageBuilder
                 sValue = Parts.Item(sPart).Trim
                 If sValue Is Nothing Then sValue = ""
 
-                If Global_Utils.StringIsNullOrEmpty(sPart) Then Continue For
+                If Scheduler.Global_Utils.StringIsNullOrEmpty(sPart) Then Continue For
 
                 If sPart.Trim.ToLower = "set_group.close" Then
                     'group selection close
@@ -365,10 +365,10 @@ Partial Public Class eventsPageBuilder
                                          ByVal Enabled As Boolean, ByVal EventDisabled As Boolean, ByVal Delete As Boolean, ByVal Add As Boolean, _
                                          ByVal AddType As enumAddButtonsType, ByVal Copy As Boolean) As String
 
-        If Global_Utils.StringIsNullOrEmpty(sUnique) Then Return ""
+        If Scheduler.Global_Utils.StringIsNullOrEmpty(sUnique) Then Return ""
 
 
-        If Global_Utils.StringIsNullOrEmpty(FormToPost) Then Return ""
+        If Scheduler.Global_Utils.StringIsNullOrEmpty(FormToPost) Then Return ""
 
         If evRef < 1 Then Return ""
 
@@ -712,7 +712,7 @@ Partial Public Class eventsPageBuilder
 
         For Each a As structANUI In ANUI
             ' Entries with empty text are left out, so positions count only named entries.
-            If Global_Utils.StringIsNullOrEmpty(a.Text) Then Continue For
+            If Scheduler.Global_Utils.StringIsNullOrEmpty(a.Text) Then Continue For
 
             p = New Pair
             p.Name = a.Text.Trim

@@ -14,7 +14,7 @@ Partial Public Class eventsPageBuilder
         ' Bad input is reported as text in place of the row, not thrown, so the rest of the page
         ' still renders.
         If EVG Is Nothing Then Return "Error rendering global conditions row (TrigGroup=" & TrigGroup.ToString & ", TrigIndex=" & iTrig.ToString & "): The group reference passed is NOTHING."
-        If Global_Utils.StringIsNullOrEmpty(sUnique) Then Return "Error rendering global conditions row (TrigGroup=" & TrigGroup.ToString & ", TrigIndex=" & iTrig.ToString & "): The unique ID string is NOTHING."
+        If Scheduler.Global_Utils.StringIsNullOrEmpty(sUnique) Then Return "Error rendering global conditions row (TrigGroup=" & TrigGroup.ToString & ", TrigIndex=" & iTrig.ToString & "): The unique ID string is NOTHING."
         Dim DropListIFANDIFOR As Scheduler.clsJQuery.jqDropList
 
         Dim sb As New Text.StringBuilder
@@ -190,7 +190,7 @@ Partial Public Class eventsPageBuilder
                     ' result adds no row at all.
                     If Trig.Misc(Scheduler.Classes.evTrigMISC.ForceEditToSelectNewTriggerAfterSaving) Or AllowEdit Then
                         sHoldCheckTriggers = Trig.BuildUI(sUnique)
-                        If Not Global_Utils.StringIsNullOrEmpty(sHoldCheckTriggers) Then
+                        If Not Scheduler.Global_Utils.StringIsNullOrEmpty(sHoldCheckTriggers) Then
                             sb.Append(Web_UI_Util.HTML_StartRow(CssClass) & vbCrLf)
                             sb.Append(Web_UI_Util.HTML_StartCell("", 1, Scheduler.Classes.HTML_Align.Center, False) & vbCrLf)
                             sb.Append(Web_UI_Util.AddNBSP(1) & vbCrLf)
@@ -474,7 +474,7 @@ Partial Public Class eventsPageBuilder
             If Grp Is Nothing Then Return ""
 
 
-            If Global_Utils.StringIsNullOrEmpty(Grp.Group) Then Grp.Group = ""
+            If Scheduler.Global_Utils.StringIsNullOrEmpty(Grp.Group) Then Grp.Group = ""
             EvList = EventManager.GetEvents(GroupRef, "All Types")
             ' A missing list and an empty list give the same message.
             If EvList Is Nothing Then Return "No Events for group " & Grp.Group

@@ -28,7 +28,7 @@ Class filesPageBuilder
             sFilter = HttpUtility.UrlDecode(parts.Item("ext"))
 
             Try
-                oDir = New DirectoryInfo(Global_Utils.FixPath(sPath))
+                oDir = New DirectoryInfo(Scheduler.Global_Utils.FixPath(sPath))
 
                 stb.Append("<ul class=""jqueryFileTree"" style=""display: none;"">" & vbLf)
                 ' First list the directories.

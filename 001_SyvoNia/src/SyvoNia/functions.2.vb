@@ -114,11 +114,11 @@ Partial Module Global_UtilsHS4
         ''' </summary>
         Public Shared Function device_display_priority_by_index(ref As String, ByVal index As Integer) As Classes.Model.Devices.PriorityDisplayType
             Try
-                Dim dev As DeviceClass = Global_Utils.GetDeviceByRef(ref)
+                Dim dev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(ref)
                 If dev IsNot Nothing Then
                     If dev.HSAssociatedDevices IsNot Nothing AndAlso dev.HSAssociatedDevices.Count > 0 Then
                         For Each featref In dev.HSAssociatedDevices
-                            Dim feat As Classes.DeviceClass = Global_Utils.GetDeviceByRef(featref)
+                            Dim feat As Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(featref)
                             If feat.DisplayIndex = index Then
                                 Return feat.DisplayType
                             End If
@@ -137,11 +137,11 @@ Partial Module Global_UtilsHS4
         ''' </summary>
         Public Shared Function device_display_priority_by_feature(ref As String, ByVal featureref As String) As Classes.Model.Devices.PriorityDisplayType
             Try
-                Dim dev As DeviceClass = Global_Utils.GetDeviceByRef(ref)
+                Dim dev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(ref)
                 If dev IsNot Nothing Then
                     If dev.HSAssociatedDevices IsNot Nothing AndAlso dev.HSAssociatedDevices.Count > 0 Then
                         For Each featref In dev.HSAssociatedDevices
-                            Dim feat As Classes.DeviceClass = Global_Utils.GetDeviceByRef(featref)
+                            Dim feat As Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(featref)
                             If feat.HSRef = featureref Then
                                 Return feat.DisplayType
                             End If
@@ -205,7 +205,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function device_prop(ref As String, prop_name As String) As String
 
             Try
-                Dim dev As DeviceClass = Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
+                Dim dev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
                 If dev IsNot Nothing Then
                     Return CallByNameLocal(dev, dev.GetType, prop_name, CallType.Get, {Nothing})
                 End If
@@ -219,7 +219,7 @@ Partial Module Global_UtilsHS4
 
 
             Try
-                Dim dev As DeviceClass = Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
+                Dim dev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
                 If dev IsNot Nothing Then
                     Return dev.Version
                 End If
@@ -233,9 +233,9 @@ Partial Module Global_UtilsHS4
         ''' </summary>
         Public Shared Function device_name_full(ByVal sref As String, Optional include_root As Boolean = False, Optional exclude_location As Boolean = False) As String
             Try
-                Dim dev As DeviceClass = Global_Utils.GetDeviceByRef(Convert.ToInt32(sref))
+                Dim dev As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(sref))
                 If dev IsNot Nothing Then
-                    Return Global_Utils.DeviceName(dev, include_root, False, exclude_location)
+                    Return Scheduler.Global_Utils.DeviceName(dev, include_root, False, exclude_location)
                 End If
             Catch ex As Exception
 
@@ -386,11 +386,11 @@ Partial Module Global_UtilsHS4
         ''' example, "a\..\..\x.txt" resolves above html and throws.
         ''' </summary>
         Private Shared Function html_file_path(ByVal sfile As String) As String
-            Dim basedir As String = System.IO.Path.GetFullPath(Global_Utils.FixPath(String.Concat(gExePath, "\html\")))
+            Dim basedir As String = System.IO.Path.GetFullPath(Scheduler.Global_Utils.FixPath(String.Concat(gExePath, "\html\")))
             ' The trailing separator makes the prefix test match a whole folder name, so a sibling
             ' folder such as "html2" does not count as being inside "html".
             If Not basedir.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString) Then basedir &= System.IO.Path.DirectorySeparatorChar
-            Dim fullpath As String = System.IO.Path.GetFullPath(Global_Utils.FixPath(String.Concat(gExePath, "\html\", sfile)))
+            Dim fullpath As String = System.IO.Path.GetFullPath(Scheduler.Global_Utils.FixPath(String.Concat(gExePath, "\html\", sfile)))
             ' Paths are compared case-insensitively only where the separator is a backslash, and
             ' ordinally elsewhere.
             Dim comparison As StringComparison = If(System.IO.Path.DirectorySeparatorChar = "\"c, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -442,7 +442,7 @@ Partial Module Global_UtilsHS4
 
 
                 Dim iref As Integer = Convert.ToInt32(ref)
-                Dim devc As DeviceClass = Global_Utils.GetDeviceByRef(iref)
+                Dim devc As DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(iref)
                 If devc IsNot Nothing Then
                     Dim vspairs As List(Of VSVGPairs.VSPair) = sort_vspairs(iref)
                     Dim vsp As VSVGPairs.VSPair = vspairs(index)

@@ -283,7 +283,7 @@ Partial Class Web_Server
             gHostIP = Global_Utils.GetIPv4_6(IPE, Sockets.AddressFamily.InterNetwork).ToString
             WriteMon("Web Server", "Local IP address is: " & gHostIP)
 
-            gServerAddressBind = Scheduler.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
+            gServerAddressBind = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
 
             'start thread to listen for connections from a browser
             HTTPServerThread = New Thread(AddressOf ListenThread)

@@ -47,7 +47,7 @@ Partial Public Class HSTServer
                                client.IsAuthenticated = True And _
                                Not (client.Client_Type = ClientConnection.Client_Types.Client_Type_HST_Designer) Then
                                 Try
-                                    If Global_Vars.gDebugHSTouch Then
+                                    If SyvoNia.Global_Vars.gDebugHSTouch Then
                                         Dim tmsg As String = strMessage
                                         tmsg = tmsg.Replace(Chr(3), "[3]")
                                         tmsg = tmsg.Replace(Chr(4), "[4]")
@@ -83,7 +83,7 @@ Partial Public Class HSTServer
                            client.IsAuthenticated = True And _
                            client.Client_Type = ClientConnection.Client_Types.Client_Type_HST_Designer Then
                             Try
-                                If Global_Vars.gDebugHSTouch Then
+                                If SyvoNia.Global_Vars.gDebugHSTouch Then
                                     WriteDebug("SendToDesignerClient " & client.Name & " Data:" & strMessage)
                                 End If
                                 client.SendData(strMessage)

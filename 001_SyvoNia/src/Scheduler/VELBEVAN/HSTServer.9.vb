@@ -249,7 +249,7 @@ Partial Public Class HSTServer
             If setting = "longitude" Then setting = "gLongitude"
             If setting = "latitude" Then setting = "gLatitude"
             If IsRelativeInnerPath(strFile) Then
-                strReturn = Global_Utils.GetSettingWithFile("", Command_Args.dataArray(3), setting, "", strFile)
+                strReturn = SyvoNia.Global_Utils.GetSettingWithFile("", Command_Args.dataArray(3), setting, "", strFile)
             Else
                 WriteDebug("GetINISetting file name not accepted: " & strFile)
                 ' A rejected file name replies with an empty value, the same as an unset setting.

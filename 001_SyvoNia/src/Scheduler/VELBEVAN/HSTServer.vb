@@ -60,28 +60,28 @@ Partial Public Class HSTServer
 
                 End Try
             End If
-            Global_Vars.gHSTouchPlug = New Scheduler.PluginHolder
-            Global_Vars.gHSTouchPlug.obj_ref = New HSTouchHSPI
+            SyvoNia.Global_Vars.gHSTouchPlug = New Scheduler.PluginHolder
+            SyvoNia.Global_Vars.gHSTouchPlug.obj_ref = New HSTouchHSPI
 
-            SyvoNia.Global_Vars.gHSTouchEnabled = Trim(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gHSTouchEnabled", "True", "velbeVan.ini"))
-            SyvoNia.Global_Vars.gDebugHSTouch = Trim(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gDebugHSTouch", "False", "velbeVan.ini"))
-            SyvoNia.Global_Vars.weatherapikey = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "weatherapikey", "", "velbeVan.ini")
-            SyvoNia.Global_Vars.speakeruser = Scheduler.Global_Utils.GetConfigSetting("", "Settings", "speakeruser", "default")
-            SyvoNia.Global_Vars.speakerpass = Scheduler.Global_Utils.GetConfigSetting("", "Settings", "speakerpass", "default")
+            SyvoNia.Global_Vars.gHSTouchEnabled = Trim(SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "gHSTouchEnabled", "True", "velbeVan.ini"))
+            SyvoNia.Global_Vars.gDebugHSTouch = Trim(SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "gDebugHSTouch", "False", "velbeVan.ini"))
+            SyvoNia.Global_Vars.weatherapikey = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "weatherapikey", "", "velbeVan.ini")
+            SyvoNia.Global_Vars.speakeruser = SyvoNia.Global_Utils.GetConfigSetting("", "Settings", "speakeruser", "default")
+            SyvoNia.Global_Vars.speakerpass = SyvoNia.Global_Utils.GetConfigSetting("", "Settings", "speakerpass", "default")
             ' The stored password is hex-decoded and then decrypted. If either step gives an empty
             ' string, the value read from settings is kept as it is.
             If SyvoNia.Global_Vars.speakerpass <> "" Then
                 Dim q As String = SyvoNia.Global_Utils.DecodeHex(SyvoNia.Global_Vars.speakerpass, Nothing)
                 If q <> "" Then
-                    q = CryptoAPI.DecryptData(q, Global_Vars.CRYPTO_PW, "", "")
+                    q = CryptoAPI.DecryptData(q, SyvoNia.Global_Vars.CRYPTO_PW, "", "")
                     If q <> "" Then SyvoNia.Global_Vars.speakerpass = q
                 End If
             End If
-            SyvoNia.Global_Vars.screenpasscode = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "screenpasscode", "", "velbeVan.ini")
-            SyvoNia.Global_Vars.hres = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "hres", "320", "velbeVan.ini")
-            SyvoNia.Global_Vars.vres = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "vres", "240", "velbeVan.ini")
-            SyvoNia.Global_Vars.gFoscamDiscover = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gFoscamDiscover", "True", "velbeVan.ini")
-            SyvoNia.Global_Vars.gFrameRate = Convert.ToInt32(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "gFrameRate", "10", "velbeVan.ini"))
+            SyvoNia.Global_Vars.screenpasscode = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "screenpasscode", "", "velbeVan.ini")
+            SyvoNia.Global_Vars.hres = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "hres", "320", "velbeVan.ini")
+            SyvoNia.Global_Vars.vres = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "vres", "240", "velbeVan.ini")
+            SyvoNia.Global_Vars.gFoscamDiscover = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "gFoscamDiscover", "True", "velbeVan.ini")
+            SyvoNia.Global_Vars.gFrameRate = Convert.ToInt32(SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "gFrameRate", "10", "velbeVan.ini"))
             ' A value of 0 or one above 30 is replaced by 10, so 45 becomes 10 and 25 is kept.
             If SyvoNia.Global_Vars.gFrameRate > 30 Or SyvoNia.Global_Vars.gFrameRate = 0 Then SyvoNia.Global_Vars.gFrameRate = 10
 
@@ -148,7 +148,7 @@ Partial Public Class HSTServer
                 Try
                     ' If the setting cannot be read or converted, port_num keeps its last value,
                     ' which is 0 on the first pass, and the default port is used below.
-                    port_num = Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "PortNumber", PORT_NUM.ToString, "velbeVan.ini")
+                    port_num = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "PortNumber", PORT_NUM.ToString, "velbeVan.ini")
 
                 Catch
                 End Try

@@ -652,7 +652,7 @@ Public Module Module1
 		Dim RSSUpdateInterval As Integer = 9
 		Dim newData As String = ""
 
-		RSSUpdateInterval = CInt(Val(Trim(Scheduler.Global_Utils.GetSettingWithFile("", "Settings", "RSSUpdateInterval", "30", "velbeVan.ini"))))
+		RSSUpdateInterval = CInt(Val(Trim(SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "RSSUpdateInterval", "30", "velbeVan.ini"))))
 
 		SyvoNia.Global_Vars2.hsiface.WriteLog(IFACE_NAME, "RSS watch thread started. Update interval is " & RSSUpdateInterval.ToString & " Minute(s).")
 

@@ -43,7 +43,7 @@ Namespace Scheduler.VELBEVAN
                     Dim sPass2 As String = SyvoNia.Global_Utils.DecodeHex(sPass, Nothing)
                     'Decode hex and decrypt the HEX string
                     If sPass2 <> "" Then
-                        sPass2 = DecryptData(sPass2, Scheduler.Global_Vars.CRYPTO_PW, "", "")
+                        sPass2 = DecryptData(sPass2, SyvoNia.Global_Vars.CRYPTO_PW, "", "")
                         'Save the password for use here
                         If sPass2 <> "" Then sPass = sPass2
                     End If

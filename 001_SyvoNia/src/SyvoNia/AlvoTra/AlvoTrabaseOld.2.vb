@@ -71,7 +71,7 @@ Partial Public Class AlvoTrabaseOld
                 ' First we do a test to ensure that we should save this
                 Dim PEDtest As New PlugExtraData.clsPlugExtraData
                 Try
-                    If Scheduler.Global_Utils.DeSerializeObject(bytes, PEDtest) Then
+                    If SyvoNia.Global_Utils.DeSerializeObject(bytes, PEDtest) Then
                         ' The original dv.HSPlugExtraData is stored, not PEDtest. PEDtest only
                         ' proves the serialized bytes can be read back.
                         d.AddNamed(name, dv.HSPlugExtraData)
@@ -306,7 +306,7 @@ Partial Public Class AlvoTrabaseOld
                 ' The [D] tag marks a deserialize failure, whether DeSerializeObject returns False
                 ' or throws. The [S] tag marks a serialize failure, so the log shows which half of
                 ' the round trip rejected the record.
-                If Not Scheduler.Global_Utils.DeSerializeObject(bArray, test2) Then
+                If Not SyvoNia.Global_Utils.DeSerializeObject(bArray, test2) Then
                     WriteMon("Error", "Data for " & Scheduler.Global_Utils.DeviceName(dv, False, False, False) & " (" & dv.HSRef.ToString & ") failed a database storage test [D] and will NOT be saved.", "", 0, "HomeSeer", 0, True, 0, 0)
                     Return Nothing
                 End If

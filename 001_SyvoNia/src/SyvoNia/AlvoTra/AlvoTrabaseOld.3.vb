@@ -84,7 +84,7 @@ Partial Public Class AlvoTrabaseOld
 			If SerializeObject(plugdata, buf) Then
 				Dim h2 As New clsPlugExtraDataV2
 				Try
-					If Scheduler.Global_Utils.DeSerializeObject(buf, h2) Then
+					If SyvoNia.Global_Utils.DeSerializeObject(buf, h2) Then
 						' The copy read back from buf is stored, not plugdata, so the stored
 						' object is one already shown to survive deserialization.
 						ds.AddNamed(s, h2)
@@ -328,7 +328,7 @@ Partial Public Class AlvoTrabaseOld
 				' is what gets returned.
 				Dim ds2 As New clsDBStoreV2
 				Try
-					If Scheduler.Global_Utils.DeSerializeObject(buf, ds2) = False Then
+					If SyvoNia.Global_Utils.DeSerializeObject(buf, ds2) = False Then
 						WriteMon("Error", "Data for " & Scheduler.Global_Utils.DeviceName(dv, False, False, False) & " (" & dv.HSRef.ToString & ") failed a database storage test [D] and will NOT be saved.", "", 0, "HubServer", 0, True, 0, 0)
 						Return Nothing
 					End If

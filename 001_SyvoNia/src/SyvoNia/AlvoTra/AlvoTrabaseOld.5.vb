@@ -159,7 +159,7 @@ Partial Public Class AlvoTrabaseOld
                                 If ObjectVer > 100 Then
                                     Dim tdbs2 As clsDBStoreV2 = Nothing
                                     tdbs2 = New clsDBStoreV2
-                                    If Not Scheduler.Global_Utils.DeSerializeObject(bytearraybin, tdbs2) Then
+                                    If Not SyvoNia.Global_Utils.DeSerializeObject(bytearraybin, tdbs2) Then
                                         WriteMon("Warning", "Unable to load device-1 " & dvRead.HSName, "", 0, "HomeSeer", 0, True, 0, 0)
                                         ' Ref stays 0 when the row has no ref column, and such
                                         ' rows are not recorded in BadDevices.
@@ -178,7 +178,7 @@ Partial Public Class AlvoTrabaseOld
                                 Else
                                     Dim tdbs1 As clsDBStore = Nothing
                                     tdbs1 = New clsDBStore
-                                    If Not Scheduler.Global_Utils.DeSerializeObject(bytearraybin, tdbs1) Then
+                                    If Not SyvoNia.Global_Utils.DeSerializeObject(bytearraybin, tdbs1) Then
                                         WriteMon("Warning", "Unable to load device-2 " & dvRead.HSName, "", 0, "HomeSeer", 0, True, 0, 0)
                                         If Ref > 0 Then
                                             Try
@@ -195,7 +195,7 @@ Partial Public Class AlvoTrabaseOld
 
                                 If dvRet Is Nothing Then Return False
                             Else
-                                If Not Scheduler.Global_Utils.DeSerializeObject(bytearraybin, dvRet) Then
+                                If Not SyvoNia.Global_Utils.DeSerializeObject(bytearraybin, dvRet) Then
                                     WriteMon("Warning", "Unable to load device-3 " & dvRead.HSName, "", 0, "HomeSeer", 0, True, 0, 0)
                                     If Ref > 0 Then
                                         Try

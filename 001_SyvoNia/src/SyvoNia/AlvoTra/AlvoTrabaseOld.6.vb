@@ -140,7 +140,7 @@ Namespace SyvoNia.AlvoTra
               Try
                 ' On a failed deserialize the event's ref is recorded as bad and False is
                 ' returned. No resave is queued.
-                If Not Scheduler.Global_Utils.DeSerializeObject(b, evRet) Then
+                If Not SyvoNia.Global_Utils.DeSerializeObject(b, evRet) Then
                   WriteMon("Warning", "Could not load event " & theev.Name & " due to an error.", "", 0, "HomeSeer", 0, True, 0, 0)
                   Try
                     BadEventsList.Add(theev.evRef, theev.evRef)
@@ -300,7 +300,7 @@ Namespace SyvoNia.AlvoTra
                     Continue While
                   End If
                   Try
-                    If Not Scheduler.Global_Utils.DeSerializeObject(b, theret) Then
+                    If Not SyvoNia.Global_Utils.DeSerializeObject(b, theret) Then
                       WriteMon("Warning", "Unable to counter from event, name: " & temp_countername, "", 0, "HomeSeer", 0, True, 0, 0)
                       theret = Nothing
                       Continue While
@@ -630,7 +630,7 @@ Namespace SyvoNia.AlvoTra
                     Continue While
                   End If
                   Try
-                    If Not Scheduler.Global_Utils.DeSerializeObject(b, theret) Then
+                    If Not SyvoNia.Global_Utils.DeSerializeObject(b, theret) Then
                       WriteMon("Warning", "Unable to load timer, name: " & temp_timername, "", 0, "HomeSeer", 0, True, 0, 0)
                       theret = Nothing
                       Continue While

@@ -574,7 +574,7 @@ Namespace SyvoNia.AlvoTra
                                     If ByteArray Is Nothing Then GoTo skipper
                                     If ByteArray.Length < 1 Then GoTo skipper
                                     Try
-                                        If Scheduler.Global_Utils.DeSerializeObject(ByteArray, devG) = False Then
+                                        If SyvoNia.Global_Utils.DeSerializeObject(ByteArray, devG) = False Then
                                             WriteMon("Warning", "Unable to load event group, name: " & theGroup, "", 0, "HomeSeer", 0, True, 0, 0)
                                             devG = Nothing
                                             GoTo skipper

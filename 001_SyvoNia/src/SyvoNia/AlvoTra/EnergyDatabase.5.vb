@@ -16,7 +16,7 @@ Namespace SyvoNia.AlvoTra
             Dim rcdem As New List(Of EnergyAPIModule.EnergyData)
 
             ' An empty or missing query returns an empty list without opening the database.
-            If (Global_Utils.StringIsNullOrEmpty(sq1)) Then Return rcdem
+            If (Scheduler.Global_Utils.StringIsNullOrEmpty(sq1)) Then Return rcdem
 
             Dim conn As SQLiteConnection = Nothing
             Dim comm As SQLiteCommand = Nothing

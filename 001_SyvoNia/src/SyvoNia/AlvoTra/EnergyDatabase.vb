@@ -370,9 +370,9 @@ Partial Friend Class EnergyDatabase
                 Try
                     ' The RateUpdated setting makes this rate backfill run once. It is saved only
                     ' after the UPDATE succeeds, so a failed UPDATE is retried on the next run.
-                    RateUpdated = CBool(Scheduler.Global_Utils.GetConfigSetting("", "Settings", "RateUpdated", CStr(False)))
+                    RateUpdated = CBool(SyvoNia.Global_Utils.GetConfigSetting("", "Settings", "RateUpdated", CStr(False)))
                     If RateUpdated = False Then 'check for updating rates from config file
-                        Dim gEnergyRate As Double = Convert.ToDouble(Scheduler.Global_Utils.GetConfigSetting("", "Settings", "gEnergyRatekwh", ".13"))
+                        Dim gEnergyRate As Double = Convert.ToDouble(SyvoNia.Global_Utils.GetConfigSetting("", "Settings", "gEnergyRatekwh", ".13"))
                         SQLCommand1 = SQLconnect.CreateCommand
                         ' Rows whose Rate is exactly 0 or 1 are overwritten with the configured
                         ' rate, e.g. 1 becomes 0.13 with the default setting.
@@ -380,7 +380,7 @@ Partial Friend Class EnergyDatabase
                         SQLCommand1.CommandText = SQLCommand
                         SQLCommand1.Parameters.AddWithValue("@Rate", gEnergyRate)
                         SQLCommand1.ExecuteNonQuery()
-                        Scheduler.Global_Utils.SaveConfigSetting("", "Settings", "RateUpdated", True, False, "")
+                        SyvoNia.Global_Utils.SaveConfigSetting("", "Settings", "RateUpdated", True, False, "")
                     End If
                 Catch ex As Exception
                 Finally
