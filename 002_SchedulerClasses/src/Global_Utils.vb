@@ -12,8 +12,8 @@ Partial Public Module Global_Utils
         Private assemName As AssemblyName
 
     ''' <summary>
-    ''' A pattern is valid only if Regex.CompileToAssembly accepts it. Any exception counts as
-    ''' invalid, not only a parse error. Nothing, empty or whitespace-only patterns are rejected
+    ''' A pattern is valid only if Regex.CompileToAssembly accepts it, or, where the runtime cannot
+    ''' write that assembly (Mono), if Regex parses it. Any other exception counts as invalid. Nothing, empty or whitespace-only patterns are rejected
     ''' before compiling, and Pattern is never modified.
     ''' </summary>
     Public Function RegExPatternValid(ByRef Pattern As String) As Boolean
@@ -33,6 +33,8 @@ Partial Public Module Global_Utils
             Regex.CompileToAssembly(regexNetCompilationInfo, assemName)
         Catch ex As ArgumentException   ' pattern is not compiled
             Return False
+        Catch ex As PlatformNotSupportedException
+            Try : Dim r As New Regex(Pattern) : Catch : Return False : End Try
         Catch ex As Exception
             Return False
         End Try

@@ -281,6 +281,34 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub ReceivedMail_RegexSubjectAndPlainSender()
+        Dim t As New EvTrig_EMAIL With {.EmailFrom = "alarm@example.org", .EmailSubject = "^Zone \d+ open$", .EmailSubject_RegEx = True}
+        Assert.True(t.TriggerConfigured)
+        Assert.True(t.TriggerTrue(New eMailEntry With {.mFrom = "Alarm@Example.org", .mSubject = "Zone 3 open"}, Now))
+        Assert.False(t.TriggerTrue(New eMailEntry With {.mFrom = "alarm@example.org", .mSubject = "Zone 3 closed"}, Now))
+        Assert.False(t.TriggerTrue(New eMailEntry With {.mFrom = "other@example.org", .mSubject = "Zone 3 open"}, Now))
+        t.EmailSubject = "(unclosed"
+        Assert.False(t.TriggerConfigured)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceClass_SavedAsJsonKeepsPairsAndExtraData()
+        Dim dv As New DeviceClass With {.HSRef = 5, .HSName = "Porch", .HSdevValue = 100}
+        dv.VSPairs.SetValue(New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = 100, .Status = "On"})
+        dv.VGPairs.SetValue(New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 100, .Graphic = "on.png"})
+        dv.HSPlugExtraData.AddNamed("timername", "Laundry")
+        dv.HSAssociatedDevice_Add(6)
+        dv.dvMISC_Set(Enums.dvMISC.HIDDEN)
+        Dim settings As New JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.Auto}
+        Dim back As DeviceClass = JsonConvert.DeserializeObject(Of DeviceClass)(JsonConvert.SerializeObject(dv, settings), settings)
+        Assert.Equal("On", back.VSPairs.GetString(back.HSdevValue, "", Nothing))
+        Assert.Equal("on.png", back.VGPairs.GetGraphic(100))
+        Assert.Equal("Laundry", back.HSPlugExtraData.GetNamed("TimerName"))
+        Assert.Equal({6}, back.AssociatedDevices(Nothing))
+        Assert.True(back.dvMISC_Check(Enums.dvMISC.HIDDEN))
+    End Sub
+
+    <Fact>
     Public Sub DeviceClass_ChildFindsItsParent()
         Dim parent As New DeviceClass With {.HSRef = 1, .HSName = "Thermostat", .HSLocation = "Hall", .HSRelationshipRaw = Enums.eRelationship.Parent_Root}
         Dim child As New DeviceClass With {.HSRef = 2, .HSName = "Setpoint", .HSLocation = "Hall", .HSRelationshipRaw = Enums.eRelationship.Child}
