@@ -1,3 +1,4 @@
+Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 
@@ -38,7 +39,7 @@ Imports Newtonsoft.Json
     Public HSRelationshipRaw As Enums.eRelationship = Enums.eRelationship.Not_Set
     Public HSAssociatedDevices As Integer() = New Integer() {}
     Public HSLinkedDevice As Integer
-    Public HSPlugExtraData As New PlugExtraData.clsPlugExtraData
+    Public HSPlugExtraData As New HomeSeerAPI.PlugExtraData.clsPlugExtraData
     ''' <summary>The dvMISC flags.</summary>
     Public Misc As UInteger
     Public InvalidValue As Boolean
@@ -52,6 +53,11 @@ Imports Newtonsoft.Json
     <JsonIgnore()> Public NEW_InvalidValue As Boolean
     <JsonIgnore()> Public ChangedValueORString As Boolean
     <JsonIgnore()> Public HSTimeSinceChange As TimeSpan
+    ''' <summary>Properties of the plugin SDK that have no field here, as they were set.</summary>
+    <JsonProperty(ItemTypeNameHandling:=TypeNameHandling.Auto)> Public OtherProperties As New Dictionary(Of EProperty, Object)
+    ' The settings changed through SetPropertyByType since the server last told the plug-ins.
+    <NonSerialized()> Private mChangedSettings As New List(Of String)
+    <JsonIgnore()> Public SettingChanged_Time As Date
 
     <JsonIgnore()> Public Property HSAddress As String
         Get
@@ -188,12 +194,12 @@ Imports Newtonsoft.Json
         Return HSDeviceType
     End Function
 
-    Public Function PlugExtraData_Get(hs As Object) As PlugExtraData.clsPlugExtraData
+    Public Function PlugExtraData_Get(hs As Object) As HomeSeerAPI.PlugExtraData.clsPlugExtraData
         Return HSPlugExtraData
     End Function
 
-    Public WriteOnly Property PlugExtraData_Set(hs As Object) As PlugExtraData.clsPlugExtraData
-        Set(value As PlugExtraData.clsPlugExtraData)
+    Public WriteOnly Property PlugExtraData_Set(hs As Object) As HomeSeerAPI.PlugExtraData.clsPlugExtraData
+        Set(value As HomeSeerAPI.PlugExtraData.clsPlugExtraData)
             HSPlugExtraData = value
         End Set
     End Property
@@ -209,6 +215,96 @@ Imports Newtonsoft.Json
     Public Sub MISC_Clear(hs As Object, m As Enums.dvMISC)
         dvMISC_Clear(m)
     End Sub
+
+#End Region
+
+#Region "Properties of the plugin SDK"
+
+    ''' <summary>
+    ''' Sets a property as the plugin SDK names it, and records it as a changed setting.
+    ''' </summary>
+    Public Sub SetPropertyByType(Prop As EProperty, Value As Object)
+        Select Case Prop
+            Case EProperty.Name : HSName = CStr(Value)
+            Case EProperty.Location : HSLocation = CStr(Value)
+            Case EProperty.Location2 : HSLocation2 = CStr(Value)
+            Case EProperty.Address : HSAddress = CStr(Value)
+            Case EProperty.Code : HSCode = CStr(Value)
+            Case EProperty.Interface : HSInterface = CStr(Value)
+            Case EProperty.InterfaceInstance : HSInterfaceInstance = CStr(Value)
+            Case EProperty.Image : HSImage = CStr(Value)
+            Case EProperty.UserNote : HSUserNote = CStr(Value)
+            Case EProperty.UserAccess : HSUserAccess = CStr(Value)
+            Case EProperty.VoiceCommand : HSVoiceCommand = CStr(Value)
+            Case EProperty.Status : HSdevString = CStr(Value)
+            Case EProperty.Value : HSdevValue = CDbl(Value)
+            Case EProperty.Version : Version = CDbl(Value)
+            Case EProperty.Misc : Misc = CUInt(Value)
+            Case EProperty.LastChange : HSLast_Change = CDate(Value)
+            Case EProperty.Relationship : HSRelationshipRaw = CType(CInt(Value), Enums.eRelationship)
+            Case EProperty.AssociatedDevices : HSAssociatedDevices = CType(Value, IEnumerable(Of Integer)).ToArray
+            Case EProperty.PlugExtraData
+                Dim sdk As PlugExtraData = CType(Value, PlugExtraData)
+                HSPlugExtraData = New HomeSeerAPI.PlugExtraData.clsPlugExtraData
+                For Each key As String In sdk.NamedKeys
+                    HSPlugExtraData.AddNamed(key, sdk.GetNamed(key))
+                Next
+            Case Else : OtherProperties(Prop) = Value
+        End Select
+        SyncLock mChangedSettings
+            If Not mChangedSettings.Contains(Prop.ToString) Then mChangedSettings.Add(Prop.ToString)
+            SettingChanged_Time = Now
+        End SyncLock
+    End Sub
+
+    Public Function GetPropertyByType(Prop As EProperty) As Object
+        Select Case Prop
+            Case EProperty.Name : Return HSName
+            Case EProperty.Location : Return HSLocation
+            Case EProperty.Location2 : Return HSLocation2
+            Case EProperty.Address : Return HSAddress
+            Case EProperty.Code : Return HSCode
+            Case EProperty.Interface : Return HSInterface
+            Case EProperty.InterfaceInstance : Return HSInterfaceInstance
+            Case EProperty.Image : Return HSImage
+            Case EProperty.UserNote : Return HSUserNote
+            Case EProperty.UserAccess : Return HSUserAccess
+            Case EProperty.VoiceCommand : Return HSVoiceCommand
+            Case EProperty.Status : Return HSdevString
+            Case EProperty.Value : Return HSdevValue
+            Case EProperty.Version : Return Version
+            Case EProperty.Misc : Return Misc
+            Case EProperty.LastChange : Return HSLast_Change
+            Case EProperty.Relationship : Return CType(CInt(HSRelationshipRaw), ERelationship)
+            Case EProperty.AssociatedDevices : Return New HashSet(Of Integer)(AssociatedDevices(Nothing))
+            Case EProperty.PlugExtraData
+                Dim sdk As New PlugExtraData
+                For Each key As String In HSPlugExtraData.GetNamedKeys
+                    sdk.AddNamed(key, CStr(HSPlugExtraData.GetNamed(key)))
+                Next
+                Return sdk
+        End Select
+        Dim v As Object = Nothing
+        OtherProperties.TryGetValue(Prop, v)
+        Return v
+    End Function
+
+    Public ReadOnly Property ChangedSetting_Count As Integer
+        Get
+            Return mChangedSettings.Count
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The settings changed since the last call, comma-separated; the list is emptied.
+    ''' </summary>
+    Public Function ChangedSetting_Process() As String
+        SyncLock mChangedSettings
+            Dim s As String = String.Join(",", mChangedSettings)
+            mChangedSettings.Clear()
+            Return s
+        End SyncLock
+    End Function
 
 #End Region
 End Class
