@@ -1818,10 +1818,11 @@ Imports System.Web.UI
     ''' <summary>
     ''' Passes in the date to test.  Use DateTime.Now if checking to see if the trigger should be True now.
     ''' </summary>
-    ''' <param name="TrigDate"></param>
+    ''' <param name="TimeVal"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function TriggerTrue(ByVal TrigDate As DateTime) As Boolean
+    Public Function TriggerTrue(ByVal TimeVal As DateTime) As Boolean
+        Dim TrigDate As DateTime = TimeVal
         ' Subtype values outside 1..12 fail the IsDefined check and evaluate as False.
         Dim MyDateTrigger As enumDATE_Subtrigger = CType(mvarTriggerSubType, enumDATE_Subtrigger)
         If Not System.Enum.IsDefined(GetType(enumDATE_Subtrigger), MyDateTrigger) Then Return False
