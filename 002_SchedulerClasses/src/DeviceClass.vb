@@ -77,6 +77,11 @@ Imports Newtonsoft.Json
         End Set
     End Property
 
+    ''' <summary>The device list's name for the hidden flag.</summary>
+    Public Enum MISC_FLAG As UInteger
+        NoShow = Enums.dvMISC.HIDDEN
+    End Enum
+
     Public Function dvMISC_Check(m As Enums.dvMISC) As Boolean
         Return (Misc And CUInt(m)) <> 0
     End Function

@@ -55,7 +55,7 @@ Namespace SyvoNia
 
                     If usern = "" Then usern = "Unknown"
                     Try
-                        Selector = gSelectors.GetSelector(state.UserName, Scheduler.clsSelector.D_or_E.Event)
+                        Selector = gSelectors.GetSelector(state.UserName, Scheduler.clsSelector.D_or_E.Device)
                     Catch ae
                         Selector = Nothing
                     End Try
@@ -63,7 +63,7 @@ Namespace SyvoNia
                         Selector = New Scheduler.clsSelector.clsSelectorData(state.UserName)
                         PostBusy = False
                         If Selector Is Nothing Then Return "Error: creating storage for the view state failed"
-                        gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Event)
+                        gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Device)
                     End If
                     If parts IsNot Nothing Then
                         If parts.Count > 0 Then
@@ -113,7 +113,7 @@ Namespace SyvoNia
                             Selector.Select1 = allSel
                             Selector.Select2 = allSel
                             Selector.Select4 = allSel
-                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Event)
+                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Device)
                             Redraw = True
                         End If
                     Else
@@ -150,7 +150,7 @@ Namespace SyvoNia
                                             Else
                                                 Selector.Select1 = Split(value, "|")
                                             End If
-                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Event)
+                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Device)
                                             Redraw = True
                                         End If
 
@@ -169,7 +169,7 @@ Namespace SyvoNia
                                             Else
                                                 Selector.Select2 = Split(value, "|")
                                             End If
-                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Event)
+                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Device)
                                             Redraw = True
                                         End If
                                     ElseIf name.ToLower.Trim.StartsWith("type_filter_") AndAlso name.ToLower.Trim.EndsWith(".close") Then
@@ -187,7 +187,7 @@ Namespace SyvoNia
                                             Else
                                                 Selector.Select4 = Split(value, "|")
                                             End If
-                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Event)
+                                            gSelectors.Save(Selector, Scheduler.clsSelector.D_or_E.Device)
                                             Redraw = True
                                         End If
 
@@ -219,7 +219,7 @@ Namespace SyvoNia
                         If Redraw Then
                             If sViewDataKey IsNot Nothing Then
                                 Try
-                                    divToUpdate.Add("device_selectors", AddHidden("ViewKey", sViewDataKey.DataKey.ToString) & vbCrLf & GetStatusPage_Selectors(state.UserName, sViewDataKey.DataKey, Scheduler.clsSelector.D_or_E.Event, PAGE_NAME))
+                                    divToUpdate.Add("device_selectors", AddHidden("ViewKey", sViewDataKey.DataKey.ToString) & vbCrLf & GetStatusPage_Selectors(state.UserName, sViewDataKey.DataKey, Scheduler.clsSelector.D_or_E.Device, PAGE_NAME))
                                 Catch ae
                                 End Try
                                 Try
@@ -390,7 +390,7 @@ Namespace SyvoNia
 
                             If sViewKey < 1 Or sViewDataKey Is Nothing Then
                                 pageCommands.Add("newpage", PAGE_NAME)
-                                Exit Try
+                                GoTo PostDone
                             End If
 
                             Dim DeviceCount As Integer = Convert.ToInt32(parts("device_count"))
@@ -1325,7 +1325,7 @@ Namespace SyvoNia
 
                             Case "add_virtual_device"
                                 pageCommands.Add("newpage", "/deviceutility?edit=1")
-                                Exit Try
+                                GoTo PostDone
 
                             Case "wide_screen_on"
                                 gWideScreen = True
@@ -1626,6 +1626,7 @@ Namespace SyvoNia
 PostDone:
                 PostBusy = False
             Catch ex As Exception
+                PostBusy = False
                 WriteMon("Error", "In device utility postback: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             End Try
 

@@ -65,6 +65,33 @@ Partial Module Trigger
     End Sub
 
     ''' <summary>
+    ''' The trigger evaluator: waits for TriggerEvalEnqueue's signal (or 1 s), then hands every queued report to
+    ''' ProcessEventTriggerEvalItem, the priority queue first. Ends at shutdown.
+    ''' </summary>
+    Private Sub EventTriggerEvalDequeueTh()
+        Dim TrigEval As Classes.clsEventTriggerEval_BASE = Nothing
+        Do
+            Try
+                If gInShutDown Then Exit Do
+                AREV_TriggerEvaluator_EV.WaitOne(1000)
+                Do
+                    If gInShutDown Then Exit Do
+                    If gEventTriggerEvalPriorityQueue IsNot Nothing AndAlso gEventTriggerEvalPriorityQueue.TryDequeue(TrigEval) Then
+                    ElseIf gEventTriggerEvalQueue IsNot Nothing AndAlso gEventTriggerEvalQueue.TryDequeue(TrigEval) Then
+                    Else
+                        Exit Do
+                    End If
+                    ProcessEventTriggerEvalItem(TrigEval)
+                Loop
+            Catch exta As ThreadAbortException
+                Exit Do
+            Catch ex As Exception
+                WriteMon("Error", "In the event trigger evaluator: " & ex.Message)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' Handles one queued trigger report. It finds events whose main trigger matches the report,
     ''' checks the rest of that trigger's group, and queues each matching event at most once per
     ''' report. An exception stops this report and is logged.

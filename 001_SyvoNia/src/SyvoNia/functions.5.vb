@@ -47,11 +47,11 @@ Partial Module Global_UtilsHS4
             End If
             For Each eVal As Classes.TRIGGER_TYPE In [Enum].GetValues(GetType(Classes.TRIGGER_TYPE))
 
-                Dim TrigUI() As functions.structTNUI = Util_TriggerNameUIStart(eVal, ConditionsOnly, AllowGlobalCond)
+                Dim TrigUI() As eventsPageBuilder.structTNUI = Util_TriggerNameUIStart(eVal, ConditionsOnly, AllowGlobalCond)
                 If TrigUI Is Nothing Then Continue For
                 If TrigUI.Length < 1 Then Continue For
 
-                For Each TNUI As structTNUI In TrigUI
+                For Each TNUI As eventsPageBuilder.structTNUI In TrigUI
                     bActuallySelected = False
                     If TNUI.Text Is Nothing Then Continue For
                     If String.IsNullOrEmpty(TNUI.Text.Trim) Then Continue For
@@ -98,11 +98,11 @@ Partial Module Global_UtilsHS4
         ''' Returns the entries one trigger type contributes: none, one for a built-in type, or one
         ''' per plugin trigger. Each failure path returns an empty array, never Nothing.
         ''' </summary>
-        Private Shared Function Util_TriggerNameUIStart(ByVal TT As Classes.TRIGGER_TYPE, ConditionsOnly As Boolean, GlobalCond As Boolean) As structTNUI()
+        Private Shared Function Util_TriggerNameUIStart(ByVal TT As Classes.TRIGGER_TYPE, ConditionsOnly As Boolean, GlobalCond As Boolean) As eventsPageBuilder.structTNUI()
             'return the name and UI control name (if any) to show
             Dim TrigBase As Classes.EvTrig_BASE = Nothing
-            Dim colTNUIS As New List(Of structTNUI)
-            Dim TrigNameUI As structTNUI
+            Dim colTNUIS As New List(Of eventsPageBuilder.structTNUI)
+            Dim TrigNameUI As eventsPageBuilder.structTNUI
             If Not [Enum].IsDefined(GetType(Classes.TRIGGER_TYPE), TT) Then Return colTNUIS.ToArray
             ' The status condition type is offered only when global conditions are allowed.
             If TT = Classes.TRIGGER_TYPE.tt_statcond And Not GlobalCond Then Return colTNUIS.ToArray()
