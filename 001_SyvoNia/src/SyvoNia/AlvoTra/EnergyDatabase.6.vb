@@ -540,17 +540,6 @@ Partial Friend Class EnergyDatabase
 
     End Sub
 
-    Public Enum eGraphStat
-        LastHour
-        Today
-        ProjectedDay
-        Yesterday
-        ThisMonth
-        ProjectedMonth
-        LastMonth
-        ThisYear
-    End Enum
-
     ''' <summary>
     ''' Returns a string of stats for the given time frames.
     ''' </summary>
