@@ -599,7 +599,7 @@ Friend Class proxyPage
     _pagename = pagename
   End Sub
 
-  Public Overrides Function GetPage(ByRef state As HSCF.Communication.ScsServices.Service.StateObject, queryString As String) As String
+  Public Overrides Function GetPage(ByRef state As StateObject, queryString As String) As String
 
     Dim s As String
     Dim partparent As String
@@ -638,7 +638,7 @@ Friend Class proxyPage
 
   End Function
 
-  Public Overrides Function postBackProc(ByRef state As HSCF.Communication.ScsServices.Service.StateObject, Data As String) As String
+  Public Overrides Function postBackProc(ByRef state As StateObject, Data As String) As String
 
     Dim s As String
 

@@ -416,7 +416,7 @@ Partial Friend Class Web_Server
     ''' <param name="data"></param>
     ''' <param name="content_type"></param>
     ''' <remarks></remarks>
-    Friend Sub tcpsend_data(ByRef state As StateObject, ByRef data As String, content_type As String)
+    Friend Sub tcpsend_data(ByRef state As StateObject, ByRef data As String, Optional content_type As String = "text/html")
         Dim st As New StringBuilder
         Dim errmsg As String = "200 OK"
 

@@ -1485,11 +1485,6 @@ Partial Public Class Web_UI_BootstrapDefault
         Exit Sub
     End Sub
 
-    Private Shared Function IsPathInsideFolder(ByVal baseFolder As String, ByVal candidate As String) As Boolean
-        Dim fullBase = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim fullPath = Path.GetFullPath(candidate)
-        Return fullPath.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase)
-    End Function
 
 End Class
 End Namespace
