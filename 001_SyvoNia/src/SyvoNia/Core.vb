@@ -54,6 +54,33 @@ Partial Friend Module Global_Lists
 End Module
 
 ''' <summary>
+''' The log page's filter and paging, shared by the log store (clsLogging) and the log page.
+''' </summary>
+Public Module Web_UI_Log_Globals
+    Public Log_Date_Start As Date = Date.MinValue
+    Public Log_Date_End As Date = Date.MaxValue
+    Public Log_Time_Start_HR As Integer
+    Public Log_Time_Start_MN As Integer
+    Public Log_Time_End_HR As Integer = 23
+    Public Log_Time_End_MN As Integer = 59
+    Public Log_Priority As Integer
+    Public Log_Show_NoPri As Boolean = True
+    Public Log_Type As String = ""
+    Public Log_From As String = ""
+    Public Log_ErrorCode As Integer
+    Public Log_ErrorCode_ShowAll As Boolean
+    Public Log_Entry_Text As String = ""
+    Public Log_Entry_Regex As Boolean
+    Public Log_Show_From As Boolean = True
+    Public Log_Hide_FE As Boolean
+    Public Log_Page_Index As Integer
+    Public Log_Page_Filtered_Start_Index As Integer
+    Public Log_Page_Filtered_Last_Index As Integer
+    Public Log_Page_Start_Col As New SortedList
+    Public GetLogHTML_LastID As Long
+End Module
+
+''' <summary>
 ''' The web server's table of compiled pages, made once at the start.
 ''' </summary>
 Public Class HSCompWebTable
@@ -137,6 +164,10 @@ Partial Module Global_Utils
             If p.Id <> Process.GetCurrentProcess.Id AndAlso String.Equals(LinuxProcess.BareName(p.ProcessName), sName, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False
+    End Function
+
+    Public Function FileExists(ByVal sFile As String) As Boolean
+        Return Not StringIsNullOrEmpty(sFile) AndAlso File.Exists(FixPath(sFile))
     End Function
 
     Public Function HexToDec(ByVal sHex As String) As Integer
@@ -241,6 +272,58 @@ Partial Module Global_Utils
             Console.WriteLine("In SetLogEvent: " & ex.Message)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The date rounded to the interval (second, minute, hour or day): to the nearest one, or up with
+    ''' bRoundUp.
+    ''' </summary>
+    Public Function DateTimeRound(ByVal dt As Date, ByVal Interval As DateInterval, ByVal bRoundUp As Boolean) As Date
+        Dim ticks As Long
+        Select Case Interval
+            Case DateInterval.Second : ticks = TimeSpan.TicksPerSecond
+            Case DateInterval.Minute : ticks = TimeSpan.TicksPerMinute
+            Case DateInterval.Hour : ticks = TimeSpan.TicksPerHour
+            Case Else : ticks = TimeSpan.TicksPerDay
+        End Select
+        Dim r As Long = dt.Ticks Mod ticks
+        If r = 0 Then Return dt
+        If bRoundUp OrElse r * 2 >= ticks Then Return New Date(dt.Ticks - r + ticks, dt.Kind)
+        Return New Date(dt.Ticks - r, dt.Kind)
+    End Function
+
+#Region "Device change events"
+
+    ''' <summary>
+    ''' Tells the plug-ins and scripts that asked for value changes.
+    ''' </summary>
+    Public Sub SetValueChange(ByVal dv As Classes.DeviceClass, ByVal NewValue As Double, ByVal OldValue As Double)
+        SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE, {DeviceAddress(dv), NewValue, OldValue, dv.HSRef})
+    End Sub
+
+    Public Sub SetStringChangeEvent(ByVal dv As Classes.DeviceClass, ByVal NewString As String)
+        SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.STRING_CHANGE, {DeviceAddress(dv), NewString, dv.HSRef})
+    End Sub
+
+    ''' <summary>
+    ''' Runs the status-change scripts (they are called back on DEVICE_STATUS_CHANGE).
+    ''' </summary>
+    Public Sub SetValueStringChangeRunScript(ByVal dv As Classes.DeviceClass, ByVal NewValue As Double, ByVal OldValue As Double)
+        SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.DEVICE_STATUS_CHANGE, {DeviceAddress(dv), NewValue, OldValue, dv.HSRef})
+    End Sub
+
+    Private Sub SendDeviceEvent(ByVal evType As HomeSeerAPI.Enums.HSEvent, ByVal Parms() As Object)
+        Dim oParms(Parms.Length) As Object
+        Try
+            oParms(0) = CInt(evType)
+            Array.Copy(Parms, 0, oParms, 1, Parms.Length)
+            If hsiface Is Nothing Then Exit Sub
+            hsiface.SendEventCallBack(evType, oParms)
+        Catch ex As Exception
+            If gInShutDown = False Then WriteMon("Error", "In SendDeviceEvent: " & ex.Message, "", 0, "", 0, False, 0, 0)
+        End Try
+    End Sub
+
+#End Region
 
 End Module
 

@@ -58,11 +58,67 @@ Public Class clsDBStoreV2
     Inherits clsDBStore
 End Class
 
+''' <summary>
+''' A plug-in's extra data of a device as the legacy .hsd records keep it: named and unnamed values.
+''' </summary>
+<Serializable()>
+Public Class clsPlugExtraDataV2
+    Inherits clsDBStore
+    Private mUnNamed As New ArrayList
+
+    Public Sub AddUnNamed(ByVal oValue As Object)
+        mUnNamed.Add(oValue)
+    End Sub
+
+    Public Function GetAllUnNamed() As Object()
+        Return mUnNamed.ToArray
+    End Function
+End Class
+
 Friend Enum Reminder_Type As Integer
     Speak = 0
     Email = 1
     Phone = 2
 End Enum
+
+''' <summary>
+''' How the device page shows the devices (setting gDeviceViewFormat).
+''' </summary>
+Public Enum DeviceViewFormatValues As Integer
+    List = 0
+    Grid = 1
+    Rich = 2
+End Enum
+
+''' <summary>
+''' Sunrise, sunset and solar noon of today for a place (NOAA's approximation). Longitude and
+''' TimeZone count west as positive (71.03 and 5 for 71.03 W at UTC-5); DaySavings adds an hour.
+''' </summary>
+Public Class clsSunrise
+    Public Latitude As Double
+    Public Longitude As Double
+    Public TimeZone As Double
+    Public DaySavings As Boolean
+    Public Sunrise As Date
+    Public Sunset As Date
+    Public SolarNoon As Date
+
+    Public Sub CalculateSun()
+        Dim today As Date = Date.Today
+        Dim g As Double = 2 * Math.PI / 365 * (today.DayOfYear - 1)
+        Dim eqTime As Double = 229.18 * (0.000075 + 0.001868 * Math.Cos(g) - 0.032077 * Math.Sin(g) - 0.014615 * Math.Cos(2 * g) - 0.040849 * Math.Sin(2 * g))
+        Dim decl As Double = 0.006918 - 0.399912 * Math.Cos(g) + 0.070257 * Math.Sin(g) - 0.006758 * Math.Cos(2 * g) + 0.000907 * Math.Sin(2 * g) - 0.002697 * Math.Cos(3 * g) + 0.00148 * Math.Sin(3 * g)
+        Dim lat As Double = Latitude * Math.PI / 180
+        Dim cosHA As Double = Math.Cos(90.833 * Math.PI / 180) / (Math.Cos(lat) * Math.Cos(decl)) - Math.Tan(lat) * Math.Tan(decl)
+        Dim ha As Double = Math.Acos(Math.Max(-1, Math.Min(1, cosHA))) * 180 / Math.PI
+        ' minutes after local midnight: UTC minutes, less the zone, plus the summer hour
+        Dim shift As Double = -TimeZone * 60 + If(DaySavings, 60, 0)
+        Dim noon As Double = 720 + 4 * Longitude - eqTime + shift
+        SolarNoon = today.AddMinutes(noon)
+        Sunrise = today.AddMinutes(noon - 4 * ha)
+        Sunset = today.AddMinutes(noon + 4 * ha)
+    End Sub
+End Class
 
 Public Class clsDHMS
     Public iDays As Integer
@@ -93,6 +149,23 @@ End Enum
 End Namespace
 
 Namespace Scheduler.Classes
+
+''' <summary>
+''' A string built up piece by piece (Add), read whole (value).
+''' </summary>
+Public Class clsString
+    Private sb As New Text.StringBuilder
+
+    Public Sub Add(ByVal s As String)
+        sb.Append(s)
+    End Sub
+
+    Public ReadOnly Property value As String
+        Get
+            Return sb.ToString
+        End Get
+    End Property
+End Class
 
 ''' <summary>
 ''' The options of a control parsed by ParseAttributes.

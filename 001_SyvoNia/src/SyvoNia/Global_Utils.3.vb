@@ -141,9 +141,9 @@ Partial Module Global_Utils
                 ' content is passed whole with an empty password. HSENC2 does not start with ENC,
                 ' so the two cases cannot overlap.
                 If contentsUni.StartsWith("ENC") Then
-                    dcontents = DecryptData(contentsUni.Substring(3), CRYPTO_PW, "", "")
+                    dcontents = CryptoAPI.DecryptData(contentsUni.Substring(3), CRYPTO_PW, "", "")
                 Else
-                    dcontents = DecryptData(contentsUni, "", "", "")
+                    dcontents = CryptoAPI.DecryptData(contentsUni, "", "", "")
                 End If
 
                 ' Decrypted text of 2 characters or fewer is rejected.

@@ -278,7 +278,7 @@ Partial Module Global_Utils
 
 	End Function
 
-	Public Sub SortAscending(ByRef ValueList() As Pair)
+	Public Sub SortAscending(ByRef ValueList() As HomeSeerAPI.Pair)
 		On Error Resume Next
 
 		' use the insertion sort method to sort the global
@@ -653,7 +653,7 @@ Partial Module Global_Utils
 
 	Public Function FormDropDown(ByRef label As String, _
 				ByRef Field_Name As String, _
-				ByRef options() As Pair, _
+				ByRef options() As HomeSeerAPI.Pair, _
 				ByRef option_count As Integer, _
 				ByRef selected As Integer, _
 				Optional ByRef OnChange As Boolean = False, _

@@ -579,7 +579,7 @@ ErrorPoint:
 		Dim objRegExp As Regex
 
 		Dim strOutput As String = ""
-		objRegExp = New System.Text.RegularExpressions.Regex("<(.|\n)+?>", Text.RegularExpressions.RegexOptions.IgnoreCase)
+		objRegExp = New System.Text.RegularExpressions.Regex("<(.|\n)+?>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
 		' Replace all HTML tag matches with the empty string
 		strOutput = objRegExp.Replace(strHTML, "")

@@ -167,7 +167,7 @@ Partial Module Global_Utils
         DefaultEvent(ev, unique_name, new_name, Group, sType)
 
         EventManager.AddEvent(ev, True)
-        DoDBConfigItem(Classes.DBDoWhat.SaveRecord, ev, ev.evRef)
+        AlvoTra.DoDBConfigItem(Classes.DBDoWhat.SaveRecord, ev, ev.evRef)
     End Sub
 
     Public Sub DefaultEvent(ByRef ev As EventClass, unique_name As Boolean, new_name As String, Group As String, sType As String)

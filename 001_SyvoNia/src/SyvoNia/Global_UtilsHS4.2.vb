@@ -17,9 +17,7 @@ Partial Module Global_UtilsHS4
     Partial Public NotInheritable Class functions
         Public Shared filename As String = ""
 
-        Private Shared Property state As StateObject
 
-        Private Shared Property Initialized As Boolean
 
         ''' <summary>
         ''' All members are Shared, so instances are never needed.
@@ -101,7 +99,6 @@ Partial Module Global_UtilsHS4
 #Region "functions related to session persistence"
 
 
-        Private Shared Property plugwrapper_pluginid As String
 
         ''' <summary>
         ''' Concurrent maps, because these are shared by every request thread.
@@ -132,7 +129,6 @@ Partial Module Global_UtilsHS4
 
 #Region "Functions and subs related to error handling and logging"
 
-        Public Shared Property error_page_message As String
 
 #End Region
 
@@ -153,7 +149,6 @@ Partial Module Global_UtilsHS4
 #Region "functionalities related to cameras"
 
 
-        Public Shared last_authorized As DateTime
 
         Public Shared _video_to_play As String = ""
 
@@ -164,7 +159,6 @@ Partial Module Global_UtilsHS4
 
 #Region "functionalities related to the event log"
 
-        Private Shared Property StartIndex As Integer
 
         Private Shared EndIndex As Integer
 

@@ -550,7 +550,6 @@ Partial Friend Module Global_UtilsHS4
         Public Shared Property setup_tab_selected_id As String
 
         Public Shared Property Initialized As Boolean
-        Public Shared Property user As String
 
 
         Public Shared Function location1_display_first() As Boolean

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.IO
 
 Namespace SyvoNia
-Partial Module Global_UtilsVALBEDEX
+Partial Module Global_UtilsHS4
 
     Partial Class functions
 

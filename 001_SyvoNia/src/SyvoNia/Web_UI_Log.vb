@@ -45,17 +45,17 @@ Public Class Web_UI_Log
     ''' show-source flags are not part of the test.
     ''' </summary>
     Private Function FilterSet() As Boolean
-        If Log_Date_Start.Year = AppStartDateTime.Year _
-        And Log_Date_Start.Month = AppStartDateTime.Month _
-        And Log_Date_Start.Day = AppStartDateTime.Day _
-        And Log_Date_Start.Hour = AppStartDateTime.Hour _
-        And Log_Date_Start.Minute = AppStartDateTime.Minute _
-        And Log_Date_Start.Second = AppStartDateTime.Second _
+        If Log_Date_Start.Year = SC_Main.AppStartDateTime.Year _
+        And Log_Date_Start.Month = SC_Main.AppStartDateTime.Month _
+        And Log_Date_Start.Day = SC_Main.AppStartDateTime.Day _
+        And Log_Date_Start.Hour = SC_Main.AppStartDateTime.Hour _
+        And Log_Date_Start.Minute = SC_Main.AppStartDateTime.Minute _
+        And Log_Date_Start.Second = SC_Main.AppStartDateTime.Second _
         _
-        And Log_Time_Start_HR = AppStartDateTime.Hour _
+        And Log_Time_Start_HR = SC_Main.AppStartDateTime.Hour _
         And Log_Time_End_HR = 23 _
         _
-        And Log_Time_Start_MN = AppStartDateTime.Minute _
+        And Log_Time_Start_MN = SC_Main.AppStartDateTime.Minute _
         And Log_Time_End_MN = 59 _
         _
         And Log_Priority = 0 _
@@ -311,7 +311,7 @@ Public Class Web_UI_Log
                 ' minute equal the application start matches the default start in FilterSet down
                 ' to the second. Example: app started at 08:15:42, a filter of that day at 08:15
                 ' becomes 08:15:42.
-                Log_Date_Start = Log_Date_Start.AddSeconds(AppStartDateTime.Second)
+                Log_Date_Start = Log_Date_Start.AddSeconds(SC_Main.AppStartDateTime.Second)
             End If
 
             ' The end time is applied the same way but keeps zero seconds, so an end of 23 and 59

@@ -55,11 +55,11 @@ Friend Class clsLogging
     ''' GetDBLogData, unless AppStartDateTime is DateTime.MinValue.
     ''' </summary>
     Public Sub ClearFilter()
-        Web_UI_Log_Globals.Log_Date_Start = AppStartDateTime
+        Web_UI_Log_Globals.Log_Date_Start = SC_Main.AppStartDateTime
         Web_UI_Log_Globals.Log_Date_End = DateTime.MaxValue
-        Web_UI_Log_Globals.Log_Time_Start_HR = AppStartDateTime.Hour
+        Web_UI_Log_Globals.Log_Time_Start_HR = SC_Main.AppStartDateTime.Hour
         Web_UI_Log_Globals.Log_Time_End_HR = 23
-        Web_UI_Log_Globals.Log_Time_Start_MN = AppStartDateTime.Minute
+        Web_UI_Log_Globals.Log_Time_Start_MN = SC_Main.AppStartDateTime.Minute
         Web_UI_Log_Globals.Log_Time_End_MN = 59
         Web_UI_Log_Globals.Log_Priority = 0
         Web_UI_Log_Globals.Log_Show_NoPri = True
