@@ -175,6 +175,20 @@ Public Class clsPageBuilder
         Return Newtonsoft.Json.JsonConvert.SerializeObject(reply)
     End Function
 
+    ''' <summary>Adds another builder's post-back reply (see postBackProc) to this one's.</summary>
+    Protected Sub AddReply(ByVal sReply As String)
+        Dim reply = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(sReply)
+        For Each kv In {New KeyValuePair(Of String, clsKeyValueCollection)("pageCommands", pageCommands),
+                        New KeyValuePair(Of String, clsKeyValueCollection)("divToUpdate", divToUpdate),
+                        New KeyValuePair(Of String, clsKeyValueCollection)("propertySet", propertySet)}
+            If reply IsNot Nothing AndAlso reply.ContainsKey(kv.Key) Then
+                For Each p As String() In reply(kv.Key)
+                    kv.Value.Add(p(0), p(1))
+                Next
+            End If
+        Next
+    End Sub
+
     Public Sub reset()
         Headers.Clear()
         Body.Clear()
