@@ -2071,6 +2071,11 @@ Partial Public Class SC_Main
         Catch
         End Try
 
+        Try
+            If HST_Server IsNot Nothing Then HST_Server.Shutdown()
+        Catch
+        End Try
+
 
         Try
             WriteMon("Shutdown", "Shutting down plug-in Comms ...")

@@ -663,7 +663,7 @@ Namespace Scheduler.VELBEVAN
         End Function
 
 
-        Public Function GenPage(ByVal link As String) As String
+        Public Function GenPage(ByVal link As String) As String Implements HomeSeerAPI.IPlugInAPI.GenPage
             Return ""
         End Function
 
@@ -884,7 +884,7 @@ Namespace Scheduler.VELBEVAN
         ''' These player and library members exist only to satisfy IPlugInAPI. Each one throws
         ''' NotImplementedException, and Capabilities reports only CA_IO.
         ''' </summary>
-        ReadOnly Property State As player_state_values Implements IPlugInAPI.State
+        ReadOnly Property State As player_state_values
             Get
                 Throw New NotImplementedException
             End Get
