@@ -16,7 +16,7 @@ Public Class AES
     End Sub
 
     Public Function Encrypt(ByVal bData As Byte()) As Byte()
-        Using a As Aes = Aes.Create()
+        Using a As System.Security.Cryptography.Aes = System.Security.Cryptography.Aes.Create()
             a.Key = bKey
             a.GenerateIV()
             Using enc = a.CreateEncryptor()
@@ -30,7 +30,7 @@ Public Class AES
     End Function
 
     Public Function DecryptToBytes(ByVal bData As Byte()) As Byte()
-        Using a As Aes = Aes.Create()
+        Using a As System.Security.Cryptography.Aes = System.Security.Cryptography.Aes.Create()
             a.Key = bKey
             Dim iv(15) As Byte
             Buffer.BlockCopy(bData, 0, iv, 0, 16)

@@ -27,7 +27,7 @@ Public Class PageBuilderInit
             Scheduler.PageBuilderAndMenu.clsPageBuilder.registerPage("GlobalVariables", pageTimersCountersGlobalVariables)
         End If
 
-        Dim pageEvents As New eventsPageBuilder("events")
+        Dim pageEvents As New SyvoNia.eventsPageBuilder("events")
         pageEvents.internal = True
         WebUIInterfacesPage = New WebUIInterfaces("Interfaces")
         WebUIInterfacesPage.internal = True
@@ -214,7 +214,7 @@ Public Class clsPageBuilder
         If BodyOnLoadOnly Then Return ""
         Headers.Append("<title>" & HttpUtility.HtmlEncode(If(title, "")) & "</title>" & vbCrLf & If(extra_meta, ""))
         If HeadContentOnly Then Return Headers.ToString
-        Return Classes.Web_UI_Util.PageTitle(PageName, title, user, NoHeader:=NoHeader, BodyContentOnly:=True)
+        Return Web_UI_Util.PageTitle(PageName, title, user, NoHeader:=NoHeader, BodyContentOnly:=True)
     End Function
 
     Public Function AddJqIncludes() As String
@@ -271,15 +271,15 @@ Public Class clsPageBuilder
     End Function
 
     Public Shared Function FormTextArea(ByVal sLabel As String, ByVal sName As String, ByVal sValue As String, ByVal iRows As Integer, ByVal iCols As Integer, Optional ByVal bReadOnly As Boolean = False) As String
-        Return Classes.Web_UI_Util.FormTextArea(sLabel, sName, sValue, iRows, iCols)
+        Return Web_UI_Util.FormTextArea(sLabel, sName, sValue, iRows, iCols)
     End Function
 
     Public Shared Function AddHidden(ByVal sName As String, ByVal sValue As String) As String
-        Return Classes.Web_UI_Util.AddHidden(sName, sValue)
+        Return Web_UI_Util.AddHidden(sName, sValue)
     End Function
 
     Public Shared Function AddLink(ByVal sUrl As String, ByVal sText As String, ByVal sImage As String, ByVal iWidth As Integer, ByVal iHeight As Integer, Optional ByVal sID As String = "") As String
-        Dim s As String = If(String.IsNullOrEmpty(sImage), sText, Classes.Web_UI_Util.HTML_Graphic(sImage, iWidth, iHeight))
+        Dim s As String = If(String.IsNullOrEmpty(sImage), sText, Web_UI_Util.HTML_Graphic(sImage, iWidth, iHeight))
         Return "<a href=""" & sUrl & """" & If(sID = "", "", " id=""" & sID & """") & ">" & s & "</a>"
     End Function
 
