@@ -67,6 +67,7 @@ End Class
     Public AccessLevel As Integer
     Public Capabilities As Integer
     Public HSCOMPort As Boolean
+    Public PortName As String = ""
     Public HSOwned As Boolean
     Public SupportsMultipleInstances As Boolean
     Public SupportsMultipleInstancesSingleEXE As Boolean

@@ -15,6 +15,7 @@ namespace HomeSeerAPI
             public int TANumber;
             public int SubTANumber;
             public byte[] DataIn;
+            public string Instance;
         }
 
         /// <summary>What a plugin's trigger/action page post gives back.</summary>

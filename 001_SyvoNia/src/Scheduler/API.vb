@@ -302,7 +302,7 @@ Partial Public Class hsapplication
     ev.ConditionalActions(0).Add(EA)
   End Sub
 
-  Public Sub AddNotification(ByVal category As HomeSeerUtil.NotificationManager.NotificationCategory, Title As String, Message As String, AllowDupilcate As Boolean) Implements IHsController.AddNotification
+  Public Sub AddNotification(ByVal category As HomeSeerUtil.NotificationManager.NotificationCategory, Title As String, Message As String, AllowDupilcate As Boolean)
     gNotificationManager.AddNotification(category, Title, Message, AllowDupilcate)
 
   End Sub

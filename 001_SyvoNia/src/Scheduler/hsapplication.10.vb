@@ -231,7 +231,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         Dim str_files As StringBuilder = New StringBuilder
         Dim i As Integer
         On Error Resume Next
-        Zip.RecurseDirectories(SourceDir, files)
+        SyvoNia.Zip.RecurseDirectories(SourceDir, files)
         ' The array starts with one empty slot, and a UBound of 0 gives an empty string. On Error
         ' Resume Next lets a failed call fall through to the following statements.
         If UBound(files) = 0 Then Return ""
@@ -263,7 +263,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
 
 
         On Error Resume Next
-        Zip.RecurseDirectories(SourceDir, file_names)
+        SyvoNia.Zip.RecurseDirectories(SourceDir, file_names)
         ' A single-slot result returns Nothing, the same as no files.
         If UBound(file_names) = 0 Then Return Nothing
 

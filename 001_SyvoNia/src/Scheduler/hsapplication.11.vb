@@ -325,7 +325,7 @@ Partial Public Class hsapplication
 
 	Public Sub ShutDown() Implements IHSApplication.ShutDown
 		WriteMon("System", "Application shutdown request from external interface." & GetSource())
-        gPISC_Ref.ShutDown()
+        gPISC_Ref.ShutDown(False, False)
     End Sub
 
 	Public ReadOnly Property ShuttingDown As Boolean Implements IHSApplication.ShuttingDown
@@ -334,7 +334,7 @@ Partial Public Class hsapplication
 		End Get
 	End Property
 
-	Public Sub Speak(ByVal Text As String, Optional ByVal Wait As Boolean = False, Optional ByVal Host As String = "") Implements IHSApplication.Speak
+	Public Overloads Sub Speak(ByVal Text As String, Optional ByVal Wait As Boolean = False, Optional ByVal Host As String = "") Implements IHSApplication.Speak
         Dim tstr As String = ""
         ' Speech errors are swallowed, so a script calling Speak never sees an exception.
         On Error Resume Next

@@ -241,10 +241,6 @@ Partial Public Class hsapplication
         Return IHsController_ReplaceVariables(strIn)
     End Function
 
-    Public Function GetIpAddress() As String Implements IHSApplication.GetIpAddress
-        Return SyvoNia.Global_Utils.GetIPAddress()
-    End Function
-
     Private Sub HsController_PlayWavFile(ByVal FileName As String, ByVal Host As String, ByVal Wait As Boolean) Implements HomeSeer.PluginSdk.IHsController.PlayWavFile
         PlayWavFile(FileName, Host, Wait)
     End Sub
@@ -565,28 +561,28 @@ restart:
         End While
     End Sub
 
-    Public Function GetLog_Date(ByVal StartDate As Date, ByVal EndDate As Date) As LogEntry() Implements IHSApplication.GetLog_Date
+    Public Function GetLog_Date(ByVal StartDate As Date, ByVal EndDate As Date) As HomeSeerAPI.LogEntry() Implements IHSApplication.GetLog_Date
         ' Only this shortcut checks the range, and it returns Nothing rather than an empty array
         ' when StartDate is after EndDate.
         If StartDate > EndDate Then Return Nothing
         Return GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, -1, True).ToLegacyType
     End Function
 
-    Public Function GetLog_Date_Text(ByVal StartDate As Date, ByVal EndDate As Date, ByVal mType As String, ByVal mEntry As String, ByVal mEntry_RegEx As Boolean) As LogEntry() Implements IHSApplication.GetLog_Date_Text
+    Public Function GetLog_Date_Text(ByVal StartDate As Date, ByVal EndDate As Date, ByVal mType As String, ByVal mEntry As String, ByVal mEntry_RegEx As Boolean) As HomeSeerAPI.LogEntry() Implements IHSApplication.GetLog_Date_Text
         Return GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, -1, -1, True, -1, True).ToLegacyType
     End Function
 
-    Public Function GetLog_Date_Priority(ByVal StartDate As Date, ByVal EndDate As Date, ByVal Priority_Start As Integer, ByVal Priority_End As Integer, ByVal Show_No_Priority As Boolean) As LogEntry() Implements IHSApplication.GetLog_Date_Priority
+    Public Function GetLog_Date_Priority(ByVal StartDate As Date, ByVal EndDate As Date, ByVal Priority_Start As Integer, ByVal Priority_End As Integer, ByVal Show_No_Priority As Boolean) As HomeSeerAPI.LogEntry() Implements IHSApplication.GetLog_Date_Priority
         Return GetLogDetail_Real(StartDate, EndDate, "", "", False, Priority_Start, Priority_End, Show_No_Priority, -1, True).ToLegacyType
     End Function
 
-    Public Function GetLog_Date_ErrorCode(ByVal StartDate As Date, ByVal EndDate As Date, ByVal ErrorCode As Integer) As LogEntry() Implements IHSApplication.GetLog_Date_ErrorCode
+    Public Function GetLog_Date_ErrorCode(ByVal StartDate As Date, ByVal EndDate As Date, ByVal ErrorCode As Integer) As HomeSeerAPI.LogEntry() Implements IHSApplication.GetLog_Date_ErrorCode
         ' This is the only shortcut that passes a real ErrorCode and sets ShowAllErrorCode to
         ' False.
         Return GetLogDetail_Real(StartDate, EndDate, "", "", False, -1, -1, True, ErrorCode, False).ToLegacyType
     End Function
 
-    Public Function GetLog_FullFilter(ByVal StartDate As Date, ByVal EndDate As Date, ByVal mType As String, ByVal mEntry As String, ByVal mEntry_RegEx As Boolean, ByVal Priority_Start As Integer, ByVal Priority_End As Integer, ByVal Show_No_Priority As Boolean, ByVal ErrorCode As Integer, ByVal ShowAllErrorCode As Boolean) As LogEntry() Implements IHSApplication.GetLog_FullFilter
+    Public Function GetLog_FullFilter(ByVal StartDate As Date, ByVal EndDate As Date, ByVal mType As String, ByVal mEntry As String, ByVal mEntry_RegEx As Boolean, ByVal Priority_Start As Integer, ByVal Priority_End As Integer, ByVal Show_No_Priority As Boolean, ByVal ErrorCode As Integer, ByVal ShowAllErrorCode As Boolean) As HomeSeerAPI.LogEntry() Implements IHSApplication.GetLog_FullFilter
         Return GetLogDetail_Real(StartDate, EndDate, mType, mEntry, mEntry_RegEx, Priority_Start, Priority_End, Show_No_Priority, ErrorCode, ShowAllErrorCode).ToLegacyType
     End Function
 

@@ -574,7 +574,7 @@ TryAgain:
         Dim iSection As String() = {}
         Dim devicesFileName As String = ConfigFilePath(FileName)
         If devicesFileName Is Nothing Then Return iSection
-        Dim i As New CiniFile
+        Dim i As New SyvoNia.CiniFile
         i.INIFile = devicesFileName
         iSection = i.GetSection(section)
         Return iSection
@@ -588,7 +588,7 @@ TryAgain:
         devicesFileName = ConfigFilePath(FileName)
         If devicesFileName Is Nothing Then Return ""
         iSection = {}
-        Dim i As New CiniFile
+        Dim i As New SyvoNia.CiniFile
         i.INIFile = devicesFileName
         iSection = i.GetSection(section)
 

@@ -85,18 +85,18 @@ Namespace Scheduler
 
             ' other plugin don't know how to add the navigation links so we will do it here automatically
 
-            stemp = confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
+            stemp = Web_Server.confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
             ' A head-only request also gets the jQuery includes and common script, since those
             ' belong inside the head element.
             If HeadContentOnly Then
-                stemp &= confPage.AddJqIncludes()
+                stemp &= Web_Server.confPage.AddJqIncludes()
                 stemp &= clsJQuery.AddCommonJavaScript()
             End If
 
             ' The menu bar is body content, so it is left out of head-only output even when
             ' navigation links are wanted.
             If ExcludeNavLinks = False And HeadContentOnly = False Then
-                stemp &= confPage.AddMenuBar()
+                stemp &= Web_Server.confPage.AddMenuBar()
             End If
 
             Return stemp
@@ -123,20 +123,20 @@ Namespace Scheduler
             Dim stemp As String
             Dim sRaw As String
 
-            stemp = confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
+            stemp = Web_Server.confPage.AddTitleBar(title, gCurrentUserObj.username.Trim.ToLower, True, extra_meta, NoHeader, HeadContentOnly, BodyContentOnly, BodyOnLoadOnly)
 
             ' The raw header always opens html, head and body and always carries the jQuery
             ' includes, whatever the flags. The closing tags come from GetPageFooter unless
             ' NoEndTags is set.
-            sRaw = "<html><head>" & confPage.Headers.ToString
-            sRaw &= confPage.AddJqIncludes()
+            sRaw = "<html><head>" & Web_Server.confPage.Headers.ToString
+            sRaw &= Web_Server.confPage.AddJqIncludes()
             sRaw &= clsJQuery.AddCommonJavaScript()
             sRaw &= "</head>"
 
             sRaw &= "<body>" & stemp
 
             If ExcludeNavLinks = False And HeadContentOnly = False Then
-                sRaw &= confPage.AddMenuBar()
+                sRaw &= Web_Server.confPage.AddMenuBar()
             End If
 
             Return sRaw
@@ -304,7 +304,7 @@ Namespace Scheduler
                 ' The script is run as a call with two quoted string arguments. Script "a.vb" with
                 ' param "x" becomes a.vb("hs_install","x"). param is an Object joined as text,
                 ' which relies on Option Strict Off.
-                Dim ret As Object = TriggerRunScript(scr_name & "(" & Chr(34) & "hs_install" & Chr(34) & "," & Chr(34) & param & Chr(34) & ")")
+                Dim ret As Object = TriggerRunScript(scr_name & "(" & Chr(34) & "hs_install" & Chr(34) & "," & Chr(34) & param & Chr(34) & ")", False, 0, "", True)
 
                 r = ret.ToString()
 
@@ -767,7 +767,7 @@ Namespace Scheduler
 
             Return dref + 1
         End Function
-        Public Function NewDeviceEx(ByVal Name As String) As Scheduler.Classes.DeviceClass Implements HomeSeerAPI.IHSApplication.NewDeviceEx
+        Public Function NewDeviceEx(ByVal Name As String) As Scheduler.Classes.DeviceClass
 
             Dim d As Scheduler.Classes.DeviceClass = Nothing
             Dim dres As Boolean

@@ -38,7 +38,7 @@ Partial Public Class hsapplication
     Friend Shared gStatusChangeCBScript As List(Of SyvoNia.Global_Vars2.StatusChangeItem)
 
 
-    Public Event dummy()
+    Public Event dummy As dummyEventHandler
     Private gMEDIAFilename As String
 
     'end added for websocket support
@@ -72,7 +72,7 @@ Partial Public Class hsapplication
     ''' <param name="fileName">The name of the ini file, eg "Settings.ini"</param>
     ''' <returns>A dict with all key value pairs in the section</returns>
     ''' <remarks>This function is thread safe for reading.</remarks>
-    Public Function GetIniSection(section As String, fileName As String) As Dictionary(Of String, String)
+    Public Function GetIniSectionDict(section As String, fileName As String) As Dictionary(Of String, String) Implements HomeSeer.PluginSdk.IHsController.GetIniSection
         ' The file is always read from the Config folder under gExePath. "Settings.ini" resolves
         ' to gExePath\Config\Settings.ini.
         Dim sFileNameAndPath As String = gExePath & "\Config\" & fileName
@@ -91,7 +91,7 @@ Partial Public Class hsapplication
     ''' <summary>
     ''' Registers a plugin that connects to this host.
     ''' </summary>
-    Public Function RegisterPlugin(PluginId As String, PluginName As String) As Boolean
+    Public Function RegisterPlugin(PluginId As String, PluginName As String) As Boolean Implements HomeSeer.PluginSdk.IHsController.RegisterPlugin
 
 
         Try
@@ -132,7 +132,7 @@ Partial Public Class hsapplication
     ''' <param name="PluginId">The name of the plug-in</param>
     ''' <param name="pageFilename">The name of the page</param>
     ''' <param name="LinkText">The test to be displayed for the page link</param>
-    Sub RegisterFeaturePage(PluginId As String, pageFilename As String, LinkText As String) Implements HomeSeerAPI.IHSApplication.RegisterFeaturePage
+    Sub RegisterFeaturePage(PluginId As String, pageFilename As String, LinkText As String) Implements HomeSeerAPI.IHSApplication.RegisterFeaturePage, HomeSeer.PluginSdk.IHsController.RegisterFeaturePage
         ' Any exception here is swallowed, so a failed registration is silent and the caller is
         ' not told.
         Try
@@ -159,7 +159,7 @@ Partial Public Class hsapplication
     ''' </summary>
     ''' <param name="pluginId">The name of the plug-in associated with the page</param>
     ''' <param name="pageFilename">The name of the web page</param>
-    Public Sub UnregisterFeaturePage(pluginId As String, pageFilename As String) Implements HomeSeerAPI.IHSApplication.UnregisterFeaturePage
+    Public Sub UnregisterFeaturePage(pluginId As String, pageFilename As String) Implements HomeSeerAPI.IHSApplication.UnregisterFeaturePage, HomeSeer.PluginSdk.IHsController.UnregisterFeaturePage
         Try
             Dim ph As AbstractPluginHolder = PluginUtil.GetPluginHolderByID(pluginId)
             Dim wfeature As New HomeSeerAPI.WebPageDesc
@@ -183,7 +183,7 @@ Partial Public Class hsapplication
     ''' <param name="pluginId">The plug-in name associated with this page</param>
     ''' <param name="pageFilename">The name of the web page</param>
     ''' <param name="linkText">The test to be displayed for the page link</param>
-    Sub RegisterDeviceIncPage(pluginId As String, pageFilename As String, linkText As String) Implements HomeSeerAPI.IHSApplication.RegisterDeviceIncPage
+    Sub RegisterDeviceIncPage(pluginId As String, pageFilename As String, linkText As String) Implements HomeSeerAPI.IHSApplication.RegisterDeviceIncPage, HomeSeer.PluginSdk.IHsController.RegisterDeviceIncPage
         Try
             Dim wfeature As New HomeSeerAPI.WebPageDesc
             wfeature.PluginID = pluginId
@@ -198,10 +198,10 @@ Partial Public Class hsapplication
 
 
             ' Only one inclusion page is kept per plugin; a later call replaces the earlier entry.
-            If gRegDeviceIncLinks.ContainsKey(pluginId) Then
-                gRegDeviceIncLinks(pluginId) = wfeature
+            If Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
+                Web_Server.gRegDeviceIncLinks(pluginId) = wfeature
             Else
-                gRegDeviceIncLinks.Add(pluginId, wfeature)
+                Web_Server.gRegDeviceIncLinks.Add(pluginId, wfeature)
             End If
 
             ' The page is also registered as an ordinary feature page under the same link.
@@ -216,13 +216,13 @@ Partial Public Class hsapplication
     ''' Un-registers a web page from a plug-in
     ''' </summary>
     ''' <param name="pluginId">The name of the plug-in associated with the page</param>
-    Public Sub UnregisterDeviceIncPage(pluginId As String) Implements HomeSeerAPI.IHSApplication.UnregisterDeviceIncPage
+    Public Sub UnregisterDeviceIncPage(pluginId As String) Implements HomeSeerAPI.IHSApplication.UnregisterDeviceIncPage, HomeSeer.PluginSdk.IHsController.UnregisterDeviceIncPage
         Try
 
             ' Only the inclusion entry is removed. The link added through RegisterFeaturePage is
             ' left as is.
-            If gRegDeviceIncLinks.ContainsKey(pluginId) Then
-                gRegDeviceIncLinks.Remove(pluginId)
+            If Web_Server.gRegDeviceIncLinks.ContainsKey(pluginId) Then
+                Web_Server.gRegDeviceIncLinks.Remove(pluginId)
             End If
 
         Catch ex As Exception
@@ -298,10 +298,6 @@ Partial Public Class hsapplication
                 Return 1
         End Select
 
-    End Function
-
-    Public Function GetOsType() As Integer Implements HomeSeerAPI.IHSApplication.GetOsType
-        Return Convert.ToInt32(SyvoNia.Global_Utils.GetOSType())
     End Function
 
     Public Function CreateDevice(deviceData As HomeSeer.PluginSdk.Devices.NewDeviceData) As Integer Implements HomeSeer.PluginSdk.IHsController.CreateDevice
@@ -509,7 +505,7 @@ Partial Public Class hsapplication
     ''' </summary>
     ''' <param name="devRef">Ref of the device to get</param>
     ''' <returns>Reference to the device object</returns>
-    Public Function GetDeviceWithFeaturesByRef(devRef As Integer) As HomeSeer.PluginSdk.Devices.HsDevice
+    Public Function GetDeviceWithFeaturesByRef(devRef As Integer) As HomeSeer.PluginSdk.Devices.HsDevice Implements HomeSeer.PluginSdk.IHsController.GetDeviceWithFeaturesByRef
 
         Try
 

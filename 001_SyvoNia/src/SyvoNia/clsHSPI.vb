@@ -2516,9 +2516,9 @@ load_next:
         End Sub
 
         Public Function GetTriggers(PIName As String) As HomeSeerAPI.IPlugInAPI.strTrigActInfo() Implements IAppCallbackAPI.GetTriggers
-            Dim Coll As New List(Of HomeSeerAPI.IPlugInAPI.strTrigActInfo)
-            If PIName Is Nothing Then Return Coll.ToArray
-            If String.IsNullOrEmpty(PIName.Trim) Then Return Coll.ToArray
+            Dim TrigColl As New List(Of HomeSeerAPI.IPlugInAPI.strTrigActInfo)
+            If PIName Is Nothing Then Return TrigColl.ToArray
+            If String.IsNullOrEmpty(PIName.Trim) Then Return TrigColl.ToArray
 
             'Find triggers and add those, events will trigger to get the associated action info
             Dim Evcol As List(Of Classes.EventClass)
@@ -2550,7 +2550,7 @@ load_next:
                                         If EI Is Nothing Then Continue For
                                         If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                                         If EI.pi_Name.Trim.ToLower = PIName.Trim.ToLower Then
-                                            Coll.Add(EI.mvarTI) 'this is the current action info
+                                            TrigColl.Add(EI.mvarTI) 'this is the current action info
                                         End If
                                     End If
                                 Next
@@ -2571,7 +2571,7 @@ load_next:
                                     If EI Is Nothing Then Continue For
                                     If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                                     If EI.pi_Name.Trim.ToLower = PIName.Trim.ToLower Then
-                                        Coll.Add(EI.mvarTI) 'this is the current action info
+                                        TrigColl.Add(EI.mvarTI) 'this is the current action info
                                     End If
                                 End If
                             Next
@@ -2602,20 +2602,20 @@ load_next:
                             If EI Is Nothing Then Continue For
                             If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                             If EI.pi_Name.Trim.ToLower = PIName.Trim.ToLower Then
-                                Coll.Add(EI.mvarTI) 'this is the current action info
+                                TrigColl.Add(EI.mvarTI) 'this is the current action info
                             End If
                         End If
                     Next
                 Next
             End If
 
-            Return Coll.ToArray
+            Return TrigColl.ToArray
         End Function
 
         Public Function GetTriggersInst(Plug_Name As String, Plug_Inst As String) As IPlugInAPI.strTrigActInfo() Implements IAppCallbackAPI.GetTriggersInst
-            Dim Coll As New List(Of HomeSeerAPI.IPlugInAPI.strTrigActInfo)
-            If Plug_Name Is Nothing Then Return Coll.ToArray
-            If String.IsNullOrEmpty(Plug_Name.Trim) Then Return Coll.ToArray
+            Dim TrigColl As New List(Of HomeSeerAPI.IPlugInAPI.strTrigActInfo)
+            If Plug_Name Is Nothing Then Return TrigColl.ToArray
+            If String.IsNullOrEmpty(Plug_Name.Trim) Then Return TrigColl.ToArray
             If Plug_Inst Is Nothing Then Plug_Inst = ""
 
             'Find triggers and add those, events will trigger to get the associated action info
@@ -2648,7 +2648,7 @@ load_next:
                                         If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                                         If EI.pi_Name.Trim.ToLower = Plug_Name.Trim.ToLower Then
                                             If EI.pi_Instance.Trim.ToLower = Plug_Inst.Trim.ToLower Then
-                                                Coll.Add(EI.mvarTI) 'this is the current action info
+                                                TrigColl.Add(EI.mvarTI) 'this is the current action info
                                             End If
                                         End If
                                     End If
@@ -2671,7 +2671,7 @@ load_next:
                                     If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                                     If EI.pi_Name.Trim.ToLower = Plug_Name.Trim.ToLower Then
                                         If EI.pi_Instance.Trim.ToLower = Plug_Inst.Trim.ToLower Then
-                                            Coll.Add(EI.mvarTI) 'this is the current action info
+                                            TrigColl.Add(EI.mvarTI) 'this is the current action info
                                         End If
                                     End If
                                 End If
@@ -2704,7 +2704,7 @@ load_next:
                             If String.IsNullOrEmpty(EI.pi_Name.Trim) Then Continue For
                             If EI.pi_Name.Trim.ToLower = Plug_Name.Trim.ToLower Then
                                 If EI.pi_Instance.Trim.ToLower = Plug_Inst.Trim.ToLower Then
-                                    Coll.Add(EI.mvarTI) 'this is the current action info
+                                    TrigColl.Add(EI.mvarTI) 'this is the current action info
                                 End If
                             End If
                         End If
@@ -2713,7 +2713,7 @@ load_next:
             End If
 
 
-            Return Coll.ToArray
+            Return TrigColl.ToArray
         End Function
 
         Public Function GetActions(ByVal PIName As String) As IPlugInAPI.strTrigActInfo() Implements IAppCallbackAPI.GetActions

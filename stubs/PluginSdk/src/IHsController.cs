@@ -5,7 +5,7 @@ using System.Collections.Generic;
 namespace HomeSeer.PluginSdk
 {
     /// <summary>What a plugin may ask of the host; the host serves it to plugins over HSCF.</summary>
-    public interface IHsController
+    public interface IHsController : IHsController_MEDIAFilename, IHsController_MEDIAVolume
     {
         /// <summary>Makes the calling plugin known to the host, which then calls it back through IPlugin.</summary>
         bool RegisterPlugin(string pluginId, string pluginName);
@@ -156,5 +156,19 @@ namespace HomeSeer.PluginSdk
         DateTime Sunrise { get; }
         DateTime Sunset { get; }
         void AddActionRunScript(int @ref, string script, string method, string parms);
+    }
+
+    /// <summary>Holds IHsController.MEDIAFilename: a property with a parameter (the speaker host), written in C# as an indexer of that name.</summary>
+    public interface IHsController_MEDIAFilename
+    {
+        [System.Runtime.CompilerServices.IndexerName("MEDIAFilename")]
+        string this[string Host = ""] { get; set; }
+    }
+
+    /// <summary>Holds IHsController.MEDIAVolume: a property with a parameter (the speaker host), written in C# as an indexer of that name.</summary>
+    public interface IHsController_MEDIAVolume
+    {
+        [System.Runtime.CompilerServices.IndexerName("MEDIAVolume")]
+        int this[string Host = ""] { get; set; }
     }
 }

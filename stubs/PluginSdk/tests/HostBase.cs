@@ -136,6 +136,8 @@ namespace HomeSeer.PluginSdk.Tests
         public virtual string GetUsers() => throw No;
         public virtual bool IsLicensed() => throw No;
         public virtual bool IsRegistered() => throw No;
+        string IHsController_MEDIAFilename.this[string Host] { get => throw No; set => throw No; }
+        int IHsController_MEDIAVolume.this[string Host] { get => throw No; set => throw No; }
         public virtual bool MEDIAIsPlaying(string Host = "") => throw No;
         public virtual void MEDIAMute(bool Mode, string Host = "") => throw No;
         public virtual void MEDIAPause(string Host = "") => throw No;
