@@ -80,7 +80,7 @@ namespace HomeSeerUtil
             string I(int v) => v.ToString(CultureInfo.InvariantCulture);
             return new Modern.EnergyGraphData
             {
-                ID = g.ID, Name = g.Name, dvRefs = g.dvRefs, StartTime = g.StartDate, EndTime = g.EndDate, Interval = (int)g.Interval,
+                ID = g.ID, Name = g.Name, dvRefs = g.dvRefs, StartTime = g.StartDate ?? default(DateTime), EndTime = g.EndDate ?? default(DateTime), Interval = (int)g.Interval,
                 Options = new Dictionary<string, string>
                 {
                     ["Type"] = I((int)g.Type), ["gbInterval"] = I((int)g.gbInterval), ["tsInterval"] = I((int)g.tsInterval),

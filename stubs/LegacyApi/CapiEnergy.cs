@@ -90,8 +90,8 @@ namespace HomeSeerAPI.EnergyAPIModule
 
     public enum eGraphType
     {
-        Bar = 0,
-        Line = 1,
+        Line = 0,
+        Bar = 1,
         Pie = 2
     }
 
@@ -110,7 +110,8 @@ namespace HomeSeerAPI.EnergyAPIModule
         public DateTime Amount_End;
         public long Duration;
         public double Rate;
-        public string UserCode = "";
+        public int UserCode;
+        public enumEnergyDevice Device;
     }
 
     /// <summary>What a stored energy graph shows and how it is drawn.</summary>
@@ -126,8 +127,8 @@ namespace HomeSeerAPI.EnergyAPIModule
         public eGraphInterval tsInterval;
         public int YAxis;
         public int DynamicCalc;
-        public DateTime StartDate;
-        public DateTime EndDate;
+        public DateTime? StartDate;
+        public DateTime? EndDate;
         public int GoBack;
         public int Timespan;
         public int FirstOf;
@@ -139,6 +140,8 @@ namespace HomeSeerAPI.EnergyAPIModule
         public bool IsLocked;
         public bool IsVisible;
         public bool MultiLayered;
+        /// <summary>Drawing options, comma separated: pane colour, chart colour, first two series colours, fill angle, text colour, Y-axis colour, X-axis colour.</summary>
+        public string AdditionalParameters = "#FFFFFF,#FFFFFF,#1E90FF,#FF8C00,0,#000000,#000000,#000000";
     }
 
     /// <summary>A drawn energy graph: its settings and when it was made.</summary>
@@ -147,6 +150,8 @@ namespace HomeSeerAPI.EnergyAPIModule
     {
         public DateTime DateGenerated;
         public string ImageTypes = "";
+        /// <summary>Layer IDs drawn in place of the graph's saved links (comma list; "" for the saved ones).</summary>
+        public string LinkedIDs = "";
     }
 
     /// <summary>A running energy calculator's window and its totals.</summary>

@@ -226,7 +226,7 @@ Class ArrowObj
                     pts(3) = pts(0)
 
                     ' Filled with the line color so the head matches the shaft.
-                    Using brush As New SolidBrush(_line._color)
+                    Using brush As New SolidBrush(_line.Color)
                         g.FillPolygon(brush, pts)
                     End Using
                 Else

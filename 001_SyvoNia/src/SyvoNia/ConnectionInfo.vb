@@ -425,7 +425,7 @@ Public Class ConnectionInfo
                                     Try
                                         Dim dv = Scheduler.Global_Utils.GetDeviceByRef(dvref)
                                         If dv IsNot Nothing Then
-                                            dv.dvMISC_Set(Scheduler.HomeSeerAPI.Enums.dvMISC.SHOW_URL_EVENTS)
+                                            dv.dvMISC_Set(HomeSeerAPI.Enums.dvMISC.SHOW_URL_EVENTS)
                                             If (Scheduler.Global_Vars2.gDebug And 2048) = 2048 Then
                                                 Global_Utils.WriteMon("JSON", "A URL callback has been registered through MyHS, dvref: " & dvref.ToString)
                                             End If

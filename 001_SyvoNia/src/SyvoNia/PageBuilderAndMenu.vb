@@ -219,6 +219,7 @@ Public Class clsPageBuilder
 
     Public Function AddJqIncludes() As String
         Return "<script type=""text/javascript"" src=""/js/jquery.min.js""></script>" & vbCrLf &
+               "<script type=""text/javascript"" src=""/js/jquery-ui.min.js""></script>" & vbCrLf &
                "<link rel=""stylesheet"" type=""text/css"" href=""/css/site.css"">" & vbCrLf
     End Function
 

@@ -217,7 +217,7 @@ Friend Class UpdaterV2
                     PluginUtil.pluginSetting.RemovePlugin(pi.PluginName, pi.InstanceName)
                 End If
 
-                gHSPI.InitIOPlugins()
+                gHSPI.InitIOPlugins(True, True)
                 gWebServer.UpdateASPHostAssemblies()
             End If
         Catch ex As Exception

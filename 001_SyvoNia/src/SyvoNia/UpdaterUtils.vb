@@ -669,14 +669,14 @@ Module UpdaterUtils
 		Dim upf = GetSettingWithFile("", "Settings", "updatesfilename", "updater.txt", "")
 
 		Try
-			oFile = wc.DownloadString("https://control.updates.example/updates3/" & upf & "?lic=" & clsRegister.GetLicenseID("hs4").ToString() & "ver=" & EXEVersion)
+			oFile = wc.DownloadString("https://control.updates.example/updates3/" & upf & "?lic=" & clsRegister.GetLicenseID("hs4").ToString() & "&ver=" & EXEVersion)
 		Catch ex As Exception
 			oFile = ""
 		End Try
 
 		If oFile = "" Or oFile.Contains("HomeSeer Updates File") = False Then
 			Try
-				oFile = wc.DownloadString("http://control.updates.example/updates3/" & upf & "?lic=" & clsRegister.GetLicenseID("hs4").ToString() & "ver=" & EXEVersion)
+				oFile = wc.DownloadString("http://control.updates.example/updates3/" & upf & "?lic=" & clsRegister.GetLicenseID("hs4").ToString() & "&ver=" & EXEVersion)
 			Catch ex As Exception
 				oFile = ""
 			End Try

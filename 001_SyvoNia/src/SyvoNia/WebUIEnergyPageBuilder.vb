@@ -20,6 +20,20 @@ Class WebUIEnergyPageBuilder
         _Dynamic = 1
     End Enum
 
+    ''' <summary>
+    ''' Stats of BuildGraphStatString, numbered as EnergyDatabase.eGraphStat (9 is the current draw).
+    ''' </summary>
+    Enum enumStat_Options
+        LastHour = 0
+        rtToday = 1
+        rtYesterday = 2
+        rtMonth = 4
+        rtLastMonth = 5
+        rtTodayPro = 7
+        rtMonthPro = 8
+        rtCurrent = 9
+    End Enum
+
     Enum eData
         Name = 0
         Type = 1
@@ -882,8 +896,8 @@ Class WebUIEnergyPageBuilder
             GraphData = New EnergyGraphData
         End If
 
-        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs")
-        DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis")
+        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs", "")
+        DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis", "")
 
         sb.Append(BuildBlockUI(False, False))
 
@@ -1317,7 +1331,7 @@ Class WebUIEnergyPageBuilder
         End Select
 
         ' "--Select--" has the value 0, which matches no saved graph or layer.
-        drop.AddItem("--Select--", "0")
+        drop.AddItem("--Select--", "0", False)
         If Not data Is Nothing Then
             For Each kvp As KeyValuePair(Of Integer, String) In data
                 drop.AddItem(kvp.Value, kvp.Key, kvp.Key = ref)
@@ -2417,7 +2431,7 @@ Class WebUIEnergyPageBuilder
                         temp2(ind) = myData.Y / 1000000
                         ind += 1
                     Next
-                    oPane.AddPieSlices(temp, temp2, True)
+                    oPane.AddPieSlices(temp, temp2)
                 Case Else
                     oPane.AddJapaneseCandleStick(NewGraphName, lPane)
             End Select

@@ -379,7 +379,7 @@ NOSEND:
             Do
                 If value_to_return.Contains(tag_to_find) Then
 
-                    Dim leading_text As String = value_to_return.Substring(0, value_to_return.IndexOf(tag_to_find) - 1)
+                    Dim leading_text As String = value_to_return.Substring(0, value_to_return.IndexOf(tag_to_find))
 
                     Dim trailing_text As String = value_to_return.Substring(value_to_return.IndexOf(tag_to_find))
 

@@ -253,7 +253,7 @@ Namespace SyvoNia
 
                 End While
             Catch ex As Exception
-                Global_Utils.WriteMon("Error", "Error unzipping " & filename & ", " & ex.Message & " on line " & Global_Utils.Erl().ToString)
+                Global_Utils.WriteMon("Error", "Error unzipping " & filename & ", " & ex.Message & " on line " & Erl().ToString)
             End Try
             ' Releases the archive file so it can be moved or deleted afterwards.
             Instream.Close()

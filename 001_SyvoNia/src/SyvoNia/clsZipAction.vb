@@ -424,8 +424,8 @@ Public Class clsZipAction
 
             End While
         Catch ex11 As Exception
-            Global_Utils.WriteMon("Error", "Error unzipping " & sFN & ", " & ex11.Message & " on line " & Global_Utils.Erl.ToString)
-            mvarZipError = "Error unzipping " & sFN & ", " & ex11.Message & " on line " & Global_Utils.Erl.ToString
+            Global_Utils.WriteMon("Error", "Error unzipping " & sFN & ", " & ex11.Message & " on line " & Erl.ToString)
+            mvarZipError = "Error unzipping " & sFN & ", " & ex11.Message & " on line " & Erl.ToString
         End Try
 
         m_bFinished = True

@@ -193,7 +193,7 @@ Partial Friend Class EnergyDatabase
                 ' Both dates are parsed in the current culture, as in the example "23/12/2010
                 ' 23:56:44". They are then rewritten as invariant yyyy-MM-dd HH:mm:ss text so the
                 ' comparison orders them by time. Both bounds are exclusive.
-                sql += "where Amount_Start > '" & CDate(StartDate).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' AND Amount_End < '" & CDate(EndDate).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
+                sql += "where Amount_Start > '" & CDate(StartDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND Amount_End < '" & CDate(EndDate).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
                 dbCmd = dbConn.CreateCommand
                 dbCmd.CommandText = sql
@@ -346,7 +346,7 @@ Partial Friend Class EnergyDatabase
         For Each item As String In refs.Split(","c)
             Dim refValue As Integer
             If Integer.TryParse(item.Trim, refValue) Then
-                safeRefs.Add(refValue.ToString(Globalization.CultureInfo.InvariantCulture))
+                safeRefs.Add(refValue.ToString(System.Globalization.CultureInfo.InvariantCulture))
             End If
         Next
         Return String.Join(",", safeRefs)
@@ -367,7 +367,7 @@ Partial Friend Class EnergyDatabase
         Dim i As Integer, z As Integer
         Dim sCurrency As String
 
-        Dim userCultureInformation As New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name)
+        Dim userCultureInformation As New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
         sCurrency = userCultureInformation.NumberFormat.CurrencySymbol
 
         Try
@@ -566,7 +566,7 @@ Partial Friend Class EnergyDatabase
         Dim stat As eGraphStat
         Dim i As Integer = 0
 
-        Dim userCultureInformation As New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name)
+        Dim userCultureInformation As New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
         Dim sDateFmt As String = userCultureInformation.DateTimeFormat.ShortDatePattern
         Dim sTimeFmt As String = userCultureInformation.DateTimeFormat.LongTimePattern
         'This algorithm generates the start and end dates over the full length of the stat time frames being requested,
