@@ -133,6 +133,9 @@ namespace HomeSeerAPI
         public DateTime Last_Time_Triggered;
         public bool Flag_Enabled;
         public bool Flag_Do_Not_Log;
+        /// <summary>The group's name (Event_Group) and the last trigger time, as the touch server reads them.</summary>
+        public string GroupName { get => Event_Group; set => Event_Group = value; }
+        public DateTime Last_Triggered { get => Last_Time_Triggered; set => Last_Time_Triggered = value; }
     }
 
     /// <summary>One event group as the legacy API describes it.</summary>
@@ -217,7 +220,8 @@ namespace HomeSeerAPI
         GetVolume = 7,
         GetState = 8,
         GetTrack = 9,
-        IsBusy = 10
+        IsBusy = 10,
+        Stop = 11
     }
 
     /// <summary>Commands of the relay tunnel between the host and the remote-access service.</summary>

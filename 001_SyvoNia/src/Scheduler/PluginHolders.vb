@@ -292,10 +292,3 @@ Public Class ModernPluginHolder
     End Function
 End Class
 End Namespace
-
-Namespace SyvoNia
-Partial Public Module Global_Vars
-    ' the touch server's in-process plugin (set by VELBEVAN.HSTServer)
-    Friend gHSTouchPlug As Scheduler.PluginHolder
-End Module
-End Namespace

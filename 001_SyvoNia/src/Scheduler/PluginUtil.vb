@@ -27,12 +27,13 @@ Public Module PluginUtil
         Return Nothing
     End Function
 
+    ''' <summary>A running plugin, else one still starting (a plugin registers its pages while it initializes).</summary>
     Public Function GetPluginHolderByID(ByVal id As String) As AbstractPluginHolder
         If String.IsNullOrEmpty(id) Then Return Nothing
         For Each hp As AbstractPluginHolder In IOobjs.Values.ToArray
             If hp IsNot Nothing AndAlso String.Equals(hp.PluginId, id, StringComparison.OrdinalIgnoreCase) Then Return hp
         Next
-        Return Nothing
+        Return IOobjsPendingGet(id)
     End Function
 
     Public Function GetPlugin(ByVal name As String, Optional ByVal instance As String = "") As AbstractPluginHolder

@@ -54,7 +54,7 @@ Partial Public Class hsapplication
         Try
             ' The label is resolved through the legacy control API first. If no control comes
             ' back, the access to CC.Range throws, and the catch turns that into Nothing.
-            Dim CC = CAPIGetSingleControl(devRef, True, label)
+            Dim CC = CAPIGetSingleControl(devRef, True, label, False, False)
             Dim dv As DeviceClass = DeviceListSync.Item("K" & devRef.ToString)
             ' A control with no range maps to a single value. A ranged control is looked up by its
             ' RangeStart, so any value inside the range finds the same pair.
@@ -480,7 +480,7 @@ Partial Public Class hsapplication
                         Optional color As String = "") Implements HomeSeer.PluginSdk.IHsController.WriteLog
         ' The SDK log type is passed to the legacy logger by its enum name, with the caller's
         ' plugin name as the source.
-        WriteLogDetail(logType.ToString(), message, color, 2, pluginName)
+        WriteLogDetail(logType.ToString(), message, color, 2, pluginName, 0)
     End Sub
 
 #End Region

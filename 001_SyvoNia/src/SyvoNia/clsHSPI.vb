@@ -782,6 +782,12 @@ Again:
 
                     ExePluginPath = Dir()
                 Loop
+                ' net10 plugins (an apphost and dll beside a runtimeconfig), under the exe name of their package
+                ExePluginPath = Dir(FixPath(gExePath & "\HSPI_*.runtimeconfig.json"), FileAttribute.ReadOnly)
+                Do Until ExePluginPath = ""
+                    ExePlugCol.Add(Replace(ExePluginPath, ".runtimeconfig.json", ".exe"))
+                    ExePluginPath = Dir()
+                Loop
 
                 gIFCount = ExePlugCol.Count
                 ' Look for remote plugins.
@@ -823,6 +829,11 @@ Again:
             Do Until ExePluginPath = ""
                 ExePlugCol.Add(ExePluginPath)
 
+                ExePluginPath = Dir()
+            Loop
+            ExePluginPath = Dir(FixPath(EXEPath & "\HSPI_*.runtimeconfig.json"), FileAttribute.ReadOnly)
+            Do Until ExePluginPath = ""
+                ExePlugCol.Add(Replace(ExePluginPath, ".runtimeconfig.json", ".exe"))
                 ExePluginPath = Dir()
             Loop
 
@@ -1070,6 +1081,12 @@ load_next:
                 End If
 
                 p.StartInfo.FileName = "mono"
+                ' a net10 plugin (no exe, a runtimeconfig beside its dll) runs through its apphost, else through dotnet
+                Dim sNetApp As String = Left(exename, exename.Length - 4)
+                If Not System.IO.File.Exists(exename) AndAlso System.IO.File.Exists(sNetApp & ".runtimeconfig.json") Then
+                    p.StartInfo.FileName = If(System.IO.File.Exists(sNetApp), sNetApp, "dotnet")
+                    p.StartInfo.Arguments = If(System.IO.File.Exists(sNetApp), "", sNetApp & ".dll") & p.StartInfo.Arguments.Substring(exename.Length)
+                End If
 
                 p.Start()
 
