@@ -1,5 +1,5 @@
 // Page script: posts what a control (data-jq, data-page, data-submit) or a form asks for, and applies the
-// server's reply {"pageCommands":[[k,v]],"divToUpdate":[[id,html]],"propertySet":[[id,v]]}.
+// server's reply {"pageCommandsPre":[[k,v]],"pageCommands":[[k,v]],"divToUpdate":[[id,html]],"propertySet":[[id,v]]}.
 (function () {
   var timers = {};
 
@@ -78,6 +78,7 @@
     var r;
     try { r = JSON.parse(text); } catch (e) { return; }
     if (!r || typeof r !== 'object') return;
+    (r.pageCommandsPre || []).forEach(function (p) { command(p[0], p[1], page); });
     (r.divToUpdate || []).forEach(function (p) { var el = byId(p[0]); if (el) el.innerHTML = p[1]; });
     (r.propertySet || []).forEach(function (p) { setProperty(p[0], p[1]); });
     (r.pageCommands || []).forEach(function (p) { command(p[0], p[1], page); });

@@ -135,13 +135,13 @@ Partial Module Global_UtilsHS4
 #Region "Functions and subs related to pages"
 
 
-        Private Shared Property edit_pair_ref As Integer
+        Friend Shared Property edit_pair_ref As Integer
 
-        Private Shared Property edit_vgpair_ref As Integer
+        Friend Shared Property edit_vgpair_ref As Integer
 
-        Private Shared Property edit_pair_index As Integer
+        Friend Shared Property edit_pair_index As Integer
 
-        Private Shared Property pair_expanded_ref As Integer
+        Friend Shared Property pair_expanded_ref As Integer
 
 
 #End Region

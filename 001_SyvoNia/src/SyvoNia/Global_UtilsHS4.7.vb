@@ -1,3 +1,4 @@
+Imports SyvoNia.Web_Server
 Imports HomeSeer.PluginSdk.Logging
 
 Namespace SyvoNia

@@ -1,7 +1,19 @@
-' Data items of the template functions (the pages read their fields through Scriban).
+' Data items of the template functions (the pages read their fields through Scriban) and device status look-ups.
 Namespace SyvoNia
 Partial Module Global_UtilsHS4
     Partial Public Class functions
+
+        ''' <summary>The device's status text ("" for no device).</summary>
+        Public Shared Function status_text(ByVal ref As String) As String
+            Dim d As device = device_by_ref(ref)
+            Return If(d Is Nothing, "", d.status)
+        End Function
+
+        ''' <summary>The device's status image ("" for no device).</summary>
+        Public Shared Function status_image_file(ByVal ref As String) As String
+            Dim d As device = device_by_ref(ref)
+            Return If(d Is Nothing, "", d.status_image)
+        End Function
 
         Public Class NameValue
             Public Name As String = ""

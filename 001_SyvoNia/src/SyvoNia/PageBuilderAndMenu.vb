@@ -110,6 +110,8 @@ Public Class clsPageBuilder
     Public Headers As New StringBuilder
     Protected Body As New StringBuilder
 
+    ' commands applied before the div updates (e.g. hidetooltips), then pageCommands after them
+    Public pageCommandsPre As New clsKeyValueCollection
     Public pageCommands As New clsKeyValueCollection
     Public divToUpdate As New clsKeyValueCollection
     Public propertySet As New clsKeyValueCollection
@@ -155,14 +157,12 @@ Public Class clsPageBuilder
     End Function
 
     ''' <summary>
-    ''' The reply of a post-back: {"pageCommands":[[k,v],..],"divToUpdate":[[id,html],..],"propertySet":[[id,v],..]};
+    ''' The reply of a post-back: {"pageCommandsPre":[[k,v],..],"pageCommands":[[k,v],..],"divToUpdate":[[id,html],..],"propertySet":[[id,v],..]};
     ''' the three collections are emptied for the next post.
     ''' </summary>
     Public Overridable Function postBackProc(ByRef state As StateObject, ByVal Data As String) As String
         Dim reply As New Dictionary(Of String, Object)
-        For Each kv In {New KeyValuePair(Of String, clsKeyValueCollection)("pageCommands", pageCommands),
-                        New KeyValuePair(Of String, clsKeyValueCollection)("divToUpdate", divToUpdate),
-                        New KeyValuePair(Of String, clsKeyValueCollection)("propertySet", propertySet)}
+        For Each kv In ReplyParts()
             Dim l As New List(Of String())
             SyncLock kv.Value.col
                 For Each p As clsKeyValue In kv.Value.col
@@ -178,9 +178,7 @@ Public Class clsPageBuilder
     ''' <summary>Adds another builder's post-back reply (see postBackProc) to this one's.</summary>
     Protected Sub AddReply(ByVal sReply As String)
         Dim reply = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(sReply)
-        For Each kv In {New KeyValuePair(Of String, clsKeyValueCollection)("pageCommands", pageCommands),
-                        New KeyValuePair(Of String, clsKeyValueCollection)("divToUpdate", divToUpdate),
-                        New KeyValuePair(Of String, clsKeyValueCollection)("propertySet", propertySet)}
+        For Each kv In ReplyParts()
             If reply IsNot Nothing AndAlso reply.ContainsKey(kv.Key) Then
                 For Each p As String() In reply(kv.Key)
                     kv.Value.Add(p(0), p(1))
@@ -188,6 +186,13 @@ Public Class clsPageBuilder
             End If
         Next
     End Sub
+
+    Private Function ReplyParts() As KeyValuePair(Of String, clsKeyValueCollection)()
+        Return {New KeyValuePair(Of String, clsKeyValueCollection)("pageCommandsPre", pageCommandsPre),
+                New KeyValuePair(Of String, clsKeyValueCollection)("pageCommands", pageCommands),
+                New KeyValuePair(Of String, clsKeyValueCollection)("divToUpdate", divToUpdate),
+                New KeyValuePair(Of String, clsKeyValueCollection)("propertySet", propertySet)}
+    End Function
 
     Public Sub reset()
         Headers.Clear()

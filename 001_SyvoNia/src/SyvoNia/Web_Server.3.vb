@@ -233,7 +233,7 @@ Partial Class Web_Server
 
                 If state.MYHSClientID <> 0 Then
                     For Each pair As HomeSeerAPI.Pair In gCookiePairs
-                        If pair IsNot Nothing Then
+                        If pair.Name IsNot Nothing Then
                             If pair.Name.ToLower() = "user" Then
                                 Dim aes As New AES("YOUR_COOKIE_KEY")
                                 Dim pwd As String = aes.DecryptFromBase64(pair.Value)

@@ -108,11 +108,11 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "reset_time_filter"
                     Try
 
-                        Log_Date_Start = AppStartDateTime
+                        Log_Date_Start = SC_Main.AppStartDateTime
                         Log_Date_End = DateTime.MaxValue
-                        Log_Time_Start_HR = AppStartDateTime.Hour
+                        Log_Time_Start_HR = SC_Main.AppStartDateTime.Hour
                         Log_Time_End_HR = 23
-                        Log_Time_Start_MN = AppStartDateTime.Minute
+                        Log_Time_Start_MN = SC_Main.AppStartDateTime.Minute
                         Log_Time_End_MN = 59
                         Log_Priority = 0
                         Log_Show_NoPri = True

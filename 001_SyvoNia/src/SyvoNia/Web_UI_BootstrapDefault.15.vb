@@ -228,7 +228,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 pageCommands.Add("newpage", "/devices.html")
             Case "pollupdate"
                 Try
-                    divToUpdate.Add("poll_result", PollHTML())
+                    divToUpdate.Add("poll_result", PollHTML)
                 Catch ex As Exception
                 End Try
 
@@ -329,7 +329,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, retRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Added, "Device Added")
                         pageCommands.Add("newpage", "/devices.html?ref=" & retRef.ToString & "&subpage=devprop&newdev=true&tab=settings")
                     Case "plugin"
-                        Dim regLink As HomeSeerAPI.WebPageDesc = gRegDeviceIncLinks(plugid)
+                        Dim regLink As HomeSeerAPI.WebPageDesc = Web_Server.gRegDeviceIncLinks(plugid)
                         ' With no registered link for the plugin id, the request sends no new
                         ' page.
                         If regLink IsNot Nothing Then

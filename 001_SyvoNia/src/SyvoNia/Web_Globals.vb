@@ -1,0 +1,40 @@
+Imports System.Net
+
+Namespace SyvoNia
+' Globals and helpers of the web server that its files use and nothing declared.
+Partial Module Global_Utils
+    ' gDebug bits of the web server
+    Friend Enum DebugMode As Integer
+        SERVER = 512
+        JSON = 4096
+    End Enum
+    Friend Const DBG_SERVER As Integer = DebugMode.SERVER
+    ' socket error of the last failed listen
+    Friend ServerErrorCode As Integer
+    Friend SecCheckScript As Object
+
+    ''' <summary>The bytes of a followed by the first iLen bytes of b.</summary>
+    Public Function MergeByteBuffers(ByVal a As Byte(), ByVal b As Byte(), ByVal iLen As Integer) As Byte()
+        If a Is Nothing Then a = New Byte() {}
+        Dim r(a.Length + iLen - 1) As Byte
+        Buffer.BlockCopy(a, 0, r, 0, a.Length)
+        Buffer.BlockCopy(b, 0, r, a.Length, iLen)
+        Return r
+    End Function
+
+    ''' <summary>"255.255.255.0" gives 24; a mask that does not parse gives 0.</summary>
+    Public Function NetMask2IPPrefix(ByVal sMask As String) As Integer
+        Dim ip As IPAddress = Nothing
+        If String.IsNullOrEmpty(sMask) OrElse Not IPAddress.TryParse(sMask, ip) Then Return 0
+        Dim iBits As Integer = 0
+        For Each b As Byte In ip.GetAddressBytes()
+            Dim v As Integer = b
+            While v > 0
+                iBits += v And 1
+                v >>= 1
+            End While
+        Next
+        Return iBits
+    End Function
+End Module
+End Namespace
