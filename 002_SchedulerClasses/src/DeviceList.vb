@@ -56,6 +56,13 @@ Public Class clsDeviceEnumeration
         End Get
     End Property
 
+    ''' <summary>
+    ''' The devices of the snapshot, all at once.
+    ''' </summary>
+    Public Function LocalCopy() As DeviceClass()
+        Return mDevices.ToArray
+    End Function
+
     Public Function GetNext() As DeviceClass
         If Finished Then Return Nothing
         mIndex += 1

@@ -32,6 +32,13 @@ namespace HomeSeerAPI.CAPI
         public string ControlStringSelected = "";
         /// <summary>The range pair of a range control (Nothing for other controls).</summary>
         public VSVGPairs.VSPair Range;
+        /// <summary>The start and end of a range control, read from its range pair.</summary>
+        public class clsValueRange
+        {
+            public double RangeStart;
+            public double RangeEnd;
+            public static implicit operator clsValueRange(VSVGPairs.VSPair p) => p == null ? null : new clsValueRange { RangeStart = p.RangeStart, RangeEnd = p.RangeEnd };
+        }
         public int ControlLoc_Row;
         public int ControlLoc_Column;
         public int ControlLoc_ColumnSpan;

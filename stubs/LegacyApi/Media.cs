@@ -70,7 +70,7 @@ namespace HomeSeerAPI
     public class Query_Object
     {
         public Query_Data[] QueryData;
-        public eQRDataType ResponseData;
+        public eQRDataType[] ResponseData;
     }
 
     [Serializable]

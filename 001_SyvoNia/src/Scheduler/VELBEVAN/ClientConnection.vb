@@ -193,7 +193,7 @@ Namespace Scheduler.VELBEVAN
 
                 If bytesRead = 0 Then
                     'The connection has been closed.
-                    Global_Utils.WriteMon("HSTouch Server Warning", "Client dropped connection " & Me.RemoteIPAddress.ToString & "/" & RemotePort, "", 0, "HomeSeer", 0, True, 0, 0)
+                    SyvoNia.Global_Utils.WriteMon("HSTouch Server Warning", "Client dropped connection " & Me.RemoteIPAddress.ToString & "/" & RemotePort, "", 0, "HomeSeer", 0, True, 0, 0)
 
                     'now cleanup
                     Try
@@ -212,7 +212,7 @@ Namespace Scheduler.VELBEVAN
                 WriteDebug("Client dropped connection unexpectedly " & Me.RemoteIPAddress.ToString & "/" & RemotePort & " " & eIO.Message)
                 Me.Disconnect()
             Catch ex As Exception
-                If gInShutDown = False Then Global_Utils.WriteMon("HSTouch Server ERROR", "Error receiving data from client " & Me.RemoteIPAddress.ToString & "/" & RemotePort & " " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                If gInShutDown = False Then SyvoNia.Global_Utils.WriteMon("HSTouch Server ERROR", "Error receiving data from client " & Me.RemoteIPAddress.ToString & "/" & RemotePort & " " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             End Try
         End Sub
 

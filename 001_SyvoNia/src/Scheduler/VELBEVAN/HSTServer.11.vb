@@ -7,6 +7,7 @@ Imports System.Net.Sockets
 Imports Newtonsoft.Json
 Imports System.Web.Script.Serialization
 Imports System.IO.Compression
+Imports SyvoNia
 
 Namespace Scheduler.VELBEVAN
 Partial Public Class HSTServer

@@ -160,7 +160,7 @@ Partial Public Class HSTServer
                     sMsg = sMsg & tInfo.CurrentMode.ToString & Chr(3)
                     sMsg = sMsg & tInfo.CurrentFan.ToString & Chr(3)
                     sMsg &= tInfo.IsOperating.ToString
-                    Global.Scheduler.Global_Vars2.HST_Server.SendToClients(sMsg & Chr(2))
+                    SyvoNia.Global_Vars2.HST_Server.SendToClients(sMsg & Chr(2))
                 End If
             Next
 

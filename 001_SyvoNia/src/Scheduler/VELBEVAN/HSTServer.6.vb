@@ -6,6 +6,7 @@ Imports Scheduler
 Imports Newtonsoft.Json
 Imports System.Xml.Serialization
 Imports HomeSeerAPI
+Imports SyvoNia
 
 Namespace Scheduler.VELBEVAN
 Partial Public Class HSTServer

@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Xml
 Imports System.Collections.Concurrent
+Imports SyvoNia
 Namespace Scheduler.VELBEVAN
 <System.Reflection.Obfuscation(Exclude:=True, ApplyToMembers:=True)>
 Public Module Module1

@@ -48,6 +48,43 @@ Namespace Scheduler.VELBEVAN
     End Class
 
     Partial Public Module Module1
+        Public Const vbStx As String = Chr(2)
+
+        ''' <summary>
+        ''' The numbers of the touch clients' player commands (playercommand).
+        ''' </summary>
+        Public Enum music_commands
+            PLAY = 1
+            PAUSE = 2
+            PLAYIFPAUSED = 3
+            [STOP] = 4
+            [NEXT] = 5
+            PREV = 6
+            START = 7
+            VOLUP = 8
+            VOLDN = 9
+            MUTE = 10
+            UNMUTE = 11
+            SHUFFLE = 12
+            SHUFFLE_MODE = 13
+            REPEAT_MODE = 14
+            VOL = 15
+            TRACK_TITLE = 16
+            TRACK_POSITION = 17
+            ADD_TRACK = 18
+            CLEAR_CURRENT_PLAYLIST = 19
+            INPUTSOURCE = 20
+        End Enum
+
+        ''' <summary>
+        ''' The touch server logs through the server's log (with its device and event arguments);
+        ''' unqualified calls in the Scheduler namespace would otherwise reach the model's shorter
+        ''' one.
+        ''' </summary>
+        Public Sub WriteMon(ByVal mtype As String, ByVal msg As String, Optional ByVal color As String = "", Optional ByVal Pri As Integer = 0, Optional ByVal sFrom As String = "HomeSeer", Optional ByVal ErrorCode As Integer = 0, Optional ByVal DoSetEvent As Boolean = True, Optional ByVal DeviceID As Integer = 0, Optional ByVal EventID As Integer = 0)
+            SyvoNia.Global_Utils.WriteMon(mtype, msg, color, Pri, sFrom, ErrorCode, DoSetEvent, DeviceID, EventID)
+        End Sub
+
         ''' <summary>
         ''' Reads back an action saved by SerializeObject; the context names it in the log when the
         ''' data can't be read (the exception is passed on).

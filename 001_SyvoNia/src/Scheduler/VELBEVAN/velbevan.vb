@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports HomeSeerAPI
 Imports Scheduler.Enums
+Imports SyvoNia
 
 Namespace Scheduler.VELBEVAN
 
@@ -43,7 +44,7 @@ Namespace Scheduler.VELBEVAN
                     Dim sPass2 As String = SyvoNia.Global_Utils.DecodeHex(sPass, Nothing)
                     'Decode hex and decrypt the HEX string
                     If sPass2 <> "" Then
-                        sPass2 = DecryptData(sPass2, SyvoNia.Global_Vars.CRYPTO_PW, "", "")
+                        sPass2 = CryptoAPI.DecryptData(sPass2, SyvoNia.Global_Vars.CRYPTO_PW, "", "")
                         'Save the password for use here
                         If sPass2 <> "" Then sPass = sPass2
                     End If
@@ -321,6 +322,14 @@ Namespace Scheduler.VELBEVAN
 
         Public Sub Pause()
             CType(MusicClient, IMediaAPI_3).Pause()
+        End Sub
+
+        ''' <summary>
+        ''' The media interfaces have no input source, so the player plug-in is asked by name; one
+        ''' without it throws.
+        ''' </summary>
+        Public Sub SetInputSource(ByVal source As Integer, ByVal name As String)
+            CType(MusicClient, Object).SetInputSource(source, name)
         End Sub
 
         ''' <summary>
