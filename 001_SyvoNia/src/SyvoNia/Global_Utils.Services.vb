@@ -6,6 +6,9 @@ Imports Scheduler.Classes
 Namespace SyvoNia
 Partial Module Global_Utils
 
+    ''' <summary>Seconds a remote request may take (scripts set it through SetRemoteTimeout).</summary>
+    Public gRemoteTimeout As Integer = 30
+
     ''' <summary>
     ''' Current draw in watts of a root device: the value of each of its features (and of the root
     ''' itself) whose type is the power feature the energy page's "Current" total counts.

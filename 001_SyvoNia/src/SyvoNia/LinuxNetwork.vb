@@ -91,7 +91,7 @@ Public Class LinuxNetwork
 
         If post Then
             LinuxCmdResponse = ""
-            setVar("Settings", varName, value)
+            SettingsManager.setVar("Settings", varName, value, True)
 
             Try
                 SaveWIFISettings()
@@ -162,7 +162,7 @@ Public Class LinuxNetwork
     Public Shared Function PostEthernetSettingsChange(ByVal varName As String, ByVal value As String, ByVal post As Boolean, ByRef page As Web_UI_BootstrapDefault) As Boolean
 
         If post Then
-            setVar("Settings", varName, value)
+            SettingsManager.setVar("Settings", varName, value, True)
 
             If gEthDHCP Then
             Else

@@ -201,7 +201,7 @@ Module UpdaterUtils
 								Dim old_timeout As Integer = gRemoteTimeout
 								gRemoteTimeout = 5 'temporary timeout while checking available updates
 								'an http is also an hswebrequest
-								Dim hswebrequest_obj As New Scheduler.hswebrequest
+								Dim hswebrequest_obj As New HSWebRequest
 								remote_line = hswebrequest_obj.URLAction(urllocation, "GET", "", "", True)
 								gRemoteTimeout = old_timeout
 
