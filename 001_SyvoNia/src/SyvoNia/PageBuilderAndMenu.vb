@@ -107,6 +107,8 @@ Public Class clsPageBuilder
     Public suppressDefaultFooter As Boolean
     Public UsesJqAll As Boolean = True
     Public UsesJqTabs As Boolean
+    Public UsesjqCheckBox As Boolean
+    Public UsesjqBlockUI As Boolean
     Public Headers As New StringBuilder
     Protected Body As New StringBuilder
 
@@ -289,7 +291,7 @@ Public Class clsPageBuilder
         Return "<a href=""" & sUrl & """" & If(sID = "", "", " id=""" & sID & """") & ">" & s & "</a>"
     End Function
 
-    Public Shared Function DivStart(ByVal sID As String, ByVal sAttributes As String) As String
+    Public Shared Function DivStart(ByVal sID As String, Optional ByVal sAttributes As String = "") As String
         Return "<div id=""" & sID & """ " & sAttributes & ">"
     End Function
 

@@ -12,6 +12,8 @@ Partial Module Global_Utils
     ' socket error of the last failed listen
     Friend ServerErrorCode As Integer
     Friend SecCheckScript As Object
+    ' first log entry of the log page (-1: the newest)
+    Friend StartIndex As Integer
 
     ''' <summary>The bytes of a followed by the first iLen bytes of b.</summary>
     Public Function MergeByteBuffers(ByVal a As Byte(), ByVal b As Byte(), ByVal iLen As Integer) As Byte()

@@ -16,6 +16,7 @@ Imports HomeSeer.Jui.Types
 Imports HomeSeer.Jui.Views
 Imports Scheduler.Web_UI_Util
 Imports System.Web.UI
+Imports Page = HomeSeer.Jui.Views.Page
 
 Namespace SyvoNia
 Partial Public Class Web_UI_BootstrapDefault
