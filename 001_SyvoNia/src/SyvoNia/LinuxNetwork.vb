@@ -11,6 +11,16 @@ Public Class LinuxNetwork
 
     Public Shared LinuxCmdResponse As String = ""
 
+    ''' <summary>
+    ''' Folder the system files (etc/...) are read and written below: setting gLinuxSystemRoot, "" for
+    ''' the machine's own root.
+    ''' </summary>
+    Friend Shared ReadOnly Property SysRoot As String
+        Get
+            Return GetConfigSetting("HomeSeer", "Settings", "gLinuxSystemRoot", "").Trim.TrimEnd("/"c)
+        End Get
+    End Property
+
     Public Shared Sub LoadSettingsFromSystem()
             Try
 
@@ -23,7 +33,7 @@ Public Class LinuxNetwork
             End Try
 
             Try
-                Dim f_data As String = System.IO.File.ReadAllText("/etc/network/interfaces")
+                Dim f_data As String = System.IO.File.ReadAllText(SysRoot & "/etc/network/interfaces")
                 If f_data.Contains("eth0") Then
                     UsingNetworkManager = False
                 Else
@@ -46,7 +56,7 @@ Public Class LinuxNetwork
     Private Shared Sub GetTimeZoneSetting()
 
         Try
-            gLocationTimeZone = System.IO.File.ReadAllText("/etc/timezone")
+            gLocationTimeZone = System.IO.File.ReadAllText(SysRoot & "/etc/timezone")
             gLocationTimeZone = gLocationTimeZone.Replace(vbCr, "")
             gLocationTimeZone = gLocationTimeZone.Replace(vbLf, "")
         Catch ex As Exception
@@ -67,9 +77,9 @@ Public Class LinuxNetwork
                             Throw New ArgumentException("Unknown time zone: " & value)
                         End If
                     End If
-                    System.IO.File.WriteAllText("/etc/timezone", value)
+                    System.IO.File.WriteAllText(SysRoot & "/etc/timezone", value)
                     If value <> "" Then
-                        System.IO.File.Copy(zoneFile, "/etc/localtime", True)
+                        System.IO.File.Copy(zoneFile, SysRoot & "/etc/localtime", True)
                     End If
                     If Not page Is Nothing Then
                         page.pageCommands.Add("popmessage", "The system will need to be restarted before any Time Zone changes will take affect.")
@@ -152,7 +162,7 @@ Public Class LinuxNetwork
 
             End If
             str.Append("}" & vbLf)
-            System.IO.File.WriteAllText("/etc/wpa_supplicant/wpa_supplicant.conf", str.ToString)
+            System.IO.File.WriteAllText(SysRoot & "/etc/wpa_supplicant/wpa_supplicant.conf", str.ToString)
 
         Catch ex As Exception
         End Try
@@ -219,10 +229,10 @@ Public Class LinuxNetwork
         Dim static_mask As Boolean
         Dim static_gw As Boolean
 
-        If System.IO.File.Exists("/etc/dhcpcd.conf") Then
+        If System.IO.File.Exists(SysRoot & "/etc/dhcpcd.conf") Then
             'we are using Network manager as the default on this version of Armbian
         Else
-            hs_data = System.IO.File.ReadAllLines("/etc/network/interfaces")
+            hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/network/interfaces")
 
             For Each line In hs_data
                 If line.Contains("eth0") Then
@@ -306,7 +316,7 @@ Public Class LinuxNetwork
                                     End If
                                 Next
 
-                                System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                 Exit Sub
                             End If
 
@@ -315,7 +325,7 @@ Public Class LinuxNetwork
                                     static_ip = True
                                     hs_line = "address " & value
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -325,7 +335,7 @@ Public Class LinuxNetwork
                                     static_mask = True
                                     hs_line = "netmask " & value
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -335,7 +345,7 @@ Public Class LinuxNetwork
                                     static_gw = True
                                     hs_line = "gateway " & value
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -345,7 +355,7 @@ Public Class LinuxNetwork
                                     static_gw = True
                                     hs_line = "dns " & value
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -550,9 +560,9 @@ Public Class LinuxNetwork
         Dim static_ip As Boolean
         Dim static_gw As Boolean
 
-        If System.IO.File.Exists("/etc/dhcpcd.conf") Then
+        If System.IO.File.Exists(SysRoot & "/etc/dhcpcd.conf") Then
             Try
-                hs_data = System.IO.File.ReadAllLines("/etc/dhcpcd.conf")
+                hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/dhcpcd.conf")
 
                 If setting = "gIPDNS" Then
                     If hs_data.Length > 0 Then
@@ -575,7 +585,7 @@ Public Class LinuxNetwork
 
 
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -601,7 +611,7 @@ Public Class LinuxNetwork
 
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -628,7 +638,7 @@ Public Class LinuxNetwork
 
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -655,7 +665,7 @@ Public Class LinuxNetwork
 
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -682,7 +692,7 @@ Public Class LinuxNetwork
 
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -708,7 +718,7 @@ Public Class LinuxNetwork
 
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -733,7 +743,7 @@ Public Class LinuxNetwork
                                 End If
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -760,7 +770,7 @@ Public Class LinuxNetwork
                             End If
 
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -787,7 +797,7 @@ Public Class LinuxNetwork
                                 End If
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -813,7 +823,7 @@ Public Class LinuxNetwork
                                 End If
                             End If
                         Next
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", hs_data)
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", hs_data)
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -845,7 +855,7 @@ Public Class LinuxNetwork
                         my_list.Add("static ip_address=" & gIPAddress & ConverMask(gIPSubnetMask))
                         my_list.Add("static routers=" & gIPGateway)
                         my_list.Add("static domain_name_servers=" & gIPDNS)
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", DirectCast(my_list.ToArray(GetType(String)), String()))
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", DirectCast(my_list.ToArray(GetType(String)), String()))
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -877,7 +887,7 @@ Public Class LinuxNetwork
                         my_list.Add("static ip_address=" & gWIFIIPAddress & ConverMask(gWIFIIPSubnetMask))
                         my_list.Add("static routers=" & gWIFIIPGateway)
                         my_list.Add("static domain_name_servers=" & gWIFIIPDNS)
-                        System.IO.File.WriteAllLines("/etc/dhcpcd.conf", DirectCast(my_list.ToArray(GetType(String)), String()))
+                        System.IO.File.WriteAllLines(SysRoot & "/etc/dhcpcd.conf", DirectCast(my_list.ToArray(GetType(String)), String()))
                         Exit Sub
                     Else
                         'Hmm, not good.
@@ -890,7 +900,7 @@ Public Class LinuxNetwork
         Else
             Try
                 If setting = "gIPDNS" Then
-                    hs_data = System.IO.File.ReadAllLines("/etc/resolv.conf")
+                    hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/resolv.conf")
                     If hs_data.Length > 0 Then
                         Dim start_point As Integer = hs_data.Length - 1
                         For i As Integer = 0 To start_point
@@ -902,16 +912,16 @@ Public Class LinuxNetwork
                             If hs_line.StartsWith("nameserver") Then
                                 hs_line = "nameserver " & value
                                 hs_data(i) = hs_line
-                                System.IO.File.WriteAllLines("/etc/resolv.conf", hs_data)
+                                System.IO.File.WriteAllLines(SysRoot & "/etc/resolv.conf", hs_data)
                                 Exit Sub
                             End If
                         Next
                     End If
-                    System.IO.File.AppendAllText("/etc/resolv.conf", vbLf & "nameserver " & value)
+                    System.IO.File.AppendAllText(SysRoot & "/etc/resolv.conf", vbLf & "nameserver " & value)
                     Exit Sub
                 End If
 
-                hs_data = System.IO.File.ReadAllLines("/etc/network/interfaces")
+                hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/network/interfaces")
 
                 If hs_data.Length > 0 Then
                     Dim start_point As Integer = hs_data.Length - 1
@@ -969,7 +979,7 @@ Public Class LinuxNetwork
                                         hs_line = "iface eth0 inet static"
                                     End If
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -979,7 +989,7 @@ Public Class LinuxNetwork
                                     hs_line = "address " & value
                                     hs_data(i) = hs_line
                                     is_address = False
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Try
                                         Dim temp() As String = Split(value, ".")
                                         If temp.Count <> 4 Then
@@ -1005,7 +1015,7 @@ Public Class LinuxNetwork
                                     hs_line = "netmask " & value
                                     hs_data(i) = hs_line
                                     is_netmask = False
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Dim temp() As String = Split(value, ".")
                                     If temp.Count <> 4 OrElse (temp(0) = "" Or temp(1) = "" Or temp(2) = "" Or temp(3) = "") Then
                                         If Not page Is Nothing Then
@@ -1021,7 +1031,7 @@ Public Class LinuxNetwork
                                     hs_line = "gateway " & value
                                     hs_data(i) = hs_line
                                     is_gateway = False
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit Sub
                                 End If
                             End If
@@ -1047,7 +1057,7 @@ Public Class LinuxNetwork
                                     End If
 
                                     hs_data(i) = hs_line
-                                    System.IO.File.WriteAllLines("/etc/network/interfaces", hs_data)
+                                    System.IO.File.WriteAllLines(SysRoot & "/etc/network/interfaces", hs_data)
                                     Exit For
                                 End If
 
@@ -1080,8 +1090,8 @@ Public Class LinuxNetwork
             Dim hs_data() As String
             Dim hs_line As String
             Dim cur_interface As String = ""
-            hs_data = System.IO.File.ReadAllLines("/etc/network/interfaces")
-            If System.IO.File.Exists("/etc/dhcpcd.conf") Then
+            hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/network/interfaces")
+            If System.IO.File.Exists(SysRoot & "/etc/dhcpcd.conf") Then
                 'we are using Network manager as the default on this version of Armbian
             Else
                 gWIFIDHCP = True
@@ -1126,8 +1136,8 @@ Public Class LinuxNetwork
                 End If
             End If
             'Wifi SSID and security settings are here.
-            If System.IO.File.Exists("/etc/wpa_supplicant/wpa_supplicant.conf") Then
-                hs_data = System.IO.File.ReadAllLines("/etc/wpa_supplicant/wpa_supplicant.conf")
+            If System.IO.File.Exists(SysRoot & "/etc/wpa_supplicant/wpa_supplicant.conf") Then
+                hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/wpa_supplicant/wpa_supplicant.conf")
 
                 Dim key_mgmt As String = "WPA_PSK"
                 Dim pairwise As String = "TKIP"
@@ -1200,9 +1210,9 @@ Public Class LinuxNetwork
         Dim hs_line As String
         Dim static_ip As Boolean
 
-        If System.IO.File.Exists("/etc/dhcpcd.conf") Then
+        If System.IO.File.Exists(SysRoot & "/etc/dhcpcd.conf") Then
 
-            hs_data = System.IO.File.ReadAllLines("/etc/dhcpcd.conf")
+            hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/dhcpcd.conf")
             Dim cur_adapter As String = ""
             Try
                 If hs_data.Length > 0 Then
@@ -1291,7 +1301,7 @@ Public Class LinuxNetwork
 
         Else
 
-            hs_data = System.IO.File.ReadAllLines("/etc/network/interfaces")
+            hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/network/interfaces")
 
             Dim cur_adapter As String = ""
             If IsBPIBoard Then gEthDHCP = True
@@ -1338,7 +1348,7 @@ Public Class LinuxNetwork
                 If Not found_netmask Then gIPSubnetMask = "255.255.255.0"
                 If Not found_gateway Then gIPGateway = "192.168.1.1"
 
-                hs_data = System.IO.File.ReadAllLines("/etc/resolv.conf")
+                hs_data = System.IO.File.ReadAllLines(SysRoot & "/etc/resolv.conf")
                 If hs_data.Length > 0 Then
                     Dim start_point As Integer = hs_data.Length - 1
                     For i As Integer = 0 To start_point
