@@ -1,3 +1,5 @@
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SyvoNia.Tests")>
+
 Namespace SyvoNia
 Partial Module Global_Vars
     ''' <summary>

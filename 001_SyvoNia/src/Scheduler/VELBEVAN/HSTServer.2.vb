@@ -253,12 +253,12 @@ Namespace Scheduler.VELBEVAN
                                                 Try
                                                     MusicCommand_PlayerGetList(Command_Args)
                                                 Catch ex As Exception
-                                                    Command_Args.sender.SendData(Command_Args.id & "|" & "Error")
+                                                    Command_Args.sender.SendData(Command_Args.id & "|" & "Error" & Chr(2))
                                                 End Try
 
                                         End Select
                                     Else
-                                        Command_Args.sender.SendData(Command_Args.id & "|" & "Unauthorized")
+                                        Command_Args.sender.SendData(Command_Args.id & "|" & "Unauthorized" & Chr(2))
                                         Global_Utils.WriteMon("HSTouch Server ERROR", Command_Args.sender.Name & " command refused.  Client is not logged in.")
                                     End If
                             End Select

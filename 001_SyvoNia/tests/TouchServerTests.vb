@@ -1,0 +1,292 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+' The touch-panel server (Scheduler/VELBEVAN) over a real TCP connection on 127.0.0.1: lines are
+' TYPE|id|cmd|parms ended by Chr(2), replies id|... and pushes NAME|... ended by Chr(2).
+
+''' <summary>
+''' One touch server for the class, in a fresh install root: a user, a lamp device with on/off
+''' controls, an event, and a manual camera pointing at an in-process camera stand-in.
+''' </summary>
+Public Class TouchServerFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "touch" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Port As Integer = FreePort()
+    Public ReadOnly Camera As New CameraStandIn
+    Public ReadOnly LampRef As Integer
+    Public ReadOnly EventRef As Integer
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Root, "Config"))
+        Directory.CreateDirectory(Path.Combine(Root, "Logs"))
+        File.WriteAllText(Path.Combine(Root, "Config", "velbeVan.ini"),
+            "[Settings]" & vbLf & "PortNumber=" & Port & vbLf & "gFoscamDiscover=False" & vbLf &
+            "[Manual Cameras]" & vbLf &
+            "url_Porch=" & Camera.Url & "snapshot.jpg" & vbLf &
+            "guid_Porch=cam-porch" & vbLf &
+            "urlpanupstart_Porch=" & Camera.Url & "up_start" & vbLf &
+            "urlpandownstart_Porch=" & Camera.Url & "down_start" & vbLf)
+        SyvoNia.Global_Vars2.gExePath = Root
+        SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
+        SyvoNia.Global_Lists.UserList("tester") = New Scheduler.Users With {.username = "tester", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL}
+
+        Dim hs = SyvoNia.Global_Vars2.hsiface
+        LampRef = hs.NewDeviceRef("Lamp")
+        Dim offPair As New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 0, .Status = "Off", .ControlUse = HomeSeerAPI.ePairControlUse._Off}
+        Dim onPair As New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 100, .Status = "On", .ControlUse = HomeSeerAPI.ePairControlUse._On}
+        hs.DeviceVSP_AddPair(LampRef, offPair)
+        hs.DeviceVSP_AddPair(LampRef, onPair)
+        EventRef = hs.NewEventGetRef("Evening", "Touch", "")
+
+        SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
+        ' the listener starts on its own thread
+        Dim until As Date = Now.AddSeconds(10)
+        Do
+            Try
+                Using c As New TcpClient("127.0.0.1", Port)
+                End Using
+                Exit Do
+            Catch ex As SocketException
+                If Now > until Then Throw
+                Thread.Sleep(100)
+            End Try
+        Loop
+    End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Public Function Connect() As TouchClient
+        Return New TouchClient(Port)
+    End Function
+
+    ''' <summary>
+    ''' A client that has sent CONNECT and logged in as tester.
+    ''' </summary>
+    Public Function LoggedIn() As TouchClient
+        Dim c As New TouchClient(Port)
+        c.Ask("CONNECT|1|connect|Test:Panel" & Guid.NewGuid.ToString("N").Substring(0, 6))
+        Assert.StartsWith("2|ok", c.Ask("COMMAND|2|authenticate|tester::pw"))
+        Return c
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyvoNia.Global_Vars2.HST_Server.Shutdown()
+        Camera.Dispose()
+    End Sub
+End Class
+
+''' <summary>
+''' The camera stand-in for the tests: an HTTP server on 127.0.0.1 that serves a JPEG for
+''' snapshot.jpg and records the pan commands it is sent (any other path).
+''' </summary>
+Public Class CameraStandIn
+    Implements IDisposable
+
+    Public ReadOnly Url As String = "http://127.0.0.1:" & TouchServerFixture.FreePort() & "/"
+    Public ReadOnly Jpeg As Byte()
+    Public ReadOnly PanCommands As New Concurrent.ConcurrentQueue(Of String)
+    Private ReadOnly Listener As New HttpListener
+
+    Public Sub New()
+        Using bmp As New System.Drawing.Bitmap(8, 6), ms As New MemoryStream
+            bmp.SetPixel(3, 2, System.Drawing.Color.Red)
+            bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Jpeg = ms.ToArray
+        End Using
+        Listener.Prefixes.Add(Url)
+        Listener.Start()
+        Dim th As New Thread(AddressOf Serve)
+        th.IsBackground = True
+        th.Start()
+    End Sub
+
+    Private Sub Serve()
+        Do While Listener.IsListening
+            Try
+                Dim ctx As HttpListenerContext = Listener.GetContext()
+                Dim name As String = ctx.Request.Url.AbsolutePath.Trim("/"c)
+                Dim body As Byte() = Encoding.ASCII.GetBytes("OK")
+                If name = "snapshot.jpg" Then
+                    body = Jpeg
+                    ctx.Response.ContentType = "image/jpeg"
+                Else
+                    PanCommands.Enqueue(name)
+                End If
+                ctx.Response.OutputStream.Write(body, 0, body.Length)
+                ctx.Response.Close()
+            Catch
+            End Try
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Listener.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' A touch client: sends lines, and collects what the server sends, message by message.
+''' </summary>
+Public Class TouchClient
+    Implements IDisposable
+
+    Private ReadOnly Tcp As TcpClient
+    Private ReadOnly Messages As New Concurrent.BlockingCollection(Of String)
+
+    Public Sub New(ByVal port As Integer)
+        Tcp = New TcpClient("127.0.0.1", port)
+        Dim th As New Thread(AddressOf Receive)
+        th.IsBackground = True
+        th.Start()
+    End Sub
+
+    Private Sub Receive()
+        Dim buf(65535) As Byte
+        Dim pending As New StringBuilder
+        Try
+            Do
+                Dim n As Integer = Tcp.GetStream.Read(buf, 0, buf.Length)
+                If n = 0 Then Exit Do
+                pending.Append(Encoding.UTF8.GetString(buf, 0, n))
+                Dim s As String = pending.ToString
+                Dim p As Integer = s.IndexOf(Chr(2))
+                Do While p >= 0
+                    Messages.Add(s.Substring(0, p))
+                    s = s.Substring(p + 1)
+                    p = s.IndexOf(Chr(2))
+                Loop
+                pending.Clear().Append(s)
+            Loop
+        Catch
+        End Try
+        Messages.Add(Nothing)
+    End Sub
+
+    Public Sub Send(ByVal line As String)
+        Dim b As Byte() = Encoding.UTF8.GetBytes(line & Chr(2))
+        Tcp.GetStream.Write(b, 0, b.Length)
+    End Sub
+
+    ''' <summary>
+    ''' The next message that satisfies the test (pushes in between are skipped); Nothing when
+    ''' none came within the time.
+    ''' </summary>
+    Public Function WaitFor(ByVal test As Func(Of String, Boolean), Optional ByVal seconds As Integer = 10) As String
+        Dim until As Date = Now.AddSeconds(seconds)
+        Dim m As String = Nothing
+        Do While Now < until
+            If Messages.TryTake(m, 200) Then
+                If m Is Nothing Then Return Nothing
+                If test(m) Then Return m
+            End If
+        Loop
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Sends a line and returns the reply to its id.
+    ''' </summary>
+    Public Function Ask(ByVal line As String) As String
+        Dim id As String = line.Split("|"c)(1)
+        Send(line)
+        Return WaitFor(Function(m) m.StartsWith(id & "|"))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tcp.Close()
+    End Sub
+End Class
+
+Public Class TouchServerTests
+    Implements IClassFixture(Of TouchServerFixture)
+
+    Private ReadOnly F As TouchServerFixture
+
+    Public Sub New(ByVal fixture As TouchServerFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub ConnectsAndLogsIn_BadPasswordRefused()
+        Using c = F.Connect()
+            Assert.Equal("1|ok", c.Ask("CONNECT|1|connect|Test:Login"))
+            Assert.Equal("2|Bad user/pass", c.Ask("COMMAND|2|authenticate|tester::wrong"))
+            Assert.Equal("3|ok3", c.Ask("COMMAND|3|authenticate|tester::pw"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandBeforeLogin_IsAnsweredUnauthorized()
+        Using c = F.Connect()
+            c.Ask("CONNECT|1|connect|Test:Anon")
+            Assert.Equal("2|Unauthorized", c.Ask("COMMAND|2|getalldevices"))
+            ' commands that need no login still work
+            Assert.StartsWith("3|", c.Ask("COMMAND|3|getcameras"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ListsDevices_SetsAValue_PushesTheChange()
+        Using c = F.LoggedIn(), other = F.LoggedIn()
+            Dim records = c.Ask("COMMAND|10|getalldevices").Substring(3).Split(Chr(6))
+            Dim lamp = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r(1) = "Lamp")
+            Assert.Equal(F.LampRef.ToString, lamp(4))
+
+            Assert.Equal("11|OK", c.Ask("COMMAND|11|setdevicevalue|" & F.LampRef & "|100"))
+            Assert.Equal("12|100", c.Ask("COMMAND|12|getdevicevalue|" & F.LampRef))
+
+            ' every logged-in client hears of it: ref, value, status, image
+            Dim push = other.WaitFor(Function(m) m.StartsWith("DEVICECHANGE|" & F.LampRef & Chr(3)))
+            Assert.NotNull(push)
+            Dim fields = push.Substring("DEVICECHANGE|".Length).Split(Chr(3))
+            Assert.Equal("100", fields(1))
+            Assert.Equal("On", fields(2))
+
+            ' setting what it already shows sends nothing more
+            Assert.Equal("13|OK", c.Ask("COMMAND|13|setdevicevalue|" & F.LampRef & "|100"))
+            Assert.Equal("14|OK", c.Ask("COMMAND|14|setdevicevalue|" & F.LampRef & "|0"))
+            push = other.WaitFor(Function(m) m.StartsWith("DEVICECHANGE|" & F.LampRef & Chr(3)))
+            Assert.Equal("0", push.Split(Chr(3))(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ListsAndTriggersEvents()
+        Using c = F.LoggedIn()
+            Dim records = c.Ask("COMMAND|20|getallevents").Substring(3).Split(Chr(6))
+            Dim ev = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r.Length > 3 AndAlso r(1) = "Evening")
+            Assert.Equal("Touch", ev(2))
+            Assert.Equal(F.EventRef.ToString, ev(3))
+
+            Assert.Equal("21|OK", c.Ask("COMMAND|21|triggerevent|" & F.EventRef))
+            Assert.StartsWith("22|(3)", c.Ask("COMMAND|22|triggerevent|abc"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetsACameraImage_AndPansTheCamera()
+        Using c = F.LoggedIn()
+            Dim reply = c.Ask("COMMAND|30|getimage|CAMNAME=Porch")
+            Assert.Equal("30|FILE" & Convert.ToBase64String(F.Camera.Jpeg), reply)
+            Assert.Equal("31|NOTHING", c.Ask("COMMAND|31|getimage|CAMNAME=Garage"))
+
+            ' the camera list carries the snapshot and pan addresses; a missing pan address is empty
+            Dim cam = c.Ask("COMMAND|32|getcameras").Substring(3).Split(Chr(4))(0).Split(Chr(3))
+            Assert.Equal({"Porch", F.Camera.Url & "snapshot.jpg", "", "", "", "", F.Camera.Url & "up_start", "", F.Camera.Url & "down_start", ""}, cam)
+
+            Assert.Equal("33|OK", c.Ask("COMMAND|33|cameracommand|Porch|pan_up_start"))
+            Assert.Contains("up_start", F.Camera.PanCommands)
+            Assert.StartsWith("34|Error", c.Ask("COMMAND|34|cameracommand|Porch|pan_left_start"))
+        End Using
+    End Sub
+End Class
