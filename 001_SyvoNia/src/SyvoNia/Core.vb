@@ -291,6 +291,55 @@ Partial Module Global_Utils
         Return New Date(dt.Ticks - r, dt.Kind)
     End Function
 
+
+    ''' <summary>
+    ''' The text encoding of raw web data (Windows-1252).
+    ''' </summary>
+    Friend ReadOnly Property WebEncoding As Text.Encoding
+        Get
+            Return Text.Encoding.GetEncoding(1252)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Adds where a search found its text (e.g. "Name, ") to the result.
+    ''' </summary>
+    Public Sub SearchWhereFrom(ByVal SRRec As SearchResult, ByVal sWhere As String)
+        If SRRec Is Nothing Then Exit Sub
+        SRRec.WhereFrom &= sWhere
+    End Sub
+
+    ''' <summary>
+    ''' The page at http://host:port/page (host may carry its own scheme), without its HTML tags when
+    ''' asked; the error text when the request fails.
+    ''' </summary>
+    Public Function GetURLReal(ByVal host_str As String, ByVal page As String, ByVal strip_tags As Boolean, ByVal port As Integer, ByVal UTF8 As Boolean) As String
+        Try
+            Dim sHost As String = If(host_str, "").Trim
+            If Not sHost.Contains("://") Then sHost = "http://" & sHost
+            Dim ub As New UriBuilder(sHost)
+            If port > 0 Then ub.Port = port
+            If Not StringIsNullOrEmpty(page) Then ub.Path = If(page.StartsWith("/"), page, "/" & page).Split("?"c)(0)
+            If Not StringIsNullOrEmpty(page) AndAlso page.Contains("?") Then ub.Query = page.Substring(page.IndexOf("?"c) + 1)
+            Using wc As New Net.WebClient
+                wc.Encoding = If(UTF8, Text.Encoding.UTF8, WebEncoding)
+                Dim sPage As String = wc.DownloadString(ub.Uri)
+                If strip_tags Then sPage = Text.RegularExpressions.Regex.Replace(sPage, "<(.|\n)+?>", "")
+                Return sPage
+            End Using
+        Catch ex As Exception
+            Return "ERROR: " & ex.Message
+        End Try
+    End Function
+
+    Public Function CheckLogError(ByVal sLogType As String) As Boolean
+        Return sLogType IsNot Nothing AndAlso sLogType.ToLower.Contains("error")
+    End Function
+
+    Public Function CheckLogWarning(ByVal sLogType As String) As Boolean
+        Return sLogType IsNot Nothing AndAlso sLogType.ToLower.Contains("warning")
+    End Function
+
 #Region "Device change events"
 
     ''' <summary>

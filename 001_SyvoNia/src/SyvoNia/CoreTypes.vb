@@ -120,6 +120,13 @@ Public Class clsSunrise
     End Sub
 End Class
 
+Public Class Device_Constants
+    ''' <summary>
+    ''' The device codes per letter code (1..999).
+    ''' </summary>
+    Public Const device_code_count As Integer = 999
+End Class
+
 Public Class clsDHMS
     Public iDays As Integer
     Public iHours As Integer
