@@ -33,6 +33,26 @@ Public Module Converters
         Return f
     End Function
 
+    ''' <summary>
+    ''' The device (the root of its features) in the plugin SDK's form: names, address, code, owning
+    ''' interface, value and status, relationship and the refs of its features (Features stays empty).
+    ''' </summary>
+    Public Function ToModernDevice(dv As Classes.DeviceClass) As HsDevice
+        If dv Is Nothing Then Return Nothing
+        Dim d As New HsDevice(dv.HSRef)
+        d.SetPropertyByType(EProperty.Name, dv.HSName)
+        d.SetPropertyByType(EProperty.Location, dv.HSLocation)
+        d.SetPropertyByType(EProperty.Location2, dv.HSLocation2)
+        d.SetPropertyByType(EProperty.Address, dv.HSAddress)
+        d.SetPropertyByType(EProperty.Code, dv.HSCode)
+        d.SetPropertyByType(EProperty.Interface, dv.HSInterface)
+        d.SetPropertyByType(EProperty.Value, dv.HSdevValue)
+        d.SetPropertyByType(EProperty.Status, dv.HSdevString)
+        d.SetPropertyByType(EProperty.Relationship, CType(CInt(dv.HSRelationship), ERelationship))
+        d.SetPropertyByType(EProperty.AssociatedDevices, New HashSet(Of Integer)(If(dv.HSAssociatedDevices, New Integer() {})))
+        Return d
+    End Function
+
 End Module
 
 End Namespace
