@@ -22,7 +22,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function system_date_format(ByVal format_name As String) As String
             Try
                 Dim elem As Object
-                Dim ci As System.Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+                Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
                 Dim info As System.Globalization.DateTimeFormatInfo = ci.DateTimeFormat
                 For Each elem In info.GetType().GetProperties().Where(Function(P) P.Name.EndsWith("Pattern"))
                     Dim v As String = TryCast(elem.GetValue(info), String)
@@ -38,7 +38,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function system_date_format_date_picker(ByVal format_name As String) As String
             Try
                 Dim elem As Object
-                Dim ci As System.Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+                Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
                 Dim info As System.Globalization.DateTimeFormatInfo = ci.DateTimeFormat
                 For Each elem In info.GetType().GetProperties().Where(Function(P) P.Name.EndsWith("Pattern"))
                     Dim v As String = TryCast(elem.GetValue(info), String)

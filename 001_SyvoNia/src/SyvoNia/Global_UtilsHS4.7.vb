@@ -461,7 +461,7 @@ Partial Module Global_UtilsHS4
                             Dim t As New tabitem
 
                             t.name = plugv2.Name()
-                            t.id = plugv2.PluginId()
+                            t.id = plugv2.PluginId
                             ' CStr(False) is "False", so this stores the lowercase string "false",
                             ' not a Boolean.
                             t.selected = CStr(False).ToLower
@@ -527,7 +527,7 @@ Partial Module Global_UtilsHS4
                                 Dim t As New tabitem
 
                                 t.name = plug.Name()
-                                t.id = plug.PluginId()
+                                t.id = plug.PluginId
                                 t.selected = CStr(False).ToLower
                                 t.is_plugin_tab = True
 

@@ -31,7 +31,9 @@ Partial Module Global_UtilsHS4
         Public Class cards_list_item
             Public name As String = ""
             Public description As String = ""
-            Public filename As String = ""
+            Public file As String = ""
+            Public version As String = ""
+            Public author As String = ""
             ' the setting keys a copy of the card keeps
             Public save_items As New List(Of String)
         End Class

@@ -109,6 +109,10 @@ Public Class clsPageBuilder
     Public UsesJqTabs As Boolean
     Public UsesjqCheckBox As Boolean
     Public UsesjqBlockUI As Boolean
+    Public UsesjqDynSpinner As Boolean
+    Public UsesjqScrollingRegion As Boolean
+    ' set by a post-back that answers with this text instead of page commands
+    Public RawData As String = Nothing
     Public Headers As New StringBuilder
     Protected Body As New StringBuilder
 
@@ -160,9 +164,17 @@ Public Class clsPageBuilder
 
     ''' <summary>
     ''' The reply of a post-back: {"pageCommandsPre":[[k,v],..],"pageCommands":[[k,v],..],"divToUpdate":[[id,html],..],"propertySet":[[id,v],..]};
-    ''' the three collections are emptied for the next post.
+    ''' the collections are emptied for the next post. A RawData set by the post is sent instead.
     ''' </summary>
     Public Overridable Function postBackProc(ByRef state As StateObject, ByVal Data As String) As String
+        If RawData IsNot Nothing Then
+            Dim sRaw As String = RawData
+            RawData = Nothing
+            For Each kv In ReplyParts()
+                kv.Value.Clear()
+            Next
+            Return sRaw
+        End If
         Dim reply As New Dictionary(Of String, Object)
         For Each kv In ReplyParts()
             Dim l As New List(Of String())
@@ -222,6 +234,11 @@ Public Class clsPageBuilder
         Headers.Append("<title>" & HttpUtility.HtmlEncode(If(title, "")) & "</title>" & vbCrLf & If(extra_meta, ""))
         If HeadContentOnly Then Return Headers.ToString
         Return Web_UI_Util.PageTitle(PageName, title, user, NoHeader:=NoHeader, BodyContentOnly:=True)
+    End Function
+
+    ''' <summary>A title bar alone (no menu), for a page that adds its own buttons after it.</summary>
+    Public Function JustHS3Header(ByVal title As String) As String
+        Return AddTitleBar(title, PageUserName)
     End Function
 
     Public Function AddJqIncludes() As String

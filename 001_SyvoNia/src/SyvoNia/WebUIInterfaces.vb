@@ -2092,7 +2092,7 @@ Friend Class WebUIInterfaces
             End If
             sbc.Append("</td>" & vbCrLf)
         Catch ex As Exception
-            WriteMon("Error", "Render_Control_Line at " & Global_Utils.Erl().ToString & " Ex=" & ex.Message)
+            WriteMon("Error", "Render_Control_Line at " & Erl().ToString & " Ex=" & ex.Message)
         End Try
         Return sbc.ToString
     End Function
@@ -2268,7 +2268,7 @@ Friend Class WebUIInterfaces
             sbc.Append("</td>" & vbCrLf)
 
         Catch ex As Exception
-            WriteMon("Error", "Render_Control_Line at " & Global_Utils.Erl().ToString & " Ex=" & ex.Message)
+            WriteMon("Error", "Render_Control_Line at " & Erl().ToString & " Ex=" & ex.Message)
         End Try
 
         Return sbc.ToString

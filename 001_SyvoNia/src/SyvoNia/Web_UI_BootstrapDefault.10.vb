@@ -74,8 +74,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     Else
                         StartIndex = StartIndex + 1000
                     End If
-                    If StartIndex > total_log_entries() Then
-                        StartIndex = total_log_entries() - 1000
+                    If StartIndex > functions.total_log_entries() Then
+                        StartIndex = functions.total_log_entries() - 1000
                         If StartIndex < 0 Then StartIndex = 0
                     End If
                     pageCommands.Add("REFRESH", "TRUE")
@@ -247,7 +247,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
                     End If
                 Case "change_tab"
-                    timers_counters_selected_tab = parts("id")
+                    functions.timers_counters_selected_tab = parts("id")
                 Case "increment_counter"
                     c.Increment()
                     Database_Utils.DoDBConfigItem(DBDoWhat.Load, Nothing, 0)
@@ -294,7 +294,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Exit Sub
                     End If
                     If EventManager.AddCounter(New clsCOUNTER(cname)) Then
-                        DeviceInEventsCacheNeedsRebuild = True
+                        functions.DeviceInEventsCacheNeedsRebuild = True
                     Else
                         pageCommands.Add("popwarningmessage", "Failed to add counter.")
 
@@ -310,7 +310,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Exit Sub
                     End If
                     If EventManager.AddTimer(New clsTIMER(tname)) Then
-                        DeviceInEventsCacheNeedsRebuild = True
+                        functions.DeviceInEventsCacheNeedsRebuild = True
                     Else
                         pageCommands.Add("popwarningmessage", "Failed to add timer.")
 

@@ -14,7 +14,7 @@ Partial Public Class Web_UI_BootstrapDefault
             ' the div unchanged.
             divToUpdate.Add("dashboard-main-html", html_events)
         Catch ex As Exception
-            WriteMon(Log_Type.LOG_TYPE_ERROR, "Error loading dashboard page: " & ex.Message)
+            WriteMon("Error", "Error loading dashboard page: " & ex.Message)
         End Try
     End Sub
 

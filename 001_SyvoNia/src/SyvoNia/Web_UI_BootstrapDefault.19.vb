@@ -182,7 +182,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 Dim dv As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(sr))
                                 Dim rf As New refItem
                                 rf.ref = sr
-                                rf.value = dv.HSdevValue().ToString()
+                                rf.value = dv.HSdevValue.ToString()
                                 rfs.refs.Add(rf)
                             Catch ex As Exception
 

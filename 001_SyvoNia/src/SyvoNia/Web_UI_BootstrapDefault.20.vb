@@ -16,7 +16,7 @@ Imports Hs = Scheduler.Web_UI_Util.JavascriptHelpers
 Imports Newtonsoft.Json
 Imports HomeSeer.PluginSdk.Logging
 Imports Microsoft.VisualBasic.CompilerServices
-Imports Global_UtilsHS4.functions
+Imports SyvoNia.Global_UtilsHS4.functions
 
 
 Namespace SyvoNia

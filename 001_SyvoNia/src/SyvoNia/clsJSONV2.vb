@@ -290,6 +290,12 @@ Public Class clsJSONV2
 
   End Class
 
+  ' the page kinds of PageHeader.Type
+  Public Class PageType
+    Public Const Settings As String = "settings"
+    Public Const Feature As String = "feature"
+  End Class
+
   Public Class PageHeader
     <Newtonsoft.Json.JsonProperty("id")>
     Public Property Id As String
