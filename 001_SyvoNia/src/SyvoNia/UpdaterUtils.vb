@@ -95,13 +95,13 @@ Module UpdaterUtils
 		Dim tmp As String = ""
 		Try
 			Dim smf As String = ""
-			tmp = GetUpdatesFile(gExePath)
-			If StringIsNullOrEmpty(tmp) = False Then Return tmp
 			If My.Computer.FileSystem.FileExists(FixPath(gExePath & "\updater_override.txt")) Then
 				smf = "\updater_override.txt"
 				WriteMon(ELogType.Warning, "HomeSeer Updater", "Using updater override file: updater_override.txt for updates!")
 			Else
 				smf = ""
+				tmp = GetUpdatesFile(gExePath)
+				If StringIsNullOrEmpty(tmp) = False Then Return tmp
 			End If
 			LoadUpdatesFile(smf, UpdatesFileLines, False, "", "")
 		Catch ex As Exception
