@@ -574,7 +574,7 @@ Partial Friend Module Global_UtilsHS4
         Public Shared Function locations() As String()
             Try
                 Dim tmpList As New SortedList, tmpList2 As New SortedList, tmpList3 As New SortedList, l_list() As String
-                SetLocationsList(tmpList, tmpList2, tmpList3, state.UserName)
+                SetLocationsList(tmpList, tmpList2, tmpList3, state.UserName, False)
                 ReDim l_list(tmpList.Count - 1)
                 tmpList.Values.CopyTo(l_list, 0)
                 Return l_list
@@ -589,7 +589,7 @@ Partial Friend Module Global_UtilsHS4
         Public Shared Function locations2() As String()
             Try
                 Dim tmpList As New SortedList, tmpList2 As New SortedList, tmpList3 As New SortedList, l_list() As String
-                SetLocationsList(tmpList, tmpList2, tmpList3, state.UserName)
+                SetLocationsList(tmpList, tmpList2, tmpList3, state.UserName, False)
                 ReDim l_list(tmpList2.Count - 1)
                 tmpList2.Values.CopyTo(l_list, 0)
                 Return l_list

@@ -518,7 +518,7 @@ Partial Module Global_UtilsHS4
                 Dim licens As String = "Licensed as " & clsRegister.GetHSEditionString & " (LicenseID=" & clsRegister.GetLicenseID("hs4").ToString & ")"
 
                 ' Only trial mode adds the days-left text.
-                If clsRegister.GetRegistrationStatus("hs4") = mode.trial Then
+                If clsRegister.GetRegistrationStatus("hs4") = HomeSeerAPI.Enums.REGISTRATION_MODES.Trial Then
                     licens &= " (Trial Mode with " & clsRegister.DaysLeftOnTrial("hs4").ToString & " days left)"
                 End If
 

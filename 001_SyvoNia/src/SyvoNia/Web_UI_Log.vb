@@ -632,7 +632,7 @@ Public Class Web_UI_Log
 
                     Dim dl_pri As New clsJQuery.jqDropList("dl_priority", PAGE_NAME, False)
                     entries = HSDBLog.GetLog_Unique(AlvoTra.LogDatabase.enumGetLogUnique.Priority)
-                    Dim pairs() As Pair
+                    Dim pairs() As HomeSeerAPI.Pair
                     If entries IsNot Nothing AndAlso entries.Length > 0 Then
                         ReDim pairs(entries.Length)
                         pairs(0).Name = ""
@@ -884,6 +884,12 @@ Public Class Web_UI_Log
             WriteMon("Error", "Displaying log entries: " & ex.Message & "->" & ex.StackTrace)
         End Try
         Return strb.ToString
+    End Function
+
+    ''' <summary>The text of a log priority in the priority filter: its number, 1 marked highest.</summary>
+    Private Shared Function GetPriorityLabel(ByVal iPriority As Integer) As String
+        If iPriority = 1 Then Return "1 (highest)"
+        Return iPriority.ToString
     End Function
 
 End Class

@@ -1551,7 +1551,7 @@ Public Class clsJSON
                             det.device_type_values(0) = CInt(hs.HSDeviceType.Device_API)
                             det.device_type_values(1) = hs.HSDeviceType.Device_Type
                             det.device_type_values(2) = hs.HSDeviceType.Device_SubType
-                            det.device_type = vbNullString
+                            det.device_type = Nothing
                         End If
                         det.UserNote = hs.HSUserNote
                         If compress And det.UserNote = "" Then

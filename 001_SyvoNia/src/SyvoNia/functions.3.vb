@@ -149,12 +149,12 @@ Partial Module Global_UtilsHS4
 
         Public Shared Function timers() As List(Of timer_item)
             Dim tmrs As New Generic.List(Of timer_item)
-            Dim t_list() As clsTIMER
+            Dim t_list() As Classes.clsTIMER
             Try
 
                 t_list = EventManager.GetTimers
 
-                For Each t As clsTIMER In t_list
+                For Each t As Classes.clsTIMER In t_list
                     Dim ti As New timer_item
                     ' The display name is HTML-encoded, while the id is built from the raw name.
                     ' The id therefore does not depend on the encoding.
@@ -174,12 +174,12 @@ Partial Module Global_UtilsHS4
 
         Public Shared Function counters() As List(Of counter_item)
             Dim cntrs As New Generic.List(Of counter_item)
-            Dim c_list() As clsCOUNTER
+            Dim c_list() As Classes.clsCOUNTER
             Try
 
                 c_list = EventManager.GetCounters
 
-                For Each c As clsCOUNTER In c_list
+                For Each c As Classes.clsCOUNTER In c_list
                     Dim ci As New counter_item
                     ci.countername = c.CounterName
                     ci.id = EncodeHex(c.CounterName)
@@ -448,7 +448,7 @@ Partial Module Global_UtilsHS4
                                 da = "/devices.html?refnum=" & le.LogDevID.ToString
                                 dm = da
                             Else
-                                da = "/devices.html?refnum=" & hsDev.HSAssociatedDevices.Item(0).ToString
+                                da = "/devices.html?refnum=" & hsDev.HSAssociatedDevices(0).ToString
                                 dm = "/devices.html?refnum=" & le.LogDevID.ToString
                             End If
 

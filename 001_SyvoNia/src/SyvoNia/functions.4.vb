@@ -390,7 +390,7 @@ Partial Module Global_UtilsHS4
             Try
                 Dim ev = EventManager.GetEvent(ref)
                 If ev IsNot Nothing Then
-                    Return ev.ConditionalActions.Item(groupIndex).GetAllConditions()
+                    Return ev.ConditionalActions.Item(groupIndex).GetAllConditions().ToList()
                 End If
             Catch ex As Exception
 

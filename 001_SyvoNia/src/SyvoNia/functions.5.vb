@@ -442,7 +442,7 @@ Partial Module Global_UtilsHS4
                 ' A non-numeric sdvRef throws here and is logged below.
                 dvref = Convert.ToInt32(sdvRef)
                 If (dvref > 0) Then
-                    Dim dev As DeviceClass = Nothing
+                    Dim dev As Classes.DeviceClass = Nothing
                     Try
                         ' Devices are keyed as "K" plus the reference, for example 125 gives
                         ' "K125".
