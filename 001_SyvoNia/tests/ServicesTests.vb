@@ -1,0 +1,203 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Threading
+Imports HomeSeerAPI.EnergyAPIModule
+Imports Xunit
+
+' The system services through the server's own code: energy records and graphs, backups and the
+' restore at the next start, the plug-in updater from its local override files, zip archives,
+' RSS feeds, the remote-access tunnel, and the resource texts.
+
+''' <summary>A fresh install root for one test: Config, Data, scripts, html and the updater folders.</summary>
+Public Class ServicesRoot
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "svc" & Guid.NewGuid.ToString("N"))
+
+    Public Sub New()
+        For Each d In {"Config", "Data", "Logs", "scripts", "html", "html/backups", "Updates4", "Updates4/Zips"}
+            Directory.CreateDirectory(Path.Combine(Root, d))
+        Next
+        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf)
+        Scheduler.Global_Vars2.gExePath = Root
+        SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
+        SyvoNia.Global_Vars.gSettingsINI = New SyvoNia.CiniFile With {.INIFile = Path.Combine(Root, "Config", "settings.ini")}
+    End Sub
+
+    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional seconds As Integer = 20)
+        Dim until As Date = Now.AddSeconds(seconds)
+        While Not cond()
+            If Now > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
+            Thread.Sleep(50)
+        End While
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+Public Class ServicesTests
+
+    <Fact>
+    Public Sub EnergyIsRecordedPerIntervalAndDrawnAsAGraph()
+        Using r As New ServicesRoot
+            SyvoNia.Global_Vars.gEnableEnergy = True
+            SyvoNia.Global_Vars.gEnergySizeMB = 50
+            SyvoNia.Global_Vars2.HSDBEnergy = Nothing
+            SyvoNia.Global_Utils.StartUp_StartEnergy_Real()
+            Dim hs = SyvoNia.Global_Vars2.hsiface
+            Dim meter As Integer = hs.NewDeviceRef("Meter")
+            Dim today As Date = Date.Today
+            Dim yesterday As Date = today.AddDays(-1)
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 2, .Rate = 0.5, .Amount_Start = today.AddMinutes(10), .Amount_End = today.AddMinutes(40)}))
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 3, .Rate = 0.5, .Amount_Start = today.AddMinutes(50), .Amount_End = today.AddMinutes(55)}))
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 7, .Rate = 0.5, .Amount_Start = yesterday.AddHours(3), .Amount_End = yesterday.AddHours(4)}))
+            Dim db = SyvoNia.Global_Vars2.HSDBEnergy
+            ServicesRoot.WaitFor(Function() db.CountEnergyDetail() = 3)
+
+            Dim day = db.GetGraphStat(SyvoNia.AlvoTra.EnergyDatabase.eGraphStat.Today, meter.ToString)
+            Assert.Equal(5.0, day.Keys(0))
+            Assert.Equal(2.5F, day.Values(0))
+            Dim before = db.GetGraphStat(SyvoNia.AlvoTra.EnergyDatabase.eGraphStat.Yesterday, meter.ToString)
+            Assert.Equal(7.0, before.Keys(0))
+            Assert.Equal(3, hs.Energy_GetArchiveData(meter, yesterday, today.AddDays(1)).Count)
+
+            ' a default graph of one layer over the meter, drawn as the touch panels ask for it
+            Dim layer As New EnergyGraphData With {.Name = "Usage", .dvRefs = meter.ToString, .Type = eGraphType.Bar, .Interval = eGraphInterval.Hourly,
+                                                   .DynamicCalc = 0, .StartDate = yesterday, .EndDate = today, .Width = 400, .Height = 300}
+            Dim layerId As Integer = db.SaveGraphData(layer)
+            Dim graphId As Integer = db.SaveGraph(New EnergyGraph With {.Name = "House", .DefaultGraph = True, .dvRefs = meter.ToString})
+            db.SaveGraphLinks(graphId, New List(Of Integer) From {layerId})
+            SyvoNia.Global_Vars.WebUIEnergyPage = New SyvoNia.WebUIEnergyPageBuilder("Energy")
+            Using img = hs.Energy_GetGraph(-1, meter.ToString, 320, 200, "")
+                Assert.NotNull(img)
+                Assert.Equal(320, img.Width)
+                Assert.Equal(200, img.Height)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BackupIsMadeListedAndRestoredAtTheNextStart()
+        Using r As New ServicesRoot
+            File.WriteAllText(Path.Combine(r.Root, "Data", "devices.json"), "original")
+            File.WriteAllText(Path.Combine(r.Root, "scripts", "startup.vb"), "script")
+            SyvoNia.BackupManager.Init()
+            SyvoNia.BackupManager.backup_status = ""
+            Assert.Equal("", SyvoNia.BackupManager.BackupConfigStart(True))
+            ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.backup_status = "Completed OK" OrElse SyvoNia.BackupManager.backup_status.StartsWith("Failed"), 60)
+            Assert.Equal("Completed OK", SyvoNia.BackupManager.backup_status)
+
+            Dim listed = SyvoNia.BackupManager.GetRestoreList(Date.Today)
+            Assert.Single(listed)
+            Assert.True(File.Exists(Path.Combine(r.Root, "html", "backups", listed(0).restore_file)))
+
+            File.WriteAllText(Path.Combine(r.Root, "Data", "devices.json"), "changed after the backup")
+            SyvoNia.BackupManager.RestorePrep(listed(0).restore_file)
+            ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.restore_prep_progress = 100 OrElse SyvoNia.BackupManager.restore_error <> "")
+            Assert.Equal("", SyvoNia.BackupManager.restore_error)
+
+            ' the next start applies the prepared restore before it reads the settings
+            Dim start = GetType(SyvoNia.SC_Main).GetMethod("StartUp_CheckRestore", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            start.Invoke(New SyvoNia.SC_Main, Nothing)
+            Assert.Equal("original", File.ReadAllText(Path.Combine(r.Root, "Data", "devices.json")))
+            Assert.False(Directory.Exists(Path.Combine(r.Root, "RestoreConfig")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PluginUpdateIsInstalledFromTheLocalOverride()
+        Using r As New ServicesRoot
+            ' the package: a plug-in file and the install.txt that copies it into the root
+            Dim pkg As String = Path.Combine(r.Root, "pkg")
+            Directory.CreateDirectory(pkg)
+            File.WriteAllText(Path.Combine(pkg, "HSPI_Sample.txt"), "sample plug-in 1.2")
+            File.WriteAllText(Path.Combine(pkg, "install.txt"), "HSPI_Sample.txt,.,0" & vbCrLf)
+            ZipFile.CreateFromDirectory(pkg, Path.Combine(r.Root, "sample.zip"))
+            File.WriteAllText(Path.Combine(r.Root, "updater_override.txt"), "HomeSeer Updates File,1,0,0" & vbCr)
+            File.WriteAllText(Path.Combine(r.Root, "updater_override.json"),
+                "{""Version"":""4.0.0.0"",""Packages"":[{""PackageName"":""Sample"",""EXEFile"":""HSPI_Sample.exe"",""ID"":""sample"",""Version"":""1.2.0.0"",""UC"":63,""ZipFile"":""sample.zip""}]}")
+            Dim cwd As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = r.Root
+            Try
+                SyvoNia.UpdaterV2.DownloadUpdates()
+                Assert.Equal("Sample", SyvoNia.UpdaterV2.UpdaterPackages.Packages.Single().PackageName)
+                SyvoNia.UpdaterV2.DownloadAndInstall("sample", "1.2.0.0")
+            Finally
+                Environment.CurrentDirectory = cwd
+            End Try
+            Assert.Equal("sample plug-in 1.2", File.ReadAllText(Path.Combine(r.Root, "HSPI_Sample.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FolderIsZippedAndUnzippedThroughTheScriptApi()
+        Using r As New ServicesRoot
+            Dim src As String = Path.Combine(r.Root, "media")
+            Directory.CreateDirectory(Path.Combine(src, "sounds"))
+            File.WriteAllText(Path.Combine(src, "a.txt"), "alpha")
+            File.WriteAllText(Path.Combine(src, "sounds", "b.txt"), "beta")
+            Dim hs = SyvoNia.Global_Vars2.hsiface
+            Dim zipName As String = Path.Combine(r.Root, "media.zip")
+            Assert.Equal("", hs.ZipEx(src, zipName, 6, "", True, False))
+            Dim dest As String = Path.Combine(r.Root, "out")
+            Assert.Equal("", hs.UnZipEx(zipName, dest, False, True, ""))
+            Assert.Equal("alpha", File.ReadAllText(Path.Combine(dest, "a.txt")))
+            Assert.Equal("beta", File.ReadAllText(Path.Combine(dest, "sounds", "b.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RssFeedIsFetchedAndParsed()
+        Dim feed As String = "<?xml version=""1.0""?><rss version=""2.0""><channel><title>Weather</title>" &
+            "<item><title>Monday</title><description>Sunny</description></item>" &
+            "<item><title>Tuesday</title><description>Rain</description></item></channel></rss>"
+        Using server As New FeedServerStandIn(feed)
+            Dim wr As New SyvoNia.clsWebRetrieval With {.Host = "127.0.0.1", .Port = server.Port, .WebPage = "/feed.xml"}
+            wr.GetURL()
+            ServicesRoot.WaitFor(Function() wr.Finished)
+            Dim text As String = CStr(wr.ReturnValue)
+            Assert.Contains("<rss", text)
+            Using parser As New SyvoNia.clsRSSParser
+                Dim ds As DataSet = parser.ProcessData(text)
+                Dim items As DataTable = ds.Tables("item")
+                Assert.NotNull(items)
+                Assert.Equal(2, items.Rows.Count)
+                Assert.Equal("Rain", CStr(items.Rows(1)("description")))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TunnelRegistersAndIsAnsweredButTheLicenceGateKeepsItClosed()
+        Using r As New ServicesRoot, relay As New TunnelRelayStandIn
+            ' the relay exchange itself: REGISTER_OK, the system's registration, a JSON request
+            Dim ci As New SyvoNia.ConnectionInfo
+            ci.ConnectNow(Net.IPAddress.Loopback, relay.Port)
+            ServicesRoot.WaitFor(Function() ci.RegisteredLicenseOK AndAlso relay.RegisterData IsNot Nothing)
+            Assert.StartsWith("0|", relay.RegisterData)
+            ci.SubscriptionRequest(True)
+            Assert.Equal("Stand-in plan", ci.SubscriptionReturn.Name)
+            Assert.Equal("127.0.0.1", ci.SubscriptionReturn.TunnelServer)
+            ci.Close()
+
+            ' the client of the service refuses to connect without a licence ID
+            Dim before As Integer = relay.Connections
+            Dim client As New SyvoNia.MYHS_Client With {.ServerAddress = "127.0.0.1", .portnum = relay.Port}
+            Assert.False(client.Connect())
+            Thread.Sleep(200)
+            Assert.Equal(before, relay.Connections)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ResourceTextsAreLookedUpByTag()
+        Dim rm As New SyvoNia.HSResCode(New Globalization.CultureInfo("en-US"))
+        Assert.Equal("Unauthorized", rm.GS("UnAuthorized"))
+    End Sub
+
+End Class
