@@ -66,12 +66,7 @@ Public Class ServicesTests
             Assert.Equal(7.0, before.Keys(0))
             Assert.Equal(3, hs.Energy_GetArchiveData(meter, yesterday, today.AddDays(1)).Count)
 
-            ' a default graph of one layer over the meter, drawn as the touch panels ask for it
-            Dim layer As New EnergyGraphData With {.Name = "Usage", .dvRefs = meter.ToString, .Type = eGraphType.Bar, .Interval = eGraphInterval.Hourly,
-                                                   .DynamicCalc = 0, .StartDate = yesterday, .EndDate = today, .Width = 400, .Height = 300}
-            Dim layerId As Integer = db.SaveGraphData(layer)
-            Dim graphId As Integer = db.SaveGraph(New EnergyGraph With {.Name = "House", .DefaultGraph = True, .dvRefs = meter.ToString})
-            db.SaveGraphLinks(graphId, New List(Of Integer) From {layerId})
+            ' the default graph the new database is seeded with, drawn over the meter as the touch panels ask for it
             SyvoNia.Global_Vars.WebUIEnergyPage = New SyvoNia.WebUIEnergyPageBuilder("Energy")
             Using img = hs.Energy_GetGraph(-1, meter.ToString, 320, 200, "")
                 Assert.NotNull(img)
