@@ -92,5 +92,21 @@ Partial Module Global_Utils
         Return ""
     End Function
 
+    ''' <summary>
+    ''' The configuration as bytes: the file itself, or, for a configuration kept as a folder of JSON
+    ''' files, that folder zipped.
+    ''' </summary>
+    Public Function ReadConfigBytes(ByVal ConfigPath As String) As Byte()
+        If Not IO.Directory.Exists(ConfigPath) Then Return IO.File.ReadAllBytes(ConfigPath)
+        Using ms As New IO.MemoryStream
+            Using za As New IO.Compression.ZipArchive(ms, IO.Compression.ZipArchiveMode.Create, True)
+                For Each f As String In IO.Directory.GetFiles(ConfigPath, "*", IO.SearchOption.AllDirectories)
+                    IO.Compression.ZipFileExtensions.CreateEntryFromFile(za, f, f.Substring(ConfigPath.Length).TrimStart("/"c, "\"c).Replace("\"c, "/"c))
+                Next
+            End Using
+            Return ms.ToArray()
+        End Using
+    End Function
+
 End Module
 End Namespace

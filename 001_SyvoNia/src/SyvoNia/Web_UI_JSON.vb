@@ -132,11 +132,11 @@ Namespace SyvoNia
                             Try
                                 'here we just grab the data for the config file
 
-                                Dim b() As Byte = System.IO.File.ReadAllBytes(Global_Vars.gConfigFilename)
+                                Dim b() As Byte = Global_Utils.ReadConfigBytes(Global_Vars.gConfigFilename)
 
                                 Dim jo As New BackupData
                                 jo.operation = "start"
-                                jo.filename = System.IO.Path.GetFileName(Global_Vars.gConfigFilename)
+                                jo.filename = System.IO.Path.GetFileName(Global_Vars.gConfigFilename) & If(System.IO.Directory.Exists(Global_Vars.gConfigFilename), ".zip", "")
                                 jo.bytes_left = 0
                                 jo.data = Convert.ToBase64String(b)
                                 Dim json As New System.Web.Script.Serialization.JavaScriptSerializer
