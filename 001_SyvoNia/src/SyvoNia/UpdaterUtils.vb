@@ -372,7 +372,7 @@ Module UpdaterUtils
 
 	End Function
 
-	Friend Function Updater_Hyperlink(ByRef URL As String, ByVal LinkText As String, ByVal ImageFile As String, ByVal ImageWidth As Integer, ByVal ImageHeight As Integer, ByVal ImageBorder As Integer) As String
+	Friend Function Updater_Hyperlink(ByRef URL As String, Optional ByVal LinkText As String = "", Optional ByVal ImageFile As String = "", Optional ByVal ImageWidth As Integer = 0, Optional ByVal ImageHeight As Integer = 0, Optional ByVal ImageBorder As Integer = 0) As String
 
 		Dim rstr As String
 
