@@ -113,7 +113,7 @@ Public Class ServicesTests
             File.WriteAllText(Path.Combine(pkg, "HSPI_Sample.txt"), "sample plug-in 1.2")
             File.WriteAllText(Path.Combine(pkg, "install.txt"), "HSPI_Sample.txt,.,0" & vbCrLf)
             ZipFile.CreateFromDirectory(pkg, Path.Combine(r.Root, "sample.zip"))
-            File.WriteAllText(Path.Combine(r.Root, "updater_override.txt"), "HomeSeer Updates File,1,0,0" & vbCr)
+            File.WriteAllText(Path.Combine(r.Root, "updater_override.txt"), "Updates File,1,0,0" & vbCr)
             File.WriteAllText(Path.Combine(r.Root, "updater_override.json"),
                 "{""Version"":""4.0.0.0"",""Packages"":[{""PackageName"":""Sample"",""EXEFile"":""HSPI_Sample.exe"",""ID"":""sample"",""Version"":""1.2.0.0"",""UC"":63,""ZipFile"":""sample.zip""}]}")
             Dim cwd As String = Environment.CurrentDirectory

@@ -46,7 +46,7 @@ Partial Module Global_Utils
     ''' gWANIPLookupURL returns it ("" when the setting is empty or the answer is not an address).
     ''' </summary>
     Public Function GetMyWANIP() As String
-        Dim url As String = GetConfigSetting("HomeSeer", "Settings", "gWANIPLookupURL", "").Trim
+        Dim url As String = GetConfigSetting("", "Settings", "gWANIPLookupURL", "").Trim
         If url = "" Then Return ""
         Try
             Using wc As New WebClient

@@ -17,7 +17,7 @@ Public Class LinuxNetwork
     ''' </summary>
     Friend Shared ReadOnly Property SysRoot As String
         Get
-            Return GetConfigSetting("HomeSeer", "Settings", "gLinuxSystemRoot", "").Trim.TrimEnd("/"c)
+            Return GetConfigSetting("", "Settings", "gLinuxSystemRoot", "").Trim.TrimEnd("/"c)
         End Get
     End Property
 
