@@ -340,6 +340,39 @@ Partial Module Global_Utils
         Return sLogType IsNot Nothing AndAlso sLogType.ToLower.Contains("warning")
     End Function
 
+
+    ''' <summary>
+    ''' The devices (only dvOnly when given) whose name, locations, address or note hold the text,
+    ''' keyed by location, name and reference, each with where the text was found.
+    ''' </summary>
+    Public Function SearchDevices(ByVal LookFor As String, Optional ByVal CaseSensitive As Boolean = False, Optional ByVal RegExpression As Boolean = False, Optional ByVal dvOnly As Classes.DeviceClass = Nothing) As SortedList
+        Dim slFound As New SortedList
+        If StringIsNullOrEmpty(LookFor) Then Return slFound
+        Dim devices As New List(Of Classes.DeviceClass)
+        If dvOnly IsNot Nothing Then
+            devices.Add(dvOnly)
+        Else
+            SyncLock DeviceListSL.SyncRoot
+                For Each dv As Classes.DeviceClass In DeviceListSL.Values
+                    devices.Add(dv)
+                Next
+            End SyncLock
+        End If
+        For Each dv As Classes.DeviceClass In devices
+            Dim SRRec As New SearchResult
+            If SearchUtil(LookFor, dv.HSName, CaseSensitive, RegExpression) Then SearchWhereFrom(SRRec, "Name, ")
+            If SearchUtil(LookFor, dv.HSLocation, CaseSensitive, RegExpression) Then SearchWhereFrom(SRRec, "Location, ")
+            If SearchUtil(LookFor, dv.HSLocation2, CaseSensitive, RegExpression) Then SearchWhereFrom(SRRec, "Location2, ")
+            If SearchUtil(LookFor, dv.HSAddress, CaseSensitive, RegExpression) Then SearchWhereFrom(SRRec, "Address, ")
+            If SearchUtil(LookFor, dv.HSUserNote, CaseSensitive, RegExpression) Then SearchWhereFrom(SRRec, "Note, ")
+            If SRRec.WhereFrom = "" Then Continue For
+            SRRec.WhereFrom = SRRec.WhereFrom.Substring(0, SRRec.WhereFrom.Length - 2)
+            SRRec.dv = dv
+            slFound(dv.HSLocation2 & "_" & dv.HSLocation & "_" & dv.HSName & "_" & dv.HSRef.ToString) = SRRec
+        Next
+        Return slFound
+    End Function
+
 #Region "Device change events"
 
     ''' <summary>

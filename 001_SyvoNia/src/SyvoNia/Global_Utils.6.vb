@@ -284,7 +284,7 @@ Partial Module Global_Utils
 		' use the insertion sort method to sort the global
 		' list of  event properties as pairs(they are easier to handle)
 
-		Dim temp() As Pair
+		Dim temp() As HomeSeerAPI.Pair
 		Dim x As Boolean
 		Dim i As Integer
 		Dim j As Integer
