@@ -168,6 +168,8 @@ namespace HomeSeerAPI
         public object vr;
         public int SpeakingCount;
         public DateTime LastBusyCheck;
+        /// <summary>Guards SpeakingCount.</summary>
+        public readonly object Lock = new object();
     }
 
     public enum eOSType
@@ -202,11 +204,13 @@ namespace HomeSeerAPI
 
     public enum speak_type_values
     {
+        // Values as the speech service acts on them: text is spoken (WAVE_TYPE), a wave file is
+        // played (WAVE_AUDIO), a message is sent (SPEAK_TYPE, passed as 2).
         stTTS = 0,
-        SPEAK_TYPE = 0,
+        WAVE_TYPE = 0,
         stLastWav = 1,
-        WAVE_TYPE = 1,
-        WAVE_AUDIO = 2
+        WAVE_AUDIO = 1,
+        SPEAK_TYPE = 2
     }
 
     public enum media_operation_values

@@ -149,7 +149,9 @@ namespace HomeSeerAPI
             SETUP_CHANGE = 0x100,
             GENERIC = 0x8000,
             VALUE_CHANGE_BATCH = 0x10000,
-            BACKUP_CHANGE = 0x20000
+            BACKUP_CHANGE = 0x20000,
+            SPEAKER_CONNECT = 0x40000,
+            AUDIO = 0x80000
         }
 
         public enum eDeviceProperty

@@ -74,6 +74,8 @@ namespace Limilabs.Mail
         bool IsHtml { get; }
         MimeText HtmlData { get; }
         MimeText TextData { get; }
+        /// <summary>The plain text body ("" when there is none).</summary>
+        string TextDataString { get; }
         string GetTextFromHtml();
     }
 
@@ -90,6 +92,7 @@ namespace Limilabs.Mail
         public bool IsHtml => Message.HtmlBody != null;
         public MimeText HtmlData => Message.HtmlBody == null ? null : new MimeText { Text = Message.HtmlBody };
         public MimeText TextData => Message.TextBody == null ? null : new MimeText { Text = Message.TextBody };
+        public string TextDataString => Message.TextBody ?? "";
 
         /// <summary>The HTML body as plain text: tags dropped, line breaks kept, entities decoded.</summary>
         public string GetTextFromHtml()

@@ -242,7 +242,7 @@ Public Class clsREMSpeech
 
     End Sub
      
-    Public Function ConnectLocal(hostname As String, instance As String, ipaddr As String, user As String, pw As String, hostapi As IFromSpeaker) As String
+    Public Function ConnectLocal(hostname As String, instance As String, ipaddr As String, user As String, pw As String, hostapi As IFromSpeaker) As String Implements ISpeechAPI.ConnectLocal
 
         SyncLock ConnectLock
 
@@ -355,7 +355,7 @@ Public Class clsREMSpeech
 
     End Function
 
-    Public Sub DisconnectLocal(ByVal client_id As Long)
+    Public Sub DisconnectLocal(ByVal client_id As Long) Implements ISpeechAPI.DisconnectLocal
 
         Try
             RemoveHostByClientID(client_id)

@@ -12,7 +12,7 @@ Class clsREMSpeechService
 
     Shared Function Init() As Boolean
         Try
-            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(Global_Vars2.gHostIP, Global_Vars2.SPEECH_PORT_DEFAULT))
+            serviceApplication = ScsServiceBuilder.CreateService(New ScsTcpEndPoint(Global_Vars2.gHostIP, gSpeechPort))
 
             Global_Vars2.gSpeech.REMSpeech = New clsREMSpeech
             serviceApplication.AddService(Of HomeSeerAPI.ISpeechAPI, clsREMSpeech)(Global_Vars2.gSpeech.REMSpeech)

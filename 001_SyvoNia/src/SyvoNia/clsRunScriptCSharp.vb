@@ -358,7 +358,7 @@ script_done:
             Catch exm As Exception
                 running = False 'possibly a script running out of semaphores
 #Disable Warning BC42016 ' Conversion from object to integer can cause the code to fail
-                WriteMon("Warning", "C# script exception(" & Global_Utils.Erl().ToString & "), re-starting: " & exm.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                WriteMon("Warning", "C# script exception(" & Erl().ToString & "), re-starting: " & exm.Message, "", 0, "HomeSeer", 0, True, 0, 0)
 #Enable Warning BC42016 ' Conversion from object to integer can cause the code to fail
                 Continue While
             End Try

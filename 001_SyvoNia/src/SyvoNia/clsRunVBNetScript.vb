@@ -310,7 +310,7 @@ Namespace SyvoNia
                             ' gScrActive has 41 slots (0 to 40). A slot holds the script name
                             ' while it runs, and "" means free. Slots are claimed under the lock.
                             For scnum = 0 To 40
-                                If gScrActive.Item(scnum) = "" Then
+                                If gScrActive(scnum) = "" Then
                                     found_one = True
                                     Exit For
                                 End If
@@ -321,14 +321,14 @@ Namespace SyvoNia
                                 Dim x As Integer
                                 Dim rscripts As String = "Running scripts: "
                                 For x = 0 To 40
-                                    rscripts &= "->" & gScrActive.Item(x)
+                                    rscripts &= "->" & gScrActive(x)
                                 Next x
                                 WriteMon("Scripts", rscripts, "", 0, "HomeSeer", 0, True, 0, 0)
                                 running = False
                                 ' No slot was claimed, so the jump bypasses the slot clear.
                                 GoTo skip_clear
                             Else
-                                gScrActive.Item(scnum) = _name
+                                gScrActive(scnum) = _name
                             End If
                         End SyncLock
 
@@ -401,7 +401,7 @@ Namespace SyvoNia
 next_continue:
                         ' Reached after both normal and failed runs, so the slot is freed either
                         ' way.
-                        gScrActive.Item(scnum) = ""
+                        gScrActive(scnum) = ""
 skip_clear:
                         Try
                             ' The entry keyed by this thread's id, e.g. "K12", is dropped after

@@ -192,6 +192,11 @@ Namespace SyvoNia
             Return REMSpeech.SetVoice(vname, host)
         End Function
 
+        ' Listen modes of the speaker clients.
+        Public Const Listen_CaptureOff As Integer = 0
+        Public Const Listen_CaptureAlways As Integer = 1
+        Public Const Listen_CaptureOnce As Integer = 2
+
         Public Function SetListenMode(ByVal mode As Integer, ByVal host As String) As Integer
             REMSpeech.SetListenMode(mode, host)
         End Function
@@ -293,7 +298,7 @@ Namespace SyvoNia
         Public Function SendMessage(ByVal message As String, ByVal host As String, ByVal showballoon As Boolean) As speak_error_values
 
             ' Wait is False, so this returns without waiting for speech to finish.
-            REMSpeech.Speak(message, False, host, CType(2, speak_type_values), showballoon)
+            REMSpeech.Speak(message, False, host, CType(2, speak_type_values), showballoon, 0)
 
         End Function
 
@@ -560,7 +565,7 @@ Namespace SyvoNia
                     End If
                     If gMuteSpeech = True Then Return speak_error_values.seMuted ' don't let any audio go out
 
-                    Speakdev = REMSpeech.Speak(txt, w, host, speak_type_values.stTTS, False)
+                    Speakdev = REMSpeech.Speak(txt, w, host, speak_type_values.stTTS, False, 0)
                     If w Then
                         Dim dt1 As Date = Now
                         Dim b As Boolean
@@ -603,7 +608,7 @@ Namespace SyvoNia
                 End If
                 If gMuteSpeech = True Then Exit Sub ' don't let any audio go out
 
-                REMSpeech.Speak(txt, w, host, speak_type_values.stTTS, False)
+                REMSpeech.Speak(txt, w, host, speak_type_values.stTTS, False, 0)
 
                 ' Only the sleep time is counted toward the 60000 ms cap, so the real wait can run
                 ' longer than 60 seconds.
