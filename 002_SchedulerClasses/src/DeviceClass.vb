@@ -29,7 +29,7 @@ Imports Newtonsoft.Json
     Public HSButtons As String = ""
     Public HSScaleText As String = ""
     Public HSAdditionalDisplayData As String()
-    Public HSStringSelected As New List(Of String)
+    Public HSStringSelected As String() = New String() {}
     Public ButtonScripts As New Hashtable
     Public HSStatus_Support As Boolean
     Public HSCan_Dim As Boolean
@@ -53,6 +53,10 @@ Imports Newtonsoft.Json
     <JsonIgnore()> Public NEW_InvalidValue As Boolean
     <JsonIgnore()> Public ChangedValueORString As Boolean
     <JsonIgnore()> Public HSTimeSinceChange As TimeSpan
+    ' The device list's sort keys of the device (status text, address, change time).
+    <JsonIgnore()> Public SortString As String = ""
+    <JsonIgnore()> Public SortCode As String = ""
+    <JsonIgnore()> Public SortTime As String = ""
     ''' <summary>Properties of the plugin SDK that have no field here, as they were set.</summary>
     <JsonProperty(ItemTypeNameHandling:=TypeNameHandling.Auto)> Public OtherProperties As New Dictionary(Of EProperty, Object)
     ' The settings changed through SetPropertyByType since the server last told the plug-ins.
@@ -81,6 +85,10 @@ Imports Newtonsoft.Json
     Public Enum MISC_FLAG As UInteger
         NoShow = Enums.dvMISC.HIDDEN
     End Enum
+
+    Public Function ButtonScriptsCount() As Integer
+        Return If(ButtonScripts Is Nothing, 0, ButtonScripts.Count)
+    End Function
 
     Public Function dvMISC_Check(m As Enums.dvMISC) As Boolean
         Return (Misc And CUInt(m)) <> 0
@@ -312,4 +320,13 @@ Imports Newtonsoft.Json
     End Function
 
 #End Region
+End Class
+
+''' <summary>
+''' The script a device button runs (DeviceClass.ButtonScripts, keyed by the button's value).
+''' </summary>
+<Serializable()> Public Class DeviceButtonScript
+    Public ScriptFile As String = ""
+    Public ScriptFunc As String = ""
+    Public ScriptParam As String = ""
 End Class

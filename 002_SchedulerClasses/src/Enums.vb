@@ -159,10 +159,12 @@ Public Enum ACTION_TYPE As Integer
     eSetVar = 37
     eSetVar_fromAdvStat = 38
     eShowMessage = 39
+    EventLog = 40
     ACTION_PLUGIN = 99
     ACT_PLUGIN = 99
     PLUGINACTION_ID = 99
     ePlugIn = 99
+    PlugIn = 99
     HS4_Command = 99
 End Enum
 
@@ -170,6 +172,7 @@ End Enum
 <Flags>
 Public Enum evMISC As UInteger
     DISABLED = 1
+    IsDISABLED = 1
     bDisabled = 1
     DisableEvent = 1
     Event_Disabled = 1
@@ -252,6 +255,8 @@ Public Enum evTrigMISC As UInteger
     bGroupTrigger = &H20000
     trig_day_secref = &H40000
     trig_event_secref = &H80000
+    TimeOfDayTrigger = &H100000
+    WasBuiltFromCron = &H200000
 End Enum
 
 ' Flags of an action (EvAct_BASE.Misc).

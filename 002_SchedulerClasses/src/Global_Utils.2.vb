@@ -86,7 +86,7 @@ Partial Public Module Global_Utils
     ''' <summary>
     ''' Sets the device's status string and has the server save it and tell its clients.
     ''' </summary>
-    Public Sub SetDevString(ByVal dv As DeviceClass, ByVal s As String, ByVal trigger_event As Boolean)
+    Public Sub SetDevString(ByVal dv As DeviceClass, ByVal s As String, Optional ByVal trigger_event As Boolean = True)
         If dv Is Nothing Then Exit Sub
         dv.HSdevString = s
         dv.NewDevString = s

@@ -16,13 +16,14 @@ Imports HomeSeerAPI.VSVGPairs
     ''' <summary>
     ''' Adds the pair; a pair of the same value and role is replaced.
     ''' </summary>
-    Public Sub SetValue(Pair As VSPair)
-        If Pair Is Nothing Then Exit Sub
+    Public Function SetValue(Pair As VSPair) As Boolean
+        If Pair Is Nothing Then Return False
         SyncLock Pairs
             Pairs.RemoveAll(Function(p) p.PairType = Pair.PairType AndAlso p.Value = Pair.Value AndAlso p.ControlStatus = Pair.ControlStatus)
             Pairs.Add(Pair)
         End SyncLock
-    End Sub
+        Return True
+    End Function
 
     Public Function GetAllPairs() As VSPair()
         SyncLock Pairs
@@ -115,9 +116,11 @@ Imports HomeSeerAPI.VSVGPairs
         End SyncLock
     End Sub
 
-    Public Sub ChangePairStatusControl(Existing As VSPair, NewType As ePairStatusControl)
-        If Existing IsNot Nothing Then Existing.ControlStatus = NewType
-    End Sub
+    Public Function ChangePairStatusControl(Existing As VSPair, NewType As ePairStatusControl) As Boolean
+        If Existing Is Nothing Then Return False
+        Existing.ControlStatus = NewType
+        Return True
+    End Function
 End Class
 
 ''' <summary>
@@ -130,13 +133,14 @@ End Class
     ''' <summary>
     ''' Adds the pair; a pair of the same value is replaced.
     ''' </summary>
-    Public Sub SetValue(Pair As VGPair)
-        If Pair Is Nothing Then Exit Sub
+    Public Function SetValue(Pair As VGPair) As Boolean
+        If Pair Is Nothing Then Return False
         SyncLock Pairs
             Pairs.RemoveAll(Function(p) p.PairType = Pair.PairType AndAlso p.Value = Pair.Value)
             Pairs.Add(Pair)
         End SyncLock
-    End Sub
+        Return True
+    End Function
 
     Public Function GetAllPairs() As VGPair()
         SyncLock Pairs

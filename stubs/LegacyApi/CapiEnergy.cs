@@ -29,7 +29,7 @@ namespace HomeSeerAPI.CAPI
         public double ControlValue;
         public string ControlString = "";
         public string[] ControlStringList;
-        public string ControlStringSelected = "";
+        public string[] ControlStringSelected = new string[0];
         /// <summary>The range pair of a range control (Nothing for other controls).</summary>
         public VSVGPairs.VSPair Range;
         /// <summary>The start and end of a range control, read from its range pair.</summary>

@@ -293,6 +293,9 @@ namespace HomeSeerAPI
             [DataMember] public int Device_Type { get; set; }
             [DataMember] public int Device_SubType { get; set; }
             [DataMember] public string Device_SubType_Description { get; set; } = "";
+            [DataMember] public string Device_Type_Description { get; set; } = "";
+            /// <summary>The API the device belongs to, by name.</summary>
+            public string Device_API_Description => Device_API.ToString();
         }
     }
 }

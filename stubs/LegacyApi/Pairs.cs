@@ -49,7 +49,7 @@ namespace HomeSeerAPI
 
         /// <summary>Where a control is drawn in the device's control grid (1-based; 0 = not placed).</summary>
         [Serializable, DataContract]
-        public struct ControlLocation
+        public class ControlLocation
         {
             [DataMember] public int Row { get; set; }
             [DataMember] public int Column { get; set; }
@@ -75,7 +75,7 @@ namespace HomeSeerAPI
             [DataMember] public ePairStatusControl ControlStatus { get; set; }
             [DataMember] public ePairControlUse ControlUse { get; set; }
             [DataMember] public Enums.CAPIControlType Render { get; set; }
-            [DataMember] public ControlLocation Render_Location { get; set; }
+            [DataMember] public ControlLocation Render_Location { get; set; } = new ControlLocation();
             [DataMember] public string Status { get; set; } = "";
             [DataMember] public double RangeStart { get; set; }
             [DataMember] public double RangeEnd { get; set; }

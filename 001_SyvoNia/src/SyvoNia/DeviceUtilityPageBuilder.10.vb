@@ -429,7 +429,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                     ' The device is saved after every post for a found device, including posts
                     ' where a change was refused with a warning.
-                    DoDBConfigItem(Classes.DBDoWhat.dbSaveOrUpdate, dv, dv.HSRef)
+                    AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.dbSaveOrUpdate, dv, dv.HSRef)
 
                 End If
 

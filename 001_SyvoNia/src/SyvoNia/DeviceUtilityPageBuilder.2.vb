@@ -1114,7 +1114,7 @@ Namespace SyvoNia
 
                                     GetDeviceImagePaths(dv, npath, npath2, False, False)
 
-                                    BuildAndShowFileSelectionDialog(npath, "textinputdialog", PAGE_NAME, form_params, "64", "64", False, False)
+                                    BuildAndShowFileSelectionDialogStatusGraphics(npath, "textinputdialog", PAGE_NAME, form_params, "64", "64", False)
                                     GoTo PostDone
 
                                 Case "deveditdeviceimagesmall"
@@ -1128,7 +1128,7 @@ Namespace SyvoNia
                                     form_params.Add("ref", parts("ref"))
                                     GetDeviceImagePaths(dv, npath, npath2, False, False)
 
-                                    BuildAndShowFileSelectionDialog(npath2, "textinputdialog", PAGE_NAME, form_params, "64", "64", False, True)
+                                    BuildAndShowFileSelectionDialogStatusGraphics(npath2, "textinputdialog", PAGE_NAME, form_params, "64", "64", False)
 
 
                                 Case "deveditstatusgraphics"

@@ -438,8 +438,8 @@ Partial Public Class DeviceUtilityPageBuilder
             ' Nothing, which VB compares equal to "", so the check below skips it. If the
             ' enumeration yields more devices than the array holds, the error lands in the Catch
             ' and the list shows only "Not Linked".
-            Dim dvarray(DeviceListSync.Count) As Pair
-            Dim p As Pair
+            Dim dvarray(DeviceListSync.Count) As HomeSeerAPI.Pair
+            Dim p As HomeSeerAPI.Pair
 
             Dim dvenum As clsDeviceEnumeration
             dvenum = DV_Request(DeviceList_Request.Devices_All)
@@ -476,7 +476,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
             For findnext = 0 To dvarray.Length - 1
                 isselected = False
-                Dim ref As Pair = dvarray(findnext)
+                Dim ref As HomeSeerAPI.Pair = dvarray(findnext)
                 If ref.Value <> "" Then
                     Dim dve As DeviceClass = GetDeviceByRef(CInt(ref.Value))
                     If ref.Name <> "" Then

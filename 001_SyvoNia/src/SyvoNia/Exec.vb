@@ -336,7 +336,7 @@ Module Exec
                         ' single selection from a list
                         Try
                             If cc.ControlStringSelected IsNot Nothing AndAlso cc.ControlStringSelected.Length > 0 Then
-                                dv.HSStringSelected = cc.ControlStringSelected(0)
+                                dv.HSStringSelected = New String() {cc.ControlStringSelected(0)}
                             Else
                                 dv.HSStringSelected = cc.ControlStringSelected
                             End If
@@ -2030,7 +2030,7 @@ Module Exec
 
                 If DelayTime.Date <> Now.Date Then ' need to add a new trigger of date = delay time
                     Dim Etd As EvTrig_DATE_DAY = EventManager.CreateTrigger(TRIGGER_TYPE.DATE_DAY)
-                    Etd.TriggerSubType = EvTrig_DATE_DAY.DATE_DAY_SUBTYPE.DATE
+                    Etd.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.DATE_IS
                     Etd.Condition = True
                     Etd.AddSingleDate(DelayTime.Date)
                     eve.Triggers.Add(CType(Etd, EvTrig_BASE), 1)

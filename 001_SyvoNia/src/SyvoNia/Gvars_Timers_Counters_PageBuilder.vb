@@ -1416,7 +1416,7 @@ Class GVars_Timers_Counters_PageBuilder
         dl.style = "width: 200px"
 
         Dim selected As Boolean = False
-        For Each p As Pair In Vtypes
+        For Each p As HomeSeerAPI.Pair In Vtypes
 
             selected = False
             If CInt(Val(p.Value)) = CInt(Matchedtype) Then selected = True

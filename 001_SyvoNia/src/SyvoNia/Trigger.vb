@@ -953,7 +953,7 @@ NEXTBLOCK2:
                             Case Classes.TRIGGER_TYPE.trigDateDay
 
                                 Dim eval_data As EvTrig_DATE_DAY = etdd
-                                If eval_data.HasConditions Then
+                                If eval_data.HasConditions(eval_data.TriggerSubType) Then
                                     If eval_data.Condition Then
                                         If eval_data.TriggerTrue(timeval) = False Then test_is_true = False
                                     End If
@@ -1004,7 +1004,7 @@ NEXTBLOCK2:
                             Case Classes.TRIGGER_TYPE.trigDevice
                                 Dim eval_data As EvTrig_DEVICE_VALUE = etdd
 
-                                If eval_data.HasConditions Then
+                                If eval_data.HasConditions(eval_data.TriggerSubType) Then
                                     If eval_data.Condition Then
                                         If eval_data.AnyDevice = False Then
                                             'RunEvent from Timer Process (for time, duration etc)
@@ -1247,7 +1247,7 @@ NEXTBLOCK2:
                 If evToRun.MiscCheck(evMISC.AllowOnce) Then
                     process_event = EvLog(evToRun)
                     ev_name = evToRun.EvGroup.Group & " " & evToRun.Name
-                    DoDBConfigItem(DBDoWhat.EventDelete, evToRun, evToRun.evRef)
+                    Database_Utils.DoDBConfigItem(DBDoWhat.EventDelete, evToRun, evToRun.evRef)
                     EventManager.RemoveEvent(evToRun.evRef)
                     If process_event Then WriteMon("Event", "Deleting event after run: " & Chr(34) & ev_name & Chr(34))
                 End If
@@ -1292,7 +1292,7 @@ NEXTBLOCK2:
 
     Public Sub InitScheduler()
         Try
-            gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
+            gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
 
             ' Starting one second behind makes the first pass see diff = 1 and handle the current
             ' second. Giving gAuditTime the same base keeps the first clock-change check from
@@ -1358,12 +1358,12 @@ NEXTBLOCK2:
                         'most likely no work needed
                     ElseIf diff < 0 Then
                         'most likely bad last event time due to a crash or system time changed
-                        gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
+                        gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
                     End If
                     ' 5400 seconds is 90 minutes. A larger forward jump, including one that grows
                     ' past that during a replay, is not replayed; the scheduler restarts from the
                     ' current second, as it does after a backward jump.
-                    If diff >= 5400 Then gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
+                    If diff >= 5400 Then gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
                 Else
                     'most likely bad last event time due to startup, shutdown, or control applet
                 End If
@@ -2248,7 +2248,7 @@ NEXTBLOCK2:
                             WriteMon("Warning", "Removing delayed event that did not get run perhaps due to HomeSeer being shut down: " & EventName(ev))
                         End If
 
-                        DoDBConfigItem(DBDoWhat.EventDelete, Nothing, ev.evRef)
+                        Database_Utils.DoDBConfigItem(DBDoWhat.EventDelete, Nothing, ev.evRef)
                         EventManager.RemoveEvent(ev.evRef)
 
                     Next

@@ -153,4 +153,34 @@ Namespace Scheduler.Classes
         System_Decimal = 15
     End Enum
 
+    ''' <summary>
+    ''' The gDebug bits the engine tests before writing event debug lines.
+    ''' </summary>
+    Public Enum DMess As Integer
+        DebugEventsGen = Global.Scheduler.DebugFlags.DF_EVENTS
+    End Enum
+
+    Public Enum EventDebug As Integer
+        fStatus_Changes = Global.Scheduler.DebugFlags.DF_STATUS_CHANGES
+    End Enum
+
+    ''' <summary>
+    ''' A thread whose log lines are held back (gcolNoLog, keyed "K" and the thread id) and since when.
+    ''' </summary>
+    Public Class clsNoLog
+        Public bNoLog As Boolean = True
+        Public dteDate As Date = Now
+    End Class
+
+    ''' <summary>
+    ''' Sub-types of the time (time_of_day) and recurring triggers (the others), as the events page tests them.
+    ''' </summary>
+    Public Enum time_type As Integer
+        time_of_day = 1
+        timer_repeat = 1
+        periodic_time = 2
+        date_time = 3
+        timer_simple = 4
+    End Enum
+
 End Namespace

@@ -147,7 +147,7 @@ Partial Public Class eventsPageBuilder
 
 #Region "Public Utils API"
 
-    Private Shared Function Util_GetFullTriggerList(eTT As Classes.TRIGGER_TYPE, ByRef Trig As EvTrig_BASE, sName As String, DivUpdateOnChange As String, ConditionsOnly As Boolean, AllowGlobalCond As Boolean) As jqDropList
+    Private Shared Function Util_GetFullTriggerList(eTT As Classes.TRIGGER_TYPE, ByRef Trig As EvTrig_BASE, sName As String, DivUpdateOnChange As String, Optional ConditionsOnly As Boolean = True, Optional AllowGlobalCond As Boolean = False) As jqDropList
         If StringIsNullOrEmpty(sName) Then sName	= "GetTriggerList"
 
         Dim jqA As New jqDropList(sName, "Events", True)
@@ -164,7 +164,7 @@ Partial Public Class eventsPageBuilder
             IsDefined	= [Enum].IsDefined(GetType(Classes.TRIGGER_TYPE), eTT)
         End If
 
-        Dim TrigList As New List(Of Pair)
+        Dim TrigList As New List(Of Scheduler.Classes.Pair)
 
         Dim T As Classes.TRIGGER_TYPE
         Dim tnuia As structTNUI()
@@ -174,7 +174,7 @@ Partial Public Class eventsPageBuilder
         ' condition only.
         If Not [Enum].IsDefined(GetType(Classes.TRIGGER_TYPE), eTT) Then
             Dim LoopNumber As Integer = CInt(eTT)
-            Dim P As New Pair
+            Dim P As New Scheduler.Classes.Pair
             If LoopNumber < -1 Then
                 P.Name = "(Choose a Condition)"
             Else
@@ -199,7 +199,7 @@ Partial Public Class eventsPageBuilder
                 If tnUI.Text Is Nothing Then Continue For
                 If String.IsNullOrEmpty(tnUI.Text.Trim) Then Continue For
 
-                Dim P As New Pair
+                Dim P As New Scheduler.Classes.Pair
                 P.Name	= tnUI.Text
                 If StringIsNullOrEmpty(P.Name) Then Continue For
 
@@ -258,7 +258,7 @@ Partial Public Class eventsPageBuilder
             IsDefined	= False
         End If
 
-        Dim ActList As New List(Of Pair)
+        Dim ActList As New List(Of Scheduler.Classes.Pair)
 
         Dim A As Classes.ACTION_TYPE
         Dim anuia As structANUI()=Nothing
@@ -331,7 +331,7 @@ Partial Public Class eventsPageBuilder
         ' The placeholder goes in after the loop at index 0 and is selected, shifting every other
         ' item down by one.
         If Not foundSelected Then
-            Dim P As New Pair
+            Dim P As New Scheduler.Classes.Pair
             P.Name = "(Choose an Action)"
             P.Value = "-1"
             jqA.items.Insert(0, P)
@@ -492,11 +492,11 @@ Partial Public Class eventsPageBuilder
         If MakeNew Then jqA.AddItem("(Enter New Type Name)", "-1-1-1", False)
         Dim SelectType As Boolean = False
 
-        Dim TypeList As Pair() = Scheduler.Global_Vars2.EventManager.TypeList
+        Dim TypeList As Scheduler.Classes.Pair() = Scheduler.Global_Vars2.EventManager.TypeList
         If TypeList Is Nothing Then Return jqA
         If TypeList.Count < 1 Then Return jqA
 
-        For Each p As Pair In TypeList
+        For Each p As Scheduler.Classes.Pair In TypeList
             If String.IsNullOrEmpty(p.Name) And String.IsNullOrEmpty(p.Value) Then Continue For
             ' A pair with only a name or only a value uses it for both fields. Pairs with neither
             ' are skipped.

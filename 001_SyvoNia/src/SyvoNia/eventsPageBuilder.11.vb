@@ -81,7 +81,7 @@ Namespace SyvoNia
         ''' Lists the sub-triggers selectable for Trig. The placeholder is always the first element.
         ''' </summary>
         Friend Shared Function Util_SubTriggerNames(ByRef Trig As Classes.EvTrig_BASE, ByVal ConditionsOnly As Boolean, _
-                                                    ByVal AllowGlobalCond As Boolean) As structTNUI()
+                                                    Optional ByVal AllowGlobalCond As Boolean = False) As structTNUI()
             Dim TNUI As New List(Of structTNUI)
             Dim t As New structTNUI
             ' The "(Choose Another)" entry is always first, even when nothing else is added. Its
@@ -260,12 +260,12 @@ Namespace SyvoNia
                     PlugTrigType = tPlug.PlugTriggerType
                 End If
             End If
-            Dim s As New List(Of Pair)
-            Dim p As Pair
+            Dim s As New List(Of Scheduler.Classes.Pair)
+            Dim p As Scheduler.Classes.Pair
             Dim nothingSel As Boolean = False
             For Each item As structTNUI In TNUI
                 If Scheduler.Global_Utils.StringIsNullOrEmpty(item.Text) Then Continue For
-                p = New Pair
+                p = New Scheduler.Classes.Pair
                 ' Only the first Trigger = -1 entry is used as the placeholder. Any later ones are
                 ' treated as ordinary entries.
                 If item.Trigger = -1 AndAlso nothingSel = False Then
@@ -304,7 +304,7 @@ Namespace SyvoNia
             If Not FoundAtLeastOne Then SelectLast = False
 
             Dim i As Integer = 0
-            For Each item As Pair In s
+            For Each item As Scheduler.Classes.Pair In s
                 SelectOne = False
                 ' With a selection requested, only the entry whose value equals SubTrigSelected is
                 ' marked. For values -1, 1, 2, 3 and SubTrigSelected = 2, only "2" is selected. If

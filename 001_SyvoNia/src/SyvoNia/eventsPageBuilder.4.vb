@@ -207,7 +207,7 @@ Partial Public Class eventsPageBuilder
             ' match wins. A non-numeric value gives 0 through Val. Only a throw, such as an
             ' overflow, leaves the earlier value.
             If Not state.tPair Is Nothing AndAlso state.tPair.Count > 0 Then
-                For Each p As Pair In state.tPair
+                For Each p As HomeSeerAPI.Pair In state.tPair
                     If p.Name Is Nothing Then Continue For
                     If String.IsNullOrEmpty(p.Name.Trim) Then Continue For
                     If p.Name.Trim.ToLower = "viewkey" Then

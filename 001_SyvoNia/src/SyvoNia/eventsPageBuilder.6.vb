@@ -440,8 +440,8 @@ Partial Public Class eventsPageBuilder
 													' are skipped and the first match wins. With no
 													' match, nothing is changed or written.
 													If E.sType.Trim.ToLower <> value.Trim.ToLower Then 'value should be a type
-														Dim s As Pair() = EventManager.TypeList
-														For Each p1 As Pair In s
+														Dim s As Scheduler.Classes.Pair() = EventManager.TypeList
+														For Each p1 As Scheduler.Classes.Pair In s
 															If StringIsNullOrEmpty(p1.Name) = True Then
 																Continue For
 															Else

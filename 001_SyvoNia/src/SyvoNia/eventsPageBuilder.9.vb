@@ -363,7 +363,7 @@ Partial Public Class eventsPageBuilder
     ''' </summary>
     Private Shared Function Util_Add_Event_End_Buttons(ByVal sUnique As String, ByVal FormToPost As String, ByVal evRef As Integer, ByVal Edit As enumEditButtonMode, ByVal Run As Boolean, _
                                          ByVal Enabled As Boolean, ByVal EventDisabled As Boolean, ByVal Delete As Boolean, ByVal Add As Boolean, _
-                                         ByVal AddType As enumAddButtonsType, ByVal Copy As Boolean) As String
+                                         ByVal AddType As enumAddButtonsType, Optional ByVal Copy As Boolean = False) As String
 
         If Scheduler.Global_Utils.StringIsNullOrEmpty(sUnique) Then Return ""
 
@@ -701,8 +701,8 @@ Partial Public Class eventsPageBuilder
 
         Dim bIsSelected As Boolean = False
         Dim bTestSelect As Boolean = False
-        Dim lsData As New List(Of Pair)
-        Dim p As Pair
+        Dim lsData As New List(Of Scheduler.Classes.Pair)
+        Dim p As Scheduler.Classes.Pair
 
         If SelIndex < 0 Then
         Else
@@ -714,7 +714,7 @@ Partial Public Class eventsPageBuilder
             ' Entries with empty text are left out, so positions count only named entries.
             If Scheduler.Global_Utils.StringIsNullOrEmpty(a.Text) Then Continue For
 
-            p = New Pair
+            p = New Scheduler.Classes.Pair
             p.Name = a.Text.Trim
             p.Value = Convert.ToInt32(a.Action).ToString
             lsData.Add(p)
