@@ -44,6 +44,9 @@ Imports Newtonsoft.Json
     Public Misc As UInteger
     Public InvalidValue As Boolean
     Public Version As Double
+    ''' <summary>The feature's place in its device's feature list, and whether it is shown first.</summary>
+    Public DisplayIndex As Integer
+    Public DisplayType As Model.Devices.PriorityDisplayType
     Public VSPairs As New clsVSPairs
     Public VGPairs As New clsVGPairs
 

@@ -206,6 +206,7 @@ Public Enum evMISC As UInteger
     VoiceCmd = &H200
     ExecVoiceCommand = &H200
     resp = &H200
+    evIsCommand = &H200
     Cloud_Amazon = &H400
     AlexaSmartHomeDiscoveryEnabled = &H400
     sourc = &H400
@@ -257,6 +258,7 @@ Public Enum evTrigMISC As UInteger
     trig_event_secref = &H80000
     TimeOfDayTrigger = &H100000
     WasBuiltFromCron = &H200000
+    evStayTrue = &H400000
 End Enum
 
 ' Flags of an action (EvAct_BASE.Misc).

@@ -6,6 +6,8 @@ Imports Newtonsoft.Json
 ''' </summary>
 <Serializable()> Public Class EventClass
     Public evRef As Integer
+    ''' <summary>The version of the saved form, written beside it in the legacy database.</summary>
+    <JsonIgnore()> Public ReadOnly Property Version As Double = 1
     Public Name As String = ""
     Public sType As String = ""
     Public Triggers As New clsTriggersInEvent
@@ -115,5 +117,63 @@ Imports Newtonsoft.Json
 
     Public Sub ClearAllConditionalActionGroups()
         ConditionalActions = New List(Of clsActionsInEvent) From {New clsActionsInEvent(0)}
+    End Sub
+
+    ''' <summary>
+    ''' Inserts an empty action group at Index; the groups from there on move down one.
+    ''' </summary>
+    Public Sub AddConditionalActionGroup(Index As Integer)
+        ConditionalActions.Insert(Math.Max(0, Math.Min(Index, ConditionalActions.Count)), New clsActionsInEvent(0))
+        RenumberConditionalActionGroups()
+    End Sub
+
+    ''' <summary>
+    ''' Removes the action group at Index; an event keeps at least one (empty) group.
+    ''' </summary>
+    Public Sub RemoveConditionalActionGroup(Index As Integer)
+        If Index < 0 OrElse Index >= ConditionalActions.Count Then Exit Sub
+        ConditionalActions.RemoveAt(Index)
+        If ConditionalActions.Count = 0 Then ConditionalActions.Add(New clsActionsInEvent(0))
+        RenumberConditionalActionGroups()
+    End Sub
+
+    ''' <summary>
+    ''' Swaps the action group at Index with the one above it (Up) or below it.
+    ''' </summary>
+    Public Sub MoveConditionalActionGroup(Index As Integer, Up As Boolean)
+        Dim other As Integer = If(Up, Index - 1, Index + 1)
+        If Index < 0 OrElse Index >= ConditionalActions.Count OrElse other < 0 OrElse other >= ConditionalActions.Count Then Exit Sub
+        Dim g As clsActionsInEvent = ConditionalActions(Index)
+        ConditionalActions(Index) = ConditionalActions(other)
+        ConditionalActions(other) = g
+        RenumberConditionalActionGroups()
+    End Sub
+
+    Private Sub RenumberConditionalActionGroups()
+        For i As Integer = 0 To ConditionalActions.Count - 1
+            ConditionalActions(i).GroupActionIndex = i
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Device actions saved before the control value was kept are matched by their label: each
+    ''' gets the value of the device's control pair with that label, and is matched by value from
+    ''' then on (LegacyCheck -5).
+    ''' </summary>
+    Public Sub PopulateDeviceActionControlValue()
+        For Each da As EvACT_DEVICE In GetEventActions.OfType(Of EvACT_DEVICE)
+            For Each d As EvACT_DEVICE.clsDevAction In da.DVGetAll
+                If d.LegacyCheck = -5 Then Continue For
+                Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(d.dvRef)
+                If dv Is Nothing Then Continue For
+                For Each p As HomeSeerAPI.VSVGPairs.VSPair In dv.VSPairs.GetControlPairs
+                    If p.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue AndAlso String.Equals(p.Status.Trim, d.ControlLabel.Trim, StringComparison.OrdinalIgnoreCase) Then
+                        d.ControlValue = p.Value
+                        d.LegacyCheck = -5
+                        Exit For
+                    End If
+                Next
+            Next
+        Next
     End Sub
 End Class

@@ -7,6 +7,8 @@ Imports Newtonsoft.Json
 <Serializable()> Public Class EventGroup
     Public Group As String = ""
     Public Ref As Integer
+    ''' <summary>The version of the saved form, written beside it in the legacy database.</summary>
+    <JsonIgnore()> Public ReadOnly Property Version As Double = 1
     Public GlobalActions As clsActionsInEvent
     Public GlobalConditions As clsTriggersInEvent
     <JsonIgnore()> Public EditAll As Boolean

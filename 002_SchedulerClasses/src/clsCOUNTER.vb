@@ -6,6 +6,8 @@ Imports Newtonsoft.Json
 ''' </summary>
 <Serializable()> Public Class clsCOUNTER
     Public CounterName As String = ""
+    ''' <summary>The version of the saved form, written beside it in the legacy database.</summary>
+    <JsonIgnore()> Public ReadOnly Property Version As Double = 1
     Public DeviceRef As Integer
     Public Value As Double
     <JsonIgnore()> Public New_Value_Set As Boolean

@@ -1372,6 +1372,13 @@ rerand:
 
     End Function
 
+    ''' <summary>
+    ''' All events, of every group and type.
+    ''' </summary>
+    Public Function GetEvents() As List(Of EventClass)
+        Return GetEvents(0, "All Types")
+    End Function
+
     ''used by web page be fast
     Public Function GetEvents(Group As String, sType As String) As List(Of EventClass)
 

@@ -3,6 +3,8 @@
 ''' </summary>
 <Serializable()> Public Class clsTIMER
     Public TimerName As String = ""
+    ''' <summary>The version of the saved form, written beside it in the legacy database.</summary>
+    <Newtonsoft.Json.JsonIgnore()> Public ReadOnly Property Version As Double = 1
     Public DeviceRef As Integer
     Public Running As Boolean
     ''' <summary>When the timer last started or resumed.</summary>

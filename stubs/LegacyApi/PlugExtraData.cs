@@ -41,7 +41,7 @@ namespace HomeSeerAPI.PlugExtraData
 
         public int NamedCount() => named.Count;
 
-        public void ClearAllNamed() => named.Clear();
+        public void ClearAllNamed(bool clear) { if (clear) named.Clear(); }
 
         public void AddUnNamed(object obj) => unNamed.Add(obj);
 
@@ -58,6 +58,6 @@ namespace HomeSeerAPI.PlugExtraData
 
         public int UnNamedCount() => unNamed.Count;
 
-        public void ClearAllUnNamed() => unNamed.Clear();
+        public void ClearAllUnNamed(bool clear) { if (clear) unNamed.Clear(); }
     }
 }

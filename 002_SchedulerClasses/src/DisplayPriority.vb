@@ -1,5 +1,5 @@
 ' How a device's features are ordered on the devices page (saved order and the page's edit copy).
-Namespace Scheduler.Classes.Model.Devices
+Namespace Global.Scheduler.Classes.Model.Devices
     Public Enum PriorityDisplayType
         Normal = 0
         Prioritized = 1
