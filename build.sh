@@ -17,6 +17,7 @@ PROJECTS=(
   stubs/ASPHost/ASPHost.csproj
   stubs/HomeSeerMobile/HomeSeerMobile.csproj
   stubs/HomeSeerUtil/HomeSeerUtil.csproj
+  stubs/SpeakerClient/SpeakerClient.csproj
   002_SchedulerClasses/src/SchedulerClasses.vbproj
   stubs/ZWaveJS.NET/ZWaveJS.NET.csproj
   004_HSPIZWavePlus/src/HSPI_ZWavePlus.csproj

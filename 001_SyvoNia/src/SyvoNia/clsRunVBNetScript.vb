@@ -89,7 +89,7 @@ Namespace SyvoNia
                         Exit Sub
                     End If
 
-                    oCodeProvider = New Microsoft.VisualBasic.VBCodeProvider
+                    oCodeProvider = New VBRoslynCodeProvider
 
                     ' Each compile gets its own namespace, e.g. scriptcode7, and CreateInstance
                     ' below depends on that exact name.
