@@ -55,7 +55,7 @@ Public Class SettingsManager
         End If
     End Function
 
-    Public Shared Sub setVar(ByVal section As String, ByVal var As String, ByVal varValue As Object, ByVal saveInINI As Boolean, Optional ByVal inifile As String = "")
+    Public Shared Sub setVar(ByVal section As String, ByVal var As String, ByVal varValue As Object, Optional ByVal saveInINI As Boolean = True, Optional ByVal inifile As String = "")
         Try
             Dim varInfo As Reflection.FieldInfo = GetFieldInfo(var)
             ' An unknown name is ignored without error; use checkIsVar to tell the cases apart.
