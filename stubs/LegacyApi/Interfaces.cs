@@ -545,7 +545,7 @@ namespace HomeSeerAPI
         string GetVoiceName(string host_instance);
         int GetVolume(string host_instance);
         bool IsHostConnected(string host, string instance);
-        string MEDIAFunction(media_operation_values operation, string p, string host_instance);
+        string MEDIAFunction(media_operation_values operation, string p = "", string host_instance = "");
         void MEDIAPlay(string filename, string host_instance);
         void MuteAudio(string host_instance);
         void PauseAudio(string host_instance);

@@ -1393,7 +1393,7 @@ Bad:
 
     End Sub
 
-    Function MEDIAFunction(ByVal operation As media_operation_values, ByVal p As String, ByVal host_instance As String) As String Implements ISpeechAPI.MEDIAFunction
+    Function MEDIAFunction(ByVal operation As media_operation_values, Optional ByVal p As String = "", Optional ByVal host_instance As String = "") As String Implements ISpeechAPI.MEDIAFunction
 
         Try
 
