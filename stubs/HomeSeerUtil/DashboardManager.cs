@@ -17,6 +17,9 @@ namespace HomeSeerUtil.DashboardManager
         /// <summary>folder: where the per-user files (dashboards_&lt;user id&gt;.json) live.</summary>
         public DashboardManager(string folder) { this.folder = folder; }
 
+        /// <summary>As the host makes it (with its application object): the files live in the install root's Data folder.</summary>
+        public DashboardManager(object host) : this(Path.Combine(Directory.GetCurrentDirectory(), "Data")) { }
+
         public UserDashboards GetUserDashboards(int userId)
         {
             lock (users)
