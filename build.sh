@@ -34,6 +34,7 @@ TESTS_NET10=(
   003_HSPIZigbeePlus/tests/HSPI_ZigbeePlus.Tests.csproj
 )
 TESTS_NET48=(
+  004_HSPIZWavePlus/tests/HSPI_ZWavePlus.Tests.csproj
   002_SchedulerClasses/tests/SchedulerClasses.Tests.vbproj
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
   stubs/Mail/tests/Mail.Tests.csproj

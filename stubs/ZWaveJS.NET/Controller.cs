@@ -249,7 +249,7 @@ namespace ZWaveJS.NET
             _backupProgress = progress;
             try
             {
-                return Driver.ToResult(await _driver.Command("controller.backup_nvm_raw", null), o => Convert.FromBase64String((string)o["nvmData"]));
+                return Driver.ToTypedResult(await _driver.Command("controller.backup_nvm_raw", null), o => Convert.FromBase64String((string)o["nvmData"]));
             }
             finally
             {

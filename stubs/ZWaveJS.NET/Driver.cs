@@ -234,9 +234,9 @@ namespace ZWaveJS.NET
             return CMDResult.Ok(convert != null ? convert(result) : result);
         }
 
-        internal static CMDResult<T> ToResult<T>(JObject msg, Func<JObject, T> convert)
+        internal static CMDResult<T> ToTypedResult<T>(JObject msg, Func<JObject, T> convert)
         {
-            var r = ToResult(msg, o => convert(o));
+            var r = ToResult(msg, o => (object)convert(o));
             var t = new CMDResult<T> { Success = r.Success, Message = r.Message, ErrorCode = r.ErrorCode, PayloadType = typeof(T) };
             ((CMDResult)t).ResultPayload = r.ResultPayload;
             return t;

@@ -1,8 +1,8 @@
 // Device stand-in: zwave-js's in-process mock controller with four mock nodes, served by a Z-Wave JS server on 127.0.0.1.
-// Usage: node mock.js [port]   (default 3000). Prints "READY <port>" once the server listens.
+// Usage: node mock.js [port] [--stdin]   (default 3000). Prints "READY <port>" once the server listens;
+// with --stdin it stops when its standard input closes (the tests' way to never leave it running).
 // Lines on stdin make a mock node send a report, as a real device would:
 //   sensor <nodeId> <value>      multilevel sensor report (air temperature, Celsius)
-//   switch <nodeId> <on|off>     binary switch report
 //   pending <nodeId>             a binary switch node waits to join at the next inclusion
 "use strict";
 const os = require("node:os");
@@ -12,7 +12,7 @@ const { createAndStartDriverWithMockPort, createDefaultMockControllerBehaviors, 
 const { MockController, MockNode, createMockZWaveRequestFrame } = require("@zwave-js/testing");
 const { CommandClasses } = require("@zwave-js/core");
 const cc = require("@zwave-js/cc");
-const { MultilevelSensorCCReport, BinarySwitchCCReport } = cc;
+const { MultilevelSensorCCReport } = cc;
 const { ZwavejsServer } = require("@zwave-js/server");
 
 const port = Number(process.argv[2] || process.env.ZWAVE_MOCK_PORT || 3000);
@@ -112,8 +112,11 @@ async function main() {
         console.log(`READY ${port}`);
     });
     continueStartup();
+    const stop = async () => { try { await driver.destroy(); } finally { process.exit(0); } };
 
-    readline.createInterface({ input: process.stdin }).on("line", async (line) => {
+    const input = readline.createInterface({ input: process.stdin });
+    if (process.argv.includes("--stdin")) input.on("close", () => stop());
+    input.on("line", async (line) => {
         const [cmd, id, value] = line.trim().split(/\s+/);
         if (cmd === "pending") {
             controller.nodePendingInclusion = {
@@ -130,13 +133,10 @@ async function main() {
         if (cmd === "sensor") {
             sensorValues[node.id] = Number(value);
             cc = new MultilevelSensorCCReport({ nodeId: node.id, type: 1, scale: 0, value: Number(value) });
-        } else if (cmd === "switch") {
-            cc = new BinarySwitchCCReport({ nodeId: node.id, currentValue: value === "on" });
         }
         if (cc) await node.sendToController(createMockZWaveRequestFrame(cc, { ackRequested: false }));
     });
 
-    const stop = async () => { try { await driver.destroy(); } finally { process.exit(0); } };
     process.on("SIGTERM", stop);
     process.on("SIGINT", stop);
 }

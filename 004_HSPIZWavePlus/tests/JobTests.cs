@@ -1,0 +1,126 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using HomeSeer.PluginSdk.Devices;
+using HomeSeer.PluginSdk.Devices.Controls;
+using HSPI_ZWavePlus.Events;
+using Xunit;
+
+namespace HSPI_ZWavePlus.Tests
+{
+    /// <summary>
+    /// One test per job, through the plugin's own code against the mock controller and its nodes
+    /// (2 binary switch, 3 multilevel switch, 4 multilevel sensor, 5 door lock).
+    /// </summary>
+    [Collection("zwave")]
+    public class JobTests
+    {
+        private const int BinarySwitch = 37, MultilevelSensor = 49, Configuration = 112;
+        private readonly ZWaveFixture _f;
+
+        public JobTests(ZWaveFixture fixture)
+        {
+            _f = fixture;
+            _f.EnsureDevices();
+        }
+
+        [Fact]
+        public void Starting_a_network_creates_devices_for_the_mock_nodes()
+        {
+            var nodes = _f.Host.Devices.Where(d => d.Interface == "ZWavePlus").Select(d => d.PlugExtraData.GetNamed("node_id")).ToList();
+            Assert.Superset(new HashSet<string> { "2", "3", "4", "5" }, new HashSet<string>(nodes));
+            Assert.All(_f.Host.Devices, d => Assert.Equal(_f.Network.ZWaveHomeIdAsHex, d.PlugExtraData.GetNamed("home_id")));
+            Assert.NotNull(_f.Feature(2, BinarySwitch));
+            Assert.NotNull(_f.Feature(4, MultilevelSensor));
+        }
+
+        [Fact]
+        public void A_value_report_changes_the_feature()
+        {
+            // The node reports Celsius; the host's scale is Fahrenheit (its settings.ini default).
+            _f.Send("sensor 4 25");
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Feature(4, MultilevelSensor).Value == 77.0, 20));
+        }
+
+        [Fact]
+        public void A_control_event_sets_the_node_value_and_the_report_comes_back()
+        {
+            var feature = _f.Feature(2, BinarySwitch);
+            var target = feature.Value == 255 ? 0 : 255;
+            _f.Plugin.ControlDevices(new List<ControlEvent> { new ControlEvent(feature.Ref) { ControlValue = target } });
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Feature(2, BinarySwitch).Value == target, 20));
+        }
+
+        [Fact]
+        public void Polling_a_feature_asks_the_node()
+        {
+            Assert.Equal(EPollResponse.Ok, _f.Plugin.UpdateStatusNow(_f.Feature(2, BinarySwitch).Ref));
+        }
+
+        [Fact]
+        public void Inclusion_adds_the_node_and_its_device()
+        {
+            _f.Send("pending 6");
+            var start = _f.Post("add-device.html", new { request = "start-include", network_id = _f.Network.Id, strategy = "2" });
+            Assert.DoesNotContain("did not start", start.ToString());
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Post("add-device.html", new { request = "get-include-status" }).ToString().Contains("SUCCEEDED"), 60));
+            _f.Post("add-device.html", new { request = "config-device", dev_node_id = "6", dev_name = "Lamp", dev_loc1 = "Hall", dev_loc2 = "Ground" });
+            Assert.Contains(_f.Host.Devices, d => d.PlugExtraData.GetNamed("node_id") == "6" && d.Name == "Lamp");
+        }
+
+        [Fact]
+        public void Exclusion_starts_and_is_aborted()
+        {
+            _f.Post("remove-device.html", new { request = "start-exclude", network_id = _f.Network.Id });
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Post("remove-device.html", new { request = "get-exclude-status" }).ToString().Contains("Exclusion process started"), 20));
+            _f.Post("remove-device.html", new { request = "abort-exclude" });
+            Assert.Contains("ABORTED", _f.Post("remove-device.html", new { request = "get-exclude-status" }).ToString());
+        }
+
+        [Fact]
+        public void A_config_parameter_is_set_and_read_back()
+        {
+            var homeId = _f.Network.ZWaveHomeIdAsHex;
+            Assert.True(_f.Plugin.SetConfigParameterValue(homeId, 2, 1, 2));
+            Assert.Equal(2, _f.Plugin.GetConfigParameterValue(homeId, 2, 1));
+            Assert.Equal(-1, _f.Plugin.GetConfigParameterValue(homeId, 99, 1));
+        }
+
+        [Fact]
+        public void A_lock_code_is_created_with_its_alias()
+        {
+            _f.Post("manage-locks.html", new { request = "create-code", home_id = _f.Network.ZWaveHomeIdAsHex, node_id = "5", code_id = "1", code_value = "1234", alias = "Front door" });
+            var codes = Task.Run(() => _f.Network.DeviceMappings[5].GetAllUserCodes()).GetAwaiter().GetResult();
+            Assert.Equal("1234", codes[1].Code);
+            Assert.Equal("Front door", codes[1].Alias);
+        }
+
+        [Fact]
+        public void An_association_is_added_through_the_page()
+        {
+            var homeId = _f.Network.ZWaveHomeIdAsHex;
+            _f.Post("manage-associations.html", new { request = "source-device-selected", home_id = homeId, src_device = "2_0" });
+            _f.Post("manage-associations.html", new { request = "group-selected", home_id = homeId, src_device = "2_0", group = "2" });
+            _f.Post("manage-associations.html", new { request = "start-adding-removing", home_id = homeId, src_device = "2_0", group = "2", add = "true", dest_devices = "3" });
+            var associations = Task.Run(() => _f.Network.DeviceMappings[2].GetAllAssociations(0)).GetAwaiter().GetResult();
+            Assert.Contains(associations, a => a.GroupId == 2 && a.Destinations.Any(d => d.nodeId == 3));
+        }
+
+        [Fact]
+        public void An_event_action_sets_a_config_parameter()
+        {
+            var homeId = _f.Network.ZWaveHomeIdAsHex;
+            var action = new EventActionSetConfiguration
+            {
+                HomeId = homeId,
+                EventRef = 1,
+                DevOrFeatRef = _f.Network.DeviceMappings[2].HsDeviceRef,
+                Parameter = 1,
+                Value = 1,
+            };
+            Assert.True(_f.Network.QueueEventAction(action));
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Plugin.GetConfigParameterValue(homeId, 2, 1) == 1, 20));
+        }
+    }
+}

@@ -1,0 +1,53 @@
+using System;
+using System.Linq;
+using System.Threading.Tasks;
+using HomeSeer.PluginSdk.Devices.Controls;
+using HSPI_ZWavePlus.DeviceMappings;
+using HSPI_ZWavePlus.Util;
+using HSPI_ZWavePlus.ZWave;
+using Xunit;
+
+namespace HSPI_ZWavePlus.Tests
+{
+    /// <summary>The rules the mappings rest on, grouped.</summary>
+    [Collection("zwave")]
+    public class MappingRuleTests
+    {
+        private readonly ZWaveFixture _f;
+
+        public MappingRuleTests(ZWaveFixture fixture)
+        {
+            _f = fixture;
+            _f.EnsureDevices();
+        }
+
+        [Fact]
+        public void Notification_types_come_from_the_resource()
+        {
+            Assert.Equal("Access Control", NotificationTypes.Get(6).Name);
+            Assert.Equal(1, NotificationTypes.GetIdFromName("Smoke Alarm"));
+            Assert.Equal("Door state", NotificationTypes.GetVariableNameFromEventId("Access Control", 0x16));
+            Assert.Null(NotificationTypes.Get(0x7e));
+        }
+
+        [Fact]
+        public void Binary_switch_controls_map_to_target_values()
+        {
+            var mapping = _f.Network.DeviceMappings[2].GetAllFeatureMappings().OfType<FeatureMappingBinarySwitch>().Single();
+            var on = mapping.GetCommandValue(new ControlEvent(1) { ControlValue = 255 });
+            var off = mapping.GetCommandValue(new ControlEvent(1) { ControlValue = 0 });
+            Assert.Equal("targetValue", on.Item1.property);
+            Assert.Equal(true, on.Item2);
+            Assert.Equal(false, off.Item2);
+        }
+
+        [Fact]
+        public void A_command_without_an_answer_times_out_with_an_error_code()
+        {
+            var never = new TaskCompletionSource<ZWaveJS.NET.CMDResult>().Task;
+            var res = never.WaitCmdAsync(TimeSpan.FromMilliseconds(50)).GetAwaiter().GetResult();
+            Assert.False(res.Success);
+            Assert.Equal("HS.ZWP.ERR.001", res.ErrorCode);
+        }
+    }
+}
