@@ -79,9 +79,23 @@ Partial Public Module Global_Utils
         SyvoNiaEvents.SetDevValue(Ref, Value, trigger_event)
     End Sub
 
-    Public Sub RemoveDeviceFromHomeSeer(ByRef dv As DeviceClass)
-        SyvoNiaEvents.RemoveDeviceFromHomeSeer(dv)
-    End Sub
+    ''' <summary>
+    ''' Takes the device out of the device list and out of the devices associated with it, and has
+    ''' the server save the list and tell its clients. False when the device is not in the list.
+    ''' </summary>
+    Public Function RemoveDeviceFromHomeSeer(ByRef dv As DeviceClass) As Boolean
+        If dv Is Nothing Then Return False
+        SyncLock DeviceListSL.SyncRoot
+            If Not DeviceListSL.ContainsKey("K" & dv.HSRef.ToString) Then Return False
+            DeviceListSL.Remove("K" & dv.HSRef.ToString)
+        End SyncLock
+        For Each r As Integer In dv.AssociatedDevices(Nothing)
+            GetDeviceByRef(r)?.HSAssociatedDevice_Remove(dv.HSRef)
+        Next
+        SyvoNiaEvents.QueueDeviceSave(DBDoWhat.RemoveOneItem, dv)
+        SyvoNiaEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, dv.HSRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Delete, "")
+        Return True
+    End Function
 
     ''' <summary>
     ''' Sets the device's status string and has the server save it and tell its clients.

@@ -71,6 +71,15 @@ Imports HomeSeerAPI.VSVGPairs
     End Function
 
     ''' <summary>
+    ''' What the control of a value is used for (on, off, dim, ...), Not_Specified when no control
+    ''' pair holds it.
+    ''' </summary>
+    Public Function GetControlUse(Value As Double) As ePairControlUse
+        Dim p As VSPair = GetPairByValue(Value, ePairStatusControl.Control)
+        Return If(p Is Nothing, ePairControlUse.Not_Specified, p.ControlUse)
+    End Function
+
+    ''' <summary>
     ''' The status text of a value, "" when no status pair holds it.
     ''' </summary>
     Public Function GetString(Value As Double, ScaleText As String, AdditionalData As String()) As String
@@ -88,27 +97,30 @@ Imports HomeSeerAPI.VSVGPairs
         Return p.GetPairString(Value, ScaleText, AdditionalData)
     End Function
 
-    Private Sub ClearWhere(Value As Double, Test As Func(Of VSPair, Boolean))
+    ''' <summary>
+    ''' Removes the pairs of the value that pass Test; True when any was removed.
+    ''' </summary>
+    Private Function ClearWhere(Value As Double, Test As Func(Of VSPair, Boolean)) As Boolean
         SyncLock Pairs
-            Pairs.RemoveAll(Function(p) p.Value = Value AndAlso Test(p))
+            Return Pairs.RemoveAll(Function(p) p.Value = Value AndAlso Test(p)) > 0
         End SyncLock
-    End Sub
+    End Function
 
-    Public Sub ClearValue(Value As Double)
-        ClearWhere(Value, Function(p) True)
-    End Sub
+    Public Function ClearValue(Value As Double) As Boolean
+        Return ClearWhere(Value, Function(p) True)
+    End Function
 
-    Public Sub ClearStatusOnlyValue(Value As Double)
-        ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Status)
-    End Sub
+    Public Function ClearStatusOnlyValue(Value As Double) As Boolean
+        Return ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Status)
+    End Function
 
-    Public Sub ClearControlOnlyValue(Value As Double)
-        ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Control)
-    End Sub
+    Public Function ClearControlOnlyValue(Value As Double) As Boolean
+        Return ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Control)
+    End Function
 
-    Public Sub ClearBothOnlyValue(Value As Double)
-        ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Both)
-    End Sub
+    Public Function ClearBothOnlyValue(Value As Double) As Boolean
+        Return ClearWhere(Value, Function(p) p.ControlStatus = ePairStatusControl.Both)
+    End Function
 
     Public Sub ClearAll()
         SyncLock Pairs
@@ -166,11 +178,11 @@ End Class
         Return If(p Is Nothing, "", p.GetGraphic(Value))
     End Function
 
-    Public Sub ClearValue(Value As Double)
+    Public Function ClearValue(Value As Double) As Boolean
         SyncLock Pairs
-            Pairs.RemoveAll(Function(p) p.Value = Value)
+            Return Pairs.RemoveAll(Function(p) p.Value = Value) > 0
         End SyncLock
-    End Sub
+    End Function
 
     Public Sub ClearAll()
         SyncLock Pairs

@@ -2559,7 +2559,7 @@ Partial Public Class Web_UI_BootstrapDefault
         End Select
 
         If result2 Then
-            Global_Vars2.HSDB.QueueEventSave(Classes.DBDoWhat.Update, evRef)
+            Global_Vars2.HSDB.QueueEventSave(Classes.DBDoWhat.SaveSingleEvent, evRef)
         End If
 
     End Sub
