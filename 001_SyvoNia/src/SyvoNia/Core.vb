@@ -78,6 +78,9 @@ Public Module Web_UI_Log_Globals
     Public Log_Page_Filtered_Last_Index As Integer
     Public Log_Page_Start_Col As New SortedList
     Public GetLogHTML_LastID As Long
+    Public Log_Page_Previous_Page_Start_Index As Integer
+    Public Log_Auto_Update As Boolean
+    Public Log_Filter_SLider_Is_Open As Boolean
 End Module
 
 ''' <summary>
@@ -380,6 +383,13 @@ Partial Module Global_Utils
     ''' </summary>
     Public Sub SetValueChange(ByVal dv As Classes.DeviceClass, ByVal NewValue As Double, ByVal OldValue As Double)
         SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE, {DeviceAddress(dv), NewValue, OldValue, dv.HSRef})
+    End Sub
+
+    ''' <summary>
+    ''' A set that left value and string as they were: the API has no event kind a plug-in or script
+    ''' can ask for it by (HSEvent), so nobody is told.
+    ''' </summary>
+    Public Sub SetValueSet(ByVal dv As Classes.DeviceClass, ByVal NewValue As Double, ByVal OldValue As Double)
     End Sub
 
     Public Sub SetStringChangeEvent(ByVal dv As Classes.DeviceClass, ByVal NewString As String)

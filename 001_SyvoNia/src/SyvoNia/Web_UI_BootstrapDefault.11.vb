@@ -215,7 +215,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If (StringIsNullOrEmpty(style) And StringIsNullOrEmpty(color)) Or StringIsNullOrEmpty(filter) Then
                         pageCommands.Add("popwarningmessage", "Missing input, keyword or style/color.")
                     Else
-                        Dim keypair As New Scheduler.clsLogging.ColorPair
+                        Dim keypair As New SyvoNia.clsLogging.ColorPair
                         If color = "" Then
                             keypair.ColorStyle = style
                         Else
