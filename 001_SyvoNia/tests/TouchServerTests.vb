@@ -30,7 +30,8 @@ Public Class TouchServerFixture
             "guid_Porch=cam-porch" & vbLf &
             "urlpanupstart_Porch=" & Camera.Url & "up_start" & vbLf &
             "urlpandownstart_Porch=" & Camera.Url & "down_start" & vbLf)
-        SyvoNia.Global_Vars2.gExePath = Root
+        Scheduler.Global_Vars2.gExePath = Root
+        If Scheduler.Global_Vars2.EventManager Is Nothing Then Scheduler.Global_Vars2.EventManager = New Scheduler.Classes.clsEventManager
         SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
         SyvoNia.Global_Lists.UserList("tester") = New Scheduler.Users With {.username = "tester", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL}
 

@@ -1,5 +1,3 @@
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SyvoNia.Tests")>
-
 Namespace SyvoNia
 Partial Module Global_Vars
     ''' <summary>
