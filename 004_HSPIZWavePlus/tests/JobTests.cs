@@ -4,6 +4,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Controls;
+using HomeSeer.PluginSdk.Systems;
 using HSPI_ZWavePlus.Events;
 using Xunit;
 
@@ -105,6 +106,30 @@ namespace HSPI_ZWavePlus.Tests
             _f.Post("manage-associations.html", new { request = "start-adding-removing", home_id = homeId, src_device = "2_0", group = "2", add = "true", dest_devices = "3" });
             var associations = Task.Run(() => _f.Network.DeviceMappings[2].GetAllAssociations(0)).GetAwaiter().GetResult();
             Assert.Contains(associations, a => a.GroupId == 2 && a.Destinations.Any(d => d.nodeId == 3));
+        }
+
+        [Fact]
+        public void The_device_config_page_lists_the_config_parameter()
+        {
+            var page = _f.Plugin.GetDeviceConfigPage(_f.Network.DeviceMappings[2].HsDeviceRef);
+            Assert.Contains("LED mode", page);
+        }
+
+        [Fact]
+        public void Renaming_the_device_on_the_server_renames_the_node()
+        {
+            var devRef = _f.Network.DeviceMappings[3].HsDeviceRef;
+            _f.HS.UpdatePropertyByRef(devRef, EProperty.Name, "Dimmer");
+            _f.Plugin.HsEvent(HomeSeer.PluginSdk.Constants.HSEvent.CONFIG_CHANGE,
+                new object[] { 0, 0, "", devRef, (int)EConfigChangeAction.DeviceEdit, "Name changed" });
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Network.DeviceMappings[3].ZWaveNode.name == "Dimmer", 20));
+        }
+
+        [Fact]
+        public void A_diagnostic_ping_reaches_the_node()
+        {
+            var res = _f.Post("device-diag.html", new { request = "start-func", home_id = _f.Network.ZWaveHomeIdAsHex, node_id = "4", device_diag = "ping" });
+            Assert.Contains("Successfully pinged", res.ToString());
         }
 
         [Fact]
