@@ -3,16 +3,10 @@ namespace ZWaveJS.NET.Enums
 {
     public enum SecurityClass
     {
-        Temporary = -2,
-        None = -1,
         S2_Unauthenticated = 0,
-        S2_UNAUTHENTICATED = 0,
         S2_Authenticated = 1,
-        S2_AUTHENTICATED = 1,
         S2_AccessControl = 2,
-        S2_ACCESS_CONTROL = 2,
-        S0_Legacy = 7,
-        S0_LEGACY = 7
+        S0_Legacy = 7
     }
 
     public enum InclusionStrategy

@@ -64,10 +64,10 @@ namespace HSPI_ZWavePlus.FeaturePages
             var securityClasses = new List<ZWaveJS.NET.Enums.SecurityClass>();
             // Convert.ToBoolean accepts "true"/"false" in any case and gives false for null, but
             // throws on other text such as "on" or "1".
-            if (System.Convert.ToBoolean(S2AccessControl)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_ACCESS_CONTROL); }
-            if (System.Convert.ToBoolean(S2Authenticated)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_AUTHENTICATED); }
-            if (System.Convert.ToBoolean(S2Unauthenticated)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_UNAUTHENTICATED); }
-            if (System.Convert.ToBoolean(S0Legacy)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S0_LEGACY); }
+            if (System.Convert.ToBoolean(S2AccessControl)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_AccessControl); }
+            if (System.Convert.ToBoolean(S2Authenticated)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_Authenticated); }
+            if (System.Convert.ToBoolean(S2Unauthenticated)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S2_Unauthenticated); }
+            if (System.Convert.ToBoolean(S0Legacy)) { securityClasses.Add(ZWaveJS.NET.Enums.SecurityClass.S0_Legacy); }
 
             // With nothing checked the class array is empty, not null.
             return new InclusionGrant() { securityClasses = securityClasses.ToArray(), clientSideAuth = System.Convert.ToBoolean(ClientSideAuth) };
