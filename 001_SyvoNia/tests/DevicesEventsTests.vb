@@ -182,6 +182,20 @@ Public Class DevicesEventsTests
     End Sub
 
     <Fact>
+    Public Sub EventsPage_AddsATriggerAndAnAction()
+        Dim page As New SyvoNia.eventsPageBuilder("events" & Guid.NewGuid.ToString("N"))
+        Dim ev As EventClass = NewEvent("Built")
+
+        page.postBackProc(Admin(), "AddTrigger_" & ev.evRef.ToString & "_G0=Add")
+        Assert.Equal(1, ev.Triggers.Count)
+        Assert.IsType(Of EvTrig_TIME)(ev.Triggers.GetOne(0, 0))
+
+        page.postBackProc(Admin(), "AddAction_" & ev.evRef.ToString & "_A0=Add")
+        Assert.Single(ev.GetEventActions)
+        Assert.IsType(Of EvACT_DEVICE)(ev.GetEventActions()(0))
+    End Sub
+
+    <Fact>
     Public Sub DevicePage_CreatesEditsAndControlsADevice()
         Dim page As New SyvoNia.DeviceUtilityPageBuilder("deviceutility" & Guid.NewGuid.ToString("N"))
         Dim before As New HashSet(Of Object)(Global_Lists.DeviceListSync.Keys.Cast(Of Object))
