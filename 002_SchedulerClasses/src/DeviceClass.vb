@@ -43,6 +43,7 @@ Imports Newtonsoft.Json
     ''' <summary>The dvMISC flags.</summary>
     Public Misc As UInteger
     Public InvalidValue As Boolean
+    Public HSOLD_values As String = ""
     Public Version As Double
     ''' <summary>The feature's place in its device's feature list, and whether it is shown first.</summary>
     Public DisplayIndex As Integer
@@ -88,6 +89,20 @@ Imports Newtonsoft.Json
     Public Enum MISC_FLAG As UInteger
         NoShow = Enums.dvMISC.HIDDEN
     End Enum
+
+    Public Function IsValueValid() As Boolean
+        Return Not InvalidValue
+    End Function
+
+    ''' <summary>The control pairs as the plugin SDK's status controls.</summary>
+    Public Function GetStatusControlCollection() As List(Of Controls.StatusControl)
+        Return Global.Scheduler.Util.Devices.Controls.GetStatusControlCollection(Me)
+    End Function
+
+    ''' <summary>The graphic pairs as the plugin SDK's status graphics.</summary>
+    Public Function GetStatusGraphicCollection() As List(Of StatusGraphic)
+        Return VGPairs.GetAllPairs.Select(Function(p) Global.Scheduler.Util.Devices.Converters.ToStatusGraphic(p)).ToList
+    End Function
 
     Public Function ButtonScriptsCount() As Integer
         Return If(ButtonScripts Is Nothing, 0, ButtonScripts.Count)

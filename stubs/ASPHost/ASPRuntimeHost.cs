@@ -24,7 +24,9 @@ namespace ASPHost
         public string cErrorMsg = "";
 
         // The request being handled: set by the caller before ProcessRequestToString.
-        public volatile bool busy;
+        private volatile bool mBusy;
+        /// <summary>True while a request is being handled (a property: VB can't read a volatile field).</summary>
+        public bool busy { get => mBusy; set => mBusy = value; }
         public Socket skt;
         public string action = "GET";
         public string username = "";

@@ -87,6 +87,11 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
         public string BorderRadius { get; set; } = "";
         public int BorderSize { get; set; }
         public Dictionary<string, string> SavedValues { get; set; } = new Dictionary<string, string>();
+        // Which parts of the card show (the page sets them on any card it looks up).
+        public bool ShowName { get; set; } = true;
+        public bool ShowLocation1 { get; set; } = true;
+        public bool ShowLocation2 { get; set; } = true;
+        public bool ShowFeatureBar { get; set; } = true;
 
         public string GetSavedValue(string name) => name != null && SavedValues.TryGetValue(name, out var v) ? v : "";
         public void SaveSavedValue(string name, string value) => SavedValues[name] = value ?? "";
@@ -136,10 +141,6 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
         public string DeviceRefTemp { get; set; } = "";
         public List<FeatureProperties> AllFeaturesTemp { get; set; } = new List<FeatureProperties>();
 
-        public bool ShowName { get; set; } = true;
-        public bool ShowLocation1 { get; set; } = true;
-        public bool ShowLocation2 { get; set; } = true;
-        public bool ShowFeatureBar { get; set; } = true;
         public bool ShowLastChange { get; set; } = true;
         public bool ShowTemperature { get; set; } = true;
         public bool ShowHeatControls { get; set; } = true;

@@ -145,6 +145,14 @@ namespace HomeSeerUtil.DashboardManager
         public string AddCameraToDashboard(string cameraId, string dashboardName) =>
             AddCard(new CameraWidget(), cameraId, dashboardName, null);
 
+        /// <summary>Puts a card drawn from the card file last on the dashboard with the id; the card's id.</summary>
+        public string AddCustomCardToDashboard(string dashboardId, string cardFile)
+        {
+            var w = new CustomWidget { DashboardId = dashboardId ?? "", CardFile = cardFile ?? "", Order = WidgetsForDashboard(dashboardId).Count };
+            SaveWidget(w);
+            return w.Id;
+        }
+
         /// <summary>Puts a card for the device (and its features, in order) last on the named dashboard; its id, or "" when there is no such dashboard.</summary>
         private string AddCard(DeviceWidget w, string deviceRef, string dashboardName, int[] features)
         {

@@ -74,6 +74,14 @@ namespace HomeSeerAPI
             DeviceInc = 3
         }
 
+        /// <summary>JUIPageType's kinds as the web server's link registration names them.</summary>
+        public enum WebPageType
+        {
+            ConfigLink = eJUIPageType.Settings,
+            PluginDeviceIncludeConditionDOM = eJUIPageType.DeviceInc,
+            UserPage = 4
+        }
+
         public string plugInName = "";
         public string plugInInstance = "";
         public string PluginID = "";

@@ -198,7 +198,7 @@ namespace HomeSeer.PluginSdk.Devices
 
         public static DeviceFactory CreateDevice(string pluginId)
         {
-            if (string.IsNullOrWhiteSpace(pluginId)) throw new ArgumentNullException(nameof(pluginId));
+            if (pluginId == null) throw new ArgumentNullException(nameof(pluginId));
             var f = new DeviceFactory();
             f._device[EProperty.Interface] = pluginId;
             f._device[EProperty.InterfaceInstance] = "";
@@ -258,7 +258,7 @@ namespace HomeSeer.PluginSdk.Devices
         /// <summary>A feature to go with a new device (DeviceFactory.WithFeature).</summary>
         public static FeatureFactory CreateFeature(string pluginId)
         {
-            if (string.IsNullOrWhiteSpace(pluginId)) throw new ArgumentNullException(nameof(pluginId));
+            if (pluginId == null) throw new ArgumentNullException(nameof(pluginId));
             var f = new FeatureFactory();
             f.Data[EProperty.Interface] = pluginId;
             f.Data[EProperty.InterfaceInstance] = "";
@@ -304,6 +304,18 @@ namespace HomeSeer.PluginSdk.Devices
         {
             ((StatusControlCollection)Data[EProperty.StatusControls]).Add(control);
             return this;
+        }
+
+        /// <summary>A button for the value, with its label, place and use.</summary>
+        public FeatureFactory AddButton(double targetValue, string targetLabel, Controls.ControlLocation location = null, EControlUse targetControlUse = EControlUse.NotSpecified)
+        {
+            return AddControl(new StatusControl(EControlType.Button) { TargetValue = targetValue, Label = targetLabel ?? "", Location = location ?? new Controls.ControlLocation(), ControlUse = targetControlUse });
+        }
+
+        /// <summary>The image shown for the value, with its status text.</summary>
+        public FeatureFactory AddGraphicForValue(string imagePath, double targetValue, string statusText = "")
+        {
+            return AddGraphic(new StatusGraphic(imagePath, targetValue, statusText));
         }
 
         public NewFeatureData PrepareForHs()

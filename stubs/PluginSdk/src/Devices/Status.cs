@@ -84,8 +84,9 @@ namespace HomeSeer.PluginSdk.Devices
             Value = targetRange.Min;
         }
 
-        public double RangeMin => IsRange ? TargetRange.Min : Value;
-        public double RangeMax => IsRange ? TargetRange.Max : Value;
+        /// <summary>The range's ends (the value for a single-value graphic); setting one sets the range's end.</summary>
+        public double RangeMin { get => IsRange ? TargetRange.Min : Value; set => TargetRange.Min = value; }
+        public double RangeMax { get => IsRange ? TargetRange.Max : Value; set => TargetRange.Max = value; }
 
         public bool IsValueInRange(double value)
         {
