@@ -632,7 +632,7 @@ Friend Class proxyPage
       s = RemAppObj?.GetPagePlugin(partparent, state.UserName, state.UserRights, queryString)
       Return s
     Catch ex As Exception
-      WriteMon("Error", "Getting web page from plugin page " & _pagename & ":" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+      SyvoNia.Global_Utils.WriteMon("Error", "Getting web page from plugin page " & _pagename & ":" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
     End Try
     Return ""
 
@@ -644,7 +644,7 @@ Friend Class proxyPage
 
     Try
       If RemAppObj Is Nothing Then
-        WriteMon("Error", "Posting back to plugin web page " & _pagename & " RemAppObj is nothing", "", 0, "HomeSeer", 0, True, 0, 0)
+        SyvoNia.Global_Utils.WriteMon("Error", "Posting back to plugin web page " & _pagename & " RemAppObj is nothing", "", 0, "HomeSeer", 0, True, 0, 0)
       Else
         ' PageName is passed whole here, while GetPage strips the part after the colon and appends
         ' the link path.
@@ -652,7 +652,7 @@ Friend Class proxyPage
         Return s
       End If
     Catch ex As Exception
-      WriteMon("Error", "Posting back to plugin web page " & _pagename & ": " & ex.Message & "->" & ex.StackTrace, "", 0, "HomeSeer", 0, True, 0, 0)
+      SyvoNia.Global_Utils.WriteMon("Error", "Posting back to plugin web page " & _pagename & ": " & ex.Message & "->" & ex.StackTrace, "", 0, "HomeSeer", 0, True, 0, 0)
 
     End Try
     Return ""

@@ -319,7 +319,7 @@ Partial Public Class hsapplication
             ' The whole Value is stored unmasked, so a bit with no branch above, such as 32, is
             ' kept but never named in the summary.
             gDebug = Value
-            Global_Utils.WriteMon("System", "Current debug events set: " & s, "", 0, "HomeSeer", 0, True, 0, 0)
+            SyvoNia.Global_Utils.WriteMon("System", "Current debug events set: " & s, "", 0, "HomeSeer", 0, True, 0, 0)
         End Set
     End Property
 
