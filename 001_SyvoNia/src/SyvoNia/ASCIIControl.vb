@@ -42,7 +42,7 @@ Class ASCIIControl
         Try
 
             Try
-                ASCIIPortNumber = Convert.ToInt32(GetSettingWithFile("", "Settings", "ASCIIPortNumber", PORT_NUM.ToString(), ""))
+                ASCIIPortNumber = Convert.ToInt32(GetSettingWithFile("", "Settings", "gASCIIPort", PORT_NUM.ToString(), ""))
             Catch ex As Exception
             End Try
 
