@@ -89,7 +89,7 @@ Partial Public Class hsapplication
             Case Enums.eDeviceProperty.VoiceCommand
                 tdv.HSVoiceCommand = Value
             Case Else
-                Call WriteMon(Errors.Warning, "In DeviceProperty_String property """ & Prop.ToString & """ not found.")
+                Call WriteMon("Warning", "In DeviceProperty_String property """ & Prop.ToString & """ not found.")
         End Select
 
     End Sub

@@ -80,7 +80,7 @@ Partial Public Class hsapplication
             If evo Is Nothing Then Return Nothing
             ' Only the first time trigger (index 0) is read. Its value is turned into text and
             ' parsed back with CDate, so the current culture applies to both steps.
-            Dim trigger As EvTrig_TIME = evo.Triggers.GetOne(TriggerTypes.enumTriggerType.trigTime, 0)
+            Dim trigger As EvTrig_TIME = evo.Triggers.GetAllOf(TRIGGER_TYPE.trigTIME).FirstOrDefault
             If trigger IsNot Nothing Then Return CDate(trigger.ev_time.ToString)
         Catch ex As Exception
 

@@ -32,7 +32,7 @@ Public Class LogEntry
 End Class
 
 Public Module LogEntryExtensions
-    Public Function ToLegacyType(inE As LogEntry) As HomeSeerAPI.LogEntry
+    <System.Runtime.CompilerServices.Extension()> Public Function ToLegacyType(inE As LogEntry) As HomeSeerAPI.LogEntry
 
         ' LogDevID and LogEventID are not copied, so they are lost in the conversion.
         Dim legacyLogEntry = New HomeSeerAPI.LogEntry() With {
@@ -54,7 +54,7 @@ Public Module LogEntryExtensions
     ''' Repeats the single-entry mapping field for field, so a field added there must be added here
     ''' too.
     ''' </summary>
-    Public Function ToLegacyType(inEcol As LogEntry()) As HomeSeerAPI.LogEntry()
+    <System.Runtime.CompilerServices.Extension()> Public Function ToLegacyType(inEcol As LogEntry()) As HomeSeerAPI.LogEntry()
         Dim legacyList = New List(Of HomeSeerAPI.LogEntry)
         ' A Nothing array or element throws; an empty array gives an empty array, and the order is
         ' kept.
