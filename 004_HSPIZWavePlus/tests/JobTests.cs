@@ -109,6 +109,18 @@ namespace HSPI_ZWavePlus.Tests
         }
 
         [Fact]
+        public void Network_settings_are_saved_without_a_restart_when_the_server_address_stays()
+        {
+            var n = _f.Network;
+            _f.Post("settings.html", new { request = "save-zwavejs-settings", network_id = n.Id, network_name = "Upstairs", external = "True",
+                ip_address = n.ZWaveJsIpAddress, ws_port = n.ZWaveJsWsPort.ToString(), ui_port = "8099", show_front_end = "False" });
+            var ini = _f.Host.Section("ZWavePlus.ini", "NETWORK_CONTROLLER_" + n.Id);
+            Assert.Equal("Upstairs", ini["friendly_name"]);
+            Assert.Equal("8099", ini["ui_port"]);
+            Assert.True(n.ZWaveJsClientInitialized);
+        }
+
+        [Fact]
         public void The_device_config_page_lists_the_config_parameter()
         {
             var page = _f.Plugin.GetDeviceConfigPage(_f.Network.DeviceMappings[2].HsDeviceRef);
