@@ -1,4 +1,5 @@
 ' Converts a device record of the model into the plugin SDK's feature form (Scheduler.Util.Devices).
+Imports System.Runtime.CompilerServices
 Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeerAPI
@@ -80,7 +81,7 @@ Public Module Converters
     ''' A control pair as the plugin SDK's status control: its value or range (with the range's
     ''' text options), label, use, kind and place.
     ''' </summary>
-    Friend Function ToStatusControl(p As VSVGPairs.VSPair) As StatusControl
+    <Extension()> Public Function ToStatusControl(p As VSVGPairs.VSPair) As StatusControl
         If p Is Nothing Then Return Nothing
         Dim c As New StatusControl(ControlTypes.FirstOrDefault(Function(t) t.Legacy = p.Render).Sdk)
         If c.ControlType = 0 Then c.ControlType = EControlType.NotSpecified
@@ -100,7 +101,7 @@ Public Module Converters
     ''' <summary>
     ''' A graphic pair as the plugin SDK's status graphic, for its value or range.
     ''' </summary>
-    Friend Function ToStatusGraphic(p As VSVGPairs.VGPair) As StatusGraphic
+    <Extension()> Public Function ToStatusGraphic(p As VSVGPairs.VGPair) As StatusGraphic
         If p Is Nothing Then Return Nothing
         Dim g As StatusGraphic
         If p.PairType = VSVGPairs.VSVGPairType.Range Then
@@ -113,6 +114,22 @@ Public Module Converters
         Return g
     End Function
 
+    ''' <summary>
+    ''' A control request of the plugin SDK as the legacy API's control of the device.
+    ''' </summary>
+    <Extension()> Public Function ToCapiControl(e As ControlEvent) As CAPI.CAPIControl
+        If e Is Nothing Then Return Nothing
+        Dim c As New CAPI.CAPIControl(e.TargetRef)
+        c.CCIndex = e.CCIndex
+        c.Label = If(e.Label, "")
+        c.ControlValue = e.ControlValue
+        c.ControlString = If(e.ControlString, "")
+        c.ControlUse = ByName(Of ePairControlUse)(e.ControlUse.ToString)
+        c.ControlType = ControlTypes.FirstOrDefault(Function(t) t.Sdk = e.ControlType).Legacy
+        If c.ControlType = 0 Then c.ControlType = Enums.CAPIControlType.Not_Specified
+        Return c
+    End Function
+
 End Module
 
 ''' <summary>
@@ -120,7 +137,7 @@ End Module
 ''' </summary>
 Public Module Controls
     Public Function GetStatusControlCollection(dv As Classes.DeviceClass) As List(Of StatusControl)
-        Return dv.VSPairs.GetControlPairs.Select(Function(p) Converters.ToStatusControl(p)).ToList
+        Return dv.VSPairs.GetControlPairs.Select(Function(p) p.ToStatusControl).ToList
     End Function
 End Module
 

@@ -30,7 +30,7 @@ Imports Newtonsoft.Json
     Public HSScaleText As String = ""
     Public HSAdditionalDisplayData As String()
     Public HSStringSelected As String() = New String() {}
-    Public ButtonScripts As New Hashtable
+    <JsonProperty(ItemTypeNameHandling:=TypeNameHandling.Auto)> Public ButtonScripts As New Hashtable
     Public HSStatus_Support As Boolean
     Public HSCan_Dim As Boolean
     Public HSdevValue As Double
@@ -344,6 +344,11 @@ End Class
 ''' The script a device button runs (DeviceClass.ButtonScripts, keyed by the button's value).
 ''' </summary>
 <Serializable()> Public Class DeviceButtonScript
+    Public Label As String = ""
+    Public Value As Double
+    Public ButtonRow As UShort
+    Public ButtonColumn As UShort
+    Public ButtonColumnSpan As UShort
     Public ScriptFile As String = ""
     Public ScriptFunc As String = ""
     Public ScriptParam As String = ""

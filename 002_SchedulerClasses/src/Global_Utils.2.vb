@@ -79,6 +79,10 @@ Partial Public Module Global_Utils
         SyvoNiaEvents.SetDevValue(Ref, Value, trigger_event)
     End Sub
 
+    Public Sub SetDevValue(ByVal dv As DeviceClass, ByVal Value As Double, ByVal trigger_event As Boolean)
+        If dv IsNot Nothing Then SyvoNiaEvents.SetDevValue(dv.HSRef, Value, trigger_event)
+    End Sub
+
     ''' <summary>
     ''' Takes the device out of the device list and out of the devices associated with it, and has
     ''' the server save the list and tell its clients. False when the device is not in the list.

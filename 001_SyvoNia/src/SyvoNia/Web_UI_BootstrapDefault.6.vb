@@ -18,7 +18,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
         Dim name As String
         Dim result2 As Boolean = False
-        Dim tmpCtrl4 As eventsPageBuilder.EventWebControlInfo
+        Dim tmpCtrl4 As Scheduler.eventsPageBuilder.EventWebControlInfo
 
         'check for variables sent via hs3/post AND jui.js type input here, fix up an action value accordingly.
         Dim hs3post As Boolean = False
@@ -40,7 +40,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If valString = "true" Then hs3post = True
                     End If
                     If name.Trim = "id" Then Continue For
-                    tmpCtrl4 = eventsPageBuilder.Util_Get_Control_Info(name.Trim)
+                    tmpCtrl4 = Scheduler.eventsPageBuilder.Util_Get_Control_Info(name.Trim)
                     If tmpCtrl4.Decoded Then
                         If tmpCtrl4.Name_or_ID = "Trig" Then
                             action = "select_plugin_trigger"
@@ -1241,7 +1241,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             tmpEvent = Scheduler.Global_Vars2.EventManager.GetEvent(tmpCtrl4.EvRef)
 
                             If Not tmpEvent Is Nothing Then
-                                If tmpCtrl4.TrigActGroup = eventsPageBuilder.enumTAG.ActionCondition Then 'this is an action condition...
+                                If tmpCtrl4.TrigActGroup = Scheduler.eventsPageBuilder.enumTAG.ActionCondition Then 'this is an action condition...
                                     tmpTrig = tmpEvent.ConditionalActions(tmpCtrl4.EventTriggerGroupID).GetOneCondition(tmpCtrl4.TriggerORActionID)
                                     useActionCond = True
                                 Else
