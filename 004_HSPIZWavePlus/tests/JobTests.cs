@@ -121,6 +121,13 @@ namespace HSPI_ZWavePlus.Tests
         }
 
         [Fact]
+        public void Rebuilding_the_routes_runs_to_completion()
+        {
+            _f.Post("adv-controller-functions.html", new { request = "start-func", network_id = _f.Network.Id, controller_func = "rebuild-routes" });
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Post("adv-controller-functions.html", new { request = "get-func-status" }).ToString().Contains("Rebuild Routes COMPLETED"), 60));
+        }
+
+        [Fact]
         public void The_device_config_page_lists_the_config_parameter()
         {
             var page = _f.Plugin.GetDeviceConfigPage(_f.Network.DeviceMappings[2].HsDeviceRef);
