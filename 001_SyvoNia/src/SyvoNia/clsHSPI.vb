@@ -1079,6 +1079,8 @@ load_next:
                 If InstanceName <> "" Then
                     p.StartInfo.Arguments &= $" instance=""{InstanceName.Replace("""", "")}"""
                 End If
+                ' the plugin API listens on gHostIP only (PluginInit), so the plugin is told where it is
+                p.StartInfo.Arguments &= " server=" & Global_Vars2.gHostIP
 
                 p.StartInfo.FileName = "mono"
                 ' a net10 plugin (no exe, a runtimeconfig beside its dll) runs through its apphost, else through dotnet
