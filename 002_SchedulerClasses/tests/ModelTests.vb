@@ -360,4 +360,54 @@ Public Class ModelTests
         Assert.IsType(Of EvTrig_DATE_DAY)(back.ConditionalActions(0).GetOneCondition(0))
     End Sub
 
+    <Fact>
+    Public Sub DeviceRemoval_TakesFeatureFromListAndParent()
+        Dim root As New DeviceClass With {.HSRef = 10, .HSRelationshipRaw = Enums.eRelationship.Parent_Root}
+        Dim feat As New DeviceClass With {.HSRef = 11, .HSRelationshipRaw = Enums.eRelationship.Child}
+        root.HSAssociatedDevice_Add(11)
+        feat.HSAssociatedDevice_Add(10)
+        Global_Utils.DV_Request(DeviceList_Request.Add_Device, root)
+        Global_Utils.DV_Request(DeviceList_Request.Add_Device, feat)
+
+        Assert.True(Global_Utils.RemoveDeviceFromHomeSeer(feat))
+        Assert.Null(Global_Utils.GetDeviceByRef(11))
+        Assert.Equal(0, root.HSAssociatedDevices_Count)
+        Assert.False(Global_Utils.RemoveDeviceFromHomeSeer(feat))
+    End Sub
+
+    <Fact>
+    Public Sub ActionGroups_AddMoveRemoveKeepOrder()
+        Dim ev As New EventClass
+        ev.ConditionalActions(0).Add(New EvACT_LAUNCH)
+        ev.AddConditionalActionGroup(1)
+        ev.MoveConditionalActionGroup(1, True)
+        Assert.Equal(0, ev.ConditionalActions(0).Count)
+        Assert.Equal(1, ev.ConditionalActions(1).Count)
+        Assert.Equal(1, ev.ConditionalActions(1).GroupActionIndex)
+        ev.MoveConditionalActionGroup(0, True)
+        Assert.Equal(0, ev.ConditionalActions(0).Count)
+
+        ev.RemoveConditionalActionGroup(0)
+        Assert.Equal(0, ev.ConditionalActions(0).GroupActionIndex)
+        Assert.Equal(1, ev.ConditionalActions(0).Count)
+        ev.RemoveConditionalActionGroup(0)
+        Assert.Equal(0, Assert.Single(ev.ConditionalActions).Count)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceActionByLabel_GetsTheControlValue()
+        Dim dv As New DeviceClass With {.HSRef = 20}
+        dv.VSPairs.SetValue(New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = 100, .Status = "On"})
+        Global_Utils.DV_Request(DeviceList_Request.Add_Device, dv)
+        Dim act As New EvACT_DEVICE
+        Dim d As New EvACT_DEVICE.clsDevAction With {.dvRef = 20, .ControlLabel = "on ", .LegacyCheck = 0}
+        act.DVAdd(d)
+        Dim ev As New EventClass
+        ev.ConditionalActions(0).Add(act)
+
+        ev.PopulateDeviceActionControlValue()
+        Assert.Equal(100.0, d.ControlValue)
+        Assert.Equal(-5, d.LegacyCheck)
+    End Sub
+
 End Class
