@@ -65,7 +65,7 @@ Namespace SyvoNia
             Return Nothing
         End Function
 
-        Public Function GetCLSPlugin(ByVal id As String, ByVal version As String, ByVal name As String, ByVal ignore_ver As Boolean) As Scheduler.Classes.clsPlugInfo
+        Public Function GetCLSPlugin(ByVal id As String, ByVal version As String, ByVal name As String, Optional ByVal ignore_ver As Boolean = False) As Scheduler.Classes.clsPlugInfo
             Dim pi As Scheduler.Classes.clsPlugInfo
             Dim i As Integer
             Dim found As Boolean
