@@ -42,6 +42,8 @@ Public Class TouchServerFixture
         hs.DeviceVSP_AddPair(LampRef, offPair)
         hs.DeviceVSP_AddPair(LampRef, onPair)
         EventRef = hs.NewEventGetRef("Evening", "Touch", "")
+        ' the device executive carries device controls out, as the program's start has it
+        SyvoNia.Exec.InitExecThread()
 
         SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
         ' the listener starts on its own thread
@@ -243,15 +245,15 @@ Public Class TouchServerTests
             Dim lamp = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r(1) = "Lamp")
             Assert.Equal(F.LampRef.ToString, lamp(4))
 
+            ' the control is carried out after the reply; every logged-in client hears of the
+            ' change: ref, value, status, image
             Assert.Equal("11|OK", c.Ask("COMMAND|11|setdevicevalue|" & F.LampRef & "|100"))
-            Assert.Equal("12|100", c.Ask("COMMAND|12|getdevicevalue|" & F.LampRef))
-
-            ' every logged-in client hears of it: ref, value, status, image
             Dim push = other.WaitFor(Function(m) m.StartsWith("DEVICECHANGE|" & F.LampRef & Chr(3)))
             Assert.NotNull(push)
             Dim fields = push.Substring("DEVICECHANGE|".Length).Split(Chr(3))
             Assert.Equal("100", fields(1))
             Assert.Equal("On", fields(2))
+            Assert.Equal("12|100", c.Ask("COMMAND|12|getdevicevalue|" & F.LampRef))
 
             ' setting what it already shows sends nothing more
             Assert.Equal("13|OK", c.Ask("COMMAND|13|setdevicevalue|" & F.LampRef & "|100"))
