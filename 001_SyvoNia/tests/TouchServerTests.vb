@@ -84,6 +84,8 @@ Public Class TouchServerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SyvoNia.Global_Vars2.HST_Server.Shutdown()
+        SyvoNia.Global_Vars2.HST_Server = Nothing
+        SyvoNia.Global_Lists.UserList.Remove("tester")
         Camera.Dispose()
     End Sub
 End Class
