@@ -376,6 +376,30 @@ Partial Module Global_Utils
         Return slFound
     End Function
 
+
+    Public Function DeviceExists(ByVal dvRef As Integer) As Boolean
+        Return GetDeviceByRef(dvRef) IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' The date with "*" for its day, month or year where the wildcards say any (parts in the order of
+    ''' the short date pattern); DateStringReplaceWildcards reads it back.
+    ''' </summary>
+    Public Function DateStringReplaceWithWildcards(ByVal sDate As String, ByVal wc As DateWildcards) As String
+        If StringIsNullOrEmpty(sDate) OrElse wc Is Nothing Then Return sDate
+        Dim sep As String = CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator
+        Dim order() As String = CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern.Split(sep.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+        Dim parts() As String = sDate.Split(sep.ToCharArray)
+        For i As Integer = 0 To Math.Min(parts.Length, order.Length) - 1
+            Select Case order(i).Trim.ToLower()(0)
+                Case "d"c : If wc.AnyDay Then parts(i) = "*"
+                Case "m"c : If wc.AnyMonth Then parts(i) = "*"
+                Case "y"c : If wc.AnyYear Then parts(i) = "*"
+            End Select
+        Next
+        Return String.Join(sep, parts)
+    End Function
+
 #Region "Device change events"
 
     ''' <summary>
