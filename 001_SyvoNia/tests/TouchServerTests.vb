@@ -16,6 +16,7 @@ Public Class TouchServerFixture
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "touch" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Port As Integer = FreePort()
+    Public ReadOnly DiscoveryPort As Integer = FreeUdpPort()
     Public ReadOnly Camera As New CameraStandIn
     Public ReadOnly LampRef As Integer
     Public ReadOnly EventRef As Integer
@@ -24,7 +25,7 @@ Public Class TouchServerFixture
         Directory.CreateDirectory(Path.Combine(Root, "Config"))
         Directory.CreateDirectory(Path.Combine(Root, "Logs"))
         File.WriteAllText(Path.Combine(Root, "Config", "velbeVan.ini"),
-            "[Settings]" & vbLf & "PortNumber=" & Port & vbLf & "gFoscamDiscover=False" & vbLf &
+            "[Settings]" & vbLf & "PortNumber=" & Port & vbLf & "CameraDiscoveryPort=" & DiscoveryPort & vbLf &
             "[Manual Cameras]" & vbLf &
             "url_Porch=" & Camera.Url & "snapshot.jpg" & vbLf &
             "guid_Porch=cam-porch" & vbLf &
@@ -66,6 +67,12 @@ Public Class TouchServerFixture
         Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return p
+    End Function
+
+    Public Shared Function FreeUdpPort() As Integer
+        Using u As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Return CType(u.Client.LocalEndPoint, IPEndPoint).Port
+        End Using
     End Function
 
     Public Function Connect() As TouchClient
@@ -286,12 +293,33 @@ Public Class TouchServerTests
             Assert.Equal("31|NOTHING", c.Ask("COMMAND|31|getimage|CAMNAME=Garage"))
 
             ' the camera list carries the snapshot and pan addresses; a missing pan address is empty
-            Dim cam = c.Ask("COMMAND|32|getcameras").Substring(3).Split(Chr(4))(0).Split(Chr(3))
+            Dim cam = c.Ask("COMMAND|32|getcameras").Substring(3).Split(Chr(4)).Single(Function(r) r.StartsWith("Porch" & Chr(3))).Split(Chr(3))
             Assert.Equal({"Porch", F.Camera.Url & "snapshot.jpg", "", "", "", "", F.Camera.Url & "up_start", "", F.Camera.Url & "down_start", ""}, cam)
 
             Assert.Equal("33|OK", c.Ask("COMMAND|33|cameracommand|Porch|pan_up_start"))
             Assert.Contains("up_start", F.Camera.PanCommands)
             Assert.StartsWith("34|Error", c.Ask("COMMAND|34|cameracommand|Porch|pan_left_start"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADiscoveredCameraIsListed_ItsImageAndPanGoToItsAddress()
+        Dim uri As New Uri(F.Camera.Url)
+        Dim announce As String = "{""mac"":""00:11:22:33:44:55"",""method"":""client.notifyDevInfo"",""params"":{""deviceInfo"":{""MachineName"":""Yard"",""HttpPort"":" & uri.Port & ",""IPv4Address"":{""IPAddress"":""127.0.0.1""}}}}"
+        Using u As New UdpClient
+            Dim b As Byte() = Encoding.UTF8.GetBytes(announce)
+            u.Send(b, b.Length, "127.0.0.1", F.DiscoveryPort)
+        End Using
+        Using c = F.LoggedIn()
+            Dim listed As Boolean = False
+            For i As Integer = 40 To 49
+                If c.Ask("COMMAND|" & i & "|getcameras").Contains("Yard" & Chr(3)) Then listed = True : Exit For
+                Thread.Sleep(100)
+            Next
+            Assert.True(listed)
+            Assert.Equal("50|FILE" & Convert.ToBase64String(F.Camera.Jpeg), c.Ask("COMMAND|50|getimage|CAMNAME=Yard"))
+            Assert.Equal("51|OK", c.Ask("COMMAND|51|cameracommand|Yard|pan_right_stop"))
+            Assert.Contains("pan_right_stop", F.Camera.PanCommands)
         End Using
     End Sub
 End Class
