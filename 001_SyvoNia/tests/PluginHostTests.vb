@@ -55,13 +55,15 @@ Public Class PluginHostFixture
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "plughost" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Port As Integer
+    ' the server object handles the model's seam (device values set through the application object)
+    Public ReadOnly Server As New SyvoNia.SC_Main
 
     Public Sub New()
         For Each d In {"Config", "Data", "Logs", "html"}
             Directory.CreateDirectory(Path.Combine(Root, d))
         Next
-        Global_Vars2.gExePath = Root
-        Global_Vars2.gStartingUp = False
+        Global.Scheduler.Global_Vars2.gExePath = Root
+        Global.Scheduler.Global_Vars2.gStartingUp = False
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Port = CType(l.LocalEndpoint, IPEndPoint).Port
@@ -103,7 +105,7 @@ Public Class PluginHostTests
 
     Public Sub New(f As PluginHostFixture)
         fx = f
-        Global_Vars2.gExePath = fx.Root
+        Global.Scheduler.Global_Vars2.gExePath = fx.Root
         PluginUtil.IOobjs.Clear()
         PluginUtil.IOobjsPending.Clear()
         SyvoNia.Global_Vars2.gHSPI.TifList.Clear()
@@ -138,11 +140,11 @@ Public Class PluginHostTests
             Assert.False(hp.HasNoInterface)
 
             ' the device and its feature are in the device list, owned by the plugin
-            Dim dv As DeviceClass = Global_Lists.DeviceListSync("K" & p.DeviceRef)
+            Dim dv As DeviceClass = Global.Scheduler.Global_Lists.DeviceListSync("K" & p.DeviceRef)
             Assert.Equal("Test lamp", dv.HSName)
             Assert.Equal("HostTest", dv.HSInterface)
             Assert.Single(dv.HSAssociatedDevices)
-            Dim feat As DeviceClass = Global_Lists.DeviceListSync("K" & dv.HSAssociatedDevices(0))
+            Dim feat As DeviceClass = Global.Scheduler.Global_Lists.DeviceListSync("K" & dv.HSAssociatedDevices(0))
             Assert.Equal("Power", feat.HSName)
             Assert.Equal(dv.HSRef, SyvoNia.Global_Utils.GetDeviceByAddress("ht-1").HSRef)
 
@@ -163,7 +165,7 @@ Public Class PluginHostTests
         PluginUtil.pluginSetting.AddPlugin("Host Test", "")
         Dim p = ConnectPlugin()
         Try
-            Dim dv As DeviceClass = Global_Lists.DeviceListSync("K" & p.DeviceRef)
+            Dim dv As DeviceClass = Global.Scheduler.Global_Lists.DeviceListSync("K" & p.DeviceRef)
             Dim featRef As Integer = dv.HSAssociatedDevices(0)
             Assert.True(SyvoNia.Global_Vars2.hsiface.SendControlForFeatureByValue(featRef, 100))
             Assert.True(PluginHostFixture.WaitFor(Function() p.Received.Count > 0))
