@@ -53,9 +53,9 @@ Public Class ServicesTests
             Dim meter As Integer = hs.NewDeviceRef("Meter")
             Dim today As Date = Date.Today
             Dim yesterday As Date = today.AddDays(-1)
-            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 2, .Rate = 0.5, .Amount_Start = today.AddMinutes(10), .Amount_End = today.AddMinutes(40)}))
-            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 3, .Rate = 0.5, .Amount_Start = today.AddMinutes(50), .Amount_End = today.AddMinutes(55)}))
-            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.Amount = 7, .Rate = 0.5, .Amount_Start = yesterday.AddHours(3), .Amount_End = yesterday.AddHours(4)}))
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.dvRef = meter, .Amount = 2, .Rate = 0.5, .Amount_Start = today.AddMinutes(10), .Amount_End = today.AddMinutes(40)}))
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.dvRef = meter, .Amount = 3, .Rate = 0.5, .Amount_Start = today.AddMinutes(50), .Amount_End = today.AddMinutes(55)}))
+            Assert.True(hs.Energy_AddData(meter, New EnergyData(enumEnergyDirection.Consumed) With {.dvRef = meter, .Amount = 7, .Rate = 0.5, .Amount_Start = yesterday.AddHours(3), .Amount_End = yesterday.AddHours(4)}))
             Dim db = SyvoNia.Global_Vars2.HSDBEnergy
             ServicesRoot.WaitFor(Function() db.CountEnergyDetail() = 3)
 
@@ -158,11 +158,11 @@ Public Class ServicesTests
             Dim text As String = CStr(wr.ReturnValue)
             Assert.Contains("<rss", text)
             Using parser As New SyvoNia.clsRSSParser
+                ' each item is a table of its own, numbered in feed order
                 Dim ds As DataSet = parser.ProcessData(text)
-                Dim items As DataTable = ds.Tables("item")
-                Assert.NotNull(items)
-                Assert.Equal(2, items.Rows.Count)
-                Assert.Equal("Rain", CStr(items.Rows(1)("description")))
+                Assert.Equal("Weather", CStr(ds.Tables("channel:0").Rows(0)("title")))
+                Assert.Equal("Sunny", CStr(ds.Tables("item:0").Rows(0)("description")))
+                Assert.Equal("Rain", CStr(ds.Tables("item:1").Rows(0)("description")))
             End Using
         End Using
     End Sub
@@ -171,6 +171,7 @@ Public Class ServicesTests
     Public Sub TunnelRegistersAndIsAnsweredButTheLicenceGateKeepsItClosed()
         Using r As New ServicesRoot, relay As New TunnelRelayStandIn
             ' the relay exchange itself: REGISTER_OK, the system's registration, a JSON request
+            Scheduler.PluginUtil.pluginSetting = New Scheduler.PluginUtil.clsPluginSetting()
             Dim ci As New SyvoNia.ConnectionInfo
             ci.ConnectNow(Net.IPAddress.Loopback, relay.Port)
             ServicesRoot.WaitFor(Function() ci.RegisteredLicenseOK AndAlso relay.RegisterData IsNot Nothing)

@@ -730,7 +730,7 @@ Public Class BackupManager
             Catch
             End Try
 
-            If th_parms.local = False And gAutoCloudBackup And (gMyHomeSeerEnabled AndAlso myhs.MyHSConnection.SubscriptionReturn IsNot Nothing) Then
+            If th_parms.local = False AndAlso gAutoCloudBackup AndAlso (gMyHomeSeerEnabled AndAlso myhs.MyHSConnection.SubscriptionReturn IsNot Nothing) Then
                 Try
                     File.Copy(dest_file, (BackupFolder(local) & zip_name).Replace("backups", "uploads"))
                     File.Copy(json_file, (BackupFolder(local) & zip_name).Replace(".zip", ".json").Replace("backups", "uploads"))

@@ -339,6 +339,7 @@ Partial Friend Class EnergyDatabase
                     End If
                 Catch ex As Exception
                 Finally
+                    If SQLreader IsNot Nothing Then SQLreader.Close()
                     SQLCommand1.Dispose()
                 End Try
 
@@ -364,6 +365,7 @@ Partial Friend Class EnergyDatabase
                     End If
                 Catch ex As Exception
                 Finally
+                    If SQLreader IsNot Nothing Then SQLreader.Close()
                     SQLCommand1.Dispose()
                 End Try
 
