@@ -202,11 +202,12 @@ namespace HomeSeerAPI
             CallbackTimer = 5
         }
 
+        // 0 (a voice trigger's default, which the event page keeps) is a phrase for every listener.
         public enum enumVCMDType
         {
-            Inactive = 0,
             Internal_HS_Command_Only = 1,
-            Phone_Command_Only = 2
+            Phone_Command_Only = 2,
+            Inactive = 3
         }
 
         [Flags]
