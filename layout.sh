@@ -17,13 +17,15 @@ for f in "$APP"/*.dll; do if [ "$(basename "$f")" != Scheduler.dll ]; then cp "$
 so=$(find ~/.nuget/packages/sqlitepclraw.lib.e_sqlite3 -path "*runtimes/linux-$(uname -m | sed 's/x86_64/x64/;s/aarch64/arm64/')/native/libe_sqlite3.so" | sort | tail -1)
 if [ -n "$so" ]; then cp "$so" "$R/"; cp "$so" "$R/lib/"; fi
 
-# default files of the server (html tree with jQuery from npm, scripts, shell scripts, override files)
+# default files of the server (html tree with jQuery from npm, scripts, shell scripts, override files;
+# the settings only where there are none yet)
 [ -f 001_SyvoNia/html/js/jquery.min.js ] || (cd 001_SyvoNia/html && npm install --no-audit --no-fund >/dev/null 2>&1) || echo "layout: npm install of the web libraries failed"
 tar -C 001_SyvoNia/html --exclude=node_modules --exclude=package.json --exclude=package-lock.json --exclude=.gitignore -cf - . | tar -C "$R/html" -xf -
-cp -r 001_SyvoNia/root/. "$R/"
+tar -C 001_SyvoNia/root --exclude=./Config -cf - . | tar -C "$R" -xf -
+cp -rn 001_SyvoNia/root/Config/. "$R/Config/" || true
 chmod +x "$R"/*.sh 2>/dev/null || true
 
-# the plugins: the net48 one runs under mono with its libraries in lib/ too, the net10 one beside its apphost
+# the plugins: the net48 one runs under mono with its libraries in lib/ too, the net10 one in its own folder
 P4=004_HSPIZWavePlus/src/bin/Release/net48
 if [ -f "$P4/HSPI_ZWavePlus.exe" ]; then
   cp "$P4/HSPI_ZWavePlus.exe" "$R/"
@@ -33,8 +35,14 @@ if [ -f "$P4/HSPI_ZWavePlus.exe" ]; then
 fi
 P3=$(ls -d 003_HSPIZigbeePlus/src/bin/Release/net10.0 2>/dev/null || true)
 if [ -n "$P3" ] && [ -f "$P3/HSPI_ZigbeePlus.dll" ]; then
-  for f in "$P3"/*; do if [ -f "$f" ]; then cp "$f" "$R/"; fi; done
-  if [ -d "$P3/runtimes" ]; then cp -r "$P3/runtimes" "$R/"; fi
+  # its .NET 10 libraries would shadow the server's own of the same names in the root: it lives in
+  # plugins/HSPI_ZigbeePlus/, and the root holds what the host finds it by and a launcher of its apphost
+  rm -rf "$R/plugins/HSPI_ZigbeePlus" && mkdir -p "$R/plugins/HSPI_ZigbeePlus"
+  cp -r "$P3/." "$R/plugins/HSPI_ZigbeePlus/"
+  cp "$P3/HSPI_ZigbeePlus.runtimeconfig.json" "$R/"
+  if [ -f "$P3/HSPI_ZigbeePlus.exe.json" ]; then cp "$P3/HSPI_ZigbeePlus.exe.json" "$R/"; fi
+  printf '#!/bin/sh\nexec "$(dirname "$0")/plugins/HSPI_ZigbeePlus/HSPI_ZigbeePlus" "$@"\n' > "$R/HSPI_ZigbeePlus"
+  chmod +x "$R/HSPI_ZigbeePlus"
   for d in Config html; do if [ -d "$P3/$d" ]; then cp -rn "$P3/$d/." "$R/$d/" || true; fi; done
 fi
 echo "layout: install root $R"

@@ -20,6 +20,11 @@ Module AppMain
         sc.SetEXEVersion(GetAssemblyFileVersion())
         If Console.IsInputRedirected Then sc.SetLogToConsole(False)
         AddHandler sc.StartShutdown, Sub() sc.ShutDown(False, False)
+        ' Ctrl+C (SIGINT) asks for the same clean shutdown
+        AddHandler Console.CancelKeyPress, Sub(sender, e)
+                                               e.Cancel = True
+                                               sc.ShutDown(False, False)
+                                           End Sub
         sc.PreInit()
         sc.Init()
 

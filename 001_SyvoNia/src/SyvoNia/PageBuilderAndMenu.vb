@@ -111,6 +111,7 @@ Public Class clsPageBuilder
     Public UsesjqBlockUI As Boolean
     Public UsesjqDynSpinner As Boolean
     Public UsesjqScrollingRegion As Boolean
+    Public UsesjqTimeSpanPicker As Boolean
     ' set by a post-back that answers with this text instead of page commands
     Public RawData As String = Nothing
     Public Headers As New StringBuilder
