@@ -37,7 +37,7 @@ End Class
     Public mBodyHTML As String = ""
     Public UID As String = ""
     Public mIndex As Integer
-    Public mDate As Date
+    Public mDate As String = ""
     Public id As String = ""
     Public handled As Boolean
     Public server_index As Integer
