@@ -1,0 +1,246 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports Scheduler
+Imports Scheduler.Classes
+
+' The server's core through its own code: settings in the INI files, users and rights, the licence
+' check, the ASCII control port, devices and events kept across a restart, and the log store.
+
+' The server keeps its state in shared globals (install root, user list, device list): one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>A fresh install root (Config, Data, Logs) made the server's gExePath for one test.</summary>
+Public Class CoreRoot
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "core" & Guid.NewGuid.ToString("N"))
+
+    Public Sub New()
+        For Each d In {"Config", "Data", "Logs"}
+            Directory.CreateDirectory(Path.Combine(Root, d))
+        Next
+        Global_Vars2.gExePath = Root
+        SyvoNia.Global_Lists.UserList.Clear()
+        SyvoNia.Global_Vars.gCurrentUserObj = Nothing
+    End Sub
+
+    Public Function FileText(ParamArray parts() As String) As String
+        Return File.ReadAllText(Path.Combine({Root}.Concat(parts).ToArray))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Global_Lists.DeviceListSL.Clear()
+        SyvoNia.Global_Lists.UserList.Clear()
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+Public Class CoreTests
+
+    <Fact>
+    Public Sub SettingsAreKeptInTheConfigFiles()
+        Using r As New CoreRoot
+            SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "8081")
+            SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "8082")
+            SyvoNia.Global_Utils.SaveSettingWithFile("Cameras", "user_cam1", "bob", "velbeVan.ini")
+
+            ' names are matched without regard to case; a key is written once
+            Assert.Equal("8082", SyvoNia.Global_Utils.GetConfigSetting("", "settings", "GWEBSVRPORT", "80"))
+            Assert.Single(r.FileText("Config", "settings.ini").Split({vbLf}, StringSplitOptions.None), Function(l) l.StartsWith("gWebSvrPort="))
+            Assert.Equal("bob", SyvoNia.Global_Utils.GetSettingWithFile("", "Cameras", "user_cam1", "", "velbeVan.ini"))
+            Assert.Equal("none", SyvoNia.Global_Utils.GetConfigSetting("", "Cameras", "user_cam1", "none"))
+
+            SyvoNia.Global_Utils.DeleteSettingWithFile("settings", "gWebSvrPort")
+            Assert.Equal("80", SyvoNia.Global_Utils.GetConfigSetting("", "Settings", "gWebSvrPort", "80"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IniSectionsAreReadAndCleared()
+        Using r As New CoreRoot
+            File.WriteAllText(Path.Combine(r.Root, "Config", "x.ini"), "[A]" & vbLf & "k1=v1" & vbLf & "k2=v=2" & vbLf & vbLf & "[B]" & vbLf & "k1=b" & vbLf)
+            Dim ini As New SyvoNia.CiniFile With {.INIFile = r.Root & "\Config\x.ini"}
+            Assert.Equal({"k1=v1", "k2=v=2"}, ini.GetSection("a"))
+            Assert.Equal("v=2", ini.GetSectionDict("A")("K2"))
+            ini.WriteFile("A", "k3", "v3")
+            ini.ClearSection("A")
+            Assert.Empty(ini.GetSection("A"))
+            Assert.Equal("b", ini.GetFile("B", "k1"))
+            Assert.Equal("", ini.GetFile("C", "k1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UsersAreKeptWithTheirPasswordsHiddenAndChecked()
+        Using r As New CoreRoot
+            ' no users.cfg: the default user is made and saved
+            SyvoNia.Global_Utils.LoadUsers()
+            Assert.True(File.Exists(Path.Combine(r.Root, "Config", "users.cfg")))
+            Assert.True(SyvoNia.Global_Utils.CheckUser("default", "default"))
+
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "anna", .password = "Secret7", .Rights = SyvoNia.USER_RIGHTS_NORMAL, .page_access = SyvoNia.VIEW_LOG_PAGE})
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "off", .password = "x", .Rights = 0})
+            Dim saved As String = r.FileText("Config", "users.cfg")
+            Assert.DoesNotContain("Secret7", saved)
+            Assert.DoesNotContain(SyvoNia.Global_Utils.EncodeHex("Secret7"), saved)
+
+            ' read back as at the next start
+            SyvoNia.Global_Lists.UserList.Clear()
+            SyvoNia.Global_Utils.LoadUsers()
+            Assert.Equal(3, SyvoNia.Global_Lists.UserList.Count)
+            Assert.True(SyvoNia.Global_Utils.CheckUser("ANNA", "Secret7"))
+            Assert.False(SyvoNia.Global_Utils.CheckUser("anna", "secret7"))
+            Assert.False(SyvoNia.Global_Utils.CheckUser("off", "x"))
+            Assert.True(SyvoNia.Global_Utils.CheckUserAccess(SyvoNia.USER_RIGHTS_NORMAL, "anna"))
+            Assert.False(SyvoNia.Global_Utils.CheckUserAccess(SyvoNia.USER_RIGHTS_ADMIN, "anna"))
+            Assert.True(SyvoNia.Global_Utils.CheckUserPageAccess("anna", Users.ePAGE_ACCESS.LOG_PAGE))
+            Assert.False(SyvoNia.Global_Utils.CheckUserPageAccess("anna", Users.ePAGE_ACCESS.EVENTS_PAGE))
+            Assert.True(SyvoNia.Global_Utils.CheckUserHasAccess("anna", "bob|Anna"))
+            Assert.False(SyvoNia.Global_Utils.CheckUserHasAccess("anna", "bob"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLicenceCheckRefuses()
+        Dim sc As New SyvoNia.SC_Main
+        Assert.False(sc.IsRegistered)
+        Assert.False(sc.IsTrial)
+        Assert.Equal("0", sc.LicenseID)
+        Dim raw As Boolean
+        Assert.Equal(clsRegister.ProcessRegResponse.rrFail, clsRegister.DoRegisterInternet(eHSJSON_Action.RegisterHS3, "hs4", "12345", "pw", "", "", "", "", "", "", 0, raw, "", "", Nothing))
+        Assert.NotEqual("", sc.RegistrationErrorString)
+        Assert.Equal(HomeSeerAPI.Enums.REGISTRATION_MODES.NOT_REGISTERED, clsRegister.GetRegistrationStatus("hs4"))
+    End Sub
+
+    <Fact>
+    Public Sub TheAsciiPortAnswersAnAuthorizedAdmin()
+        Using r As New CoreRoot
+            Dim port As Integer = FreePort()
+            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gASCIIPort=" & port & vbLf)
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "admin", .password = "pw", .Rights = SyvoNia.USER_RIGHTS_ADMIN})
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "guest", .password = "g", .Rights = SyvoNia.USER_RIGHTS_GUEST})
+            Dim ascii As New SyvoNia.ASCIIControl
+            ascii.Init()
+            Try
+                Using c As TcpClient = Connect(port)
+                    Assert.Equal("error, not authorized", Ask(c, "GS"))
+                    Assert.Equal("error, no user or bad pass", Ask(c, "AU,admin,bad"))
+                    Assert.Equal("error, no rights", Ask(c, "AU,guest,g"))
+                    Assert.Equal("ok", Ask(c, "AU,admin,pw"))
+                    Assert.Equal("ok", Ask(c, "LO"))
+                    Assert.Equal("error, not authorized", Ask(c, "GS"))
+                End Using
+            Finally
+                ascii.Shutdown()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DevicesAndEventsAreKeptAcrossARestart()
+        Using r As New CoreRoot
+            Global_Vars2.EventManager = New clsEventManager
+            Global_Lists.DeviceListSL.Clear()
+            SyvoNia.Global_Vars2.gInShutDown = False
+            SyvoNia.Global_Vars2.hsiface = New hsapplication
+            Dim db As New SyvoNia.JsonDatabase
+            db.UpdateFolderName("core.json")
+            Directory.CreateDirectory(Path.Combine(r.Root, "Data", "core.json"))
+
+            Dim dv As New DeviceClass With {.HSName = "Lamp", .HSLocation = "Hall"}
+            Global_Utils.DV_Request(DeviceList_Request.Add_Device, dv)
+            Dim g As New EventGroup With {.Group = "Lights"}
+            Global_Vars2.EventManager.AddGroup(g)
+            Dim ev As New EventClass With {.Name = "Night"}
+            ev.SetEvGroup = g.Ref
+            Global_Vars2.EventManager.AddEvent(ev, False)
+
+            ' the save thread writes what is queued, and at shutdown everything left
+            Dim th As Thread = Nothing
+            db.SaveItemThreadInit(th)
+            db.QueueDeviceSave(DBDoWhat.SaveConfig, dv)
+            db.QueueEventSave(DBDoWhat.SaveAllEvents, 0)
+            SyvoNia.Global_Vars2.gInShutDown = True
+            db.StopSaveItemThread(th)
+            SyvoNia.Global_Vars2.gInShutDown = False
+
+            ' the next start
+            Global_Lists.DeviceListSL.Clear()
+            Global_Vars2.EventManager = New clsEventManager
+            Assert.True(New SyvoNia.JsonDatabase().LoadConfig("core.json", True))
+            Dim back As DeviceClass = Global_Utils.GetDeviceByRef(dv.HSRef)
+            Assert.NotNull(back)
+            Assert.Equal("Lamp", back.HSName)
+            Assert.Equal("Hall", back.HSLocation)
+            Dim evBack As EventClass = Global_Vars2.EventManager.GetEvent("Night", "Lights")
+            Assert.NotNull(evBack)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLogIsStoredAndFiltered()
+        Using r As New CoreRoot
+            Dim f As String = Path.Combine(r.Root, "Logs", "log.hsd")
+            SyvoNia.Global_Vars2.HSDBLog = New SyvoNia.AlvoTra.LogDatabase
+            SyvoNia.Global_Vars2.HSDBLog.SetDB(f)
+            SyvoNia.Global_Vars2.HSDBLog.CreateLogDB(f)
+            SyvoNia.SC_Main.AppStartDateTime = Now.AddMinutes(-1)
+            Dim log As New SyvoNia.clsLogging(100000)
+            log.Add(Now, "Error", "Disk full", "", 3, "Backup", 17, 0, 0)
+            log.Add(Now, "Info", "All well", "", 0, "Backup", 0, 0, 0)
+            log.Add(Now, "Warning", "Disk almost full", "", 0, "Energy", 0, 0, 0)
+            log.ShutdownLogging()
+
+            ' the log page's default filter: everything since the start
+            log.ClearFilter()
+            Assert.Equal(3, log.GetDBLogDataMatch().Length)
+            SyvoNia.Web_UI_Log_Globals.Log_Type = "Error"
+            Dim found = log.GetDBLogDataMatch()
+            Assert.Single(found)
+            Assert.Equal("Disk full", found(0).LogText)
+            log.ClearFilter()
+            SyvoNia.Web_UI_Log_Globals.Log_Entry_Text = "full"
+            SyvoNia.Web_UI_Log_Globals.Log_From = "Energy"
+            Assert.Equal("Disk almost full", Assert.Single(log.GetDBLogDataMatch()).LogText)
+        End Using
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Private Shared Function Connect(port As Integer) As TcpClient
+        Dim until As Date = Now.AddSeconds(10)
+        Do
+            Try
+                Return New TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 5000}
+            Catch ex As SocketException
+                If Now > until Then Throw
+                Thread.Sleep(50)
+            End Try
+        Loop
+    End Function
+
+    ''' <summary>Sends a command line (ended by CR) and reads the reply line.</summary>
+    Private Shared Function Ask(c As TcpClient, cmd As String) As String
+        Dim b() As Byte = Encoding.ASCII.GetBytes(cmd & vbCr)
+        c.GetStream.Write(b, 0, b.Length)
+        Dim sb As New StringBuilder
+        Dim one(0) As Byte
+        Do
+            If c.GetStream.Read(one, 0, 1) = 0 Then Exit Do
+            If one(0) = 10 Then Exit Do
+            If one(0) <> 13 Then sb.Append(ChrW(one(0)))
+        Loop
+        Return sb.ToString
+    End Function
+End Class
