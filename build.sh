@@ -24,6 +24,7 @@ PROJECTS=(
   005_Zigbee2MqttNet/src/Zigbee2MqttNet.csproj
   005_Zigbee2MqttNet/example/Example.csproj
   003_HSPIZigbeePlus/src/HSPI_ZigbeePlus.csproj
+  001_SyvoNia/src/App.vbproj
 )
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
