@@ -64,6 +64,7 @@ Public Class PluginHostFixture
         Next
         Global.Scheduler.Global_Vars2.gExePath = Root
         Global.Scheduler.Global_Vars2.gStartingUp = False
+        If Global.Scheduler.Global_Vars2.EventManager Is Nothing Then Global.Scheduler.Global_Vars2.EventManager = New clsEventManager
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Port = CType(l.LocalEndpoint, IPEndPoint).Port
@@ -229,16 +230,22 @@ Public Class PluginHostTests
     End Sub
 
     <Fact>
-    Public Sub LegacyApiSetsAndReadsDeviceValues()
+    Public Sub LegacyScriptSetsADeviceValueAndRunsAnEventThroughTheApplicationObject()
         Dim app As HomeSeerAPI.IHSApplication = SyvoNia.Global_Vars2.hsiface
         Dim ref As Integer = app.NewDeviceRef("Legacy lamp")
-        Assert.True(ref > 0)
-        app.SetDeviceValueByRef(ref, 42, False)
+        Dim evRef As Integer = SyvoNia.Global_Vars2.hsiface.NewEventGetRef("Legacy event", "Tests", "")
+        Assert.True(ref > 0 AndAlso evRef > 0)
+        Directory.CreateDirectory(Path.Combine(fx.Root, "scripts"))
+        File.WriteAllText(Path.Combine(fx.Root, "scripts", "legacy.vb"),
+            "Function Run(parm As Object) As Object" & vbLf &
+            "    hs.SetDeviceValueByRef(hs.GetDeviceRefByName(""Legacy lamp""), 42, False)" & vbLf &
+            "    hs.SetDeviceString(hs.GetDeviceRefByName(""Legacy lamp""), parm, False)" & vbLf &
+            "    Return hs.TriggerEvent(""Legacy event"")" & vbLf &
+            "End Function" & vbLf)
+
+        Assert.Equal("1", CStr(SyvoNia.Trigger.TriggerRunScript("legacy.vb(""Run"",""forty-two"")", False, 0, "", True)))
         Assert.Equal(42, app.DeviceValue(ref))
-        Assert.Equal(42.0, app.DeviceValueEx(ref))
-        app.SetDeviceString(ref, "forty-two", False)
         Assert.Equal("forty-two", app.DeviceString(ref))
-        Assert.Equal(ref, app.GetDeviceRefByName("Legacy lamp"))
-        Assert.True(app.DeviceExistsRef(ref))
+        Assert.Equal(0, app.TriggerEvent("No such event"))
     End Sub
 End Class
