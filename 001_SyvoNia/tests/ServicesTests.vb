@@ -6,7 +6,7 @@ Imports Xunit
 
 ' The system services through the server's own code: energy records and graphs, backups and the
 ' restore at the next start, the plug-in updater from its local override files, zip archives,
-' RSS feeds, the remote-access tunnel, and the resource texts.
+' RSS feeds, the remote-access tunnel, the Linux system files, and the resource texts.
 
 ''' <summary>A fresh install root for one test: Config, Data, scripts, html and the updater folders.</summary>
 Public Class ServicesRoot
@@ -187,6 +187,19 @@ Public Class ServicesTests
             Assert.False(client.Connect())
             Thread.Sleep(200)
             Assert.Equal(before, relay.Connections)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TimeZoneIsWrittenBelowTheConfiguredSystemFolder()
+        Using r As New ServicesRoot
+            Dim sys As String = Path.Combine(r.Root, "sys")
+            Directory.CreateDirectory(Path.Combine(sys, "etc"))
+            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gLinuxSystemRoot=" & sys & vbLf)
+            Assert.Equal(sys, SyvoNia.LinuxNetwork.SysRoot) ' checked first: nothing may reach this machine's /etc
+            SyvoNia.LinuxNetwork.PostTimeZoneChange("gLocationTimeZone", "Europe/Paris", True, Nothing)
+            Assert.Equal("Europe/Paris", File.ReadAllText(Path.Combine(sys, "etc", "timezone")))
+            Assert.Equal(File.ReadAllBytes("/usr/share/zoneinfo/Europe/Paris"), File.ReadAllBytes(Path.Combine(sys, "etc", "localtime")))
         End Using
     End Sub
 
