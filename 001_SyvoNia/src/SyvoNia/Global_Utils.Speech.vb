@@ -55,7 +55,8 @@ Partial Module Global_Utils
     End Function
 
     ''' <summary>
-    ''' The connected speaker clients, host and instance each.
+    ''' The connected speaker clients, host and instance each; also refreshes the list that the
+    ''' model's GetSpeakerClientList hands to the event pages.
     ''' </summary>
     Public Function GetSpeakerClientList() As List(Of clsSpeakerClientInfo)
         Dim l As New List(Of clsSpeakerClientInfo)
@@ -63,6 +64,10 @@ Partial Module Global_Utils
             If rh Is Nothing OrElse Not rh.valid Then Continue For
             l.Add(New clsSpeakerClientInfo With {.Host = rh.hostname, .Instance = rh.instance})
         Next
+        SyncLock Scheduler.Global_Lists.SpeakerClientList
+            Scheduler.Global_Lists.SpeakerClientList.Clear()
+            Scheduler.Global_Lists.SpeakerClientList.AddRange(l)
+        End SyncLock
         Return l
     End Function
 
