@@ -251,8 +251,8 @@ Public Class TouchServerTests
     Public Sub ListsDevices_SetsAValue_PushesTheChange()
         Using c = F.LoggedIn(), other = F.LoggedIn()
             Dim records = c.Ask("COMMAND|10|getalldevices").Substring(3).Split(Chr(6))
-            Dim lamp = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r(1) = "Lamp")
-            Assert.Equal(F.LampRef.ToString, lamp(4))
+            Dim lamp = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r.Length > 4 AndAlso r(4) = F.LampRef.ToString)
+            Assert.Equal("Lamp", lamp(1))
 
             ' the control is carried out after the reply; every logged-in client hears of the
             ' change: ref, value, status, image
@@ -276,9 +276,9 @@ Public Class TouchServerTests
     Public Sub ListsAndTriggersEvents()
         Using c = F.LoggedIn()
             Dim records = c.Ask("COMMAND|20|getallevents").Substring(3).Split(Chr(6))
-            Dim ev = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r.Length > 3 AndAlso r(1) = "Evening")
+            Dim ev = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r.Length > 3 AndAlso r(3) = F.EventRef.ToString)
+            Assert.Equal("Evening", ev(1))
             Assert.Equal("Touch", ev(2))
-            Assert.Equal(F.EventRef.ToString, ev(3))
 
             Assert.Equal("21|OK", c.Ask("COMMAND|21|triggerevent|" & F.EventRef))
             Assert.StartsWith("22|(3)", c.Ask("COMMAND|22|triggerevent|abc"))
