@@ -18,7 +18,7 @@ Module AppMain
         sc = New SC_Main
         sc.SetPath(root)
         sc.SetEXEVersion(GetAssemblyFileVersion())
-        If Console.IsInputRedirected Then sc.SetLogToConsole(False)
+        sc.SetLogToConsole(Not Console.IsInputRedirected)
         AddHandler sc.StartShutdown, Sub() sc.ShutDown(False, False)
         ' Ctrl+C (SIGINT) asks for the same clean shutdown
         AddHandler Console.CancelKeyPress, Sub(sender, e)
