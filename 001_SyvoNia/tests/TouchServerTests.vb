@@ -323,3 +323,16 @@ Public Class TouchServerTests
         End Using
     End Sub
 End Class
+
+Public Class TouchServerShutdownTests
+
+    <Fact>
+    Public Sub ShutdownTellsTheClientsToClose()
+        Using f As New TouchServerFixture, c = f.LoggedIn()
+            SyvoNia.Global_Vars2.HST_Server.Shutdown()
+            Assert.Equal("CLOSE|", c.WaitFor(Function(m) m.StartsWith("CLOSE")))
+            ' the server has closed the connection
+            Assert.Null(c.WaitFor(Function(m) True))
+        End Using
+    End Sub
+End Class
