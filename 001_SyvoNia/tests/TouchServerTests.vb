@@ -42,7 +42,8 @@ Public Class TouchServerFixture
         Dim onPair As New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 100, .Status = "On", .ControlUse = HomeSeerAPI.ePairControlUse._On}
         hs.DeviceVSP_AddPair(LampRef, offPair)
         hs.DeviceVSP_AddPair(LampRef, onPair)
-        EventRef = hs.NewEventGetRef("Evening", "Touch", "")
+        ' names are unique in the event list, which other tests share
+        EventRef = hs.NewEventGetRef("Evening " & Port, "Touch", "")
         ' the device executive carries device controls out, as the program's start has it
         SyvoNia.Exec.InitExecThread()
 
@@ -277,7 +278,7 @@ Public Class TouchServerTests
         Using c = F.LoggedIn()
             Dim records = c.Ask("COMMAND|20|getallevents").Substring(3).Split(Chr(6))
             Dim ev = records.Select(Function(r) r.Split(Chr(3))).Single(Function(r) r.Length > 3 AndAlso r(3) = F.EventRef.ToString)
-            Assert.Equal("Evening", ev(1))
+            Assert.Equal("Evening " & F.Port, ev(1))
             Assert.Equal("Touch", ev(2))
 
             Assert.Equal("21|OK", c.Ask("COMMAND|21|triggerevent|" & F.EventRef))
