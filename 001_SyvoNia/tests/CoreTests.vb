@@ -43,6 +43,35 @@ End Class
 Public Class CoreTests
 
     <Fact>
+    Public Sub TheServerStartsInAFreshRootAndAnswersOnTheAsciiPort()
+        Using r As New CoreRoot
+            Dim port As Integer = FreePort()
+            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & FreePort() & vbLf &
+                "gMyHomeSeerEnabled=False" & vbLf & "gDisableFindService=True" & vbLf & "gEnableASCIIPort=True" & vbLf & "gASCIIPort=" & port & vbLf)
+            Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoNia.exe")
+            Dim psi As New ProcessStartInfo("mono", """" & exe & """ """ & r.Root & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+            psi.EnvironmentVariables("MONO_IOMAP") = "all"
+            Using p As Process = Process.Start(psi)
+                Try
+                    p.BeginOutputReadLine()
+                    ' the ASCII port opens at the end of the start
+                    Using c As TcpClient = Connect(port, 90)
+                        Assert.Equal("ok", Ask(c, "AU,default,default"))
+                        Assert.Equal(FileVersionInfo.GetVersionInfo(exe).FileVersion, Ask(c, "VR"))
+                    End Using
+                    Assert.Contains("Starting Now", File.ReadAllText(Path.Combine(r.Root, "Logs", "Startup.log")))
+                    For Each d In {"Data", "html", "scripts", "Media"}
+                        Assert.True(Directory.Exists(Path.Combine(r.Root, d)), d)
+                    Next
+                    Assert.True(File.Exists(Path.Combine(r.Root, "Config", "users.cfg")))
+                Finally
+                    If Not p.HasExited Then p.Kill()
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SettingsAreKeptInTheConfigFiles()
         Using r As New CoreRoot
             SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "8081")
@@ -218,8 +247,8 @@ Public Class CoreTests
         Return p
     End Function
 
-    Private Shared Function Connect(port As Integer) As TcpClient
-        Dim until As Date = Now.AddSeconds(10)
+    Private Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
+        Dim until As Date = Now.AddSeconds(seconds)
         Do
             Try
                 Return New TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 5000}
