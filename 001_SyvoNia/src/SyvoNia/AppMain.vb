@@ -27,6 +27,11 @@ Module AppMain
                                            End Sub
         sc.PreInit()
         sc.Init()
+        ' the remote-app API (it listens on gHostIP, which the start sets)
+        Do While sc.IsLoading() And Not sc.IsShutdown
+            Threading.Thread.Sleep(250)
+        Loop
+        sc.StartClientRemoting()
 
         Do Until sc.IsShutdown
             Threading.Thread.Sleep(250)

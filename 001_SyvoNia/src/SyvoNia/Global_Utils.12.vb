@@ -33,7 +33,7 @@ Partial Module Global_Utils
         WriteMon("Info", "Checking for updates...")
         Try
 
-            server_html = "https://updates.vendor.example/updates4/" & UpdateFileName
+            server_html = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gUpdateServerURL", "https://updates.vendor.example/updates4/") & UpdateFileName
 
             Dim Hweb As New System.Net.WebClient()
             HTML = Hweb.DownloadString(server_html & "?license=" & clsRegister.GetLicenseID("hs4").ToString & "&ver=" & EXEVersion)

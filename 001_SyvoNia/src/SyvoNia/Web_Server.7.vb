@@ -398,13 +398,12 @@ Partial Friend Class Web_Server
 
         On Error Resume Next
 
-        ' Only a page is sent, with no HTTP status line or headers. The browser moves on through a
-        ' zero-second meta refresh.
+        ' A page with the status line and headers; the browser moves on through a zero-second meta refresh.
         send_this_data = "<html><head>"
         send_this_data &= "<META HTTP-EQUIV=REFRESH CONTENT=""0;URL=" & redirect & """>"
         send_this_data &= "</head><body></body></html>"
 
-        tcp_start_send(state, send_this_data, True)
+        tcpsend_data(state, send_this_data)
 
     End Sub
 

@@ -284,6 +284,8 @@ Partial Class Web_Server
             WriteMon("Web Server", "Local IP address is: " & gHostIP)
 
             gServerAddressBind = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gServerAddressBind", "(No Binding)").Trim
+            ' A bind address containing "." replaces the resolved IPv4 address (the servers that listen on gHostIP follow it).
+            If gServerAddressBind.Contains(".") Then gHostIP = gServerAddressBind
 
             'start thread to listen for connections from a browser
             HTTPServerThread = New Thread(AddressOf ListenThread)

@@ -148,11 +148,11 @@ Partial Public Class HSTServer
                 Try
                     ' If the setting cannot be read or converted, port_num keeps its last value,
                     ' which is 0 on the first pass, and the default port is used below.
-                    port_num = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "PortNumber", PORT_NUM.ToString, "velbeVan.ini")
+                    port_num = SyvoNia.Global_Utils.GetSettingWithFile("", "Settings", "PortNumber", HSTServer.PORT_NUM.ToString, "velbeVan.ini")
 
                 Catch
                 End Try
-                If port_num = 0 Then port_num = PORT_NUM
+                If port_num = 0 Then port_num = HSTServer.PORT_NUM
                 Listener = New TcpListener(Net.IPAddress.Any, port_num)
                 Listener.ExclusiveAddressUse = False
                 Listener.Start()
