@@ -9,8 +9,8 @@ Namespace Global.Scheduler.Util.Devices
 Public Module Converters
 
     ''' <summary>
-    ''' The device as a feature: its names, value and one status graphic per value/graphic pair,
-    ''' labelled with the status text of that value.
+    ''' The device as a feature: its names, value, the plugin's extra data and one status graphic per
+    ''' value/graphic pair, labelled with the status text of that value.
     ''' </summary>
     Public Function ToModernFeature(dv As Classes.DeviceClass) As HsFeature
         If dv Is Nothing Then Return Nothing
@@ -21,6 +21,7 @@ Public Module Converters
         f.SetPropertyByType(EProperty.Value, dv.HSdevValue)
         f.SetPropertyByType(EProperty.Status, dv.HSdevString)
         f.SetPropertyByType(EProperty.Version, dv.Version)
+        f.SetPropertyByType(EProperty.PlugExtraData, dv.GetPropertyByType(EProperty.PlugExtraData))
         Dim graphics As New StatusGraphicCollection
         For Each vg As VSVGPairs.VGPair In dv.VGPairs.GetAllPairs
             Dim g As StatusGraphic
@@ -37,7 +38,8 @@ Public Module Converters
 
     ''' <summary>
     ''' The device (the root of its features) in the plugin SDK's form: names, address, code, owning
-    ''' interface, value and status, relationship and the refs of its features (Features stays empty).
+    ''' interface, value and status, relationship, the plugin's extra data and the refs of its features
+    ''' (Features stays empty).
     ''' </summary>
     Public Function ToModernDevice(dv As Classes.DeviceClass) As HsDevice
         If dv Is Nothing Then Return Nothing
@@ -52,6 +54,7 @@ Public Module Converters
         d.SetPropertyByType(EProperty.Status, dv.HSdevString)
         d.SetPropertyByType(EProperty.Relationship, CType(CInt(dv.HSRelationship), ERelationship))
         d.SetPropertyByType(EProperty.AssociatedDevices, New HashSet(Of Integer)(If(dv.HSAssociatedDevices, New Integer() {})))
+        d.SetPropertyByType(EProperty.PlugExtraData, dv.GetPropertyByType(EProperty.PlugExtraData))
         Return d
     End Function
 
