@@ -24,6 +24,10 @@ Public Class EngineFixture
         If Global_Vars2.EventManager Is Nothing Then Global_Vars2.EventManager = New clsEventManager
         Global_Vars2.gStartingUp = False
         SyvoNia.Global_Vars.gEnableEventProcessing = True
+        ' what the start makes before the pages run: the resource texts, the database and the speech object
+        If SyvoNia.Global_Vars2.RM Is Nothing Then SyvoNia.Global_Vars2.RM = New SyvoNia.HSResCode(Globalization.CultureInfo.CurrentUICulture)
+        If SyvoNia.Global_Vars2.HSDB Is Nothing Then SyvoNia.Global_Vars2.HSDB = New SyvoNia.JsonDatabase
+        If SyvoNia.Global_Vars2.gSpeech Is Nothing Then SyvoNia.Global_Vars2.gSpeech = New SyvoNia.clsSpeech
         SyvoNia.Trigger.StartEventThreads()
         If SyvoNia.Exec.ExecQ Is Nothing Then SyvoNia.Exec.InitExecThread()
     End Sub

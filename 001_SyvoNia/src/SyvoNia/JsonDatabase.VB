@@ -334,10 +334,12 @@ Friend Class JsonDatabase
                 Throw New Exception($"Cannot execute requested action {whatToDo.ToString} because it does not effect devices.")
         End Select
         AddSaveToQueue(whatToDo)
-        If Not _updatedDevices.ContainsKey(device.HSRef) Then
-            ' If new unique task if not a requested save, immediately queue changed device states to update clients and plugins
-            _updatedDevices.Add(device.HSRef, device)
-        End If
+        SyncLock _dataEventTasks
+            If Not _updatedDevices.ContainsKey(device.HSRef) Then
+                ' If new unique task if not a requested save, immediately queue changed device states to update clients and plugins
+                _updatedDevices.Add(device.HSRef, device)
+            End If
+        End SyncLock
     End Sub
 
     Friend Sub QueueTask(ByVal whatToDo As DBDoWhat)
@@ -389,9 +391,11 @@ Friend Class JsonDatabase
     End Sub
 
     Private Sub AddSaveToQueue(ByVal whatToDo As DBDoWhat)
-        If Not _dataEventTasks.Contains(whatToDo) Then
-            _dataEventTasks.Enqueue(whatToDo)
-        End If
+        SyncLock _dataEventTasks
+            If Not _dataEventTasks.Contains(whatToDo) Then
+                _dataEventTasks.Enqueue(whatToDo)
+            End If
+        End SyncLock
     End Sub
 
     Private Sub SaveItemThreadProc()
@@ -400,7 +404,11 @@ Friend Class JsonDatabase
         Dim nextTask As DBDoWhat
         Dim swBusy As New System.Diagnostics.Stopwatch
         Dim processData As Boolean = False 'mark as processed
-        Dim tasks As Queue(Of DBDoWhat) = New Queue(Of DBDoWhat)(_dataEventTasks)
+        Dim tasks As Queue(Of DBDoWhat)
+        ' the queue is filled from other threads: copied and emptied under its lock
+        SyncLock _dataEventTasks
+            tasks = New Queue(Of DBDoWhat)(_dataEventTasks)
+        End SyncLock
 
         Try
             While True
@@ -471,8 +479,11 @@ Friend Class JsonDatabase
                         loops = 0
                         Try
                             If _updatedDevices IsNot Nothing AndAlso _updatedDevices.Count > 0 Then
-                                Dim updatedDevicesCopy = New Dictionary(Of Integer, DeviceClass)(_updatedDevices)
-                                _updatedDevices = New Dictionary(Of Integer, DeviceClass)
+                                Dim updatedDevicesCopy As Dictionary(Of Integer, DeviceClass)
+                                SyncLock _dataEventTasks
+                                    updatedDevicesCopy = New Dictionary(Of Integer, DeviceClass)(_updatedDevices)
+                                    _updatedDevices = New Dictionary(Of Integer, DeviceClass)
+                                End SyncLock
                                 For Each kvp as KeyValuePair(Of Integer, DeviceClass) In updatedDevicesCopy
                                     Try
                                         If Not DeviceListSL.ContainsKey($"K{kvp.Key}") Then
@@ -500,8 +511,10 @@ Friend Class JsonDatabase
                     Loop
 
                     ' Copy tasks from data event queue to the processing queue.
-                    tasks = New Queue(Of DBDoWhat)(_dataEventTasks)
-                    _dataEventTasks.Clear
+                    SyncLock _dataEventTasks
+                        tasks = New Queue(Of DBDoWhat)(_dataEventTasks)
+                        _dataEventTasks.Clear
+                    End SyncLock
                     If Not gInShutDown Then
                         AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveAllCounters, gConfigFilename, 0)
                         AlvoTra.Database_Utils.DoDBConfigItem(DBDoWhat.SaveAllTimers, gConfigFilename, 0)

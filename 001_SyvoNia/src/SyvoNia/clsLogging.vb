@@ -45,6 +45,8 @@ Friend Class clsLogging
     Private row As Integer = 0 'used for coloring the log
 
     Private colLogHist As List(Of AlvoTra.LogDatabase.clsAddLog)
+    ' the background loop and ShutdownLogging both flush: one at a time, or a batch is written twice
+    Private CheckLenWorkLock As New Object
 
 #End Region
 
@@ -148,7 +150,9 @@ Friend Class clsLogging
     Friend Sub ShutdownLogging()
         Try
             ShuttingDown = True
-            CheckLen_Work()
+            SyncLock CheckLenWorkLock
+                CheckLen_Work()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
@@ -1098,7 +1102,11 @@ Friend Class clsLogging
                     ' in colLogAdd unwritten. Once the history passes 4 entries, every 2.5 second
                     ' pass flushes. gPauseSystem skips the pass without draining anything.
                     If Not ((colLog Is Nothing OrElse colLog.Count <= 4) AndAlso colLogAdd.Count <= 4) OrElse ShuttingDown Then
-                        If gPauseSystem = False Then CheckLen_Work()
+                        If gPauseSystem = False Then
+                            SyncLock CheckLenWorkLock
+                                CheckLen_Work()
+                            End SyncLock
+                        End If
                     End If
 
                 Catch ex As Exception
