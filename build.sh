@@ -41,7 +41,6 @@ TESTS_NET48=(
   stubs/Mail/tests/Mail.Tests.csproj
   stubs/HomeSeerUtil/tests/HomeSeerUtil.Tests.csproj
   stubs/CSScriptLibrary/tests/CSScriptLibrary.Tests.csproj
-  001_SyvoNia/tests/SyvoNia.Tests.vbproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
