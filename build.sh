@@ -35,6 +35,7 @@ TESTS_NET10=(
   003_HSPIZigbeePlus/tests/HSPI_ZigbeePlus.Tests.csproj
 )
 TESTS_NET48=(
+  001_SyvoNia/tests/SyvoNia.Tests.vbproj
   004_HSPIZWavePlus/tests/HSPI_ZWavePlus.Tests.csproj
   002_SchedulerClasses/tests/SchedulerClasses.Tests.vbproj
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
