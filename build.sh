@@ -15,8 +15,8 @@ PROJECTS=(
   stubs/CSScriptLibrary/CSScriptLibrary.csproj
   stubs/NReco.VideoConverter/NReco.VideoConverter.csproj
   stubs/ASPHost/ASPHost.csproj
-  stubs/HomeSeerMobile/HomeSeerMobile.csproj
-  stubs/HomeSeerUtil/HomeSeerUtil.csproj
+  stubs/HelperMobile/HelperMobile.csproj
+  stubs/HelperUtil/HelperUtil.csproj
   stubs/SpeakerClient/SpeakerClient.csproj
   002_SchedulerClasses/src/SchedulerClasses.vbproj
   stubs/ZWaveJS.NET/ZWaveJS.NET.csproj
@@ -40,7 +40,7 @@ TESTS_NET48=(
   002_SchedulerClasses/tests/SchedulerClasses.Tests.vbproj
   stubs/LegacyApi/tests/LegacyApi.Tests.csproj
   stubs/Mail/tests/Mail.Tests.csproj
-  stubs/HomeSeerUtil/tests/HomeSeerUtil.Tests.csproj
+  stubs/HelperUtil/tests/HelperUtil.Tests.csproj
   stubs/CSScriptLibrary/tests/CSScriptLibrary.Tests.csproj
 )
 
