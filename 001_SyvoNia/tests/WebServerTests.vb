@@ -1,0 +1,201 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+' The built-in web server over HTTP on 127.0.0.1 (the licence gate, static files), and from behind the
+' gate, as the server hands a request on: a post-back's reply, the JSON API and the page rights.
+
+''' <summary>
+''' One web server for the class, in a fresh install root with an html tree holding one style sheet,
+''' bound to 127.0.0.1 on a free port as the settings give it.
+''' </summary>
+Public Class WebServerFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "web" & Guid.NewGuid.ToString("N"))
+    Public ReadOnly Port As Integer = TouchServerFixture.FreePort()
+    Public ReadOnly Css As String = "body{color:red}/*0123456789*/"
+
+    Public Sub New()
+        For Each d In {"Config", "Data", "Logs", Path.Combine("html", "css")}
+            Directory.CreateDirectory(Path.Combine(Root, d))
+        Next
+        File.WriteAllText(Path.Combine(Root, "html", "css", "t.css"), Css)
+        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & Port & vbLf & "gServerAddressBind=127.0.0.1" & vbLf)
+        Scheduler.Global_Vars2.gExePath = Root
+        SyvoNia.Global_Vars.gSettingsINI = New SyvoNia.CiniFile With {.INIFile = Path.Combine(Root, "Config", "settings.ini")}
+        SyvoNia.Global_Vars.gWebSvrPort = Port
+        SyvoNia.Global_Vars.gUPNPDiscoverEnabled = False
+        SyvoNia.Global_Vars.gDisplayRegistrationPage = False
+        ' what the start makes before the pages run
+        If Scheduler.Global_Vars2.EventManager Is Nothing Then Scheduler.Global_Vars2.EventManager = New Scheduler.Classes.clsEventManager
+        If SyvoNia.Global_Vars2.RM Is Nothing Then SyvoNia.Global_Vars2.RM = New SyvoNia.HSResCode(Globalization.CultureInfo.CurrentUICulture)
+        If SyvoNia.Global_Vars2.HSDB Is Nothing Then SyvoNia.Global_Vars2.HSDB = New SyvoNia.JsonDatabase
+        SyvoNia.Trigger.StartEventThreads()
+        If SyvoNia.Exec.ExecQ Is Nothing Then SyvoNia.Exec.InitExecThread()
+        If SyvoNia.Global_Vars.WebUIJSONPage Is Nothing Then SyvoNia.Global_Vars.WebUIJSONPage = New SyvoNia.Web_UI_JSON("json")
+        SyvoNia.Global_Lists.UserList("admin") = New Scheduler.Users With {.username = "admin", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_ADMIN}
+        If SyvoNia.Global_Vars.gWebServer Is Nothing Then SyvoNia.Global_Vars.gWebServer = New SyvoNia.Web_Server
+        SyvoNia.Global_Vars.gWebServer.StartHTTPServer()
+        Dim until As Date = Now.AddSeconds(10)
+        Do
+            Try
+                Using c As New TcpClient("127.0.0.1", Port)
+                End Using
+                Exit Do
+            Catch ex As SocketException
+                If Now > until Then Throw
+                Thread.Sleep(100)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>Sends one GET with the given extra header lines; returns the whole reply as text.</summary>
+    Public Function [Get](ByVal url As String, ParamArray headers() As String) As String
+        Using c As New TcpClient("127.0.0.1", Port)
+            c.ReceiveTimeout = 5000
+            Dim req As String = "GET " & url & " HTTP/1.1" & vbCrLf & "Host: 127.0.0.1:" & Port & vbCrLf & "Connection: close" & vbCrLf
+            For Each h In headers
+                req &= h & vbCrLf
+            Next
+            Dim b As Byte() = Encoding.ASCII.GetBytes(req & vbCrLf)
+            c.GetStream.Write(b, 0, b.Length)
+            Dim ms As New MemoryStream
+            Dim buf(65535) As Byte
+            Try
+                Do
+                    Dim n As Integer = c.GetStream.Read(buf, 0, buf.Length)
+                    If n = 0 Then Exit Do
+                    ms.Write(buf, 0, n)
+                Loop
+            Catch ex As IOException
+            End Try
+            Return Encoding.UTF8.GetString(ms.ToArray)
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyvoNia.Global_Vars.gWebServer.StopHTTPServer()
+        SyvoNia.Global_Lists.UserList.Remove("admin")
+    End Sub
+End Class
+
+Public Class WebServerTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly F As WebServerFixture
+
+    Public Sub New(ByVal f As WebServerFixture)
+        Me.F = f
+    End Sub
+
+    <Fact>
+    Public Sub AnUnlicensedPageRequestIsSentToTheRegisterPage()
+        Dim r As String = F.Get("/devices.html")
+        Assert.StartsWith("HTTP/1.0 200", r)
+        Assert.Contains("URL=/register.html""", r)
+    End Sub
+
+    <Fact>
+    Public Sub AStaticFileIsServedWholeInPartAndNotAgainWhenUnchanged()
+        Dim whole As String = F.Get("/css/t.css")
+        Assert.StartsWith("HTTP/1.1 200", whole)
+        Assert.EndsWith(F.Css, whole)
+
+        Dim part As String = F.Get("/css/t.css", "Range: bytes=2-5")
+        Assert.StartsWith("HTTP/1.1 206", part)
+        Assert.Contains("Content-Range: bytes 2-5/" & F.Css.Length, part)
+        Assert.EndsWith("dy{c", part)
+
+        Dim notChanged As String = F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddHours(1).ToString("r"))
+        Assert.StartsWith("HTTP/1.1 304", notChanged)
+        Assert.DoesNotContain("color", notChanged)
+        Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
+    End Sub
+
+    ''' <summary>The reply of a post-back as the page's client script reads it: part name to [key, value] pairs.</summary>
+    Private Shared Function Reply(ByVal json As String) As Dictionary(Of String, List(Of String()))
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
+    End Function
+
+    <Fact>
+    Public Sub APostBackReturnsTheDivsToUpdateAndThePageCommands()
+        Dim name As String = "tc" & Guid.NewGuid.ToString("N")
+        Dim created As New SyvoNia.GVars_Timers_Counters_PageBuilder(name)
+        ' the server finds the builder by the link it was posted to
+        Dim page As Scheduler.clsPageBuilder = Scheduler.clsPageBuilder.findRegisteredPage("/" & name.ToUpper & "?x=1")
+        Assert.Same(created, page)
+        Dim counter As String = "visits" & Guid.NewGuid.ToString("N")
+
+        Dim first = Reply(page.postBackProc(New Scheduler.StateObject With {.UserName = "admin"}, "NewCounter=" & counter))
+        Assert.True(Scheduler.Global_Vars2.EventManager.CounterExists(counter))
+        Assert.Contains(first("divToUpdate"), Function(p) p(0) = "Slide_Counters_content" AndAlso p(1).Contains(counter))
+        Assert.Empty(first("pageCommands"))
+
+        Dim second = Reply(page.postBackProc(New Scheduler.StateObject With {.UserName = "admin"}, "NewCounter=" & counter))
+        Dim cmd As String() = Assert.Single(second("pageCommands"))
+        Assert.Equal("popmessage", cmd(0))
+        Assert.Contains("already exists", cmd(1))
+    End Sub
+
+    Private Shared Function Json(ByVal query As String) As String
+        Return SyvoNia.Global_Vars.WebUIJSONPage.GetPage(New Scheduler.StateObject With {.Link = "/JSON?" & query}, query)
+    End Function
+
+    <Fact>
+    Public Sub TheJsonApiControlsDevicesRunsEventsAndReadsCounters()
+        Dim em As Scheduler.Classes.clsEventManager = Scheduler.Global_Vars2.EventManager
+        Dim hs = New Scheduler.hsapplication
+        SyvoNia.Global_Vars2.hsiface = hs
+        Dim lamp As Integer = hs.NewDeviceRef("Lamp" & Guid.NewGuid.ToString("N"))
+        For Each v In {0, 100}
+            hs.DeviceVSP_AddPair(lamp, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = "S" & v})
+        Next
+        Dim counter As New Scheduler.Classes.clsCOUNTER("c" & Guid.NewGuid.ToString("N"))
+        em.AddCounter(counter)
+        Dim evName As String = "Json" & Guid.NewGuid.ToString("N")
+        Dim ev As Scheduler.Classes.EventClass = em.GetEvent(hs.NewEventGetRef(evName, "Tests", ""))
+        ev.ConditionalActions(0).Add(New Scheduler.Classes.EvACT_COUNTER With {.evRef = ev.evRef, .CounterName = counter.CounterName, .CounterAction = Scheduler.Classes.EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT})
+
+        Dim status As String = Json("request=controldevicebyvalue&ref=" & lamp & "&value=100&user=admin&pass=pw")
+        Assert.Equal(100.0, hs.DeviceValueEx(lamp))
+        Assert.Contains("""ref"":" & lamp, status)
+        Assert.Contains("S100", Json("request=getstatus&ref=" & lamp))
+
+        Assert.Contains("ok", Json("request=runevent&group=Tests&name=" & evName & "&user=admin&pass=pw"))
+        Dim until As Date = Now.AddSeconds(5)
+        Do While CDbl(counter.Value) = 0 AndAlso Now < until
+            Threading.Thread.Sleep(20)
+        Loop
+        Dim counters = Newtonsoft.Json.Linq.JObject.Parse(Json("request=getcounter&counter=" & counter.CounterName))("Counters")
+        Assert.Equal(1.0, CDbl(Assert.Single(counters)("value")))
+
+        ' a user the system does not know is refused
+        Assert.Contains("403", Json("request=runevent&group=Tests&name=" & evName & "&user=stranger&pass=x"))
+    End Sub
+
+    <Fact>
+    Public Sub AUsersRightsKeepPagesClosed()
+        File.WriteAllText(Path.Combine(F.Root, "html", "log.html"), "<p>Log entries</p>")
+        File.WriteAllText(Path.Combine(F.Root, "html", "setup.html"), "<p>Setup tabs</p>")
+        File.WriteAllText(Path.Combine(F.Root, "html", "error.html"), "<p>{{ error_page_message }}</p>")
+        SyvoNia.Global_Lists.UserList("viewer") = New Scheduler.Users With {.username = "viewer", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL, .page_access = Scheduler.Users.ePAGE_ACCESS.EVENTS_PAGE}
+        SyvoNia.Global_Lists.UserList("reader") = New Scheduler.Users With {.username = "reader", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL, .page_access = Scheduler.Users.ePAGE_ACCESS.LOG_PAGE}
+        Try
+            Dim page As New SyvoNia.Web_UI_BootstrapDefault("default" & Guid.NewGuid.ToString("N"))
+            Dim render = Function(user As String, htmlpage As String) page.GetPage(New Scheduler.StateObject With {.UserName = user, .htmlpage = htmlpage, .Link = "/" & htmlpage}, "")
+
+            Assert.Contains("Access Denied", render("viewer", "log.html"))
+            Assert.DoesNotContain("Log entries", render("viewer", "log.html"))
+            Assert.Contains("Log entries", render("reader", "log.html"))
+            ' the setup page is for administrators only, whatever pages a user may see
+            Assert.Contains("Access Denied", render("reader", "setup.html"))
+            Assert.Contains("Setup tabs", render("admin", "setup.html"))
+        Finally
+            SyvoNia.Global_Lists.UserList.Remove("viewer")
+            SyvoNia.Global_Lists.UserList.Remove("reader")
+        End Try
+    End Sub
+End Class
