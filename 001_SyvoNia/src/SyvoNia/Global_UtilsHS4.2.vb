@@ -115,7 +115,7 @@ Partial Module Global_UtilsHS4
         ''' <summary>
         ''' These Shared fields hold one value for the whole server, not one per session.
         ''' </summary>
-        Public Shared current_session As String
+        Public Shared current_session As String = ""
 
         Private Shared _session As Integer
 

@@ -137,6 +137,7 @@ Namespace SyvoNia
                     Next
                 End If
             Catch : End Try
+            Return ""
         End Function
 
         ''' <summary>
