@@ -8,8 +8,8 @@ Imports System.Threading
 ' gate, as the server hands a request on: a post-back's reply, the JSON API and the page rights.
 
 ''' <summary>
-''' One web server for the class, in a fresh install root with an html tree holding one style sheet,
-''' bound to 127.0.0.1 on a free port as the settings give it.
+''' One web server for the class, in a fresh install root with the html tree that ships (its pages and
+''' includes) and one style sheet, bound to 127.0.0.1 on a free port as the settings give it.
 ''' </summary>
 Public Class WebServerFixture
     Implements IDisposable
@@ -21,6 +21,11 @@ Public Class WebServerFixture
     Public Sub New()
         For Each d In {"Config", "Data", "Logs", Path.Combine("html", "css")}
             Directory.CreateDirectory(Path.Combine(Root, d))
+        Next
+        For Each f In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html"), "*.html", SearchOption.AllDirectories)
+            Dim dest As String = Path.Combine(Root, f.Substring(AppDomain.CurrentDomain.BaseDirectory.Length).TrimStart(Path.DirectorySeparatorChar))
+            Directory.CreateDirectory(Path.GetDirectoryName(dest))
+            File.Copy(f, dest)
         Next
         File.WriteAllText(Path.Combine(Root, "html", "css", "t.css"), Css)
         File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & Port & vbLf & "gServerAddressBind=127.0.0.1" & vbLf)
@@ -115,6 +120,24 @@ Public Class WebServerTests
         Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
     End Sub
 
+    <Fact>
+    Public Sub ATemplatePageIsRenderedWithItsIncludesAndTheDevicesData()
+        Dim hs = New Scheduler.hsapplication
+        SyvoNia.Global_Vars2.hsiface = hs
+        Dim name As String = "Lamp" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        Dim lamp As Integer = hs.NewDeviceRef(name)
+        hs.DeviceVSP_AddPair(lamp, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 0, .Status = "Dark"})
+        Dim page As Scheduler.clsPageBuilder = Scheduler.clsPageBuilder.findRegisteredPage("default")
+        If page Is Nothing Then page = New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+
+        Dim html As String = page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = "devices.html", .Link = "/devices.html"}, "")
+        Assert.Contains("<title>Devices</title>", html)
+        Assert.Contains("<form id=""filter_form""", html)
+        Assert.Matches("<tr id=""dev_" & lamp & """>.*\r?\n.*>" & name & "</a></td><td id=""status_" & lamp & """>Dark<", html)
+        Assert.EndsWith("</html>", html.TrimEnd)
+        Assert.DoesNotContain("{{", html)
+    End Sub
+
     ''' <summary>The reply of a post-back as the page's client script reads it: part name to [key, value] pairs.</summary>
     Private Shared Function Reply(ByVal json As String) As Dictionary(Of String, List(Of String()))
         Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
@@ -178,9 +201,6 @@ Public Class WebServerTests
 
     <Fact>
     Public Sub AUsersRightsKeepPagesClosed()
-        File.WriteAllText(Path.Combine(F.Root, "html", "log.html"), "<p>Log entries</p>")
-        File.WriteAllText(Path.Combine(F.Root, "html", "setup.html"), "<p>Setup tabs</p>")
-        File.WriteAllText(Path.Combine(F.Root, "html", "error.html"), "<p>{{ error_page_message }}</p>")
         SyvoNia.Global_Lists.UserList("viewer") = New Scheduler.Users With {.username = "viewer", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL, .page_access = Scheduler.Users.ePAGE_ACCESS.EVENTS_PAGE}
         SyvoNia.Global_Lists.UserList("reader") = New Scheduler.Users With {.username = "reader", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_NORMAL, .page_access = Scheduler.Users.ePAGE_ACCESS.LOG_PAGE}
         Try
@@ -188,11 +208,11 @@ Public Class WebServerTests
             Dim render = Function(user As String, htmlpage As String) page.GetPage(New Scheduler.StateObject With {.UserName = user, .htmlpage = htmlpage, .Link = "/" & htmlpage}, "")
 
             Assert.Contains("Access Denied", render("viewer", "log.html"))
-            Assert.DoesNotContain("Log entries", render("viewer", "log.html"))
-            Assert.Contains("Log entries", render("reader", "log.html"))
+            Assert.DoesNotContain("<h2>Log</h2>", render("viewer", "log.html"))
+            Assert.Contains("<h2>Log</h2>", render("reader", "log.html"))
             ' the setup page is for administrators only, whatever pages a user may see
             Assert.Contains("Access Denied", render("reader", "setup.html"))
-            Assert.Contains("Setup tabs", render("admin", "setup.html"))
+            Assert.Contains("<h2>Setup</h2>", render("admin", "setup.html"))
         Finally
             SyvoNia.Global_Lists.UserList.Remove("viewer")
             SyvoNia.Global_Lists.UserList.Remove("reader")
