@@ -7,14 +7,17 @@
   function byId(id) { return document.getElementById(id) || document.getElementById(id + '_ID598385'); }
   function enc(k, v) { return encodeURIComponent(k) + '=' + encodeURIComponent(v == null ? '' : v); }
 
-  function formData(form, extra) {
+  // plain: a template page's form, posted as a browser posts it (a ticked box its value, "on" by default; an unticked one
+  // not at all); else a widget form, whose boxes post "checked"/"unchecked" as the widget pages read them
+  function formData(form, extra, plain) {
     var parts = [], seen = {};
     for (var i = 0; i < form.elements.length; i++) {
       var f = form.elements[i];
       if (!f.name || seen[f.name] || f.type === 'button' || f.type === 'submit') continue;
       if (f.type === 'radio' && !f.checked) continue;
       seen[f.name] = 1;
-      if (f.type === 'checkbox') parts.push(enc(f.name, f.checked ? 'checked' : 'unchecked'));
+      if (f.type === 'checkbox' && plain) { if (f.checked) parts.push(enc(f.name, f.value || 'on')); else delete seen[f.name]; }
+      else if (f.type === 'checkbox') parts.push(enc(f.name, f.checked ? 'checked' : 'unchecked'));
       else if (f.multiple) parts.push(enc(f.name, Array.prototype.filter.call(f.options, function (o) { return o.selected; }).map(function (o) { return o.value; }).join('|')));
       else parts.push(enc(f.name, f.value));
     }
@@ -145,7 +148,7 @@
 
   // a plain form of a template page: <form data-post> posts its fields (and the clicked button's name/value)
   window.jqSubmit = function (form, btn) {
-    jqPost(form.getAttribute('data-page') || curPage(), formData(form, btn && btn.name ? enc(btn.name, btn.value) : ''));
+    jqPost(form.getAttribute('data-page') || curPage(), formData(form, btn && btn.name ? enc(btn.name, btn.value) : '', true));
     return false;
   };
 
