@@ -266,7 +266,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                 pageCommands.Add("data", "step1")
                             End If
                         Else
-                            divToUpdate.Add("step2-summary-txt", "License ID or Password are not in the correct format.")
+                            divToUpdate.Add("step1-summary-txt", "License ID or Password are not in the correct format.")
                             pageCommands.Add("data", "step1")
                         End If
                     End If
