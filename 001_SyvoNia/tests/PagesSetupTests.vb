@@ -125,6 +125,32 @@ Public Class PagesSetupTests
     End Sub
 
     <Fact>
+    Public Sub TheCamerasTabAddsAManualCameraSavesItsAddressAndDeletesIt()
+        ' the cameras as the start makes them, without discovery or the touch-panel listener
+        File.WriteAllText(Path.Combine(F.Root, "Config", "velbeVan.ini"), "[Settings]" & vbLf & "gFoscamDiscover=False" & vbLf & "gHSTouchEnabled=False" & vbLf)
+        SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
+        Try
+            Dim name As String = "cam" & Guid.NewGuid.ToString("N").Substring(0, 8)
+            Dim html As String = Render("setup.html", "tab=cameras")
+            Post(html, "setup.html", "<form id=""add_camera""", "add_manual_camera", "camera_name", name)
+            html = Render("setup.html", "tab=cameras")
+            Dim field As Match = Regex.Match(html, "<tr><td>" & name & "</td><td><input type=""text"" name=""(url_-[0-9A-Fa-f]+)""")
+            Assert.True(field.Success)
+
+            Post(html, "setup.html", "<form id=""cameras_form""", "save_settings", field.Groups(1).Value, "http://127.0.0.1:1/snap.jpg")
+            Dim cam = SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList(name)
+            Assert.Equal("http://127.0.0.1:1/snap.jpg", cam.CamURL)
+
+            html = Render("setup.html", "tab=cameras")
+            Post(Regex.Match(html, "<form data-post>" & name & " .*?</form>").Value, "setup.html", "<form", "delete_manual_camera")
+            Assert.False(SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList.ContainsKey(name))
+        Finally
+            SyvoNia.Global_Vars2.HST_Server.Shutdown()
+            SyvoNia.Global_Vars2.HST_Server = Nothing
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheRegisterPageIsRefusedByTheLicenceServerStepByStep()
         Dim html As String = Render("register.html", "")
         Dim r = Post(html, "register.html", "<form id=""register""", "register", "licenseid", "12345", "password", "secret")

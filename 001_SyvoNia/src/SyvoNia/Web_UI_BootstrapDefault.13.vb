@@ -65,7 +65,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                 Case "save_settings"
                     Dim cam_max As Integer
-                    If myhs.MyHSConnection.SubscriptionReturn Is Nothing Then
+                    If myhs.MyHSConnection Is Nothing OrElse myhs.MyHSConnection.SubscriptionReturn Is Nothing Then
                         cam_max = 0
                     Else
                         cam_max = myhs.MyHSConnection.SubscriptionReturn.Cameras
