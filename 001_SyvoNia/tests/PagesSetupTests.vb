@@ -107,6 +107,35 @@ Public Class PagesSetupTests
         End Try
     End Sub
 
+    ''' <summary>The touch-panel server with its cameras, as the start makes it, without camera discovery or the panels' listener.</summary>
+    Private Sub StartTouchServer()
+        File.WriteAllText(Path.Combine(F.Root, "Config", "velbeVan.ini"), "[Settings]" & vbLf & "gFoscamDiscover=False" & vbLf & "gHSTouchEnabled=False" & vbLf)
+        SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
+    End Sub
+
+    <Fact>
+    Public Sub TheVoiceTabSavesItsSettingsAndLeavesTheOthersAsTheyWere()
+        Dim user As String = SyvoNia.Global_Vars.speakeruser, pass As String = SyvoNia.Global_Vars.speakerpass, voice As String = SyvoNia.Global_Vars.gHSTouchTTSVoice
+        StartTouchServer()
+        SyvoNia.Global_Vars.speakerpass = "p&q"
+        Try
+            Dim html As String = Render("setup.html", "tab=voice")
+            Dim name As String = "spk" & Guid.NewGuid.ToString("N").Substring(0, 8)
+            Dim r = Post(html, "setup.html", "<form id=""setup_form""", "save_settings", "speakeruser", name, "select_tts_voice", "Voice " & name)
+            Assert.Contains(r("pageCommands"), Function(p) p(0) = "REFRESH")
+            Assert.Equal(name, SyvoNia.Global_Vars.speakeruser)
+            Assert.Equal("Voice " & name, SyvoNia.Global_Vars.gHSTouchTTSVoice)
+            Assert.Equal("p&q", SyvoNia.Global_Vars.speakerpass)
+            Assert.Contains("name=""speakeruser"" value=""" & name & """", Render("setup.html", "tab=voice"))
+        Finally
+            SyvoNia.Global_Vars.speakeruser = user
+            SyvoNia.Global_Vars.speakerpass = pass
+            SyvoNia.Global_Vars.gHSTouchTTSVoice = voice
+            SyvoNia.Global_Vars2.HST_Server.Shutdown()
+            SyvoNia.Global_Vars2.HST_Server = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TheCategoriesTabAddsRenamesAndDeletesACategory()
         Dim name As String = "cat" & Guid.NewGuid.ToString("N")
@@ -126,9 +155,7 @@ Public Class PagesSetupTests
 
     <Fact>
     Public Sub TheCamerasTabAddsAManualCameraSavesItsAddressAndDeletesIt()
-        ' the cameras as the start makes them, without discovery or the touch-panel listener
-        File.WriteAllText(Path.Combine(F.Root, "Config", "velbeVan.ini"), "[Settings]" & vbLf & "gFoscamDiscover=False" & vbLf & "gHSTouchEnabled=False" & vbLf)
-        SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
+        StartTouchServer()
         Try
             Dim name As String = "cam" & Guid.NewGuid.ToString("N").Substring(0, 8)
             Dim html As String = Render("setup.html", "tab=cameras")
