@@ -33,7 +33,7 @@ Public Class PagesSetupTests
         Assert.True(i >= 0, formStart & " is not on the page")
         Dim form As String = html.Substring(i, html.IndexOf("</form>", i) - i)
         Dim fields As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(form, "<input [^>]*name=""([^""]+)""(?: value=""([^""]*)"")?|<select name=""([^""]+)"">(.*?)</select>", RegexOptions.Singleline)
+        For Each m As Match In Regex.Matches(form, "<input [^>]*name=""([^""]+)""(?: value=""([^""]*)"")?|<select name=""([^""]+)""[^>]*>(.*?)</select>", RegexOptions.Singleline)
             If m.Groups(1).Success Then
                 fields(m.Groups(1).Value) = Net.WebUtility.HtmlDecode(m.Groups(2).Value)
             Else
@@ -179,7 +179,9 @@ Public Class PagesSetupTests
 
     <Fact>
     Public Sub TheRegisterPageIsRefusedByTheLicenceServerStepByStep()
-        Dim html As String = Render("register.html", "")
+        ' the page a browser gets through the licence gate
+        Dim html As String = F.Get("/register.html", "Authorization: Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("admin:pw")))
+        Assert.StartsWith("HTTP/1.", html)
         Dim r = Post(html, "register.html", "<form id=""register""", "register", "licenseid", "12345", "password", "secret")
         Assert.Contains(r("divToUpdate"), Function(p) p(0) = "step1-summary-txt" AndAlso p(1).StartsWith("Registration failed"))
         Assert.Contains(r("pageCommands"), Function(p) p(0) = "data" AndAlso p(1) = "step1")
