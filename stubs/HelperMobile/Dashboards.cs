@@ -113,7 +113,7 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
             public bool ShowControls { get; set; } = true;
         }
 
-        public DeviceWidget() { Type = EWidgetType.Device; }
+        public DeviceWidget() { Type = EWidgetType.Device; CardFile = "Internal/card_device.html"; }
 
         /// <summary>A copy of another device card, placed on the given dashboard.</summary>
         public DeviceWidget(DeviceWidget from, string dashboardId) : base(from)
@@ -167,24 +167,24 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
 
     public class ThermostatWidget : DeviceWidget
     {
-        public ThermostatWidget() { Type = EWidgetType.Thermostat; }
+        public ThermostatWidget() { Type = EWidgetType.Thermostat; CardFile = "Internal/card_thermostat.html"; }
     }
 
     public class MediaWidget : DeviceWidget
     {
-        public MediaWidget() { Type = EWidgetType.Media; }
+        public MediaWidget() { Type = EWidgetType.Media; CardFile = "Internal/card_media.html"; }
     }
 
     /// <summary>A camera's picture; DeviceRef holds the camera id.</summary>
     public class CameraWidget : DeviceWidget
     {
-        public CameraWidget() { Type = EWidgetType.Camera; }
+        public CameraWidget() { Type = EWidgetType.Camera; CardFile = "Internal/card_camera.html"; }
     }
 
     /// <summary>A card drawn from a card file with the values that file saved.</summary>
     public class CustomWidget : DeviceWidget
     {
-        public CustomWidget() { Type = EWidgetType.Custom; }
+        public CustomWidget() { Type = EWidgetType.Custom; CardFile = ""; }
 
         /// <summary>A copy of another custom card on the same dashboard.</summary>
         public CustomWidget(CustomWidget from) : base(from, from.DashboardId) { Type = EWidgetType.Custom; }

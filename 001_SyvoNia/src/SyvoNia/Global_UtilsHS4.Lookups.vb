@@ -110,6 +110,19 @@ Partial Module Global_UtilsHS4
             Return New List(Of HomeSeerMobile.Model.Dashboards.Widgets.Widget)
         End Function
 
+        ''' <summary>The current user's dashboards, cards and edit mode.</summary>
+        Public Shared Function user_dashboards() As HomeSeerUtil.DashboardManager.UserDashboards
+            Return gDashboardManager.GetUserDashboards(GetUserID(user))
+        End Function
+
+        ''' <summary>The notices the notification page lists; the unread count the bell shows.</summary>
+        Public Shared Function notifications() As List(Of HomeSeerUtil.NotificationManager.NotificationLocal)
+            Return gNotificationManager.Notifications()
+        End Function
+        Public Shared Function notifications_unread() As Integer
+            Return gNotificationManager.NumUnread(NotificationsHidePromo, NotificationsHideNews)
+        End Function
+
         ''' <summary>
         ''' A custom card file (html/Dashboards/Cards/Custom/*.html) describes itself in its first
         ''' comment as JSON: &lt;!-- {"name":..,"description":..,"version":..,"author":..,"save_items":[..]} --&gt;.

@@ -581,6 +581,7 @@ Partial Public Class SC_Main
             ' Needs hsiface, which StartUp_CreateClasses_1 creates.
             gNotificationManager = New HomeSeerUtil.NotificationManager.NotificationManager(hsiface)
             AddHandler gNotificationManager.NewNotification, AddressOf NotificationHandler
+            gDashboardManager = New HomeSeerUtil.DashboardManager.DashboardManager(hsiface)
 
             RaiseEvent ProgressBarValue(RestartStep)
             RestartStep += 1

@@ -612,7 +612,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                 End Try
                 Dim dbname = request_args("dashboard_name")
-                pageCommands.Add("newpage", "/dashboard.html&dashboard=" & HttpUtility.UrlEncode(dbname, System.Text.Encoding.UTF8))
+                pageCommands.Add("newpage", "/dashboard.html?dashboard=" & HttpUtility.UrlEncode(dbname, System.Text.Encoding.UTF8))
 
 
             Case "polldb"
@@ -721,7 +721,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             If newLayout <> dash.Layout Then
                                 If newLayout = 0 Or newLayout = 1 Then
 
-                                    Dim widgetsForDashboard = Global_UtilsHS4.functions.widgets_for_dashboard(request_args("dashboard_name"))
+                                    Dim widgetsForDashboard = Global_UtilsHS4.functions.widgets_for_dashboard(dbname)
                                     For Each dashWidget In widgetsForDashboard
                                         dashWidget.Left = -1
                                         dashWidget.Top = -1
@@ -772,7 +772,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         End If
 
                         If nMove <> 0 Then
-                            Dim dashWidgets = Global_UtilsHS4.functions.widgets_for_dashboard(request_args("dashboard_name"))
+                            Dim dashWidgets = Global_UtilsHS4.functions.widgets_for_dashboard(dbname)
                             For Each dashWidget In dashWidgets
                                 dashWidget.Top += nMove
                             Next
