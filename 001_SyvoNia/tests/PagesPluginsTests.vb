@@ -1,0 +1,213 @@
+Imports System.IO
+Imports HomeSeer.Jui.Views
+Imports HomeSeer.PluginSdk
+
+' The plugin and camera pages of the default page builder, rendered from their templates with the
+' program's data and posted to as the page script posts them: the installed plugins, the package
+' list, a plugin's settings page in the wrapper, the cameras and the recordings.
+
+''' <summary>A plugin of the plugin SDK with one settings page, held in process by the host.</summary>
+Public Class WrapperTestPlugin
+    Inherits AbstractPlugin
+
+    Public Sub New()
+        Settings.Add(PageFactory.CreateSettingsPage("wt_main", "Main").WithView(New InputView("wt_name", "Name", "first")).Page)
+    End Sub
+
+    Public Overrides ReadOnly Property Id As String
+        Get
+            Return "WrapperTest"
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property Name As String
+        Get
+            Return "Wrapper Test"
+        End Get
+    End Property
+
+    Public Function SavedName() As String
+        Return Settings("wt_main").GetViewById("wt_name").GetStringValue()
+    End Function
+
+    Protected Overrides Sub Initialize()
+    End Sub
+
+    Protected Overrides Sub OnShutdown()
+    End Sub
+End Class
+
+Public Class PagesPluginsTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly F As WebServerFixture
+    Private ReadOnly Page As Scheduler.clsPageBuilder
+
+    Public Sub New(ByVal f As WebServerFixture)
+        Me.F = f
+        Scheduler.Global_Vars2.gExePath = f.Root
+        If SyvoNia.Global_Vars2.gHSPI Is Nothing Then SyvoNia.Global_Vars2.gHSPI = New SyvoNia.clsHSPI
+        If SyvoNia.Global_Vars.WebUIInterfacesPage Is Nothing Then SyvoNia.Global_Vars.WebUIInterfacesPage = New SyvoNia.WebUIInterfaces("Interfaces")
+        Page = Scheduler.clsPageBuilder.findRegisteredPage(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+        If Page Is Nothing Then Page = New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+    End Sub
+
+    Private Function [Get](ByVal pageName As String, ByVal query As String) As String
+        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = pageName, .Link = "/" & pageName}, query)
+    End Function
+
+    Private Function Post(ByVal pageName As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
+        Dim r As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = pageName, .Link = "/" & pageName}, body)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(r)
+    End Function
+
+    ''' <summary>A plugin program of the install root with its package descriptor, as the updater leaves it.</summary>
+    Private Function InstallPlugin(ByVal id As String, ByVal plugName As String) As Scheduler.Classes.clsPlugInfo
+        Dim app As String = Path.Combine(F.Root, "HSPI_" & id)
+        File.WriteAllText(app, "#!/bin/sh" & vbLf)
+        File.WriteAllText(app & ".runtimeconfig.json", "{}")
+        File.WriteAllText(app & ".exe.json", "{""config_version"":""3"",""Price"":""free"",""EXEFile"":""HSPI_" & id & ".exe"",""ID"":""" & id & """,""PackageName"":""" & plugName & """,""plugin_name"":""" & plugName & """}")
+        SyvoNia.Global_Vars2.gHSPI.FindInterfaces(True)
+        Return SyvoNia.Global_Vars2.gHSPI.GetCLSPlugin(id)
+    End Function
+
+    Private Sub RemovePlugin(ByVal id As String, ByVal plugName As String)
+        For Each leftover In Directory.GetFiles(F.Root, "HSPI_" & id & "*")
+            File.Delete(leftover)
+        Next
+        SyvoNia.Global_Vars2.gHSPI.TifList.Remove(plugName & ":")
+    End Sub
+
+    <Fact>
+    Public Sub PluginsPageListsAnInstalledPluginWhoseButtonSwitchesItOnAndOff()
+        Dim id As String = "P" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        Dim pi = InstallPlugin(id, "Plug " & id)
+        Dim index As Integer = SyvoNia.Global_Vars2.gHSPI.TifList.IndexOfValue(pi)
+        Try
+            Dim html As String = [Get]("plugins.html", "")
+            Assert.Contains(">Plug " & id & "</a>", html)
+            Assert.Contains("<td id=""plugin-status-" & id & """>Disabled</td>", html)
+            Dim switch As String = "action=change_plugin_state&plugid=" & id & "&hs3index=" & index
+            Assert.Contains("jqPost('plugins.html','" & switch & "')"">Enable<", html)
+
+            Assert.Equal({"refresh", "true"}, Assert.Single(Post("plugins.html", switch)("pageCommands")))
+            Assert.True(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
+            ' the status cell is what the page's timer updates
+            Assert.Contains(Post("plugins.html", "action=update_plugin_status")("divToUpdate"), Function(d) d(0) = "plugin-status-" & id AndAlso d(1).Contains("pending"))
+            Assert.Contains(">Disable<", [Get]("plugins.html", ""))
+
+            Post("plugins.html", switch)
+            Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
+        Finally
+            Scheduler.PluginUtil.pluginSetting.RemovePlugin("Plug " & id, "")
+            Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h.PluginId = id)
+            RemovePlugin(id, "Plug " & id)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShopListsTheCatalogueMarksWhatIsInstalledAndItsSearchFilters()
+        Dim id As String = "S" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        Dim tag As String = "tag" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        InstallPlugin(id, "Shop " & id)
+        File.WriteAllText(Path.Combine(F.Root, "updater_override.txt"), "")
+        File.WriteAllText(Path.Combine(F.Root, "updater_override.json"), "{""Packages"":[" &
+            "{""PackageName"":""Shop " & id & """,""EXEFile"":""HSPI_" & id & ".exe"",""ID"":""" & id & """,""Version"":""2.0.0.0"",""UC"":63,""Author"":""me""}," &
+            "{""PackageName"":""Other " & id & """,""EXEFile"":""HSPI_O" & id & ".exe"",""ID"":""O" & id & """,""Version"":""1.0.0.0"",""UC"":63,""Author"":""you"",""Tags"":[""" & tag & """]}]}")
+        Try
+            ' the list is fetched when the page asks for it and it is older than ten minutes
+            Post("shop.html", "action=sync_packages")
+            Dim html As String = [Get]("shop.html", "")
+            Assert.Matches(">Shop " & id & "</a>.*\n.*\n<td>Installed <button [^>]*action=plug_remove&plugid=" & id & "&", html)
+            Assert.Contains("jqPost('shop.html','action=plug_install&plugid=O" & id & "&hs3ulinekey=&version=1.0.0.0')", html)
+
+            Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(Post("shop.html", "action=select_search&search=" & tag)("pageCommands")))
+            html = [Get]("shop.html", "")
+            Assert.Contains(">Other " & id & "</a>", html)
+            Assert.DoesNotContain(">Shop " & id & "</a>", html)
+            Post("shop.html", "action=clear_search")
+            Assert.Contains(">Shop " & id & "</a>", [Get]("shop.html", ""))
+        Finally
+            SyvoNia.Global_UtilsHS4.functions.selected_plugin_search = ""
+            File.Delete(Path.Combine(F.Root, "updater_override.json"))
+            RemovePlugin(id, "Shop " & id)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PluginSettingsPageIsWrappedAndItsSaveReachesThePlugin()
+        Dim plugin As New WrapperTestPlugin
+        Dim holder As New Scheduler.ModernPluginHolder With {.PluginInterface = plugin, .PluginName = plugin.Name, .PluginId = plugin.Id}
+        Scheduler.PluginUtil.IOobjs(holder.PluginName & ":") = holder
+        Try
+            Dim wpd As New HomeSeerAPI.WebPageDesc With {.PluginID = plugin.Id, .link = plugin.Id & "/settings.html", .JUIPageType = HomeSeerAPI.WebPageDesc.eJUIPageType.Settings}
+            Dim state As New Scheduler.StateObject With {.UserName = "admin", .htmlpage = wpd.link, .Link = "/" & wpd.link}
+            Dim html As String = SyvoNia.Global_Vars2.gHSPI.GenJUIPage(wpd, state, wpd.link)
+            Assert.Contains("<div id=""plugin_WrapperTest"" class=""plugin-page"" data-plugid=""WrapperTest""><div class=""jui-page"" id=""wt_main"">", html)
+            Assert.Contains("name=""wt_name"" value=""first""", html)
+            Assert.Contains("buttonId: dev ? 'save_device_config' : 'save_plugin_settings'", html)
+
+            ' the body the page's Save button posts
+            Dim r As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = "plugwrapper.html"},
+                "{""plugid"":""WrapperTest"",""buttonId"":""save_plugin_settings"",""devRef"":0,""changes"":[{""PageId"":""wt_main"",""Id"":""wt_name"",""Value"":""second""}]}")
+            Assert.StartsWith("{", r)
+            Assert.Equal("second", plugin.SavedName())
+        Finally
+            Scheduler.PluginUtil.IOobjs.Remove(holder.PluginName & ":")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CamerasPageShowsTheCameraWhoseSnapshotAndPanPostsReachIt()
+        Using cam As New CameraStandIn
+            File.WriteAllText(Path.Combine(F.Root, "Config", "velbeVan.ini"), "[Settings]" & vbLf & "gHSTouchEnabled=False" & vbLf & "gFoscamDiscover=False" & vbLf &
+                "[Manual Cameras]" & vbLf & "url_Porch=" & cam.Url & "snapshot.jpg" & vbLf & "guid_Porch=cam-porch" & vbLf & "urlpanupstart_Porch=" & cam.Url & "up_start" & vbLf & "urlpandownstart_Porch=" & cam.Url & "down_start" & vbLf)
+            Directory.CreateDirectory(Path.Combine(F.Root, "html", "snapshots"))
+            SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
+            Try
+                Dim html As String = [Get]("cameras.html", "")
+                Assert.Contains("<h3>Porch</h3>", html)
+                Assert.Contains("jqPost('cameras.html','action=updatecam&camid=cam-porch'", html)
+                Assert.Contains("jqPost('cameras.html','action=pan&direction=upstart&camid=cam-porch')", html)
+
+                Post("cameras.html", "action=updatecam&camid=cam-porch")
+                Assert.Equal(cam.Jpeg, File.ReadAllBytes(Path.Combine(F.Root, "html", "snapshots", "cam-porch.jpg")))
+                Post("cameras.html", "action=pan&direction=upstart&camid=cam-porch")
+                Assert.Contains("up_start", cam.PanCommands)
+
+                ' the tabs are pages of their own
+                Assert.Equal({"newpage", "cameras.html?tab=recordings"}, Assert.Single(Post("cameras.html", "id=recordings-tab-md")("pageCommands")))
+            Finally
+                SyvoNia.Global_Vars2.HST_Server.Shutdown()
+                SyvoNia.Global_Vars2.HST_Server = Nothing
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecordingsAreListedByDayPlayedAndDeleted()
+        Dim captures As String = Path.Combine(F.Root, "html", "captures")
+        Directory.CreateDirectory(captures)
+        Dim clip As String = "clip" & Guid.NewGuid.ToString("N") & ".mp4"
+        Dim day As String = Date.Today.ToString("yyyy-MM-dd")
+        File.WriteAllText(Path.Combine(captures, clip), "video")
+        File.WriteAllText(Path.Combine(captures, clip.Replace(".mp4", ".json")), Newtonsoft.Json.JsonConvert.SerializeObject(
+            New Scheduler.VELBEVAN.FoscamFinder.FileDesc With {.Filename = clip, .StartTime = Now, .CamName = "Porch", .Duration = 10, .Reason = "Motion"}))
+
+        For Each pg In {"recordings.html", "cameras.html"}
+            Dim html As String = [Get](pg, "tab=recordings&viewdate=" & day)
+            Assert.Matches("<tr id=""rec_" & clip & """><td>[^<]+</td><td>Porch</td><td>10</td><td>Motion</td>", html)
+            Assert.Contains("<div id=""video_to_play""><iframe class=""embed-responsive"" src=""/captures/" & clip & """>", html)
+            Assert.Contains("jqPost('" & pg & "','action=delete_video&file=" & clip & "&date=" & day & "')", html)
+            Assert.DoesNotContain("<tr id=""rec_", [Get](pg, "tab=recordings&viewdate=" & Date.Today.AddDays(-1).ToString("yyyy-MM-dd")))
+        Next
+
+        Dim played = Post("recordings.html", "action=play&file=" & clip & "&date=" & day)
+        Assert.Contains(played("divToUpdate"), Function(d) d(0) = "video_to_play" AndAlso d(1).Contains("/captures/" & clip))
+
+        Dim deleted = Post("recordings.html", "action=delete_video&file=" & clip & "&date=" & day)
+        Assert.Equal({"newpage", "recordings.html?viewdate=" & day}, Assert.Single(deleted("pageCommands")))
+        Assert.False(File.Exists(Path.Combine(captures, clip)))
+        Assert.False(File.Exists(Path.Combine(captures, clip.Replace(".mp4", ".json"))))
+    End Sub
+End Class
