@@ -47,6 +47,9 @@ Public Class PagesPluginsTests
         Me.F = f
         Scheduler.Global_Vars2.gExePath = f.Root
         If SyvoNia.Global_Vars2.gHSPI Is Nothing Then SyvoNia.Global_Vars2.gHSPI = New SyvoNia.clsHSPI
+        ' the package lists come from the install root, never from the network
+        File.WriteAllText(Path.Combine(f.Root, "updater_override.txt"), "")
+        File.WriteAllText(Path.Combine(f.Root, "updater_override.json"), "{""Packages"":[]}")
         If SyvoNia.Global_Vars.WebUIInterfacesPage Is Nothing Then SyvoNia.Global_Vars.WebUIInterfacesPage = New SyvoNia.WebUIInterfaces("Interfaces")
         Page = Scheduler.clsPageBuilder.findRegisteredPage(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
         If Page Is Nothing Then Page = New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
@@ -96,6 +99,11 @@ Public Class PagesPluginsTests
             Assert.Contains(Post("plugins.html", "action=update_plugin_status")("divToUpdate"), Function(d) d(0) = "plugin-status-" & id AndAlso d(1).Contains("pending"))
             Assert.Contains(">Disable<", [Get]("plugins.html", ""))
 
+            ' a newer package in the catalogue is offered once the list is fetched again
+            File.WriteAllText(Path.Combine(F.Root, "updater_override.json"), "{""Packages"":[{""PackageName"":""Plug " & id & """,""EXEFile"":""HSPI_" & id & ".exe"",""ID"":""" & id & """,""Version"":""2.0.0.0"",""UC"":63}]}")
+            Post("plugins.html", "action=sync_packages")
+            Assert.Contains("jqPost('plugins.html','action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0')"">Update to 2.0.0.0<", [Get]("plugins.html", ""))
+
             Post("plugins.html", switch)
             Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
         Finally
@@ -110,7 +118,6 @@ Public Class PagesPluginsTests
         Dim id As String = "S" & Guid.NewGuid.ToString("N").Substring(0, 10)
         Dim tag As String = "tag" & Guid.NewGuid.ToString("N").Substring(0, 8)
         InstallPlugin(id, "Shop " & id)
-        File.WriteAllText(Path.Combine(F.Root, "updater_override.txt"), "")
         File.WriteAllText(Path.Combine(F.Root, "updater_override.json"), "{""Packages"":[" &
             "{""PackageName"":""Shop " & id & """,""EXEFile"":""HSPI_" & id & ".exe"",""ID"":""" & id & """,""Version"":""2.0.0.0"",""UC"":63,""Author"":""me""}," &
             "{""PackageName"":""Other " & id & """,""EXEFile"":""HSPI_O" & id & ".exe"",""ID"":""O" & id & """,""Version"":""1.0.0.0"",""UC"":63,""Author"":""you"",""Tags"":[""" & tag & """]}]}")
@@ -129,7 +136,6 @@ Public Class PagesPluginsTests
             Assert.Contains(">Shop " & id & "</a>", [Get]("shop.html", ""))
         Finally
             SyvoNia.Global_UtilsHS4.functions.selected_plugin_search = ""
-            File.Delete(Path.Combine(F.Root, "updater_override.json"))
             RemovePlugin(id, "Shop " & id)
         End Try
     End Sub
