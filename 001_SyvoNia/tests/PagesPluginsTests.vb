@@ -93,6 +93,11 @@ Public Class PagesPluginsTests
             Dim switch As String = "action=change_plugin_state&plugid=" & id & "&hs3index=" & index
             Assert.Contains("jqPost('plugins.html','" & switch & "')"">Enable<", html)
 
+            ' the plugin's own page, opened from its name, switches it the same way
+            html = [Get]("plugins.html", "subpage=plugins_div_edit_plugin.html&id=" & id)
+            Assert.Contains("<h2>Plug " & id & "</h2>", html)
+            Assert.Contains("jqPost('plugins.html','" & switch & "')"">Enable<", html)
+
             Assert.Equal({"refresh", "true"}, Assert.Single(Post("plugins.html", switch)("pageCommands")))
             Assert.True(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
             ' the status cell is what the page's timer updates
@@ -126,6 +131,10 @@ Public Class PagesPluginsTests
             Post("shop.html", "action=sync_packages")
             Dim html As String = [Get]("shop.html", "")
             Assert.Matches(">Shop " & id & "</a>.*\n.*\n<td>Installed <button [^>]*action=plug_remove&plugid=" & id & "&", html)
+            Assert.Contains("jqPost('shop.html','action=plug_install&plugid=O" & id & "&hs3ulinekey=&version=1.0.0.0')", html)
+
+            html = [Get]("shop.html", "subpage=plugins_div_plugin_details.html&id=O" & id & "&version=1.0.0.0")
+            Assert.Contains("<h2>Other " & id & " 1.0.0.0</h2>", html)
             Assert.Contains("jqPost('shop.html','action=plug_install&plugid=O" & id & "&hs3ulinekey=&version=1.0.0.0')", html)
 
             Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(Post("shop.html", "action=select_search&search=" & tag)("pageCommands")))
