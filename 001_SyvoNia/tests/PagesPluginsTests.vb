@@ -190,6 +190,14 @@ Public Class PagesPluginsTests
                 Post("cameras.html", "action=pan&direction=upstart&camid=cam-porch")
                 Assert.Contains("up_start", cam.PanCommands)
 
+                ' on a new dashboard of the user's, as a card
+                If SyvoNia.Global_Vars2.hsiface Is Nothing Then SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
+                If SyvoNia.Global_Vars.gDashboardManager Is Nothing Then SyvoNia.Global_Vars.gDashboardManager = New HomeSeerUtil.DashboardManager.DashboardManager(SyvoNia.Global_Vars2.hsiface)
+                Dim dash As String = "Cams" & Guid.NewGuid.ToString("N")
+                Dim added = Post("cameras.html", "action=add_camera_to_dashboard&add_to_dash_camera_id=cam-porch&select_dashboard=&new_dashboard=" & dash)
+                Assert.Equal({"popsuccessmessage", "Camera added to dashboard successfully."}, added("pageCommands")(0))
+                Assert.Single(SyvoNia.Global_UtilsHS4.functions.widgets_for_dashboard(dash))
+
                 ' the tabs are pages of their own
                 Assert.Equal({"newpage", "cameras.html?tab=recordings"}, Assert.Single(Post("cameras.html", "id=recordings-tab-md")("pageCommands")))
             Finally
