@@ -1125,6 +1125,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If groupIndex < 0 Then groupIndex = 0
                         If index < 0 Then index = 0
                         Dim tmpTrig As New Classes.EvTrig_TIME
+                        tmpTrig.Misc_Set(Classes.evTrigMISC.Unconfigured)
                         tmpTrig.TriggerGroupID = groupIndex
                         EvGrp1.GlobalConditions.Add(tmpTrig, index + 1)
                     End If

@@ -45,7 +45,7 @@ Partial Module Global_UtilsHS4
                 fc.Value = "-1"
                 GetFullTriggerList.Add(fc)
             End If
-            For Each eVal As Classes.TRIGGER_TYPE In [Enum].GetValues(GetType(Classes.TRIGGER_TYPE))
+            For Each eVal As Classes.TRIGGER_TYPE In [Enum].GetValues(GetType(Classes.TRIGGER_TYPE)).Cast(Of Classes.TRIGGER_TYPE).Distinct()
 
                 Dim TrigUI() As eventsPageBuilder.structTNUI = Util_TriggerNameUIStart(eVal, ConditionsOnly, AllowGlobalCond)
                 If TrigUI Is Nothing Then Continue For
