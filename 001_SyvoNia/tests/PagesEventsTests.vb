@@ -1,0 +1,165 @@
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports Scheduler.Classes
+
+' The event pages of the default page builder (events, the event editor with its trigger and action
+' parts, group conditions, timers and counters, run script): each rendered with data made through the
+' program's own paths, and posted with the fields and actions that the rendered page itself carries.
+Public Class PagesEventsTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly F As WebServerFixture
+    Private ReadOnly Page As Scheduler.clsPageBuilder = New SyvoNia.Web_UI_BootstrapDefault("default" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly Hs As New Scheduler.hsapplication
+    Private ReadOnly Em As clsEventManager = Scheduler.Global_Vars2.EventManager
+
+    Public Sub New(ByVal f As WebServerFixture)
+        Me.F = f
+        SyvoNia.Global_Vars2.hsiface = Hs
+    End Sub
+
+    Private Function Render(ByVal htmlpage As String, ByVal query As String) As String
+        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+    End Function
+
+    ''' <summary>Posts as the page script does; the reply's parts by name, each a list of [key, value].</summary>
+    Private Function Post(ByVal htmlpage As String, ByVal data As String) As Dictionary(Of String, List(Of String()))
+        Dim json As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, data)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
+    End Function
+
+    ''' <summary>The data of the first button on the page that posts the action (the text up to its closing quote).</summary>
+    Private Shared Function Click(ByVal html As String, ByVal action As String, Optional ByVal after As String = "") As String
+        Dim m As Match = Regex.Match(html, Regex.Escape(after) & ".*?jqPost\('[^']+','(action=" & action & "&[^']*)'", RegexOptions.Singleline)
+        Assert.True(m.Success, "no button posts " & action)
+        Return m.Groups(1).Value
+    End Function
+
+    ''' <summary>The fields of the first form that posts the action, as the page script sends them, with some set.</summary>
+    Private Shared Function Form(ByVal html As String, ByVal action As String, ParamArray values() As String) As String
+        Dim m As Match = Regex.Match(html, "<form[^>]*>(?:(?!</form>).)*?name=""action"" value=""" & action & """.*?</form>", RegexOptions.Singleline)
+        Assert.True(m.Success, "no form posts " & action)
+        Dim fields As New Specialized.NameValueCollection
+        For Each i As Match In Regex.Matches(m.Value, "<input[^>]*?name=""(\w+)""(?:[^>]*?value=""([^""]*)"")?")
+            fields(i.Groups(1).Value) = HttpUtility.HtmlDecode(i.Groups(2).Value)
+        Next
+        For Each s As Match In Regex.Matches(m.Value, "<select name=""(\w+)"">(.*?)</select>", RegexOptions.Singleline)
+            ' the selected option, else the first, as a browser sends it
+            Dim o As Match = Regex.Match(s.Groups(2).Value, "value=""([^""]*)"" selected")
+            If Not o.Success Then o = Regex.Match(s.Groups(2).Value, "value=""([^""]*)""")
+            fields(s.Groups(1).Value) = o.Groups(1).Value
+        Next
+        For Each t As Match In Regex.Matches(m.Value, "<textarea name=""(\w+)""[^>]*>([^<]*)<")
+            fields(t.Groups(1).Value) = HttpUtility.HtmlDecode(t.Groups(2).Value)
+        Next
+        For n As Integer = 0 To values.Length - 1 Step 2
+            Assert.True(fields.AllKeys.Contains(values(n)), "the form has no field " & values(n))
+            fields(values(n)) = values(n + 1)
+        Next
+        Return String.Join("&", fields.AllKeys.Select(Function(k) k & "=" & HttpUtility.UrlEncode(fields(k))))
+    End Function
+
+    Private Shared Function Div(ByVal reply As Dictionary(Of String, List(Of String())), ByVal id As String) As String
+        Return reply("divToUpdate").Single(Function(p) p(0) = id)(1)
+    End Function
+
+    <Fact>
+    Public Sub TheEventsPageListsTheGroupsAndMakesCopiesAndDisablesEvents()
+        Dim group As String = "Group" & Guid.NewGuid.ToString("N")
+        Dim name As String = "Event" & Guid.NewGuid.ToString("N")
+        Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef(name, group, ""))
+        Dim html As String = Render("events.html", "")
+        Assert.Matches("<h3>" & group & "</h3>(?:(?!<h3>).)*href=""/events.html\?ref=" & ev.evRef & "&subpage=event.html"">" & name & "<", html.Replace(vbLf, ""))
+
+        ' a new event in that group, named on the page, opens in the editor
+        Dim named As String = "New" & Guid.NewGuid.ToString("N")
+        Dim created = Post("events.html", Form(html.Substring(html.IndexOf("<h3>" & group)), "new_event", "eventname", named))
+        Dim made As EventClass = Em.GetEvent(named)
+        Assert.Equal(group, made.EvGroup.Group)
+        Assert.Equal({"newpage", "events.html?ref=" & made.evRef & "&subpage=event.html"}, created("pageCommands").Single)
+
+        Post("events.html", Click(html, "disable_event", name))
+        Assert.True(ev.MiscCheck(evMISC.DISABLED))
+        Assert.Matches(">" & name & "</a> \(disabled\)", Render("events.html", ""))
+
+        Dim copied = Post("events.html", Click(html, "copy_event", name))
+        Assert.Equal("newpage", copied("pageCommands").Single()(0))
+        Assert.NotNull(Em.GetEvent(name & " - Copy"))
+    End Sub
+
+    <Fact>
+    Public Sub TheEventEditorBuildsATriggerAndAnActionThatRun()
+        Dim counter As New clsCOUNTER("c" & Guid.NewGuid.ToString("N"))
+        Em.AddCounter(counter)
+        Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Edit" & Guid.NewGuid.ToString("N"), "Tests", ""))
+        Dim html As String = Render("events.html", "ref=" & ev.evRef & "&subpage=event.html")
+        Assert.Contains("<h2>Event: " & ev.Name & "</h2>", html)
+        Assert.Contains("MANUALLY", html)
+
+        ' a time condition: added, its kind picked, its time saved; each reply re-renders the trigger part
+        Dim triggers As String = Div(Post("event.html", Click(html, "add_trigger")), "event_trigger_html")
+        Assert.Equal(1, Regex.Matches(triggers, ">The Time is\.\.\.<").Count)
+        triggers = Div(Post("event.html", Click(triggers, "select_sub_trigger", "<b>AND</b>") & "1"), "event_trigger_html")
+        triggers = Div(Post("event.html", Form(triggers, "edit_if", "time", "10:30")), "event_trigger_html")
+        Assert.Contains("The time is <font class=""event_Txt_Selection"">10:30:00", triggers)
+        Assert.Equal(10, CType(ev.Triggers.GetOne(1, 0), EvTrig_TIME).ev_time.Hour)
+
+        ' an action: added, made a counter action, and saved with the counter's name
+        Dim actions As String = Div(Post("event.html", Click(html, "add_action")), "event_action_html")
+        actions = Div(Post("event.html", Click(actions, "select_action") & "10"), "event_action_html")
+        actions = Div(Post("event.html", Form(actions, "edit_then", "counter_name", counter.CounterName)), "event_action_html")
+        Assert.Contains("counter <font class=""event_Txt_Selection"">" & counter.CounterName, actions)
+        Assert.Contains(">Edit<", actions)
+
+        ' the page's Run button runs it (the time condition is left out of the manual run)
+        ev.Triggers.RemoveAt(1, 0)
+        Post("event.html", Click(html, "run_event"))
+        Dim until As Date = Now.AddSeconds(5)
+        Do While CDbl(counter.Value) = 0 AndAlso Now < until
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.Equal(1.0, CDbl(counter.Value))
+    End Sub
+
+    <Fact>
+    Public Sub AGroupConditionKeepsItsFirstSave()
+        Dim group As String = "Cond" & Guid.NewGuid.ToString("N")
+        Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Ev" & Guid.NewGuid.ToString("N"), group, ""))
+        Dim g As EventGroup = ev.EvGroup
+        Dim query As String = "ref=" & g.Ref
+        Assert.Contains("<h2>Group Conditions: " & group & "</h2>", Render("group_conditions.html", query))
+
+        Assert.Equal({"REFRESH", "TRUE"}, Post("group_conditions.html", Click(Render("group_conditions.html", query), "add_trigger")).Item("pageCommands").Single)
+        Post("group_conditions.html", Click(Render("group_conditions.html", query), "select_sub_trigger") & "2")
+        Post("group_conditions.html", Form(Render("group_conditions.html", query), "edit_if", "time", "10:30"))
+
+        Assert.Equal(10, CType(g.GlobalConditions.GetOne(0, 0), EvTrig_TIME).ev_time.Hour)
+        Assert.Contains("The time is before <font class=""event_Txt_Selection"">10:30:00", Render("group_conditions.html", query))
+    End Sub
+
+    <Fact>
+    Public Sub TheTimersAndCountersPageRunsTimersAndCountsUp()
+        Dim counter As String = "c" & Guid.NewGuid.ToString("N")
+        Dim timer As String = "t" & Guid.NewGuid.ToString("N")
+        Dim html As String = Render("timerscounters.html", "")
+        Post("timerscounters.html", Form(html, "new_counter", "countername", counter))
+        Post("timerscounters.html", Form(html, "new_timer", "timername", timer))
+        html = Render("timerscounters.html", "")
+        Assert.Matches("<td>" & counter & "</td><td>0</td>", html)
+
+        Assert.Equal({"REFRESH", "TRUE"}, Post("timerscounters.html", Click(html, "increment_counter", counter)).Item("pageCommands").Single)
+        Assert.Equal(1.0, CDbl(Em.CounterGet(counter).Value))
+
+        Post("timerscounters.html", Click(html, "restart", timer))
+        Assert.True(Em.GetTimers.Single(Function(t) t.TimerName = timer).Running)
+        Dim cell As String = Regex.Match(html, "<td>" & timer & "</td><td id=""(\w+)"">").Groups(1).Value
+        Assert.Matches("^0\.00:00:0", Div(Post("timerscounters.html", "action=update"), cell))
+    End Sub
+
+    <Fact>
+    Public Sub TheRunScriptPageShowsTheScriptsAnswer()
+        Dim html As String = Render("runscript.html", "")
+        Assert.Contains("<div id=""response"">", html)
+        Assert.Equal("3", Div(Post("runscript.html", Form(html, "run_script_command", "scriptcommand", "1+2")), "response"))
+    End Sub
+End Class
