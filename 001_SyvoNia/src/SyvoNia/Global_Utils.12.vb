@@ -142,6 +142,7 @@ Partial Module Global_Utils
                 Return exitcode
             Catch ex As Exception
                 StandardOutput = ex.Message
+                Return -1
             End Try
         End Function
 

@@ -759,7 +759,7 @@ Class WebUIEnergyPageBuilder
         Dim lEnergyGraphs As New List(Of energy_graph)
         Try
             Dim data As SortedList(Of Integer, String) = HSDBEnergy.GetGraphIDs(True)
-            Dim current_id = GraphData.ID
+            Dim current_id = Graph.ID
             For Each sKey As KeyValuePair(Of Integer, String) In data
                 Dim s As New energy_graph
                 s.name = sKey.Value

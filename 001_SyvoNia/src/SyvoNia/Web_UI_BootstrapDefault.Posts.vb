@@ -27,31 +27,12 @@ Partial Public Class Web_UI_BootstrapDefault
         End Select
     End Sub
 
-    ''' <summary>newpass.html: the system password of the controller (oldpass, newpass, new2pass).</summary>
+    ''' <summary>newpass.html: the system password of the controller (oldpass, newpass, new2pass), changed by the LinuxTools page.</summary>
     Private Sub NewPassPost(ByRef state As StateObject, ByVal data As String)
         Dim parts = HttpUtility.ParseQueryString(data)
-        If parts("action") <> "changepass" Then Exit Sub
-        Dim oldpass As String = If(parts("oldpass"), "")
-        Dim newpass As String = If(parts("newpass"), "")
-        If newpass <> parts("new2pass") Then
-            pageCommands.Add("popwarningmessage", "System passwords do not match. Nothing changed.")
-        ElseIf newpass.Length < 8 Then
-            pageCommands.Add("popwarningmessage", "System password is too short (8 characters minimum). Nothing changed.")
-        ElseIf (oldpass & newpass).IndexOfAny((" '""`$\;&|<>()*?[]{}~" & vbTab & vbCr & vbLf).ToCharArray()) >= 0 Then
-            pageCommands.Add("popwarningmessage", "System passwords may not contain spaces or shell special characters.")
-        Else
-            Dim LC As New Global_Utils.LinuxCommand
-            LC.Execute("./change_password.sh", "homeseer " & oldpass & " " & newpass, True)
-            If (LC.StandardOutput & " " & LC.StandardError).ToLower.Contains("password changed") Then
-                Try
-                    File.WriteAllText("/home/homeseer/system_password_changed", "yes")
-                Catch ex As Exception
-                End Try
-                pageCommands.Add("popsuccessmessage", "System password changed")
-            Else
-                pageCommands.Add("popwarningmessage", "Password change failed, maybe the old password was incorrect?")
-            End If
-        End If
+        If parts("pass_submit") <> "Submit" Then Exit Sub
+        AddReply(Web_UI_LinuxToolsPage.postBackProc(state, "pass_submit=Submit&oldpass=" & HttpUtility.UrlEncode(parts("oldpass")) &
+                 "&newpass=" & HttpUtility.UrlEncode(parts("newpass")) & "&new2pass=" & HttpUtility.UrlEncode(parts("new2pass"))))
     End Sub
 
     ''' <summary>editscript.html?file=name: saves the posted scripttext over the file in the scripts folder.</summary>

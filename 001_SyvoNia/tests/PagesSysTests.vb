@@ -1,0 +1,194 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports HomeSeerAPI.EnergyAPIModule
+
+' The system pages of the default page builder (log, energy, backup, system, new password, Linux
+' tools, script editor) rendered from their templates with the program's data, and their forms posted
+' as the page script posts them, to the handlers that read them.
+
+Public Class PagesSysTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly F As WebServerFixture
+    Private ReadOnly Page As Scheduler.clsPageBuilder
+
+    Public Sub New(ByVal f As WebServerFixture)
+        Me.F = f
+        Page = Scheduler.clsPageBuilder.findRegisteredPage("default")
+        If Page Is Nothing Then Page = New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+        If SyvoNia.Global_Vars.Web_UI_LinuxToolsPage Is Nothing Then SyvoNia.Global_Vars.Web_UI_LinuxToolsPage = New SyvoNia.Web_UI_LinuxToolsPageBuilder("LinuxTools")
+    End Sub
+
+    Private Function Render(ByVal htmlpage As String, Optional ByVal query As String = "") As String
+        Dim html As String = Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+        Assert.DoesNotContain("{{", html)
+        Return html
+    End Function
+
+    ''' <summary>
+    ''' Posts a form of the page as html/js/jqaction.js does: its hidden fields, the named fields given
+    ''' (each must be a field of the form) and the button pressed (a name=value of one of its buttons).
+    ''' Returns the reply: part name to [key, value] pairs.
+    ''' </summary>
+    Private Function Post(ByVal htmlpage As String, ByVal html As String, ByVal formId As String, ByVal button As String, ParamArray fields() As String) As Dictionary(Of String, List(Of String()))
+        Dim form As String = Regex.Match(html, "<form id=""" & formId & """.*?</form>", RegexOptions.Singleline).Value
+        Assert.NotEqual("", form)
+        Dim body As New List(Of String)
+        For Each m As Match In Regex.Matches(form, "<input type=""hidden"" name=""([^""]+)"" value=""([^""]*)"">")
+            body.Add(HttpUtility.UrlEncode(m.Groups(1).Value) & "=" & HttpUtility.UrlEncode(HttpUtility.HtmlDecode(m.Groups(2).Value)))
+        Next
+        For Each item As String In fields
+            Dim name As String = item.Substring(0, item.IndexOf("="))
+            Assert.Matches("<(input|select|textarea)[^>]* name=""" & name & """", form)
+            body.Add(HttpUtility.UrlEncode(name) & "=" & HttpUtility.UrlEncode(item.Substring(name.Length + 1)))
+        Next
+        If button IsNot Nothing Then
+            Dim name As String = button.Substring(0, button.IndexOf("="))
+            Assert.Contains("<button type=""submit"" name=""" & name & """ value=""" & button.Substring(name.Length + 1) & """", form)
+            body.Add(button)
+        End If
+        Return PostBody(htmlpage, String.Join("&", body))
+    End Function
+
+    Private Function PostBody(ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
+        Dim reply As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(reply)
+    End Function
+
+    Private Shared Sub WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
+        Dim until As Date = Now.AddSeconds(seconds)
+        Do Until cond()
+            If Now > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
+            Threading.Thread.Sleep(50)
+        Loop
+    End Sub
+
+    <Fact>
+    Public Sub TheLogPageListsTheLogAndItsFormsSearchAndExportIt()
+        SyvoNia.SC_Main.AppStartDateTime = Now.AddMinutes(-1)
+        SyvoNia.Global_Vars2.gLogSystem = Nothing
+        GetType(SyvoNia.SC_Main).GetMethod("StartUp_StartLogging", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New SyvoNia.SC_Main, Nothing)
+        Dim hs = New Scheduler.hsapplication
+        SyvoNia.Global_Vars2.hsiface = hs
+        Dim token As String = "tok" & Guid.NewGuid.ToString("N")
+        For i = 1 To 6
+            hs.WriteLog("PageTest", If(i = 3, token & " found", "line " & i))
+        Next
+        Dim html As String = Render("log.html")
+        Post("log.html", html, "log_filter_form", "action=reset_time_filter")
+        WaitFor(Function() Render("log.html").Contains(token))
+
+        html = Render("log.html")
+        Assert.Matches("<td>PageTest</td><td>[^<]*</td><td>" & token & " found</td>", html)
+        Assert.Contains("<option value=""PageTest"">PageTest</option>", html)
+
+        Dim reply = Post("log.html", html, "log_search_form", "action=search_log", "search_log_phrase=" & token)
+        Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(reply("pageCommands")))
+        html = Render("log.html")
+        Assert.Contains("value=""" & token & """", html)
+        Assert.Contains(token & " found", html)
+        Assert.DoesNotContain("line 4", html)
+
+        reply = Post("log.html", html, "log_page_form", "action=export")
+        Assert.Equal({"newpage", "log.html?show_download=true"}, Assert.Single(reply("pageCommands")))
+        Assert.Contains(token & " found", File.ReadAllText(Path.Combine(F.Root, "html", "export", "log.txt")))
+        Assert.Contains("href=""/export/log.txt""", Render("log.html", "show_download=true"))
+
+        Post("log.html", html, "log_search_form", "action=clear_search")
+        Assert.Contains("line 4", Render("log.html"))
+    End Sub
+
+    <Fact>
+    Public Sub TheEnergyPageShowsTheMetersStatsAndItsFormChoosesTheMeters()
+        SyvoNia.Global_Vars.gEnableEnergy = True
+        SyvoNia.Global_Vars.gEnergySizeMB = 50
+        SyvoNia.Global_Vars2.HSDBEnergy = Nothing
+        SyvoNia.Global_Utils.StartUp_StartEnergy_Real()
+        SyvoNia.Global_Vars.WebUIEnergyPage = New SyvoNia.WebUIEnergyPageBuilder("Energy")
+        Dim hs = New Scheduler.hsapplication
+        SyvoNia.Global_Vars2.hsiface = hs
+        Dim name As String = "Meter" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        Dim meter As Integer = hs.NewDeviceRef(name)
+        Dim other As Integer = hs.NewDeviceRef("Other" & name)
+        For Each m In {meter, other}
+            Assert.True(hs.Energy_AddData(m, New EnergyData(enumEnergyDirection.Consumed) With {.dvRef = m, .Amount = 1, .Rate = 0.5, .Amount_Start = Date.Today.AddMinutes(10), .Amount_End = Date.Today.AddMinutes(20)}))
+        Next
+        WaitFor(Function() SyvoNia.Global_Vars2.HSDBEnergy.CountEnergyDetail() = 2)
+
+        Dim html As String = Render("energy.html")
+        Assert.Matches("<img src=""/images/Energy/[^""]+\.\w+""", html)
+        Assert.Matches("<option value=""\d+"" selected>", html)
+        Assert.Matches("Today:</td><td class=""tablecell"">2</td>", html)
+        Assert.Matches("<button type=""submit"" name=""ref"" value=""" & meter & """>\[x\]</button> \S*" & name, html)
+
+        Dim reply = Post("energy.html", html, "energy_devices_form", "ref=" & meter)
+        Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(reply("pageCommands")))
+        html = Render("energy.html")
+        Assert.Matches("value=""" & meter & """>\[ \]</button> \S*" & name, html)
+        Assert.Matches("value=""" & other & """>\[x\]</button> ", html)
+    End Sub
+
+    <Fact>
+    Public Sub TheBackupPageMakesABackupListsItAndPreparesItsRestore()
+        For Each d In {"scripts", Path.Combine("html", "backups")}
+            Directory.CreateDirectory(Path.Combine(F.Root, d))
+        Next
+        SyvoNia.BackupManager.Init()
+        Dim html As String = Render("backup.html")
+        Dim reply = Post("backup.html", html, "backup_form", Nothing)
+        Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Running")
+        WaitFor(Function() SyvoNia.BackupManager.backup_status = "Completed OK" OrElse SyvoNia.BackupManager.backup_status.StartsWith("Failed"), 60)
+        ' the page's timer asks for the progress
+        Assert.Contains("return 'action=status';", html)
+        Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Completed OK (100%)")
+
+        reply = Post("backup.html", html, "restore_date_form", Nothing, "date=" & Date.Today.ToString("yyyy-MM-dd"))
+        Dim list As String = Assert.Single(reply("divToUpdate"), Function(p) p(0) = "restore_list")(1)
+        Dim file As String = Regex.Match(list, "<option value=""([^""]+)""").Groups(1).Value
+        Assert.True(IO.File.Exists(Path.Combine(F.Root, "html", "backups", file)))
+
+        reply = Post("backup.html", html, "restore_form", Nothing, "file=" & file)
+        Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).Contains(file))
+        WaitFor(Function() SyvoNia.BackupManager.restore_prep_progress = 100 OrElse SyvoNia.BackupManager.restore_error <> "")
+        Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).StartsWith("Restore is ready"))
+        Directory.Delete(Path.Combine(F.Root, "RestoreConfig"), True)
+    End Sub
+
+    <Fact>
+    Public Sub TheSystemPagesHandTheirPostsToTheLinuxToolsPage()
+        Dim html As String = Render("system.html", "action=restart_system")
+        Assert.Contains("restart system?", html)
+        Dim reply = Post("system.html", html, "system_form", Nothing)
+        Assert.Equal({"newpage", "LinuxTools?restart=yes"}, Assert.Single(reply("pageCommands")))
+
+        html = Render("newpass.html")
+        reply = Post("newpass.html", html, "newpass_form", Nothing, "oldpass=old", "newpass=longenough1", "new2pass=longenough2")
+        Assert.Equal({"popmessage", "System passwords do not match. Nothing changed"}, Assert.Single(reply("pageCommands")))
+
+        ' without the system's password check there is no login to the tools
+        html = Render("linuxtools.html")
+        reply = Post("linuxtools.html", html, "toolslogin_form", Nothing, "toolsuser=", "toolspassword=guess")
+        Assert.Equal({"popmessage", "Password incorrect."}, Assert.Single(reply("pageCommands")))
+        reply = Post("linuxtools.html", html, "command_form", Nothing, "commandtext=ls")
+        Assert.Equal({"newpage", "LinuxTools?show_tools=yes"}, Assert.Single(reply("pageCommands")))
+        Assert.Empty(reply("divToUpdate"))
+    End Sub
+
+    <Fact>
+    Public Sub TheScriptEditorShowsAScriptAndSavesItsNewText()
+        Directory.CreateDirectory(Path.Combine(F.Root, "scripts"))
+        Dim name As String = "s" & Guid.NewGuid.ToString("N") & ".vb"
+        Dim file As String = Path.Combine(F.Root, "scripts", name)
+        IO.File.WriteAllText(file, "Sub Main(p As Object)" & vbLf & "End Sub")
+
+        Dim html As String = Render("editscript.html", "file=" & name)
+        Assert.Contains("<a href=""/editscript.html?file=" & name & """>", html)
+        Assert.Contains(">Sub Main(p As Object)" & vbLf & "End Sub</textarea>", html)
+        Dim reply = Post("editscript.html", html, "editscript_form", Nothing, "scripttext=Sub Main(p As Object) ' & < changed" & vbLf & "End Sub")
+        Assert.Equal("popsuccessmessage", Assert.Single(reply("pageCommands"))(0))
+        Assert.Equal("Sub Main(p As Object) ' & < changed" & vbLf & "End Sub", IO.File.ReadAllText(file))
+        IO.File.Delete(file)
+    End Sub
+
+End Class
