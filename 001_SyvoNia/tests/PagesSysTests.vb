@@ -100,6 +100,20 @@ Public Class PagesSysTests
     End Sub
 
     <Fact>
+    Public Sub TheLogFilterShowsTheEndDateItWasGivenAlsoWithShortTimes()
+        Dim shortTime As Boolean = SyvoNia.Global_Vars.gLogShortTime
+        SyvoNia.Global_Vars.gLogShortTime = True
+        Try
+            Dim day As Date = Date.Today.AddDays(-3)
+            Post("log.html", Render("log.html"), "log_filter_form", "action=apply_filter", "end_date=" & day.ToString("yyyy-MM-dd"))
+            Assert.Contains("name=""end_date"" value=""" & day.ToString("d") & """", Render("log.html"))
+        Finally
+            SyvoNia.Global_Vars.gLogShortTime = shortTime
+            SyvoNia.Web_UI_Log_Globals.Log_Date_End = Date.MaxValue
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheEnergyPageShowsTheMetersStatsAndItsFormChoosesTheMeters()
         SyvoNia.Global_Vars.gEnableEnergy = True
         SyvoNia.Global_Vars.gEnergySizeMB = 50

@@ -262,7 +262,7 @@ Partial Module Global_UtilsHS4
                 ' Date.MaxValue means no end date is set, so the field is shown empty.
                 If (Web_UI_Log_Globals.Log_Date_End = Date.MaxValue) Then Return ""
                 If gLogShortTime Then
-                    log_end = Web_UI_Log_Globals.Log_Date_End.ToString("HH:mm")
+                    log_end = Web_UI_Log_Globals.Log_Date_End.ToString("d")
                 Else
                     log_end = Web_UI_Log_Globals.Log_Date_End.ToString(DateTimeFormatInfo.CurrentInfo.ShortDatePattern)
                 End If
