@@ -149,6 +149,7 @@ Public Class PagesSysTests
             Directory.CreateDirectory(Path.Combine(F.Root, d))
         Next
         SyvoNia.BackupManager.Init()
+        SyvoNia.BackupManager.backup_status = ""
         Dim html As String = Render("backup.html")
         Dim reply = Post("backup.html", html, "backup_form", Nothing)
         Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Running")
