@@ -1,0 +1,117 @@
+Imports System.Text.RegularExpressions
+
+' The device pages of the default page builder (devices, search, device properties), rendered through
+' their templates and posted to as their forms and controls post, behind the licence gate as the server
+' hands a request on.
+
+Public Class PagesDevicesTests
+    Implements IClassFixture(Of WebServerFixture)
+
+    Private ReadOnly Page As New SyvoNia.Web_UI_BootstrapDefault("default" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly Hs As New Scheduler.hsapplication
+
+    Public Sub New(ByVal f As WebServerFixture)
+        SyvoNia.Global_Vars2.hsiface = Hs
+        ' the location labels that the settings give at the start
+        If SyvoNia.Global_Vars.gLocLabel Is Nothing Then SyvoNia.Global_Vars.gLocLabel = "Room"
+        If SyvoNia.Global_Vars.gLocLabel2 Is Nothing Then SyvoNia.Global_Vars.gLocLabel2 = "Floor"
+    End Sub
+
+    Private Function Render(ByVal htmlpage As String, ByVal query As String) As String
+        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+    End Function
+
+    ''' <summary>A post-back's reply as the page script reads it: part name to [key, value] pairs.</summary>
+    Private Function Post(ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
+        Dim json As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
+    End Function
+
+    Private Shared Function Part(ByVal reply As Dictionary(Of String, List(Of String())), ByVal name As String, ByVal key As String) As String
+        Return reply(name).First(Function(p) p(0) = key)(1)
+    End Function
+
+    Private Function NewLamp(ByVal name As String) As Integer
+        Dim ref As Integer = Hs.NewDeviceRef(name)
+        For Each v In {0, 100}
+            Hs.DeviceVSP_AddPair(ref, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = If(v = 0, "Off", "On")})
+        Next
+        Return ref
+    End Function
+
+    <Fact>
+    Public Sub TheDevicesPageControlsADeviceUpdatesItsRowAndFiltersTheList()
+        Dim name As String = "Lamp" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        Dim lamp As Integer = NewLamp(name)
+        Dim other As Integer = NewLamp("Other" & Guid.NewGuid.ToString("N"))
+
+        Dim html As String = Render("devices.html", "")
+        Assert.Matches("<tbody id=""card_update_" & lamp & """><tr id=""dev_" & lamp & """>(.|\n)*?>Off</td>", html)
+        ' the On button that the program builds, posted with its attributes as the page's script does
+        Dim onButton As Match = Regex.Match(html, "<button id='but_" & lamp & "' ref='" & lamp & "' ccindex='(\d+)' action='control'[^>]*value='100'>On</button>")
+        Assert.True(onButton.Success)
+        Post("devices.html", "action=control&ref=" & lamp & "&ccindex=" & onButton.Groups(1).Value & "&value=100")
+        Dim until As Date = Now.AddSeconds(5)
+        Do While Hs.DeviceValueEx(lamp) <> 100 AndAlso Now < until
+            Threading.Thread.Sleep(20)
+        Loop
+        Assert.Equal(100.0, Hs.DeviceValueEx(lamp))
+
+        ' the page's status poll, with the device count it was rendered with, redraws the changed row
+        Dim count As String = Regex.Match(html, "action=update_status&device_count=(\d+)").Groups(1).Value
+        Dim status = Post("devices.html", "action=update_status&device_count=" & count)
+        Assert.Contains("<td id=""status_" & lamp & """>On</td>", Part(status, "divToUpdate", "card_update_" & lamp))
+
+        Dim filtered = Post("devices.html", "action=select_filter&filter=" & name)
+        Try
+            Dim list As String = Part(filtered, "divToUpdate", "devices-main-html")
+            Assert.Contains(">" & name & "</a>", list)
+            Assert.DoesNotContain("dev_" & other & """", list)
+            Assert.Contains("value=""any=" & name & """", Part(filtered, "divToUpdate", "devices-filters-html"))
+        Finally
+            Assert.Equal("/devices.html", Part(Post("devices.html", "action=clear_filter"), "pageCommands", "newpage"))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheSearchPageLinksTheDevicesThatMatch()
+        Dim name As String = "Heater" & Guid.NewGuid.ToString("N")
+        Dim heater As Integer = NewLamp(name)
+        Dim html As String = Render("search.html", "search_data=" & name.ToUpper)
+        Assert.Contains("<a href=""/devices.html?ref=" & heater & "&subpage=devprop"">" & name & "</a>", html)
+        Assert.Contains("<li>Nothing found.</li>", Render("search.html", "search_data=" & Guid.NewGuid.ToString("N")))
+    End Sub
+
+    <Fact>
+    Public Sub ANewDevicesPropertiesAreShownSavedAndItIsDeleted()
+        Dim name As String = "Porch" & Guid.NewGuid.ToString("N")
+        Dim created = Post("devices.html", "action=new_device&device_type=virtual&virtual_device_name=" & name)
+        Dim link As String = Part(created, "pageCommands", "newpage")
+        Dim ref As Integer = CInt(Regex.Match(link, "ref=(\d+)&subpage=devprop").Groups(1).Value)
+        Dim dv As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(ref)
+        Assert.Equal(name, dv.HSName)
+        Dim feature As Integer = dv.HSAssociatedDevices(0)
+
+        ' the link that the post hands on renders the device's settings tab
+        Dim html As String = Render("devices.html", link.Substring(link.IndexOf("?") + 1))
+        Assert.Contains("<input type=""text"" name=""name"" value=""" & name & """>", html)
+        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" >", html)
+
+        ' the settings form as the browser sends it: a checked box as "on", an unchecked one left out
+        Dim saved = Post("devprop.html", "action=save_device_properties&ref=" & ref & "&fromtab=settings&name=Porch2" & name & "&location=Garden&location2=Outside&dvmisc_8=on&user_Any=on")
+        Assert.Equal("devices.html", Part(saved, "pageCommands", "newpage"))
+        Assert.Equal("Porch2" & name, dv.HSName)
+        Assert.Equal("Garden", dv.HSLocation)
+        Assert.True(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
+        Assert.False(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.SHOW_AS_SCENE))
+        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" checked>", Render("devices.html", "ref=" & ref & "&subpage=devprop"))
+
+        ' the features tab as the page loads it, and a feature's display set from it
+        Assert.Contains("<tr id=""feature_" & feature & """>", Part(Post("devprop.html", "action=devprop_tab_html&tab=features&ref=" & ref), "divToUpdate", "featurestabhtml"))
+        Dim shown = Post("devprop.html", "action=save_display_options&ref=" & ref & "&featureref=" & feature & "&group1=option-important")
+        Assert.Contains("<option value=""option-important"" selected>", Part(shown, "divToUpdate", "featurestabhtml"))
+
+        Assert.Equal("devices.html", Part(Post("devprop.html", "action=delete&ref=" & ref), "pageCommands", "newpage"))
+        Assert.Null(Scheduler.Global_Utils.GetDeviceByRef(ref))
+    End Sub
+End Class
