@@ -111,6 +111,14 @@ Public Class PagesDevicesTests
         Dim shown = Post("devprop.html", "action=save_display_options&ref=" & ref & "&featureref=" & feature & "&group1=option-important")
         Assert.Contains("<option value=""option-important"" selected>", Part(shown, "divToUpdate", "featurestabhtml"))
 
+        ' a feature's value pair edited from the status tab: the first post opens it, the second saves the form
+        Dim status As String = Render("devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature)
+        Dim onIndex As String = Regex.Match(status, "name=""index"" value=""(\d+)"">\s*<input type=""text"" name=""vsp_value"" value=""100""").Groups(1).Value
+        Post("devprop.html", "action=edit_pair&pair_ref=" & feature & "&index=" & onIndex)
+        Post("devprop.html", "action=edit_pair&ref=" & feature & "&pair_ref=" & feature & "&index=" & onIndex & "&vsp_value=100&vsp_status=Bright")
+        Assert.Equal("Bright", Scheduler.Global_Utils.GetDeviceByRef(feature).VSPairs.GetAllPairs().Single(Function(p) p.Value = 100).Status)
+        Assert.Contains("<input type=""text"" name=""vsp_status"" value=""Bright"">", Render("devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature))
+
         Assert.Equal("devices.html", Part(Post("devprop.html", "action=delete&ref=" & ref), "pageCommands", "newpage"))
         Assert.Null(Scheduler.Global_Utils.GetDeviceByRef(ref))
     End Sub
