@@ -113,7 +113,7 @@ Public Class PagesPluginsTests
             Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
         Finally
             Scheduler.PluginUtil.pluginSetting.RemovePlugin("Plug " & id, "")
-            Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h.PluginId = id)
+            Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h IsNot Nothing AndAlso h.PluginId = id)
             RemovePlugin(id, "Plug " & id)
         End Try
     End Sub

@@ -28,7 +28,7 @@ Public Class WebServerFixture
             File.Copy(f, dest)
         Next
         File.WriteAllText(Path.Combine(Root, "html", "css", "t.css"), Css)
-        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & Port & vbLf & "gServerAddressBind=127.0.0.1" & vbLf)
+        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & Port & vbLf & "gServerAddressBind=127.0.0.1" & vbLf & "gUpdateServerURL=http://127.0.0.1:" & Port & "/updates4/" & vbLf)
         Scheduler.Global_Vars2.gExePath = Root
         SyvoNia.Global_Vars.gSettingsINI = New SyvoNia.CiniFile With {.INIFile = Path.Combine(Root, "Config", "settings.ini")}
         SyvoNia.Global_Vars.gWebSvrPort = Port
