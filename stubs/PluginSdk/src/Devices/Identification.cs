@@ -15,11 +15,11 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         Niobe_Z_Wave_Device = 8,
     }
 
+    // the host's pages take type 8 for a thermostat and 10 for a media device (AV control)
     public enum EDeviceType
     {
         Generic = 0,
         Unknown = Generic,
-        AVControl,
         Drape,
         EntryControl,
         Fan,
@@ -27,8 +27,9 @@ namespace HomeSeer.PluginSdk.Devices.Identification
         Light,
         Lock,
         RemoteControl,
+        Thermostat = 8,
         Switch,
-        Thermostat,
+        AVControl = 10,
     }
 
     public enum EFeatureType
