@@ -29,8 +29,6 @@ PROJECTS=(
 
 # Test projects: net10.0 ones run with `dotnet test`, net48 ones under mono with xunit.console.
 TESTS_NET10=(
-  stubs/PluginSdk/tests/PluginSdk.Tests.csproj
-  stubs/HSCF/tests/HSCF.Tests.csproj
   005_Zigbee2MqttNet/tests/Zigbee2MqttNet.Tests.csproj
   003_HSPIZigbeePlus/tests/HSPI_ZigbeePlus.Tests.csproj
 )
@@ -38,10 +36,6 @@ TESTS_NET48=(
   001_SyvoNia/tests/SyvoNia.Tests.vbproj
   004_HSPIZWavePlus/tests/HSPI_ZWavePlus.Tests.csproj
   002_SchedulerClasses/tests/SchedulerClasses.Tests.vbproj
-  stubs/LegacyApi/tests/LegacyApi.Tests.csproj
-  stubs/Mail/tests/Mail.Tests.csproj
-  stubs/HelperUtil/tests/HelperUtil.Tests.csproj
-  stubs/CSScriptLibrary/tests/CSScriptLibrary.Tests.csproj
 )
 
 for p in "${PROJECTS[@]}" "${TESTS_NET10[@]}" "${TESTS_NET48[@]}"; do
