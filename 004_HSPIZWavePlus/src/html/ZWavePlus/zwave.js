@@ -23,23 +23,23 @@ function zwApply(actions) {
     switch (a.action) {
       case 'show': case 'show_dialog': if (e) e.style.display = ''; break;
       case 'hide': case 'hide_dialog': if (e) e.style.display = 'none'; break;
-      case 'set_text': if (e) e.textContent = a.data; break;
-      case 'set_html': if (e) e.innerHTML = a.data; break;
-      case 'set_value': if (e) e.value = a.data; break;
-      case 'set_data_orig': if (e) e.dataset.orig = a.data; break;
-      case 'set_home_id_attr': if (e) e.dataset.homeId = a.data; break;
-      case 'set_node_id_attr': if (e) e.dataset.nodeId = a.data; break;
-      case 'add_class': if (e) e.classList.add(a.data); break;
-      case 'remove_class': if (e) e.classList.remove(a.data); break;
-      case 'add_prop': if (e) e[a.data] = true; break;
-      case 'remove_prop': if (e) e[a.data] = false; break;
+      case 'set_text': if (e) e.textContent = a.value; break;
+      case 'set_html': if (e) e.innerHTML = a.value; break;
+      case 'set_value': if (e) e.value = a.value; break;
+      case 'set_data_orig': if (e) e.dataset.orig = a.value; break;
+      case 'set_home_id_attr': if (e) e.dataset.homeId = a.value; break;
+      case 'set_node_id_attr': if (e) e.dataset.nodeId = a.value; break;
+      case 'add_class': if (e) e.classList.add(a.value); break;
+      case 'remove_class': if (e) e.classList.remove(a.value); break;
+      case 'add_prop': if (e) e[a.value] = true; break;
+      case 'remove_prop': if (e) e[a.value] = false; break;
       case 'scroll_bot': if (e && e.closest('div')) e.closest('div').scrollTop = 1e9; break;
       case 'next_step': zwStep(a.selector, +e.dataset.step + 1); break;
-      case 'set_step': zwStep(a.selector, +a.data); break;
-      case 'popwarningmessage': case 'popsuccessmessage': alert(a.data); break;
-      case 'pophtmlsuccessmessage': var d = document.createElement('div'); d.innerHTML = a.data; alert(d.textContent); break;
+      case 'set_step': zwStep(a.selector, +a.value); break;
+      case 'popwarningmessage': case 'popsuccessmessage': alert(a.value); break;
+      case 'pophtmlsuccessmessage': var d = document.createElement('div'); d.innerHTML = a.value; alert(d.textContent); break;
       case 'reload_page': location.reload(); break;
-      case 'callback': setTimeout(function () { zwPost(JSON.parse(a.data)); }, +a.selector); break;
+      case 'callback': setTimeout(function () { zwPost(JSON.parse(a.value)); }, +a.selector); break;
       case 'select_device': case 'select_function': if (window.zwOnSelect) window.zwOnSelect(a.action); break;
       // init_select, init_tooltips, destroy_feedback: the plain widgets need no set-up.
     }
