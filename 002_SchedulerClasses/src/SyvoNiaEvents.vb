@@ -34,28 +34,12 @@ Public Class SyvoNiaEvents
         mInstance?.DoDBConfigItemRaiseEvent?.Invoke(DoWhat, SaveThis, ref)
     End Sub
 
-    Public Shared Sub SetSetupChangeEvent(section As String, key As String, value As String)
-        mInstance?.SetSetupChangeEventRaiseEvent?.Invoke(section, key, value)
-    End Sub
-
-    Public Shared Sub ControlDevice(inCC As Object, LogIt As Boolean, From As String)
-        mInstance?.ControlDeviceRaiseEvent?.Invoke(inCC, LogIt, From)
-    End Sub
-
     Public Shared Sub SetDevValue(Ref As Integer, Value As Double, trigger_event As Boolean)
         mInstance?.SetDevValueRaiseEvent?.Invoke(Ref, Value, trigger_event)
     End Sub
 
-    Public Shared Sub RemoveDeviceFromHomeSeer(ByRef dv As DeviceClass)
-        mInstance?.RemoveDeviceFromHomeSeerRaiseEvent?.Invoke(dv)
-    End Sub
-
     Public Shared Sub QueueDeviceSave(whatToDo As DBDoWhat, ByRef device As DeviceClass)
         mInstance?.QueueDeviceSaveRaiseEvent?.Invoke(whatToDo, device)
-    End Sub
-
-    Public Shared Sub UnregisterPluginLinks(PluginName As String, InstanceName As String)
-        mInstance?.UnregisterPluginLinksRaiseEvent?.Invoke(PluginName, InstanceName)
     End Sub
 
     Public Shared Sub WriteMon(mtype As String, msg As String, color As String, Pri As Integer, sFrom As String, ErrorCode As Integer, DoSetEvent As Boolean)
