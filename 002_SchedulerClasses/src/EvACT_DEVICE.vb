@@ -249,18 +249,6 @@ Public Class EvACT_DEVICE
     End Function
 
     ''' <summary>
-    ''' The name of a device, or "(Device ref n not found)".
-    ''' </summary>
-    Friend Shared Function DeviceNameByRef(dvRef As Integer) As String
-        Try
-            Dim dv As DeviceClass = GetDeviceByRef(dvRef)
-            If dv IsNot Nothing Then Return DeviceName(dv, False, False, False)
-        Catch ex As Exception
-        End Try
-        Return "(Device ref " & dvRef.ToString & " not found)"
-    End Function
-
-    ''' <summary>
     ''' The ref carried in a control id's extra part, "dvRef123" (0 when absent).
     ''' </summary>
     Friend Shared Function RefFromAdditional(sAdditional As String) As Integer
@@ -306,7 +294,7 @@ Public Class EvACT_DEVICE
                 Dim sRef As String = "_dvRef" & d.dvRef.ToString
                 sb.Append(Web_UI_Util.HTML_StartRow("", "", HTML_Align.NONE, "", HTML_VertAlign.NONE))
                 sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NONE, 0, ""))
-                sb.Append("Set " & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & DeviceNameByRef(d.dvRef) & "</font> to ")
+                sb.Append("Set " & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & DeviceName(d.dvRef) & "</font> to ")
                 sb.Append("</td>")
                 sb.Append(Web_UI_Util.HTML_StartCell("", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NONE, 0, ""))
                 sb.Append(ValueControl("DevValue" & sUnique & sRef, d) & " status text " & New clsJQuery.jqTextBox("DevString" & sUnique & sRef, "text", d.dvString, "Events", 20, True).Build)
@@ -390,7 +378,7 @@ Public Class EvACT_DEVICE
         Dim sb As New Text.StringBuilder
         For Each d As clsDevAction In DVGetAll()
             If sb.Length > 0 Then sb.Append("<br>" & vbCrLf)
-            sb.Append("Set Device " & sel & DeviceNameByRef(d.dvRef) & "</font> to " & sel & d.ControlLabel & "</font>")
+            sb.Append("Set Device " & sel & DeviceName(d.dvRef) & "</font> to " & sel & d.ControlLabel & "</font>")
             If Not Global_Utils.StringIsNullOrEmpty(d.dvString) Then sb.Append(" and its status to " & sel & d.dvString & "</font>")
         Next
         If delay.TotalSeconds > 0 Then sb.Append("<br>" & vbCrLf & "after a delay of " & sel & Global_Utils.FormatTimeSpan(delay, True, True, False) & "</font>")

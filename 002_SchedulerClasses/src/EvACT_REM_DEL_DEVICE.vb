@@ -132,7 +132,7 @@ Public Class EvACT_REM_DEL_DEVICE
                 For Each r As Integer In selected_devices
                     Dim cb As New clsJQuery.jqCheckBox("DevRemove" & sUnique & "_dvRef" & r.ToString, "Remove", "Events", True, True)
                     cb.checked = False
-                    sb.Append(Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & EvACT_DEVICE.DeviceNameByRef(r) & "</font> " & cb.Build & "<br>" & vbCrLf)
+                    sb.Append(Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & DeviceName(r) & "</font> " & cb.Build & "<br>" & vbCrLf)
                 Next
             End If
             sb.Append("Add a device: " & EvACT_DEVICE.DeviceDropList("ActionDeviceList" & sUnique, 0).Build)
@@ -179,7 +179,7 @@ Public Class EvACT_REM_DEL_DEVICE
         Dim s As String = "Remove the delayed device actions of "
         Dim first As Boolean = True
         For Each r As Integer In selected_devices
-            s &= If(first, "", ", ") & sel & EvACT_DEVICE.DeviceNameByRef(r) & "</font>"
+            s &= If(first, "", ", ") & sel & DeviceName(r) & "</font>"
             first = False
         Next
         Return s
