@@ -183,3 +183,128 @@ Public Class FeedServerStandIn
         listener.Stop()
     End Sub
 End Class
+
+''' <summary>
+''' Stand-in for a mail server (the outside one can't be had): an SMTP sink that keeps each
+''' message's recipients and data, or a POP3 mailbox holding the given messages (uid, raw text;
+''' deletions apply at QUIT), on 127.0.0.1, one client at a time.
+''' </summary>
+Public Class LocalMailServer
+    Implements IDisposable
+
+    Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly session As Action(Of StreamReader, StreamWriter)
+    Public ReadOnly Port As Integer
+
+    Private Sub New(session As Action(Of StreamReader, StreamWriter))
+        Me.session = session
+        listener.Start()
+        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim t As New Thread(AddressOf AcceptLoop)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    Private Sub AcceptLoop()
+        Try
+            Do
+                Using c As TcpClient = listener.AcceptTcpClient()
+                    Dim s As NetworkStream = c.GetStream()
+                    session(New StreamReader(s, Encoding.ASCII), New StreamWriter(s, Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True})
+                End Using
+            Loop
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        listener.Stop()
+    End Sub
+
+    Public Shared Function Smtp(received As List(Of ([To] As List(Of String), Data As String))) As LocalMailServer
+        Return New LocalMailServer(
+            Sub(r, w)
+                w.WriteLine("220 localhost ready")
+                Dim rcpt As New List(Of String)
+                Dim line As String = r.ReadLine()
+                Do While line IsNot Nothing
+                    Dim cmd As String = Left(line, 4).ToUpperInvariant()
+                    Select Case cmd
+                        Case "EHLO", "HELO"
+                            w.WriteLine("250-localhost")
+                            w.WriteLine("250 8BITMIME")
+                        Case "MAIL"
+                            rcpt.Clear()
+                            w.WriteLine("250 ok")
+                        Case "RCPT"
+                            rcpt.Add(line.Substring(line.IndexOf("<"c) + 1).TrimEnd(">"c))
+                            w.WriteLine("250 ok")
+                        Case "DATA"
+                            w.WriteLine("354 go on")
+                            Dim data As New StringBuilder
+                            line = r.ReadLine()
+                            Do While line IsNot Nothing AndAlso line <> "."
+                                data.AppendLine(line)
+                                line = r.ReadLine()
+                            Loop
+                            received.Add((rcpt.ToList(), data.ToString()))
+                            w.WriteLine("250 queued")
+                        Case "QUIT"
+                            w.WriteLine("221 bye")
+                            Return
+                        Case Else
+                            w.WriteLine("250 ok")
+                    End Select
+                    line = r.ReadLine()
+                Loop
+            End Sub)
+    End Function
+
+    Public Shared Function Pop3(box As List(Of (Uid As String, Raw As String))) As LocalMailServer
+        Return New LocalMailServer(
+            Sub(r, w)
+                w.WriteLine("+OK ready")
+                Dim deleted As New HashSet(Of Integer)
+                Dim line As String = r.ReadLine()
+                Do While line IsNot Nothing
+                    Dim p As String() = line.Split(" "c)
+                    Dim n As Integer = 0
+                    If p.Length > 1 Then Integer.TryParse(p(1), n)
+                    Select Case p(0).ToUpperInvariant()
+                        Case "CAPA"
+                            For Each l As String In {"+OK", "USER", "UIDL", "TOP", "."}
+                                w.WriteLine(l)
+                            Next
+                        Case "STAT"
+                            w.WriteLine("+OK " & box.Count & " " & box.Sum(Function(m) m.Raw.Length))
+                        Case "UIDL"
+                            w.WriteLine("+OK")
+                            For i As Integer = 0 To box.Count - 1
+                                w.WriteLine((i + 1) & " " & box(i).Uid)
+                            Next
+                            w.WriteLine(".")
+                        Case "RETR", "TOP"
+                            Dim raw As String = box(n - 1).Raw
+                            If p(0).ToUpperInvariant() = "TOP" Then raw = raw.Substring(0, raw.IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal) + 2)
+                            w.WriteLine("+OK")
+                            For Each l As String In raw.Replace(vbCrLf, vbLf).Split(vbLf(0))
+                                w.WriteLine(If(l.StartsWith("."), "." & l, l))
+                            Next
+                            w.WriteLine(".")
+                        Case "DELE"
+                            deleted.Add(n - 1)
+                            w.WriteLine("+OK")
+                        Case "QUIT"
+                            For Each i As Integer In deleted.OrderByDescending(Function(x) x)
+                                box.RemoveAt(i)
+                            Next
+                            w.WriteLine("+OK bye")
+                            Return
+                        Case Else
+                            w.WriteLine("+OK")
+                    End Select
+                    line = r.ReadLine()
+                Loop
+            End Sub)
+    End Function
+End Class

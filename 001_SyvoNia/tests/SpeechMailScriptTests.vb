@@ -11,7 +11,7 @@ Imports Xunit
 
 ' Speech, voice commands, mail and scripts through the server's own code: the speech service on a
 ' free port with a speaker client in the test connected over HSCF, events run by the event engine,
-' mail against the local SMTP/POP3 servers of the mail stand-in's tests, and scripts from the
+' mail against local SMTP/POP3 stand-ins (ServicesStandIns.vb), and scripts from the
 ' scripts folder of a fresh install root.
 
 ''' <summary>A speaker client in the test: keeps what it is asked to speak.</summary>
