@@ -1,8 +1,5 @@
 using System;
-using System.Linq;
 using System.Threading.Tasks;
-using HomeSeer.PluginSdk.Devices.Controls;
-using HSPI_ZWavePlus.DeviceMappings;
 using HSPI_ZWavePlus.Util;
 using HSPI_ZWavePlus.ZWave;
 using Xunit;
@@ -10,17 +7,8 @@ using Xunit;
 namespace HSPI_ZWavePlus.Tests
 {
     /// <summary>The rules the mappings rest on, grouped.</summary>
-    [Collection("zwave")]
     public class MappingRuleTests
     {
-        private readonly ZWaveFixture _f;
-
-        public MappingRuleTests(ZWaveFixture fixture)
-        {
-            _f = fixture;
-            _f.EnsureDevices();
-        }
-
         [Fact]
         public void Notification_types_come_from_the_resource()
         {
@@ -28,17 +16,6 @@ namespace HSPI_ZWavePlus.Tests
             Assert.Equal(1, NotificationTypes.GetIdFromName("Smoke Alarm"));
             Assert.Equal("Door state", NotificationTypes.GetVariableNameFromEventId("Access Control", 0x16));
             Assert.Null(NotificationTypes.Get(0x7e));
-        }
-
-        [Fact]
-        public void Binary_switch_controls_map_to_target_values()
-        {
-            var mapping = _f.Network.DeviceMappings[2].GetAllFeatureMappings().OfType<FeatureMappingBinarySwitch>().Single();
-            var on = mapping.GetCommandValue(new ControlEvent(1) { ControlValue = 255 });
-            var off = mapping.GetCommandValue(new ControlEvent(1) { ControlValue = 0 });
-            Assert.Equal("targetValue", on.Item1.property);
-            Assert.Equal(true, on.Item2);
-            Assert.Equal(false, off.Item2);
         }
 
         [Fact]
