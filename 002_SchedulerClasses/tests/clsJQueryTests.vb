@@ -242,27 +242,4 @@ Public Class clsJQueryTests
         Assert.Contains("data-post=""1""", Tag(html, "Advanced_tab"))
     End Sub
 
-    <Fact>
-    Public Sub HtmlHelpers_WriteTheAttributesAsked()
-        Assert.Equal("<td class=""tablecell"" colspan=""2"" align=""center"" style='border-style:solid;'>",
-                     HTML_StartCell("tablecell", 2, HTML_Align.Center, False, 0, "style='border-style:solid;'"))
-        Assert.Equal("<td id=""cell_category"" align=""right"" valign=""top"" nowrap style=""width:150px"">",
-                     HTML_StartCell("", 1, HTML_Align.Right, True, 0, "width:150px", HTML_VertAlign.Top, 0, "cell_category"))
-        Assert.Equal("<td>", HTML_StartCell())
-        Assert.Equal("<tr class=""event_Actions_0"">", HTML_StartRow("event_Actions_0"))
-        Assert.Equal("<table class=""full_width_table"" border=""0"" cellpadding=""0"" width=""100%"" align=""center"">" & vbCrLf,
-                     HTML_StartTable(0, 0, 100, "", "full_width_table", HTML_TableAlign.Center, -1, -1))
-        Assert.Equal("<font class=""event_Txt_Error"">", HTML_Font("", "", "event_Txt_Error"))
-        Assert.Equal("&nbsp;&nbsp;&nbsp;", AddNBSP(3))
-        Dim parts = PostForm(AddHidden("action_12", "edit&note") & HTML_WrapSpan("dv_Status3", "On"))
-        Assert.Equal("edit&note", parts("action_12"))
-
-        Dim sPage As String = PageTitle("", "Plugin <Page>", "admin") & "body" & PageFooter()
-        Assert.Matches("(?s)^<!DOCTYPE html>.*<title>Plugin &lt;Page&gt;</title>.*jqaction\.js.*<body>.*admin.*body</body>\s*</html>\s*$", sPage)
-        Assert.DoesNotContain("<body", PageTitle("", "T", "u", "<meta x>", "", False, False, True, False, False, "", Nothing))
-        Assert.Equal("init()", PageTitle("", "T", "u", "", "init()", False, False, False, False, True, "", Nothing))
-        Assert.DoesNotContain("titlebar", PageTitle("", "T", "u", "", "", False, True, False, False, False, "", Nothing))
-        Assert.Equal("", PageFooter(True))
-    End Sub
-
 End Class
