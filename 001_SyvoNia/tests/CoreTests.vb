@@ -45,8 +45,8 @@ Public Class CoreTests
     <Fact>
     Public Sub TheServerStartsInAFreshRootAndAnswersOnTheAsciiPort()
         Using r As New CoreRoot
-            Dim port As Integer = FreePort()
-            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & FreePort() & vbLf &
+            Dim port As Integer = TouchServerFixture.FreePort()
+            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & TouchServerFixture.FreePort() & vbLf &
                 "gMyHomeSeerEnabled=False" & vbLf & "gDisableFindService=True" & vbLf & "gEnableASCIIPort=True" & vbLf & "gASCIIPort=" & port & vbLf)
             Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyvoNia.exe")
             Dim psi As New ProcessStartInfo("mono", """" & exe & """ """ & r.Root & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
@@ -149,7 +149,7 @@ Public Class CoreTests
     <Fact>
     Public Sub TheAsciiPortAnswersAnAuthorizedAdmin()
         Using r As New CoreRoot
-            Dim port As Integer = FreePort()
+            Dim port As Integer = TouchServerFixture.FreePort()
             File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gASCIIPort=" & port & vbLf)
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "admin", .password = "pw", .Rights = SyvoNia.USER_RIGHTS_ADMIN})
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "guest", .password = "g", .Rights = SyvoNia.USER_RIGHTS_GUEST})
@@ -238,14 +238,6 @@ Public Class CoreTests
             Assert.Equal("Disk almost full", Assert.Single(log.GetDBLogDataMatch()).LogText)
         End Using
     End Sub
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     Private Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
         Dim until As Date = Now.AddSeconds(seconds)

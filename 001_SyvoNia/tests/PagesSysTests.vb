@@ -56,14 +56,6 @@ Public Class PagesSysTests
         Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(reply)
     End Function
 
-    Private Shared Sub WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
-        Dim until As Date = Now.AddSeconds(seconds)
-        Do Until cond()
-            If Now > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
-            Threading.Thread.Sleep(50)
-        Loop
-    End Sub
-
     <Fact>
     Public Sub TheLogPageListsTheLogAndItsFormsSearchAndExportIt()
         SyvoNia.SC_Main.AppStartDateTime = Now.AddMinutes(-1)
@@ -77,7 +69,7 @@ Public Class PagesSysTests
         Next
         Dim html As String = Render("log.html")
         Post("log.html", html, "log_filter_form", "action=reset_time_filter")
-        WaitFor(Function() Render("log.html").Contains(token))
+        ServicesRoot.WaitFor(Function() Render("log.html").Contains(token))
 
         html = Render("log.html")
         Assert.Matches("<td>PageTest</td><td>[^<]*</td><td>" & token & " found</td>", html)
@@ -128,7 +120,7 @@ Public Class PagesSysTests
         For Each m In {meter, other}
             Assert.True(hs.Energy_AddData(m, New EnergyData(enumEnergyDirection.Consumed) With {.dvRef = m, .Amount = 1, .Rate = 0.5, .Amount_Start = Date.Today.AddMinutes(10), .Amount_End = Date.Today.AddMinutes(20)}))
         Next
-        WaitFor(Function() SyvoNia.Global_Vars2.HSDBEnergy.CountEnergyDetail() = 2)
+        ServicesRoot.WaitFor(Function() SyvoNia.Global_Vars2.HSDBEnergy.CountEnergyDetail() = 2)
 
         Dim html As String = Render("energy.html")
         Assert.Matches("<img src=""/images/Energy/[^""]+\.\w+""", html)
@@ -153,7 +145,7 @@ Public Class PagesSysTests
         Dim html As String = Render("backup.html")
         Dim reply = Post("backup.html", html, "backup_form", Nothing)
         Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Running")
-        WaitFor(Function() SyvoNia.BackupManager.backup_status = "Completed OK" OrElse SyvoNia.BackupManager.backup_status.StartsWith("Failed"), 60)
+        ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.backup_status = "Completed OK" OrElse SyvoNia.BackupManager.backup_status.StartsWith("Failed"), 60)
         ' the page's timer asks for the progress
         Assert.Contains("return 'action=status';", html)
         Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Completed OK (100%)")
@@ -165,7 +157,7 @@ Public Class PagesSysTests
 
         reply = Post("backup.html", html, "restore_form", Nothing, "file=" & file)
         Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).Contains(file))
-        WaitFor(Function() SyvoNia.BackupManager.restore_prep_progress = 100 OrElse SyvoNia.BackupManager.restore_error <> "")
+        ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.restore_prep_progress = 100 OrElse SyvoNia.BackupManager.restore_error <> "")
         Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).StartsWith("Restore is ready"))
         Directory.Delete(Path.Combine(F.Root, "RestoreConfig"), True)
     End Sub

@@ -143,14 +143,6 @@ Public Class SpeechFixture
         Return ev
     End Function
 
-    Public Shared Sub WaitFor(cond As Func(Of Boolean), Optional seconds As Integer = 20)
-        Dim until As Date = Now.AddSeconds(seconds)
-        While Not cond()
-            If Now > until Then Throw New TimeoutException("condition not met in " & seconds & " s")
-            Thread.Sleep(50)
-        End While
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Client.Disconnect()
@@ -174,7 +166,7 @@ Public Class SpeechMailScriptTests
     Public Sub EventSpeakActionReachesTheSpeakerClient()
         Dim ev = F.AddEvent("Dinner", New EvTrig_MANUAL, New EvACT_SPEAK With {.speak_string = "Dinner is ready"})
         SyvoNia.Trigger.EventEnqueue(ev, "test", Now, "", 0, "", True)
-        SpeechFixture.WaitFor(Function() F.Speaker.Spoken.Contains("Dinner is ready"))
+        ServicesRoot.WaitFor(Function() F.Speaker.Spoken.Contains("Dinner is ready"))
     End Sub
 
     <Fact>
@@ -183,7 +175,7 @@ Public Class SpeechMailScriptTests
         Dim ev = F.AddEvent("Porch", vr, New EvACT_SPEAK With {.speak_string = "Porch lit"})
         SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw("Light the porch", "json", "", "speaker", "", "")
         Assert.Contains("Porch", SyvoNia.Global_Vars.WebUIJSONPage.SpeakPhrase)
-        SpeechFixture.WaitFor(Function() F.Speaker.Spoken.Contains("Porch lit"))
+        ServicesRoot.WaitFor(Function() F.Speaker.Spoken.Contains("Porch lit"))
     End Sub
 
     <Fact>
@@ -214,7 +206,7 @@ Public Class SpeechMailScriptTests
             Dim ev = F.AddEvent("Mail garage", New EvTrig_MANUAL,
                 New EvACT_SEND_EMAIL With {.email_to = "bob@example.test", .email_subject = "Garage at $$DVR:" & dvRef & ":", .email_body = "Sent $date"})
             SyvoNia.Trigger.EventEnqueue(ev, "test", Now, "", 0, "", True)
-            SpeechFixture.WaitFor(Function() received.Count > 0)
+            ServicesRoot.WaitFor(Function() received.Count > 0)
         End Using
         Assert.Equal("bob@example.test", received(0).[To].Single)
         Assert.Contains("Subject: Garage at 42", received(0).Data)
@@ -237,7 +229,7 @@ Public Class SpeechMailScriptTests
             ' the first check only notes the mail already there (none); the next, a minute later, finds the new one
             Thread.Sleep(3000)
             box.Add(("u1", "From: alice@example.test" & vbCrLf & "To: me@example.test" & vbCrLf & "Subject: garage open" & vbCrLf & vbCrLf & "The garage is open." & vbCrLf))
-            SpeechFixture.WaitFor(Function() F.Speaker.Spoken.Contains("Mail from Alice"), 90)
+            ServicesRoot.WaitFor(Function() F.Speaker.Spoken.Contains("Mail from Alice"), 90)
             SyvoNia.Global_Vars.gPOPCheckForMail = False
         End Using
     End Sub
