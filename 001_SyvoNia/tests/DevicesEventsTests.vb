@@ -77,15 +77,6 @@ Public Class DevicesEventsTests
         Return dv
     End Function
 
-    Private Shared Function WaitFor(cond As Func(Of Boolean), Optional seconds As Integer = 5) As Boolean
-        Dim until As Date = Now.AddSeconds(seconds)
-        Do
-            If cond() Then Return True
-            Thread.Sleep(20)
-        Loop While Now < until
-        Return cond()
-    End Function
-
     Private Shared Function Admin() As StateObject
         Return New StateObject With {.UserName = "admin"}
     End Function
@@ -101,7 +92,7 @@ Public Class DevicesEventsTests
         Thread.Sleep(300)
         Assert.Equal(0.0, CDbl(c.Value))
         SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = #3/16/2026 7:30:00 AM#})
-        Assert.True(WaitFor(Function() CDbl(c.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
     End Sub
 
     <Fact>
@@ -127,7 +118,7 @@ Public Class DevicesEventsTests
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
         SyvoNia.Global_Utils.SetDevValue(mode.HSRef, 1, True)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
-        Assert.True(WaitFor(Function() CDbl(c.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
     End Sub
 
     <Fact>
@@ -140,9 +131,9 @@ Public Class DevicesEventsTests
         ev.ConditionalActions(0).Add(CountUp(ev, second))
 
         Assert.True(SyvoNia.Trigger.TriggerEvent_local(ev.evRef, "test"))
-        Assert.True(WaitFor(Function() CDbl(first.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(first.Value) = 1)
         Assert.Equal(0.0, CDbl(second.Value))
-        Assert.True(WaitFor(Function() CDbl(second.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(second.Value) = 1)
     End Sub
 
     <Fact>
@@ -166,12 +157,12 @@ Public Class DevicesEventsTests
         Thread.Sleep(300)
         Assert.Equal(0.0, CDbl(byCounter.Value))
         page.postBackProc(Admin(), "id=Increment_" & SyvoNia.Global_Utils.EncodeHex(visitors.CounterName))
-        Assert.True(WaitFor(Function() CDbl(byCounter.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(byCounter.Value) = 1)
 
         page.postBackProc(Admin(), "id=Restart_" & SyvoNia.Global_Utils.EncodeHex(timer.TimerName))
         Assert.True(timer.Running)
         SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = Now.AddSeconds(5)})
-        Assert.True(WaitFor(Function() CDbl(byTimer.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(byTimer.Value) = 1)
     End Sub
 
     <Fact>
@@ -182,7 +173,7 @@ Public Class DevicesEventsTests
         ev.ConditionalActions(0).Add(CountUp(ev, c))
 
         page.postBackProc(Admin(), "Run_" & ev.evRef.ToString & "=Run")
-        Assert.True(WaitFor(Function() CDbl(c.Value) = 1))
+        ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
     End Sub
 
     <Fact>
@@ -214,7 +205,7 @@ Public Class DevicesEventsTests
 
         Dim ctl As HomeSeerAPI.CAPI.CAPIControl = SyvoNia.CAPICode.CAPIGetAllControls(dv, True).First(Function(cc) cc.ControlValue <> dv.HSdevValue)
         page.postBackProc(Admin(), "action=devicecontrol&ref=" & dv.HSRef.ToString & "&CAPIControl=" & ctl.CCIndex.ToString)
-        Assert.True(WaitFor(Function() dv.HSdevValue = ctl.ControlValue))
+        ServicesRoot.WaitFor(Function() dv.HSdevValue = ctl.ControlValue)
         Assert.Contains(ctl.Label, SyvoNia.CAPICode.CAPIGetStatus(dv).Status)
     End Sub
 

@@ -80,16 +80,6 @@ Public Class PluginHostFixture
         Assert.True(SyvoNia.PluginInit.Init())
     End Sub
 
-    ''' <summary>Waits up to 20 s for the condition.</summary>
-    Public Shared Function WaitFor(ByVal cond As Func(Of Boolean)) As Boolean
-        Dim sw = Stopwatch.StartNew
-        Do Until cond()
-            If sw.ElapsedMilliseconds > 20000 Then Return False
-            Thread.Sleep(50)
-        Loop
-        Return True
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         SyvoNia.PluginInit.ShutDown()
         Try
@@ -118,7 +108,7 @@ Public Class PluginHostTests
         Dim p As New HostTestPlugin
         Dim t As New Thread(Sub() p.Connect({"server=127.0.0.1", "port=" & fx.Port.ToString})) With {.IsBackground = True}
         t.Start()
-        Assert.True(PluginHostFixture.WaitFor(Function() PluginUtil.IOobjsPendingGet("HostTest") IsNot Nothing AndAlso Not PluginUtil.IOobjsPendingGet("HostTest").IsWaitingToConnect))
+        ServicesRoot.WaitFor(Function() PluginUtil.IOobjsPendingGet("HostTest") IsNot Nothing AndAlso Not PluginUtil.IOobjsPendingGet("HostTest").IsWaitingToConnect)
         SyvoNia.Global_Vars2.gHSPI.CheckInterfaces()
         Return p
     End Function
@@ -169,7 +159,7 @@ Public Class PluginHostTests
             Dim dv As DeviceClass = Global.Scheduler.Global_Lists.DeviceListSync("K" & p.DeviceRef)
             Dim featRef As Integer = dv.HSAssociatedDevices(0)
             Assert.True(SyvoNia.Global_Vars2.hsiface.SendControlForFeatureByValue(featRef, 100))
-            Assert.True(PluginHostFixture.WaitFor(Function() p.Received.Count > 0))
+            ServicesRoot.WaitFor(Function() p.Received.Count > 0)
             Assert.Equal(featRef, p.Received(0).TargetRef)
             Assert.Equal(100.0, p.Received(0).ControlValue)
         Finally
@@ -203,7 +193,7 @@ Public Class PluginHostTests
 
         SyvoNia.Global_Vars2.gHSPI.InitIOPlugins(True, False)
         ' the free one is started (not through mono, which can't run it) and awaited
-        Assert.True(PluginHostFixture.WaitFor(Function() File.Exists(free)))
+        ServicesRoot.WaitFor(Function() File.Exists(free))
         Assert.True(PluginUtil.IOobjsPendingGet("FreeNet").IsWaitingToConnect)
         ' the licensed one is not started without a licence
         Thread.Sleep(1000)
@@ -222,10 +212,10 @@ Public Class PluginHostTests
 
         ' the connection drops and the program is not running: the check starts it again
         DropPlugin()
-        Assert.True(PluginHostFixture.WaitFor(Function() PluginUtil.GetPlugin("Host Test").HasNoInterface))
+        ServicesRoot.WaitFor(Function() PluginUtil.GetPlugin("Host Test").HasNoInterface)
         SyvoNia.Global_Vars2.gHSPI.CheckInterfaces()
         Assert.Null(PluginUtil.GetPlugin("Host Test"))
-        Assert.True(PluginHostFixture.WaitFor(Function() File.Exists(marker)))
+        ServicesRoot.WaitFor(Function() File.Exists(marker))
         Assert.True(PluginUtil.IOobjsPendingGet("HostTest").IsWaitingToConnect)
     End Sub
 
