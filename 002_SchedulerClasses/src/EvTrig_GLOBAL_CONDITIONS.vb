@@ -163,70 +163,11 @@ Public Class EvTrig_GLOBAL_CONDITIONS
     End Function
 
     ''' <summary>
-    ''' The group's global conditions are an OR of AND groups: consecutive conditions with one
-    ''' TriggerGroupID form a group, and the first group whose conditions all hold makes this true.
-    ''' No group or no conditions gives True; a time before 2000 gives False. As when the group
-    ''' itself is checked, only entries marked as conditions (of types that have conditions) are
-    ''' evaluated; the others, and any that throw, count as held.
+    ''' True when the conditions of this event's group hold (Global_Utils.CheckGlobalConditions); an
+    ''' unknown event gives False.
     ''' </summary>
     Public Function TriggerTrue(ByVal timeVal As Date) As Boolean
-        Try
-            Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(mvarRef)
-            If ev Is Nothing Then Return False
-            If ev.EvGroup Is Nothing Then Return True
-            If ev.EvGroup.GlobalConditions Is Nothing Then Return True
-            Dim conds() As EvTrig_BASE = ev.EvGroup.GlobalConditions.GetAll
-            If conds Is Nothing OrElse conds.Count < 1 Then Return True
-            If timeVal.Date < #1/1/2000# Then Return False
-            Dim group As Short = -1
-            Dim holds As Boolean = False
-            For Each c As EvTrig_BASE In conds
-                If c Is Nothing Then Continue For
-                If c.TriggerGroupID <> group Then
-                    If holds Then Return True
-                    group = c.TriggerGroupID
-                    holds = True
-                ElseIf Not holds Then
-                    Continue For
-                End If
-                If Not ConditionHolds(c, timeVal, ev.evRef) Then holds = False
-            Next
-            Return holds
-        Catch ex As Exception
-            Global_Utils.WriteMon("Error", "Checking the group conditions of event " & mvarRef.ToString & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
-            Return False
-        End Try
-    End Function
-
-    Private Shared Function ConditionHolds(c As EvTrig_BASE, timeVal As Date, evRef As Integer) As Boolean
-        Try
-            If Not c.Condition Then Return True
-            Select Case c.TriggerType
-                Case TRIGGER_TYPE.TYPE_PLUGIN
-                    Dim p As EvTrig_PLUGIN = c
-                    If Not p.HasConditions(p.PlugTriggerType) Then Return True
-                    If p.evRef = -1 Then p.evRef = evRef
-                    Return p.TriggerTrue(p.mvarTI)
-                Case TRIGGER_TYPE.TYPE_MANUAL
-                    Return True
-            End Select
-            If Not c.HasConditions(c.TriggerSubType) Then Return True
-            Select Case c.TriggerType
-                Case TRIGGER_TYPE.TYPE_TIME : Return CType(c, EvTrig_TIME).TriggerTrue(timeVal)
-                Case TRIGGER_TYPE.TYPE_DATE_DAY : Return CType(c, EvTrig_DATE_DAY).TriggerTrue(timeVal)
-                Case TRIGGER_TYPE.TYPE_MOON_PHASE : Return CType(c, EvTrig_MOON_PHASE).TriggerTrue(timeVal)
-                Case TRIGGER_TYPE.TYPE_TIMER : Return CType(c, EvTrig_TIMER).TriggerTrue(timeVal)
-                Case TRIGGER_TYPE.TYPE_COUNTER : Return CType(c, EvTrig_COUNTER).TriggerTrue()
-                Case TRIGGER_TYPE.TYPE_VALUE_CHANGE
-                    Dim d As EvTrig_DEVICE_VALUE = c
-                    If d.AnyDevice Then Return d.TriggerTrue(d.ev_trig_dvRef, 0, 0, False, False, timeVal)
-                    Dim dv As DeviceClass = Global_Lists.DeviceListSL("K" & d.ev_trig_dvRef.ToString)
-                    If dv Is Nothing Then Return False
-                    Return d.TriggerTrue(dv.HSRef, dv.HSdevValue, dv.NewDevValue, dv.InvalidValue, dv.NEW_InvalidValue, timeVal)
-            End Select
-        Catch ex As Exception
-        End Try
-        Return True
+        Return Global_Utils.CheckGlobalConditions(Global_Vars2.EventManager.GetEvent(mvarRef), timeVal)
     End Function
 
 #Region "UI"

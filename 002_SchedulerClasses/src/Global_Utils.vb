@@ -250,6 +250,194 @@ Partial Public Module Global_Utils
 
     End Function
 
+    ''' <summary>
+    ''' The group's global conditions are an OR of AND groups. Consecutive triggers with the same
+    ''' TriggerGroupID form one group, and the first group whose evaluated conditions all hold
+    ''' returns True. For groups A (t1, t2) and B (t3): if t2 fails, the rest of A is skipped and t3
+    ''' alone decides. No group, or no conditions, gives True; a failure of the whole check is
+    ''' logged and gives False.
+    ''' </summary>
+    Public Function CheckGlobalConditions(ByRef ev As Classes.EventClass, timeval As Date) As Boolean
+
+
+        If ev Is Nothing Then Return False
+
+        Dim evt As Classes.EvTrig_BASE = Nothing
+
+
+        'Return True If we have no group, no Global Condition triggers
+        If ev.EvGroup Is Nothing Then
+            Return True
+        End If
+
+        'Check Group Conditions
+        With ev.EvGroup
+
+            Dim triggers() As EvTrig_BASE = Nothing
+            Dim etdd As EvTrig_BASE = Nothing
+            Dim test_is_true As Boolean = False
+            Dim trigger_group As Short = -1
+
+            Try
+                If .GlobalConditions Is Nothing Then .GlobalConditions = New clsTriggersInEvent(TriggerGroupID:=-1, GlobalCondition:=True)
+
+                If .GlobalConditions.Count = 0 Then
+                    Return True
+                End If
+
+                'Check the date in the timeval passed
+                If DateTime.Compare(timeval.Date, #1/1/2000#) < 0 Then
+                    Return False
+                End If
+
+                'Check the time in the timeval passed
+                If DateTime.Compare(timeval, DateTime.MinValue) = 0 Then
+                    Return False
+                End If
+
+                triggers = .GlobalConditions.GetAll()
+
+                If triggers Is Nothing Then
+                    Return True
+                End If
+
+                If triggers.Count < 1 Then
+                    Return True
+                End If
+
+                For Each etdd In triggers
+                    If etdd Is Nothing Then Continue For
+
+                    ' A new group ID means the previous group is finished. If it held, the result
+                    ' is True; otherwise the new group starts out assumed to hold.
+                    If Not etdd.TriggerGroupID = trigger_group Then
+                        If test_is_true Then Return True
+                        'We checked all the sub triggers and they all were true, event should fire!
+                        'oops, we started a new group on the next sub trigger so we are done 
+                        trigger_group = etdd.TriggerGroupID
+                        test_is_true = True
+                    Else
+                        ' Once a condition in this group has failed, its remaining conditions
+                        ' aren't evaluated.
+                        If Not test_is_true Then Continue For
+                    End If
+
+                    Try
+
+
+                        ' Only triggers marked both HasConditions and Condition are evaluated.
+                        ' Others, and any that throw, count as held.
+                        Select Case etdd.TriggerType
+                            Case Classes.TRIGGER_TYPE.trigCount
+
+                                Dim eval_data As EvTrig_COUNTER = etdd
+                                If eval_data.HasConditions Then
+                                    If eval_data.Condition Then
+                                        If eval_data.TriggerTrue() = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigDateDay
+
+                                Dim eval_data As EvTrig_DATE_DAY = etdd
+                                If eval_data.HasConditions(eval_data.TriggerSubType) Then
+                                    If eval_data.Condition Then
+                                        If eval_data.TriggerTrue(timeval) = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigMOON_PHASE
+
+                                Dim eval_data As EvTrig_MOON_PHASE = etdd
+                                If eval_data.HasConditions Then
+                                    If eval_data.Condition Then
+                                        If eval_data.TriggerTrue(timeval) = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigManual
+                                Continue For
+                            Case Classes.TRIGGER_TYPE.trigPLUGIN
+
+                                Dim eval_data As EvTrig_PLUGIN = etdd
+                                If eval_data.HasConditions(eval_data.PlugTriggerType) Then
+                                    If eval_data.Condition Then
+                                        ' Plugin conditions without an event ref are given this
+                                        ' event's ref before being evaluated.
+                                        If eval_data.evRef = -1 Then eval_data.evRef = ev.evRef
+                                        If eval_data.TriggerTrue(eval_data.mvarTI) = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigTIME
+
+                                Dim eval_data As EvTrig_TIME = etdd
+                                If eval_data.HasConditions Then
+                                    If eval_data.Condition Then
+                                        eval_data.evRef = ev.evRef 'set the ref so that we can link to it for the start time to end time conditions (if set - otherwise we'll compare to 00:00)
+                                        If eval_data.TriggerTrue(timeVal:=timeval) = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigTimer
+
+                                Dim eval_data As EvTrig_TIMER = etdd
+                                If eval_data.HasConditions Then
+                                    If eval_data.Condition Then
+                                        If eval_data.TriggerTrue(timeval) = False Then test_is_true = False
+                                    End If
+                                End If
+
+                            Case Classes.TRIGGER_TYPE.trigDevice
+                                Dim eval_data As EvTrig_DEVICE_VALUE = etdd
+
+                                If eval_data.HasConditions(eval_data.TriggerSubType) Then
+                                    If eval_data.Condition Then
+                                        If eval_data.AnyDevice = False Then
+                                            'RunEvent from Timer Process (for time, duration etc)
+                                            Dim dv As DeviceClass = Nothing
+                                            Try
+                                                dv = DeviceListSL.Item("K" & eval_data.ev_trig_dvRef.ToString)
+                                            Catch ex As Exception
+                                                dv = Nothing
+                                            End Try
+                                            ' A missing device record fails the group.
+                                            If dv Is Nothing Then test_is_true = False : Continue For
+
+                                            If eval_data.TriggerTrue(dv.HSRef, dv.HSdevValue, dv.NewDevValue, dv.InvalidValue, dv.NEW_InvalidValue, timeval) = False Then
+                                                test_is_true = False
+                                            End If
+                                        Else
+                                            'RunEvent from Timer Process (for time, duration etc)
+                                            If eval_data.TriggerTrue(eval_data.ev_trig_dvRef, 0, 0, False, False, timeval) = False Then
+                                                test_is_true = False
+                                            End If
+                                        End If
+                                    End If
+                                End If
+                            Case Else
+
+                        End Select
+                    Catch ex As Exception
+
+                    End Try
+                Next
+                If test_is_true Then
+                    Return True
+                Else
+                    Return False
+                End If
+
+            Catch ex As Exception
+                WriteMon("Error", "Exception checking the group conditions for event " & EventName(ev) & ": " & ex.Message)
+            End Try
+
+        End With
+
+        Return False
+
+    End Function
+
 End Module
 
 End Namespace
