@@ -41,10 +41,6 @@ Public Class AES
         End Using
     End Function
 
-    Public Function EncryptToBase64(ByVal sText As String) As String
-        Return Convert.ToBase64String(Encrypt(Encoding.UTF8.GetBytes(If(sText, ""))))
-    End Function
-
     ''' <summary>"" when the text is not base64 or not encrypted with this key.</summary>
     Public Function DecryptFromBase64(ByVal sText As String) As String
         Try

@@ -92,8 +92,6 @@ End Class
 
 Partial Module Global_Utils
 
-    Private ReadOnly IniLock As New Object
-
 #Region "INI settings"
 
     ''' <summary>
