@@ -107,7 +107,7 @@ Partial Module Global_Utils
     ''' The value of key in section of settings.ini, or sDefault when it is not there (the
     ''' application name is not used: the settings live in one file).
     ''' </summary>
-    Public Function GetConfigSetting(ByVal sApp As String, ByVal sSection As String, ByVal sKey As String, ByVal sDefault As String) As String
+    Public Function GetConfigSetting(ByVal sApp As String, ByVal sSection As String, ByVal sKey As String, Optional ByVal sDefault As String = "") As String
         Return GetSettingWithFile(sApp, sSection, sKey, sDefault, "")
     End Function
 
@@ -278,7 +278,7 @@ Partial Module Global_Utils
     ''' The date rounded to the interval (second, minute, hour or day): to the nearest one, or up with
     ''' bRoundUp.
     ''' </summary>
-    Public Function DateTimeRound(ByVal dt As Date, ByVal Interval As DateInterval, ByVal bRoundUp As Boolean) As Date
+    Public Function DateTimeRound(ByVal dt As Date, ByVal Interval As DateInterval, Optional ByVal bRoundUp As Boolean = False) As Date
         Dim ticks As Long
         Select Case Interval
             Case DateInterval.Second : ticks = TimeSpan.TicksPerSecond

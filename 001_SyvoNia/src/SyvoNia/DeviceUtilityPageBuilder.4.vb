@@ -582,7 +582,7 @@ Partial Public Class DeviceUtilityPageBuilder
         stb.Append(HTML_StartRow)
 
         stb.Append(HTML_StartCell("tablecell", 3, HTML_Align.al_LEFT) & vbCrLf)
-        stb.Append(PageBuilderAndMenu.clsPageBuilder.FormStart("checkallform", "checkallform", "post"))
+        stb.Append(PageBuilderAndMenu.clsPageBuilder.FormStart("checkallform", "checkallform"))
 
         Dim checkall As New clsJQuery.jqCheckBox("checkall", "", PAGE_NAME, True, True)
 

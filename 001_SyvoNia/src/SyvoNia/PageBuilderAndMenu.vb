@@ -283,7 +283,7 @@ Public Class clsPageBuilder
                          RefreshIntervalMilliSeconds.ToString & "," & If(TimerStartsDisabled, "true", "false") & ");")
     End Function
 
-    Public Shared Function FormStart(ByVal sID As String, ByVal sName As String, ByVal sMethod As String, Optional ByVal sExtra As String = "") As String
+    Public Shared Function FormStart(ByVal sID As String, ByVal sName As String, Optional ByVal sMethod As String = "post", Optional ByVal sExtra As String = "") As String
         Return "<form id=""" & sID & """ name=""" & sName & """ method=""" & sMethod & """ onsubmit=""return false;"" " & sExtra & ">"
     End Function
 

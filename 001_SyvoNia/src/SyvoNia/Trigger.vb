@@ -1292,7 +1292,7 @@ NEXTBLOCK2:
 
     Public Sub InitScheduler()
         Try
-            gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
+            gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
 
             ' Starting one second behind makes the first pass see diff = 1 and handle the current
             ' second. Giving gAuditTime the same base keeps the first clock-change check from
@@ -1358,12 +1358,12 @@ NEXTBLOCK2:
                         'most likely no work needed
                     ElseIf diff < 0 Then
                         'most likely bad last event time due to a crash or system time changed
-                        gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
+                        gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
                     End If
                     ' 5400 seconds is 90 minutes. A larger forward jump, including one that grows
                     ' past that during a replay, is not replayed; the scheduler restarts from the
                     ' current second, as it does after a backward jump.
-                    If diff >= 5400 Then gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second, False)
+                    If diff >= 5400 Then gLastEventTime = DateTimeRound(System.DateTime.Now, DateInterval.Second)
                 Else
                     'most likely bad last event time due to startup, shutdown, or control applet
                 End If

@@ -896,8 +896,8 @@ Class WebUIEnergyPageBuilder
             GraphData = New EnergyGraphData
         End If
 
-        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs", "")
-        DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis", "")
+        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs")
+        DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis")
 
         sb.Append(BuildBlockUI(False, False))
 

@@ -92,7 +92,7 @@ Partial Public Class eventsPageBuilder
                         result.Append(clsJQuery.DivStart("DivTrigDrag" & sUnique, "DivTrigDragClass", CType(IIf(iTrig = 0, False, True), [Boolean]), CType(IIf(iTrig = 0, False, True), Boolean), ".DivTrigDragClass", , "Events"))
 
                         'or here is the form itself.
-                        result.Append(FormStart("EventTrigForm" & sUnique, "ETF" & sUnique, "post") & vbNewLine)
+                        result.Append(FormStart("EventTrigForm" & sUnique, "ETF" & sUnique) & vbNewLine)
                         ' The elements below are closed in reverse order: DivTrigger div, table,
                         ' form, then the drag div.
                         result.Append(HTML_StartTable() & vbNewLine)
