@@ -101,7 +101,7 @@ Public Class LinuxNetwork
 
         If post Then
             LinuxCmdResponse = ""
-            SettingsManager.setVar("Settings", varName, value, True)
+            setVar("Settings", varName, value)
 
             Try
                 SaveWIFISettings()
@@ -172,7 +172,7 @@ Public Class LinuxNetwork
     Public Shared Function PostEthernetSettingsChange(ByVal varName As String, ByVal value As String, ByVal post As Boolean, ByRef page As Web_UI_BootstrapDefault) As Boolean
 
         If post Then
-            SettingsManager.setVar("Settings", varName, value, True)
+            setVar("Settings", varName, value)
 
             If gEthDHCP Then
             Else
