@@ -40,7 +40,6 @@ if [ -n "$P3" ] && [ -f "$P3/HSPI_ZigbeePlus.dll" ]; then
   rm -rf "$R/plugins/HSPI_ZigbeePlus" && mkdir -p "$R/plugins/HSPI_ZigbeePlus"
   cp -r "$P3/." "$R/plugins/HSPI_ZigbeePlus/"
   cp "$P3/HSPI_ZigbeePlus.runtimeconfig.json" "$R/"
-  if [ -f "$P3/HSPI_ZigbeePlus.exe.json" ]; then cp "$P3/HSPI_ZigbeePlus.exe.json" "$R/"; fi
   printf '#!/bin/sh\nexec "$(dirname "$0")/plugins/HSPI_ZigbeePlus/HSPI_ZigbeePlus" "$@"\n' > "$R/HSPI_ZigbeePlus"
   chmod +x "$R/HSPI_ZigbeePlus"
   for d in Config html; do if [ -d "$P3/$d" ]; then cp -rn "$P3/$d/." "$R/$d/" || true; fi; done
