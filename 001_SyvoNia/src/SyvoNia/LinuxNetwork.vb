@@ -377,7 +377,7 @@ Public Class LinuxNetwork
 
     End Sub
 
-    Private Shared Function ConverMask(ByVal subnetmask As String) As String
+    Friend Shared Function ConverMask(ByVal subnetmask As String) As String
 
         Dim slash_mask As String = ""
 

@@ -1,5 +1,3 @@
-Imports System.Net
-
 Namespace SyvoNia
 ' Globals and helpers of the web server that its files use and nothing declared.
 Partial Module Global_Utils
@@ -24,19 +22,9 @@ Partial Module Global_Utils
         Return r
     End Function
 
-    ''' <summary>"255.255.255.0" gives 24; a mask that does not parse gives 0.</summary>
+    ''' <summary>"255.255.255.0" gives 24 (the network page's conversion); a mask that is not one gives 0.</summary>
     Public Function NetMask2IPPrefix(ByVal sMask As String) As Integer
-        Dim ip As IPAddress = Nothing
-        If String.IsNullOrEmpty(sMask) OrElse Not IPAddress.TryParse(sMask, ip) Then Return 0
-        Dim iBits As Integer = 0
-        For Each b As Byte In ip.GetAddressBytes()
-            Dim v As Integer = b
-            While v > 0
-                iBits += v And 1
-                v >>= 1
-            End While
-        Next
-        Return iBits
+        Return CInt(Val(LinuxNetwork.ConverMask(sMask).TrimStart("/"c)))
     End Function
 End Module
 End Namespace
