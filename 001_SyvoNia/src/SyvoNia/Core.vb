@@ -325,7 +325,7 @@ Partial Module Global_Utils
             Using wc As New Net.WebClient
                 wc.Encoding = If(UTF8, Text.Encoding.UTF8, WebEncoding)
                 Dim sPage As String = wc.DownloadString(ub.Uri)
-                If strip_tags Then sPage = Text.RegularExpressions.Regex.Replace(sPage, "<(.|\n)+?>", "")
+                If strip_tags Then sPage = stripHTMLutil(sPage)
                 Return sPage
             End Using
         Catch ex As Exception
