@@ -216,7 +216,7 @@ Namespace Global.Scheduler
                 Me.submitForm = submitForm
             End Sub
 
-            Public Sub AddItem(ByVal text As String, ByVal value As String, ByVal selected As Boolean)
+            Public Sub AddItem(ByVal text As String, ByVal value As String, Optional ByVal selected As Boolean = False)
                 Dim p As New Classes.Pair
                 p.Name = text
                 p.Value = value

@@ -1331,7 +1331,7 @@ Class WebUIEnergyPageBuilder
         End Select
 
         ' "--Select--" has the value 0, which matches no saved graph or layer.
-        drop.AddItem("--Select--", "0", False)
+        drop.AddItem("--Select--", "0")
         If Not data Is Nothing Then
             For Each kvp As KeyValuePair(Of Integer, String) In data
                 drop.AddItem(kvp.Value, kvp.Key, kvp.Key = ref)
