@@ -45,15 +45,6 @@ namespace HomeSeerAPI.PlugExtraData
 
         public void AddUnNamed(object obj) => unNamed.Add(obj);
 
-        public object GetUnNamed(int index) => index >= 0 && index < unNamed.Count ? unNamed[index] : null;
-
-        public bool RemoveUnNamed(int index)
-        {
-            if (index < 0 || index >= unNamed.Count) return false;
-            unNamed.RemoveAt(index);
-            return true;
-        }
-
         public object[] GetAllUnNamed() => unNamed.ToArray();
 
         public int UnNamedCount() => unNamed.Count;

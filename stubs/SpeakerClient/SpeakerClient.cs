@@ -17,8 +17,6 @@ public class SpeakerClient : IFromSpeaker
     public string WaveFolder = Path.GetTempPath();
     /// <summary>Program that plays a WAV file (its path is the one argument); empty plays nothing.</summary>
     public string Player = Environment.GetEnvironmentVariable("SPEAKER_PLAYER") ?? "aplay";
-    /// <summary>The last file written or played.</summary>
-    public string LastWave = "";
 
     public static int Main(string[] args)
     {
@@ -52,7 +50,6 @@ public class SpeakerClient : IFromSpeaker
 
     private void Play(string file)
     {
-        LastWave = file;
         Console.WriteLine($"Playing {file} at volume {volume}");
         if (muted || string.IsNullOrEmpty(Player)) return;
         try { playing = Process.Start(new ProcessStartInfo(Player, "\"" + file + "\"") { UseShellExecute = false }); }

@@ -33,7 +33,6 @@ namespace HomeSeer.PluginSdk.Devices
         public bool ContainsNamed(string key) => key != null && _named.ContainsKey(key);
         public string GetNamed(string key) => key != null && _named.TryGetValue(key, out var v) ? v : null;
         public bool RemoveNamed(string key) => key != null && _named.Remove(key);
-        public void RemoveAllNamed() => _named.Clear();
 
         public string this[string key]
         {
@@ -51,8 +50,6 @@ namespace HomeSeer.PluginSdk.Devices
         [JsonProperty] protected Dictionary<EProperty, object> Cache = new Dictionary<EProperty, object>();
 
         [JsonIgnore] public Dictionary<EProperty, object> Changes { get; } = new Dictionary<EProperty, object>();
-
-        [JsonIgnore] public bool HasChanges => Changes.Count > 0;
 
         [JsonProperty] public int Ref { get; set; }
 
@@ -77,13 +74,6 @@ namespace HomeSeer.PluginSdk.Devices
         public void SetPropertyByType(EProperty p, object value)
         {
             Cache[p] = value;
-        }
-
-        /// <summary>Makes the recorded changes the held values.</summary>
-        public void ApplyChanges()
-        {
-            foreach (var c in Changes) Cache[c.Key] = c.Value;
-            Changes.Clear();
         }
 
         public void RevertChanges() => Changes.Clear();
@@ -111,8 +101,6 @@ namespace HomeSeer.PluginSdk.Devices
         [JsonIgnore] public PlugExtraData PlugExtraData { get => Get<PlugExtraData>(EProperty.PlugExtraData) ?? new PlugExtraData(); set => Set(EProperty.PlugExtraData, value); }
         [JsonIgnore] public HashSet<int> AssociatedDevices { get => Get<HashSet<int>>(EProperty.AssociatedDevices) ?? new HashSet<int>(); set => Set(EProperty.AssociatedDevices, value); }
 
-        public bool IsMiscFlag(EMiscFlag flag) => (Misc & (uint)flag) == (uint)flag;
-        public void AddMiscFlag(EMiscFlag flag) => Misc = Misc | (uint)flag;
         public void RemoveMiscFlag(EMiscFlag flag) => Misc = Misc & ~(uint)flag;
     }
 
@@ -150,22 +138,6 @@ namespace HomeSeer.PluginSdk.Devices
         [JsonIgnore] public EFeatureDisplayType DisplayType { get => Get(EProperty.FeatureDisplayType, EFeatureDisplayType.Normal); set => Set(EProperty.FeatureDisplayType, value); }
         [JsonIgnore] public StatusControlCollection StatusControls { get => Get<StatusControlCollection>(EProperty.StatusControls) ?? new StatusControlCollection(); set => Set(EProperty.StatusControls, value); }
         [JsonIgnore] public StatusGraphicCollection StatusGraphics { get => Get<StatusGraphicCollection>(EProperty.StatusGraphics) ?? new StatusGraphicCollection(); set => Set(EProperty.StatusGraphics, value); }
-
-        /// <summary>The text shown for the current value: a control's or graphic's label, else the value.</summary>
-        [JsonIgnore]
-        public string DisplayedStatus
-        {
-            get
-            {
-                var v = Value;
-                var c = StatusControls.GetControlForValue(v);
-                var extra = AdditionalStatusData.ToArray();
-                if (c != null && !c.IsInvalidStatusTarget) return c.GetLabelForValue(v, extra);
-                var g = StatusGraphics.GetGraphicForValue(v);
-                if (g != null) return g.GetLabelForValue(v, extra);
-                return string.IsNullOrEmpty(Status) ? v.ToString(System.Globalization.CultureInfo.InvariantCulture) : Status;
-            }
-        }
 
         [JsonIgnore] public List<string> AdditionalStatusData { get => Get<List<string>>(EProperty.AdditionalStatusData) ?? new List<string>(); set => Set(EProperty.AdditionalStatusData, value); }
 
@@ -216,7 +188,6 @@ namespace HomeSeer.PluginSdk.Devices
         public DeviceFactory WithLocation2(string location2) { _device[EProperty.Location2] = location2 ?? ""; return this; }
         public DeviceFactory WithAddress(string address) { _device[EProperty.Address] = address ?? ""; return this; }
         public DeviceFactory WithExtraData(PlugExtraData extraData) { _device[EProperty.PlugExtraData] = extraData; return this; }
-        public DeviceFactory WithInstance(string instance) { _device[EProperty.InterfaceInstance] = instance ?? ""; return this; }
 
         public DeviceFactory WithMiscFlags(params EMiscFlag[] flags)
         {
@@ -280,7 +251,6 @@ namespace HomeSeer.PluginSdk.Devices
         public FeatureFactory WithAddress(string address) { Data[EProperty.Address] = address ?? ""; return this; }
         public FeatureFactory WithExtraData(PlugExtraData extraData) { Data[EProperty.PlugExtraData] = extraData; return this; }
         public FeatureFactory WithDefaultValue(double value) { Data[EProperty.Value] = value; return this; }
-        public FeatureFactory WithDisplayType(EFeatureDisplayType type) { Data[EProperty.FeatureDisplayType] = type; return this; }
 
         public FeatureFactory WithMiscFlags(params EMiscFlag[] flags)
         {

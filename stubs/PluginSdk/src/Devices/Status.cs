@@ -153,8 +153,6 @@ namespace HomeSeer.PluginSdk.Devices
             return _graphics.Where(g => g.RangeMin <= max && g.RangeMax >= min).ToList();
         }
 
-        public bool RemoveByValue(double value) => _graphics.RemoveAll(g => g.IsValueInRange(value)) > 0;
-
         public IEnumerator<StatusGraphic> GetEnumerator() => _graphics.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -240,7 +238,6 @@ namespace HomeSeer.PluginSdk.Devices.Controls
         public double TargetValue { get; set; }
         public ValueRange TargetRange { get; set; } = new ValueRange();
         public ControlLocation Location { get; set; } = new ControlLocation();
-        public List<string> ControlStates { get; set; } = new List<string>();
         /// <summary>True when the control's value may be sent but is not shown as a status.</summary>
         public bool IsInvalidStatusTarget { get; set; }
         public bool HasAdditionalData { get; set; }
@@ -314,19 +311,12 @@ namespace HomeSeer.PluginSdk.Devices.Controls
         /// <summary>The control that covers the value.</summary>
         public StatusControl this[double value] => GetControlForValue(value) ?? throw new KeyNotFoundException($"No control for value {value}.");
 
-        public StatusControl GetControlForLabel(string label) =>
-            _controls.FirstOrDefault(c => string.Equals(c.Label, label, StringComparison.OrdinalIgnoreCase));
-
-        public List<StatusControl> GetControlsForUse(EControlUse use) => _controls.Where(c => c.ControlUse == use).ToList();
-
         /// <summary>Every control that covers some value between min and max.</summary>
         public List<StatusControl> GetControlsForRange(double min, double max)
         {
             return _controls.Where(c => (c.IsRange ? c.TargetRange.Min : c.TargetValue) <= max
                                         && (c.IsRange ? c.TargetRange.Max : c.TargetValue) >= min).ToList();
         }
-
-        public bool RemoveByValue(double value) => _controls.RemoveAll(c => c.IsValueInRange(value)) > 0;
 
         public IEnumerator<StatusControl> GetEnumerator() => _controls.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

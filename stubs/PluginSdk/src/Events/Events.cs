@@ -187,8 +187,6 @@ namespace HomeSeer.PluginSdk.Events
             return a.Name;
         }
 
-        public List<string> GetAllNames() => Enumerable.Range(1, _types.Count).Select(GetName).ToList();
-
         public AbstractActionType2 GetObjectFromActInfo(TrigActInfo info)
         {
             var t = TypeOf(info.TANumber);

@@ -16,7 +16,6 @@ namespace HomeSeer.Jui.Types
     public enum EViewType { Undefined = -1, Label = 0, Input, SelectList, Toggle, TimeSpan, NavigateButton, Grid }
     public enum EInputType { Text = 0, Number, Email, Url, Password, Decimal }
     public enum ESelectListType { DropDown = 0, RadioList, SearchableDropDown }
-    public enum EToggleType { Switch = 0, Checkbox }
     public enum ELabelType { Default = 0, Preformatted }
     public enum EPageType { Generic = 0, Settings, DeviceConfig, EventAction, EventTrigger }
     public enum EVerticalAlignment { Top = 0, Middle, Bottom }
@@ -223,7 +222,6 @@ namespace HomeSeer.Jui.Views
     public class ToggleView : AbstractView
     {
         [JsonProperty("enabled")] public bool IsEnabled { get; set; }
-        [JsonProperty("style")] public EToggleType ToggleType { get; set; }
 
         internal ToggleView() : base(EViewType.Toggle) { }
 
@@ -251,8 +249,6 @@ namespace HomeSeer.Jui.Views
     public class TimeSpanView : AbstractView
     {
         [JsonProperty("value")] public TimeSpan Value { get; set; }
-        [JsonProperty("show_days")] public bool ShowDays { get; set; } = true;
-        [JsonProperty("show_seconds")] public bool ShowSeconds { get; set; } = true;
 
         internal TimeSpanView() : base(EViewType.TimeSpan) { }
 
@@ -386,18 +382,11 @@ namespace HomeSeer.Jui.Views
             public static Page CreateGenericPage(string id, string name) => new Page(id, name, EPageType.Generic);
         }
 
-        [JsonIgnore] public int ViewCount => Views.Count;
-
         public void AddView(AbstractView view)
         {
             if (view == null) throw new ArgumentNullException(nameof(view));
             if (ContainsViewWithId(view.Id)) throw new ArgumentException($"The page already holds a view with id {view.Id}.");
             Views.Add(view);
-        }
-
-        public void AddViews(IEnumerable<AbstractView> views)
-        {
-            foreach (var v in views) AddView(v);
         }
 
         private IEnumerable<AbstractView> AllViews()
@@ -416,18 +405,6 @@ namespace HomeSeer.Jui.Views
         public T GetViewById<T>(string id) where T : AbstractView => GetViewById(id) as T;
 
         public bool ContainsViewWithId(string id) => AllViews().Any(v => v.Id == id);
-
-        public void RemoveViewById(string id) => Views.RemoveAll(v => v.Id == id);
-
-        public void RemoveAllViews() => Views.Clear();
-
-        /// <summary>Replaces the top-level view that has the same id.</summary>
-        public void UpdateViewById(AbstractView view)
-        {
-            var i = Views.FindIndex(v => v.Id == view.Id);
-            if (i < 0) throw new KeyNotFoundException($"No view with id {view.Id}.");
-            Views[i] = view;
-        }
 
         /// <summary>Adds a copy of the original view that holds the posted value (a page of changes).</summary>
         public void AddViewDelta(AbstractView originalView, string value)
@@ -475,10 +452,6 @@ namespace HomeSeer.Jui.Views
             Page.AddView(view);
             return this;
         }
-
-        public PageFactory WithLabel(string id, string name, string value = "") => WithView(new LabelView(id, name, value));
-        public PageFactory WithInput(string id, string name, EInputType type = EInputType.Text) => WithView(new InputView(id, name, type));
-        public PageFactory WithToggle(string id, string name, bool isEnabled = false) => WithView(new ToggleView(id, name, isEnabled));
     }
 
     /// <summary>The settings pages of a plugin.</summary>
