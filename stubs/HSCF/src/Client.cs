@@ -12,9 +12,6 @@ namespace HSCF.Communication.ScsServices.Client
     /// <summary>A client of a service that serves T; calls go through ServiceProxy.</summary>
     public interface IScsServiceClient<out T> : IDisposable where T : class
     {
-        /// <summary>Milliseconds to wait for the connection (and for each answer, when above 0).</summary>
-        int ConnectTimeout { get; set; }
-
         CommunicationStates CommunicationState { get; }
 
         T ServiceProxy { get; }
@@ -39,14 +36,6 @@ namespace HSCF.Communication.ScsServices.Client
             var tcp = endPoint as ScsTcpEndPoint ?? throw new ArgumentException("Only TCP end points are served.", nameof(endPoint));
             return new ScsServiceClient<T>(tcp, clientObject);
         }
-
-        public static IScsServiceClient<T> CreateClient<T>(string endPointAddress, object clientObject = null) where T : class
-        {
-            // "tcp://host:port" or "host:port"
-            var a = endPointAddress.Replace("tcp://", "");
-            var cut = a.LastIndexOf(':');
-            return CreateClient<T>(new ScsTcpEndPoint(a.Substring(0, cut), int.Parse(a.Substring(cut + 1))), clientObject);
-        }
     }
 
     internal class ScsServiceClient<T> : IScsServiceClient<T> where T : class
@@ -56,7 +45,9 @@ namespace HSCF.Communication.ScsServices.Client
         private ScsConnection _conn;
         private Timer _ping;
 
-        public int ConnectTimeout { get; set; } = 15000;
+        /// <summary>Milliseconds to wait for the connection.</summary>
+        private const int ConnectTimeout = 15000;
+
         public T ServiceProxy { get; private set; }
         public CommunicationStates CommunicationState => _conn != null && _conn.IsConnected ? CommunicationStates.Connected : CommunicationStates.Disconnected;
         public event EventHandler Connected;

@@ -32,7 +32,6 @@ namespace HSCF.Communication.Scs.Communication
         public event EventHandler Closed;
 
         public DateTime LastReceived { get; private set; } = DateTime.UtcNow;
-        public int CallTimeout { get; set; } = Timeout.Infinite;
         public string RemoteAddress { get; }
         public bool IsConnected => _closed == 0;
 
@@ -163,11 +162,7 @@ namespace HSCF.Communication.Scs.Communication
                 Close();
                 throw new CommunicationException("Sending to " + RemoteAddress + " failed: " + ex.Message, ex);
             }
-            if (!pending.Done.Wait(CallTimeout))
-            {
-                _pending.TryRemove(id, out _);
-                throw new TimeoutException("No answer from " + RemoteAddress + " to " + method.Name);
-            }
+            pending.Done.Wait();
             var answer = pending.Answer;
             if (answer == null) throw new CommunicationException("The connection to " + RemoteAddress + " closed during " + method.Name);
             if (answer.Kind == Wire.Error) throw new ScsRemoteException(answer.Error, answer.ErrorType);

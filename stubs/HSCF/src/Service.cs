@@ -48,8 +48,6 @@ namespace HSCF.Communication.ScsServices.Service
             where TServiceClass : ScsService, TServiceInterface
             where TServiceInterface : class;
 
-        bool RemoveService<TServiceInterface>() where TServiceInterface : class;
-
         void Start();
 
         void Stop();
@@ -147,11 +145,6 @@ namespace HSCF.Communication.ScsServices.Service
                 throw new InvalidOperationException("Service " + key + " is already added.");
         }
 
-        public bool RemoveService<TServiceInterface>() where TServiceInterface : class
-        {
-            return _services.TryRemove(typeof(TServiceInterface).FullName, out _);
-        }
-
         public void Start()
         {
             var ip = string.IsNullOrEmpty(_endPoint.IpAddress) ? IPAddress.Any : ResolveAddress(_endPoint.IpAddress);
@@ -166,9 +159,6 @@ namespace HSCF.Communication.ScsServices.Service
             if (IPAddress.TryParse(host, out var ip)) return ip;
             return Dns.GetHostAddresses(host).First(a => a.AddressFamily == AddressFamily.InterNetwork);
         }
-
-        /// <summary>The port actually listened on (useful when the end point asked for port 0).</summary>
-        internal int LocalPort => ((IPEndPoint)_listener.LocalEndpoint).Port;
 
         private void AcceptLoop()
         {

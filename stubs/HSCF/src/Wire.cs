@@ -246,8 +246,7 @@ namespace HSCF.Communication.Scs.Communication
                 return new JValue(value);
             if (t.IsPrimitive || t.IsEnum || t == typeof(decimal) || t == typeof(DateTime) || t == typeof(TimeSpan) || t == typeof(Guid) || t == typeof(DateTimeOffset))
             {
-                serializer.SerializationBinder.BindToName(t, out var asm, out var name);
-                return new JObject { ["$type"] = asm == null ? name : name + ", " + asm, ["$value"] = JToken.FromObject(value) };
+                return new JObject { ["$type"] = PortableBinder.NameOf(t), ["$value"] = JToken.FromObject(value) };
             }
             using (var w = new JTokenWriter())
             {
@@ -260,26 +259,12 @@ namespace HSCF.Communication.Scs.Communication
         {
             if (token is JObject o && o["$type"] != null && o["$value"] != null && o.Count == 2)
             {
-                var full = (string)o["$type"];
-                int cut = LastTopLevelComma(full);
-                var t = serializer.SerializationBinder.BindToType(cut < 0 ? null : full.Substring(cut + 1).Trim(), cut < 0 ? full : full.Substring(0, cut));
+                var t = serializer.SerializationBinder.BindToType(null, (string)o["$type"]);
                 return o["$value"].ToObject(t, serializer);
             }
             if (token is JValue v) return v.Value;
             using (var r = token.CreateReader())
                 return serializer.Deserialize(r, typeof(object));
-        }
-
-        private static int LastTopLevelComma(string s)
-        {
-            int depth = 0;
-            for (int i = s.Length - 1; i >= 0; i--)
-            {
-                if (s[i] == ']') depth++;
-                else if (s[i] == '[') depth--;
-                else if (s[i] == ',' && depth == 0) return i;
-            }
-            return -1;
         }
     }
 }
