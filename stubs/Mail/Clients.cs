@@ -69,6 +69,11 @@ namespace Limilabs.Client
         private string host;
         private int port;
 
+        internal static byte[] Bytes(Stream s)
+        {
+            using (var m = new MemoryStream()) { s.CopyTo(m); return m.ToArray(); }
+        }
+
         public void Login(string user, string password) => Service.Authenticate(user, password);
         public void UseBestLogin(string user, string password) => Service.Authenticate(user, password);
 
@@ -159,11 +164,6 @@ namespace Limilabs.Client.POP3
             return i;
         }
 
-        private static byte[] Bytes(Stream s)
-        {
-            using (var m = new MemoryStream()) { s.CopyTo(m); return m.ToArray(); }
-        }
-
         public byte[] GetMessageByUID(string uid)
         {
             using (var s = client.GetStream(IndexOfUid(uid))) return Bytes(s);
@@ -202,8 +202,7 @@ namespace Limilabs.Client.IMAP
 
         public byte[] GetMessageByUID(long uid)
         {
-            using (var s = client.Inbox.GetStream(new UniqueId((uint)uid)))
-            using (var m = new MemoryStream()) { s.CopyTo(m); return m.ToArray(); }
+            using (var s = client.Inbox.GetStream(new UniqueId((uint)uid))) return Bytes(s);
         }
 
         /// <summary>Deletes the message with the 1-based number from the open folder.</summary>
