@@ -110,10 +110,6 @@ namespace ZWaveJS.NET
 
     public class NodeFirmwareUpdateProgressArgs
     {
-        public int currentFile { get; set; }
-        public int totalFiles { get; set; }
-        public int sentFragments { get; set; }
-        public int totalFragments { get; set; }
         public double progress { get; set; }
     }
 
@@ -207,10 +203,7 @@ namespace ZWaveJS.NET
     public class AssociationGroup
     {
         public int maxNodes { get; set; }
-        public bool isLifeline { get; set; }
-        public bool multiChannel { get; set; }
         public string label { get; set; }
-        public int? profile { get; set; }
     }
 
     public class FirmwareUpdate
@@ -251,7 +244,6 @@ namespace ZWaveJS.NET
         [JsonProperty] public int id { get; internal set; }
         [JsonProperty] public string name { get; internal set; }
         [JsonProperty] public int version { get; internal set; }
-        [JsonProperty] public bool isSecure { get; internal set; }
     }
 
     public class Endpoint
