@@ -12,15 +12,11 @@ namespace HSCF.Communication.ScsServices.Client
     /// <summary>A client of a service that serves T; calls go through ServiceProxy.</summary>
     public interface IScsServiceClient<out T> : IDisposable where T : class
     {
-        CommunicationStates CommunicationState { get; }
-
         T ServiceProxy { get; }
 
         void Connect();
 
         void Disconnect();
-
-        event EventHandler Connected;
 
         event EventHandler Disconnected;
     }
@@ -49,8 +45,6 @@ namespace HSCF.Communication.ScsServices.Client
         private const int ConnectTimeout = 15000;
 
         public T ServiceProxy { get; private set; }
-        public CommunicationStates CommunicationState => _conn != null && _conn.IsConnected ? CommunicationStates.Connected : CommunicationStates.Disconnected;
-        public event EventHandler Connected;
         public event EventHandler Disconnected;
 
         public ScsServiceClient(ScsTcpEndPoint endPoint, object clientObject)
@@ -87,7 +81,6 @@ namespace HSCF.Communication.ScsServices.Client
             _conn.Start();
             // Keeps the service's idle timeout from dropping a quiet client.
             _ping = new Timer(_ => _conn.SendPing(), null, 30000, 30000);
-            Connected?.Invoke(this, EventArgs.Empty);
         }
 
         public void Disconnect()

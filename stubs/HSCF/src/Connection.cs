@@ -112,7 +112,7 @@ namespace HSCF.Communication.Scs.Communication
             }
             catch (Exception ex)
             {
-                reply = new WireMessage { Kind = Wire.Error, Id = call.Id, Error = ex.Message, ErrorType = ex.GetType().FullName };
+                reply = new WireMessage { Kind = Wire.Error, Id = call.Id, Error = ex.Message };
             }
             try
             {
@@ -165,7 +165,7 @@ namespace HSCF.Communication.Scs.Communication
             pending.Done.Wait();
             var answer = pending.Answer;
             if (answer == null) throw new CommunicationException("The connection to " + RemoteAddress + " closed during " + method.Name);
-            if (answer.Kind == Wire.Error) throw new ScsRemoteException(answer.Error, answer.ErrorType);
+            if (answer.Kind == Wire.Error) throw new ScsRemoteException(answer.Error);
             return method.ReturnType == typeof(void) ? null : Wire.FromToken(answer.Result, method.ReturnType);
         }
 

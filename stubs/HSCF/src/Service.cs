@@ -53,8 +53,6 @@ namespace HSCF.Communication.ScsServices.Service
         void Stop();
 
         event EventHandler<ServiceClientEventArgs> ClientConnected;
-
-        event EventHandler<ServiceClientEventArgs> ClientDisconnected;
     }
 
     public static class ScsServiceBuilder
@@ -128,7 +126,6 @@ namespace HSCF.Communication.ScsServices.Service
 
         public int ConnectionTimeout { get; set; }
         public event EventHandler<ServiceClientEventArgs> ClientConnected;
-        public event EventHandler<ServiceClientEventArgs> ClientDisconnected;
 
         public ScsServiceApplication(ScsTcpEndPoint endPoint)
         {
@@ -171,11 +168,7 @@ namespace HSCF.Communication.ScsServices.Service
                 var client = new ScsServiceClient(Interlocked.Increment(ref _nextClientId), conn);
                 conn.ServiceLookup = name => _services.TryGetValue(name, out var s) ? s : null;
                 conn.CallScope = call => ScsService.RunAs(client, call);
-                conn.Closed += (s, e) =>
-                {
-                    if (_clients.TryRemove(client.ClientId, out _))
-                        ClientDisconnected?.Invoke(this, new ServiceClientEventArgs(client));
-                };
+                conn.Closed += (s, e) => _clients.TryRemove(client.ClientId, out _);
                 _clients[client.ClientId] = client;
                 ClientConnected?.Invoke(this, new ServiceClientEventArgs(client));
                 conn.Start();

@@ -18,15 +18,10 @@ namespace HSCF.Communication.Scs.Communication
         public CommunicationException(string message, Exception inner) : base(message, inner) { }
     }
 
-    /// <summary>The called member threw on the other side; the message and type name come back.</summary>
+    /// <summary>The called member threw on the other side; its message comes back.</summary>
     public class ScsRemoteException : Exception
     {
-        public string RemoteExceptionType { get; }
-
-        public ScsRemoteException(string message, string remoteExceptionType) : base(message)
-        {
-            RemoteExceptionType = remoteExceptionType;
-        }
+        public ScsRemoteException(string message) : base(message) { }
     }
 
     public enum CommunicationStates
@@ -46,7 +41,6 @@ namespace HSCF.Communication.Scs.Communication
         public JToken[] Args { get; set; }
         public JToken Result { get; set; }
         public string Error { get; set; }
-        public string ErrorType { get; set; }
     }
 
     /// <summary>JSON settings and framing shared by both ends.</summary>
