@@ -36,9 +36,7 @@ namespace HomeSeer.PluginSdk
 
         public static PluginStatus Ok() => new PluginStatus(EPluginStatus.Ok, "");
         public static PluginStatus Info(string message) => new PluginStatus(EPluginStatus.Info, message);
-        public static PluginStatus Warning(string message) => new PluginStatus(EPluginStatus.Warning, message);
         public static PluginStatus Critical(string message) => new PluginStatus(EPluginStatus.Critical, message);
-        public static PluginStatus Fatal(string message) => new PluginStatus(EPluginStatus.Fatal, message);
 
         public override string ToString() => Status + (StatusText.Length > 0 ? ": " + StatusText : "");
     }

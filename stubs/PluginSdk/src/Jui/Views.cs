@@ -379,7 +379,6 @@ namespace HomeSeer.Jui.Views
             public static Page CreateSettingPage(string id, string name) => new Page(id, name, EPageType.Settings);
             public static Page CreateDeviceConfigPage(string id, string name) => new Page(id, name, EPageType.DeviceConfig);
             public static Page CreateEventActionPage(string id, string name) => new Page(id, name, EPageType.EventAction);
-            public static Page CreateGenericPage(string id, string name) => new Page(id, name, EPageType.Generic);
         }
 
         public void AddView(AbstractView view)
@@ -445,7 +444,6 @@ namespace HomeSeer.Jui.Views
         public static PageFactory CreateSettingsPage(string id, string name) => new PageFactory(Page.Factory.CreateSettingPage(id, name));
         public static PageFactory CreateDeviceConfigPage(string id, string name) => new PageFactory(Page.Factory.CreateDeviceConfigPage(id, name));
         public static PageFactory CreateEventActionPage(string id, string name) => new PageFactory(Page.Factory.CreateEventActionPage(id, name));
-        public static PageFactory CreateGenericPage(string id, string name) => new PageFactory(Page.Factory.CreateGenericPage(id, name));
 
         public PageFactory WithView(AbstractView view)
         {
