@@ -32,9 +32,7 @@ namespace HomeSeerUtil.NotificationManager
         private readonly object gate = new object();
 
         /// <summary>host: the application the notices belong to.</summary>
-        public NotificationManager(object host) { Host = host; }
-
-        public object Host { get; }
+        public NotificationManager(object host) { }
 
         /// <summary>Raised for each notice added; the sender is the NotificationLocal.</summary>
         public event EventHandler NewNotification;

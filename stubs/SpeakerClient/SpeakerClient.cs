@@ -12,7 +12,7 @@ public class SpeakerClient : IFromSpeaker
 {
     private int volume = 100, listenMode, speed;
     private bool muted, paused, listening;
-    private string voice = "", speaker = "", vrState = "";
+    private string voice = "";
     private Process playing;
     public string WaveFolder = Path.GetTempPath();
     /// <summary>Program that plays a WAV file (its path is the one argument); empty plays nothing.</summary>
@@ -97,7 +97,7 @@ public class SpeakerClient : IFromSpeaker
     public string GetVoiceName() => voice;
     public short SetVoice(string v) { voice = v ?? ""; return 0; }
     public int SetSpeakingSpeed(int s) { speed = s; return s; }
-    public void SetSpeaker(string speaker_name) => speaker = speaker_name ?? "";
-    public void SetVRState(string state) => vrState = state ?? "";
+    public void SetSpeaker(string speaker_name) { }
+    public void SetVRState(string state) { }
     public void VRChanged() { }
 }
