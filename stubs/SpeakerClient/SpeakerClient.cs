@@ -12,13 +12,11 @@ public class SpeakerClient : IFromSpeaker
 {
     private int volume = 100, listenMode, speed;
     private bool muted, paused, listening;
-    private string voice = "", speaker = "", vrState = "";
+    private string voice = "";
     private Process playing;
     public string WaveFolder = Path.GetTempPath();
     /// <summary>Program that plays a WAV file (its path is the one argument); empty plays nothing.</summary>
     public string Player = Environment.GetEnvironmentVariable("SPEAKER_PLAYER") ?? "aplay";
-    /// <summary>The last file written or played.</summary>
-    public string LastWave = "";
 
     public static int Main(string[] args)
     {
@@ -52,7 +50,6 @@ public class SpeakerClient : IFromSpeaker
 
     private void Play(string file)
     {
-        LastWave = file;
         Console.WriteLine($"Playing {file} at volume {volume}");
         if (muted || string.IsNullOrEmpty(Player)) return;
         try { playing = Process.Start(new ProcessStartInfo(Player, "\"" + file + "\"") { UseShellExecute = false }); }
@@ -100,7 +97,7 @@ public class SpeakerClient : IFromSpeaker
     public string GetVoiceName() => voice;
     public short SetVoice(string v) { voice = v ?? ""; return 0; }
     public int SetSpeakingSpeed(int s) { speed = s; return s; }
-    public void SetSpeaker(string speaker_name) => speaker = speaker_name ?? "";
-    public void SetVRState(string state) => vrState = state ?? "";
+    public void SetSpeaker(string speaker_name) { }
+    public void SetVRState(string state) { }
     public void VRChanged() { }
 }

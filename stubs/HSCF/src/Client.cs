@@ -12,18 +12,11 @@ namespace HSCF.Communication.ScsServices.Client
     /// <summary>A client of a service that serves T; calls go through ServiceProxy.</summary>
     public interface IScsServiceClient<out T> : IDisposable where T : class
     {
-        /// <summary>Milliseconds to wait for the connection (and for each answer, when above 0).</summary>
-        int ConnectTimeout { get; set; }
-
-        CommunicationStates CommunicationState { get; }
-
         T ServiceProxy { get; }
 
         void Connect();
 
         void Disconnect();
-
-        event EventHandler Connected;
 
         event EventHandler Disconnected;
     }
@@ -39,14 +32,6 @@ namespace HSCF.Communication.ScsServices.Client
             var tcp = endPoint as ScsTcpEndPoint ?? throw new ArgumentException("Only TCP end points are served.", nameof(endPoint));
             return new ScsServiceClient<T>(tcp, clientObject);
         }
-
-        public static IScsServiceClient<T> CreateClient<T>(string endPointAddress, object clientObject = null) where T : class
-        {
-            // "tcp://host:port" or "host:port"
-            var a = endPointAddress.Replace("tcp://", "");
-            var cut = a.LastIndexOf(':');
-            return CreateClient<T>(new ScsTcpEndPoint(a.Substring(0, cut), int.Parse(a.Substring(cut + 1))), clientObject);
-        }
     }
 
     internal class ScsServiceClient<T> : IScsServiceClient<T> where T : class
@@ -56,10 +41,10 @@ namespace HSCF.Communication.ScsServices.Client
         private ScsConnection _conn;
         private Timer _ping;
 
-        public int ConnectTimeout { get; set; } = 15000;
+        /// <summary>Milliseconds to wait for the connection.</summary>
+        private const int ConnectTimeout = 15000;
+
         public T ServiceProxy { get; private set; }
-        public CommunicationStates CommunicationState => _conn != null && _conn.IsConnected ? CommunicationStates.Connected : CommunicationStates.Disconnected;
-        public event EventHandler Connected;
         public event EventHandler Disconnected;
 
         public ScsServiceClient(ScsTcpEndPoint endPoint, object clientObject)
@@ -96,7 +81,6 @@ namespace HSCF.Communication.ScsServices.Client
             _conn.Start();
             // Keeps the service's idle timeout from dropping a quiet client.
             _ping = new Timer(_ => _conn.SendPing(), null, 30000, 30000);
-            Connected?.Invoke(this, EventArgs.Empty);
         }
 
         public void Disconnect()

@@ -48,15 +48,11 @@ namespace HSCF.Communication.ScsServices.Service
             where TServiceClass : ScsService, TServiceInterface
             where TServiceInterface : class;
 
-        bool RemoveService<TServiceInterface>() where TServiceInterface : class;
-
         void Start();
 
         void Stop();
 
         event EventHandler<ServiceClientEventArgs> ClientConnected;
-
-        event EventHandler<ServiceClientEventArgs> ClientDisconnected;
     }
 
     public static class ScsServiceBuilder
@@ -130,7 +126,6 @@ namespace HSCF.Communication.ScsServices.Service
 
         public int ConnectionTimeout { get; set; }
         public event EventHandler<ServiceClientEventArgs> ClientConnected;
-        public event EventHandler<ServiceClientEventArgs> ClientDisconnected;
 
         public ScsServiceApplication(ScsTcpEndPoint endPoint)
         {
@@ -145,11 +140,6 @@ namespace HSCF.Communication.ScsServices.Service
             var key = typeof(TServiceInterface).FullName;
             if (!_services.TryAdd(key, Tuple.Create(typeof(TServiceInterface), (object)service)))
                 throw new InvalidOperationException("Service " + key + " is already added.");
-        }
-
-        public bool RemoveService<TServiceInterface>() where TServiceInterface : class
-        {
-            return _services.TryRemove(typeof(TServiceInterface).FullName, out _);
         }
 
         public void Start()
@@ -167,9 +157,6 @@ namespace HSCF.Communication.ScsServices.Service
             return Dns.GetHostAddresses(host).First(a => a.AddressFamily == AddressFamily.InterNetwork);
         }
 
-        /// <summary>The port actually listened on (useful when the end point asked for port 0).</summary>
-        internal int LocalPort => ((IPEndPoint)_listener.LocalEndpoint).Port;
-
         private void AcceptLoop()
         {
             while (true)
@@ -181,11 +168,7 @@ namespace HSCF.Communication.ScsServices.Service
                 var client = new ScsServiceClient(Interlocked.Increment(ref _nextClientId), conn);
                 conn.ServiceLookup = name => _services.TryGetValue(name, out var s) ? s : null;
                 conn.CallScope = call => ScsService.RunAs(client, call);
-                conn.Closed += (s, e) =>
-                {
-                    if (_clients.TryRemove(client.ClientId, out _))
-                        ClientDisconnected?.Invoke(this, new ServiceClientEventArgs(client));
-                };
+                conn.Closed += (s, e) => _clients.TryRemove(client.ClientId, out _);
                 _clients[client.ClientId] = client;
                 ClientConnected?.Invoke(this, new ServiceClientEventArgs(client));
                 conn.Start();

@@ -18,15 +18,10 @@ namespace HSCF.Communication.Scs.Communication
         public CommunicationException(string message, Exception inner) : base(message, inner) { }
     }
 
-    /// <summary>The called member threw on the other side; the message and type name come back.</summary>
+    /// <summary>The called member threw on the other side; its message comes back.</summary>
     public class ScsRemoteException : Exception
     {
-        public string RemoteExceptionType { get; }
-
-        public ScsRemoteException(string message, string remoteExceptionType) : base(message)
-        {
-            RemoteExceptionType = remoteExceptionType;
-        }
+        public ScsRemoteException(string message) : base(message) { }
     }
 
     public enum CommunicationStates
@@ -46,7 +41,6 @@ namespace HSCF.Communication.Scs.Communication
         public JToken[] Args { get; set; }
         public JToken Result { get; set; }
         public string Error { get; set; }
-        public string ErrorType { get; set; }
     }
 
     /// <summary>JSON settings and framing shared by both ends.</summary>
@@ -246,8 +240,7 @@ namespace HSCF.Communication.Scs.Communication
                 return new JValue(value);
             if (t.IsPrimitive || t.IsEnum || t == typeof(decimal) || t == typeof(DateTime) || t == typeof(TimeSpan) || t == typeof(Guid) || t == typeof(DateTimeOffset))
             {
-                serializer.SerializationBinder.BindToName(t, out var asm, out var name);
-                return new JObject { ["$type"] = asm == null ? name : name + ", " + asm, ["$value"] = JToken.FromObject(value) };
+                return new JObject { ["$type"] = PortableBinder.NameOf(t), ["$value"] = JToken.FromObject(value) };
             }
             using (var w = new JTokenWriter())
             {
@@ -260,26 +253,12 @@ namespace HSCF.Communication.Scs.Communication
         {
             if (token is JObject o && o["$type"] != null && o["$value"] != null && o.Count == 2)
             {
-                var full = (string)o["$type"];
-                int cut = LastTopLevelComma(full);
-                var t = serializer.SerializationBinder.BindToType(cut < 0 ? null : full.Substring(cut + 1).Trim(), cut < 0 ? full : full.Substring(0, cut));
+                var t = serializer.SerializationBinder.BindToType(null, (string)o["$type"]);
                 return o["$value"].ToObject(t, serializer);
             }
             if (token is JValue v) return v.Value;
             using (var r = token.CreateReader())
                 return serializer.Deserialize(r, typeof(object));
-        }
-
-        private static int LastTopLevelComma(string s)
-        {
-            int depth = 0;
-            for (int i = s.Length - 1; i >= 0; i--)
-            {
-                if (s[i] == ']') depth++;
-                else if (s[i] == '[') depth--;
-                else if (s[i] == ',' && depth == 0) return i;
-            }
-            return -1;
         }
     }
 }
