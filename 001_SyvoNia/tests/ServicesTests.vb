@@ -171,7 +171,7 @@ Public Class ServicesTests
     Public Sub TunnelRegistersAndIsAnsweredButTheLicenceGateKeepsItClosed()
         Using r As New ServicesRoot, relay As New TunnelRelayStandIn
             ' the relay exchange itself: REGISTER_OK, the system's registration, a JSON request
-            Scheduler.PluginUtil.pluginSetting = New Scheduler.PluginUtil.clsPluginSetting()
+            If SyvoNia.Global_Vars2.gHSPI Is Nothing Then SyvoNia.Global_Vars2.gHSPI = New SyvoNia.clsHSPI
             Dim ci As New SyvoNia.ConnectionInfo
             ci.ConnectNow(Net.IPAddress.Loopback, relay.Port)
             ServicesRoot.WaitFor(Function() ci.RegisteredLicenseOK AndAlso relay.RegisterData IsNot Nothing)
