@@ -862,6 +862,10 @@ namespace HSPI_ZWavePlus.FeaturePages
                 // Sleeping nodes are left out of the rebuild.
                 options.includeSleeping = false;
 
+                // Set before the start, as for a backup: a fast rebuild may report done before the
+                // start's result comes back, and its handler clears the flag again.
+                _controllerFunctionRunning = true;
+
                 // Blocks until the controller accepts or rejects the start; the rebuild itself
                 // continues afterwards and reports through the two events.
                 var res = Task.Run(async () => await _network.ZWaveJsClient.Controller.BeginRebuildingRoutes(options))
@@ -870,13 +874,12 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                 if (res.Success)
                 {
-                    // Set only once the start is accepted; on failure the flag stays false and
-                    // StartSelectedFunction shows the failure message instead of polling.
-                    _controllerFunctionRunning = true;
                     succeeded = true;
                 }
                 else
                 {
+                    // On failure StartSelectedFunction shows the failure message instead of polling.
+                    _controllerFunctionRunning = false;
                     // remember to remove our event handler
                     _network.ZWaveJsClient.Controller.RebuildRoutesProgress -= RebuildRoutesProgressEventHandler;
                     _network.ZWaveJsClient.Controller.RebuildRoutesDone -= RebuildRoutesDoneEventHandler;
@@ -886,6 +889,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             }
             catch (Exception ex)
             {
+                _controllerFunctionRunning = false;
                 Logger.LogError(ex.Message);
                 Logger.LogTrace(ex.ToString());
             }
