@@ -213,30 +213,37 @@ Public Class CoreTests
 
     <Fact>
     Public Sub TheLogIsStoredAndFiltered()
-        Using r As New CoreRoot
-            Dim f As String = Path.Combine(r.Root, "Logs", "log.hsd")
-            SyvoNia.Global_Vars2.HSDBLog = New SyvoNia.AlvoTra.LogDatabase
-            SyvoNia.Global_Vars2.HSDBLog.SetDB(f)
-            SyvoNia.Global_Vars2.HSDBLog.CreateLogDB(f)
-            SyvoNia.SC_Main.AppStartDateTime = Now.AddMinutes(-1)
-            Dim log As New SyvoNia.clsLogging(100000)
-            log.Add(Now, "Error", "Disk full", "", 3, "Backup", 17, 0, 0)
-            log.Add(Now, "Info", "All well", "", 0, "Backup", 0, 0, 0)
-            log.Add(Now, "Warning", "Disk almost full", "", 0, "Energy", 0, 0, 0)
-            log.ShutdownLogging()
+        ' The loggers that earlier tests started keep flushing into the same log store; they pause
+        ' while this one is checked (its own flush at shutdown does not).
+        SyvoNia.Global_Vars.gPauseSystem = True
+        Try
+            Using r As New CoreRoot
+                Dim f As String = Path.Combine(r.Root, "Logs", "log.hsd")
+                SyvoNia.Global_Vars2.HSDBLog = New SyvoNia.AlvoTra.LogDatabase
+                SyvoNia.Global_Vars2.HSDBLog.SetDB(f)
+                SyvoNia.Global_Vars2.HSDBLog.CreateLogDB(f)
+                SyvoNia.SC_Main.AppStartDateTime = Now.AddMinutes(-1)
+                Dim log As New SyvoNia.clsLogging(100000)
+                log.Add(Now, "Error", "Disk full", "", 3, "Backup", 17, 0, 0)
+                log.Add(Now, "Info", "All well", "", 0, "Backup", 0, 0, 0)
+                log.Add(Now, "Warning", "Disk almost full", "", 0, "Energy", 0, 0, 0)
+                log.ShutdownLogging()
 
-            ' the log page's default filter: everything since the start
-            log.ClearFilter()
-            Assert.Equal(3, log.GetDBLogDataMatch().Length)
-            SyvoNia.Web_UI_Log_Globals.Log_Type = "Error"
-            Dim found = log.GetDBLogDataMatch()
-            Assert.Single(found)
-            Assert.Equal("Disk full", found(0).LogText)
-            log.ClearFilter()
-            SyvoNia.Web_UI_Log_Globals.Log_Entry_Text = "full"
-            SyvoNia.Web_UI_Log_Globals.Log_From = "Energy"
-            Assert.Equal("Disk almost full", Assert.Single(log.GetDBLogDataMatch()).LogText)
-        End Using
+                ' the log page's default filter: everything since the start
+                log.ClearFilter()
+                Assert.Equal(3, log.GetDBLogDataMatch().Length)
+                SyvoNia.Web_UI_Log_Globals.Log_Type = "Error"
+                Dim found = log.GetDBLogDataMatch()
+                Assert.Single(found)
+                Assert.Equal("Disk full", found(0).LogText)
+                log.ClearFilter()
+                SyvoNia.Web_UI_Log_Globals.Log_Entry_Text = "full"
+                SyvoNia.Web_UI_Log_Globals.Log_From = "Energy"
+                Assert.Equal("Disk almost full", Assert.Single(log.GetDBLogDataMatch()).LogText)
+            End Using
+        Finally
+            SyvoNia.Global_Vars.gPauseSystem = False
+        End Try
     End Sub
 
     Private Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
