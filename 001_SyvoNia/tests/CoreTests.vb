@@ -246,7 +246,7 @@ Public Class CoreTests
         End Try
     End Sub
 
-    Private Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
+    Friend Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
         Dim until As Date = Now.AddSeconds(seconds)
         Do
             Try

@@ -17,16 +17,6 @@ Public Class PagesDashboardTests
         If SyvoNia.Global_Vars.gNotificationManager Is Nothing Then SyvoNia.Global_Vars.gNotificationManager = New HomeSeerUtil.NotificationManager.NotificationManager(Hs)
     End Sub
 
-    Private Function Render(ByVal htmlpage As String, ByVal query As String) As String
-        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
-    End Function
-
-    ''' <summary>A post-back's reply as the page's client script reads it: part name to [key, value] pairs.</summary>
-    Private Function Post(ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
-        Dim json As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
-    End Function
-
     Private Shared ReadOnly Property Dashboards As HomeSeerUtil.DashboardManager.UserDashboards
         Get
             Return SyvoNia.Global_UtilsHS4.functions.user_dashboards()
@@ -40,45 +30,42 @@ Public Class PagesDashboardTests
         For Each v In {0, 100}
             Hs.DeviceVSP_AddPair(lamp, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = "Lit" & v})
         Next
-        Assert.Contains({"newpage", "/dashboard.html?dashboard=" & name}, Post("dashboard.html", "action=add_dashboard&new_dashboard=" & name)("pageCommands"))
+        Assert.Contains({"newpage", "/dashboard.html?dashboard=" & name}, PostBack(Page, "dashboard.html", "action=add_dashboard&new_dashboard=" & name)("pageCommands"))
         Dim dash = Dashboards.GetDashboardByName(name)
         Dim card As String = Dashboards.AddDeviceToDashboard(lamp.ToString, name, {lamp})
         Try
             ' the card's control button sets the device, and the page draws the card with the new status
-            Post("dashboard.html", "action=control_device_by_value&ref=" & lamp & "&value=100")
-            Dim until As Date = Now.AddSeconds(5)
-            Do While Hs.DeviceValueEx(lamp) <> 100 AndAlso Now < until
-                Threading.Thread.Sleep(20)
-            Loop
+            PostBack(Page, "dashboard.html", "action=control_device_by_value&ref=" & lamp & "&value=100")
+            ServicesRoot.WaitFor(Function() Hs.DeviceValueEx(lamp) = 100, 5)
             Assert.Equal(100.0, Hs.DeviceValueEx(lamp))
-            Dim html As String = Render("dashboard.html", "dashboard=" & name)
+            Dim html As String = Render(Page, "dashboard.html", "dashboard=" & name)
             Assert.Matches("<div class=""grid-item"" id=""id_" & card & """[\s\S]*>" & Hs.DeviceName(lamp) & "<[\s\S]*id=""status_" & lamp & """[^>]*>Lit100<", html)
             Assert.Contains("dashPost('action=control_device_by_value&ref=" & lamp & "&value=0')", html)
             Assert.DoesNotContain("{{", html)
 
             ' a resized card is drawn again from its card file with the device it shows
-            Dim resized = Post("dashboard.html", "action=new_card_size&cardid=" & card & "&width=200&height=150")
+            Dim resized = PostBack(Page, "dashboard.html", "action=new_card_size&cardid=" & card & "&width=200&height=150")
             Assert.Contains(resized("divToUpdate"), Function(p) p(0) = "card_update_" & card AndAlso p(1).Contains(">Lit100<"))
             Assert.Equal(200, Dashboards.WidgetById(card).Width)
 
             ' the settings form: renamed, made the default, laid out anew (the cards of the renamed dashboard lose their places)
-            If Not Dashboards.EditMode Then Post("dashboard.html", "action=toggle_dashboard_edit")
-            Dim form As String = Render("dashboard.html", "dashboard=" & name)
+            If Not Dashboards.EditMode Then PostBack(Page, "dashboard.html", "action=toggle_dashboard_edit")
+            Dim form As String = Render(Page, "dashboard.html", "dashboard=" & name)
             For Each field In {"dashboard_id"" value=""" & dash.Id, "dashboard_name"" value=""" & name, "rename_dashboard", "dashboard_layout", "default_dashboard", "background_image", "format_border_size"}
                 Assert.Contains("name=""" & field, form)
             Next
             Dim renamed As String = name & "x"
-            Dim reply = Post("dashboard.html", "action=save_dashboard_settings&dashboard_id=" & dash.Id & "&dashboard_name=" & name & "&rename_dashboard=" & renamed & "&dashboard_layout=1&default_dashboard=on&background_image=%5Cimg%5Cbg.png&format_border_size=2")
+            Dim reply = PostBack(Page, "dashboard.html", "action=save_dashboard_settings&dashboard_id=" & dash.Id & "&dashboard_name=" & name & "&rename_dashboard=" & renamed & "&dashboard_layout=1&default_dashboard=on&background_image=%5Cimg%5Cbg.png&format_border_size=2")
             Assert.Contains({"newpage", "dashboard.html?dashboard=" & renamed}, reply("pageCommands"))
             Assert.Equal(renamed, dash.Name)
             Assert.Equal("img/bg.png", dash.BackgroundImage)
             Assert.Equal(2, dash.FormatBorderSize)
             Assert.Equal(0, Dashboards.WidgetById(card).Width)
             ' the default dashboard is the one the page shows without a name
-            Assert.Contains("<h2>Dashboard " & renamed & "</h2>", Render("dashboard.html", ""))
+            Assert.Contains("<h2>Dashboard " & renamed & "</h2>", Render(Page, "dashboard.html", ""))
         Finally
-            If Dashboards.EditMode Then Post("dashboard.html", "action=toggle_dashboard_edit")
-            Post("dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)
+            If Dashboards.EditMode Then PostBack(Page, "dashboard.html", "action=toggle_dashboard_edit")
+            PostBack(Page, "dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)
         End Try
         Assert.Null(Dashboards.GetDashboardByName(name & "x"))
         Assert.Null(Dashboards.WidgetById(card))
@@ -92,39 +79,39 @@ Public Class PagesDashboardTests
         IO.File.WriteAllText(Path.Combine(F.Root, "html", "Dashboards", "Cards", "Custom", file & ".html"),
             "<!-- {""name"":""" & file & """,""description"":""A note"",""version"":""1"",""author"":""me"",""save_items"":[""save_note""]} -->" & vbLf &
             "<p class='note'>{{ get_saved_value ""save_note"" (var1 ?? queries[""widget_id""]) }}</p>")
-        Post("dashboard.html", "action=add_dashboard&new_dashboard=" & name)
+        PostBack(Page, "dashboard.html", "action=add_dashboard&new_dashboard=" & name)
         Dim dash = Dashboards.GetDashboardByName(name)
-        If Not Dashboards.EditMode Then Post("dashboard.html", "action=toggle_dashboard_edit")
+        If Not Dashboards.EditMode Then PostBack(Page, "dashboard.html", "action=toggle_dashboard_edit")
         Try
             ' the cards list offers the card file with the page's add button
             Dim add As String = "action=add_custom_card&dashboard_id=" & dash.Id & "&file=Custom%2F" & file & ".html"
-            Assert.Contains("dashPost('" & add & "')", Render("dashboard.html", "dashboard=" & name))
+            Assert.Contains("dashPost('" & add & "')", Render(Page, "dashboard.html", "dashboard=" & name))
 
-            Dim added = Post("dashboard.html", add)
+            Dim added = PostBack(Page, "dashboard.html", add)
             Dim card = Assert.Single(Dashboards.WidgetsForDashboard(dash.Id))
             Assert.Contains(added("pageCommands"), Function(p) p(0) = "ADD_GRID_ITEM_ROWCOL" AndAlso p(1).Contains("id=""id_" & card.Id & """") AndAlso p(1).Contains("<p class='note'></p>"))
 
             ' its edit form posts the card's id and its saved items; the card is drawn with them
-            Dim html As String = Render("dashboard.html", "dashboard=" & name)
+            Dim html As String = Render(Page, "dashboard.html", "dashboard=" & name)
             Assert.Contains("<input type=""hidden"" name=""wid"" value=""" & card.Id & """>", html)
             Assert.Contains("name=""save_note""", html)
-            Post("dashboard.html", "action=save_custom_card_edits&wid=" & card.Id & "&save_note=milk&width=120")
+            PostBack(Page, "dashboard.html", "action=save_custom_card_edits&wid=" & card.Id & "&save_note=milk&width=120")
             Assert.Equal("milk", card.GetSavedValue("save_note"))
-            Assert.Contains("<p class='note'>milk</p>", Render("dashboard.html", "dashboard=" & name))
+            Assert.Contains("<p class='note'>milk</p>", Render(Page, "dashboard.html", "dashboard=" & name))
 
             ' the list's delete button removes the card file
-            Dim deleted = Post("dashboard.html", "action=delete_card_file&dbid=" & dash.Id & "&card_file=" & file)
+            Dim deleted = PostBack(Page, "dashboard.html", "action=delete_card_file&dbid=" & dash.Id & "&card_file=" & file)
             Assert.False(IO.File.Exists(Path.Combine(F.Root, "html", "Dashboards", "Cards", "Custom", file & ".html")))
             Assert.Contains(deleted("divToUpdate"), Function(p) p(0) = "cards-list" AndAlso Not p(1).Contains(file))
         Finally
-            Post("dashboard.html", "action=toggle_dashboard_edit")
-            Post("dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)
+            PostBack(Page, "dashboard.html", "action=toggle_dashboard_edit")
+            PostBack(Page, "dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)
         End Try
     End Sub
 
     <Fact>
     Public Sub BackFromPollingOpensTheDashboardByItsAddress()
-        Assert.Contains({"newpage", "/dashboard.html?dashboard=Main+Floor"}, Post("dashboard.html", "action=pollbackdb&dashboard_name=Main Floor")("pageCommands"))
+        Assert.Contains({"newpage", "/dashboard.html?dashboard=Main+Floor"}, PostBack(Page, "dashboard.html", "action=pollbackdb&dashboard_name=Main Floor")("pageCommands"))
     End Sub
 
     <Fact>
@@ -135,13 +122,13 @@ Public Class PagesDashboardTests
         Dim notice = nm.Notifications().First(Function(n) n.Title = title)
         Dim unread As Integer = nm.NumUnread(False, False)
 
-        Dim html As String = Render("notifications.html", "")
+        Dim html As String = Render(Page, "notifications.html", "")
         Assert.Matches("<tr id=""notification_" & notice.Guid & """ class=""unread""><td>[^<]*</td><td>" & title & "</td><td>Door open</td>", html)
         Assert.Contains("Notifications (" & unread & ")", html)
 
-        Assert.Contains({"REFRESH", "TRUE"}, Post("notifications.html", "action=mark_read&guid=" & notice.Guid)("pageCommands"))
+        Assert.Contains({"REFRESH", "TRUE"}, PostBack(Page, "notifications.html", "action=mark_read&guid=" & notice.Guid)("pageCommands"))
         Assert.True(notice.Read)
-        Assert.DoesNotContain(title, Render("notifications.html", ""))
-        Assert.Contains("Notifications (" & unread - 1 & ")", Render("notifications.html", ""))
+        Assert.DoesNotContain(title, Render(Page, "notifications.html", ""))
+        Assert.Contains("Notifications (" & unread - 1 & ")", Render(Page, "notifications.html", ""))
     End Sub
 End Class

@@ -17,16 +17,6 @@ Public Class PagesDevicesTests
         If SyvoNia.Global_Vars.gLocLabel2 Is Nothing Then SyvoNia.Global_Vars.gLocLabel2 = "Floor"
     End Sub
 
-    Private Function Render(ByVal htmlpage As String, ByVal query As String) As String
-        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
-    End Function
-
-    ''' <summary>A post-back's reply as the page script reads it: part name to [key, value] pairs.</summary>
-    Private Function Post(ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
-        Dim json As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
-    End Function
-
     Private Shared Function Part(ByVal reply As Dictionary(Of String, List(Of String())), ByVal name As String, ByVal key As String) As String
         Return reply(name).First(Function(p) p(0) = key)(1)
     End Function
@@ -45,31 +35,28 @@ Public Class PagesDevicesTests
         Dim lamp As Integer = NewLamp(name)
         Dim other As Integer = NewLamp("Other" & Guid.NewGuid.ToString("N"))
 
-        Dim html As String = Render("devices.html", "")
+        Dim html As String = Render(Page, "devices.html", "")
         Assert.Matches("<tbody id=""card_update_" & lamp & """><tr id=""dev_" & lamp & """>(.|\n)*?>Off</td>", html)
         ' the On button that the program builds, posted with its attributes as the page's script does
         Dim onButton As Match = Regex.Match(html, "<button id='but_" & lamp & "' ref='" & lamp & "' ccindex='(\d+)' action='control'[^>]*value='100'>On</button>")
         Assert.True(onButton.Success)
-        Post("devices.html", "action=control&ref=" & lamp & "&ccindex=" & onButton.Groups(1).Value & "&value=100")
-        Dim until As Date = Now.AddSeconds(5)
-        Do While Hs.DeviceValueEx(lamp) <> 100 AndAlso Now < until
-            Threading.Thread.Sleep(20)
-        Loop
+        PostBack(Page, "devices.html", "action=control&ref=" & lamp & "&ccindex=" & onButton.Groups(1).Value & "&value=100")
+        ServicesRoot.WaitFor(Function() Hs.DeviceValueEx(lamp) = 100, 5)
         Assert.Equal(100.0, Hs.DeviceValueEx(lamp))
 
         ' the page's status poll, with the device count it was rendered with, redraws the changed row
         Dim count As String = Regex.Match(html, "action=update_status&device_count=(\d+)").Groups(1).Value
-        Dim status = Post("devices.html", "action=update_status&device_count=" & count)
+        Dim status = PostBack(Page, "devices.html", "action=update_status&device_count=" & count)
         Assert.Contains("<td id=""status_" & lamp & """>On</td>", Part(status, "divToUpdate", "card_update_" & lamp))
 
-        Dim filtered = Post("devices.html", "action=select_filter&filter=" & name)
+        Dim filtered = PostBack(Page, "devices.html", "action=select_filter&filter=" & name)
         Try
             Dim list As String = Part(filtered, "divToUpdate", "devices-main-html")
             Assert.Contains(">" & name & "</a>", list)
             Assert.DoesNotContain("dev_" & other & """", list)
             Assert.Contains("value=""any=" & name & """", Part(filtered, "divToUpdate", "devices-filters-html"))
         Finally
-            Assert.Equal("/devices.html", Part(Post("devices.html", "action=clear_filter"), "pageCommands", "newpage"))
+            Assert.Equal("/devices.html", Part(PostBack(Page, "devices.html", "action=clear_filter"), "pageCommands", "newpage"))
         End Try
     End Sub
 
@@ -77,15 +64,15 @@ Public Class PagesDevicesTests
     Public Sub TheSearchPageLinksTheDevicesThatMatch()
         Dim name As String = "Heater" & Guid.NewGuid.ToString("N")
         Dim heater As Integer = NewLamp(name)
-        Dim html As String = Render("search.html", "search_data=" & name.ToUpper)
+        Dim html As String = Render(Page, "search.html", "search_data=" & name.ToUpper)
         Assert.Contains("<a href=""/devices.html?ref=" & heater & "&subpage=devprop"">" & name & "</a>", html)
-        Assert.Contains("<li>Nothing found.</li>", Render("search.html", "search_data=" & Guid.NewGuid.ToString("N")))
+        Assert.Contains("<li>Nothing found.</li>", Render(Page, "search.html", "search_data=" & Guid.NewGuid.ToString("N")))
     End Sub
 
     <Fact>
     Public Sub ANewDevicesPropertiesAreShownSavedAndItIsDeleted()
         Dim name As String = "Porch" & Guid.NewGuid.ToString("N")
-        Dim created = Post("devices.html", "action=new_device&device_type=virtual&virtual_device_name=" & name)
+        Dim created = PostBack(Page, "devices.html", "action=new_device&device_type=virtual&virtual_device_name=" & name)
         Dim link As String = Part(created, "pageCommands", "newpage")
         Dim ref As Integer = CInt(Regex.Match(link, "ref=(\d+)&subpage=devprop").Groups(1).Value)
         Dim dv As Scheduler.Classes.DeviceClass = Scheduler.Global_Utils.GetDeviceByRef(ref)
@@ -93,33 +80,33 @@ Public Class PagesDevicesTests
         Dim feature As Integer = dv.HSAssociatedDevices(0)
 
         ' the link that the post hands on renders the device's settings tab
-        Dim html As String = Render("devices.html", link.Substring(link.IndexOf("?") + 1))
+        Dim html As String = Render(Page, "devices.html", link.Substring(link.IndexOf("?") + 1))
         Assert.Contains("<input type=""text"" name=""name"" value=""" & name & """>", html)
         Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" >", html)
 
         ' the settings form as the browser sends it: a checked box as "on", an unchecked one left out
-        Dim saved = Post("devprop.html", "action=save_device_properties&ref=" & ref & "&fromtab=settings&name=Porch2" & name & "&location=Garden&location2=Outside&dvmisc_8=on&user_Any=on")
+        Dim saved = PostBack(Page, "devprop.html", "action=save_device_properties&ref=" & ref & "&fromtab=settings&name=Porch2" & name & "&location=Garden&location2=Outside&dvmisc_8=on&user_Any=on")
         Assert.Equal("devices.html", Part(saved, "pageCommands", "newpage"))
         Assert.Equal("Porch2" & name, dv.HSName)
         Assert.Equal("Garden", dv.HSLocation)
         Assert.True(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
         Assert.False(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.SHOW_AS_SCENE))
-        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" checked>", Render("devices.html", "ref=" & ref & "&subpage=devprop"))
+        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" checked>", Render(Page, "devices.html", "ref=" & ref & "&subpage=devprop"))
 
         ' the features tab as the page loads it, and a feature's display set from it
-        Assert.Contains("<tr id=""feature_" & feature & """>", Part(Post("devprop.html", "action=devprop_tab_html&tab=features&ref=" & ref), "divToUpdate", "featurestabhtml"))
-        Dim shown = Post("devprop.html", "action=save_display_options&ref=" & ref & "&featureref=" & feature & "&group1=option-important")
+        Assert.Contains("<tr id=""feature_" & feature & """>", Part(PostBack(Page, "devprop.html", "action=devprop_tab_html&tab=features&ref=" & ref), "divToUpdate", "featurestabhtml"))
+        Dim shown = PostBack(Page, "devprop.html", "action=save_display_options&ref=" & ref & "&featureref=" & feature & "&group1=option-important")
         Assert.Contains("<option value=""option-important"" selected>", Part(shown, "divToUpdate", "featurestabhtml"))
 
         ' a feature's value pair edited from the status tab: the first post opens it, the second saves the form
-        Dim status As String = Render("devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature)
+        Dim status As String = Render(Page, "devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature)
         Dim onIndex As String = Regex.Match(status, "name=""index"" value=""(\d+)"">\s*<input type=""text"" name=""vsp_value"" value=""100""").Groups(1).Value
-        Post("devprop.html", "action=edit_pair&pair_ref=" & feature & "&index=" & onIndex)
-        Post("devprop.html", "action=edit_pair&ref=" & feature & "&pair_ref=" & feature & "&index=" & onIndex & "&vsp_value=100&vsp_status=Bright")
+        PostBack(Page, "devprop.html", "action=edit_pair&pair_ref=" & feature & "&index=" & onIndex)
+        PostBack(Page, "devprop.html", "action=edit_pair&ref=" & feature & "&pair_ref=" & feature & "&index=" & onIndex & "&vsp_value=100&vsp_status=Bright")
         Assert.Equal("Bright", Scheduler.Global_Utils.GetDeviceByRef(feature).VSPairs.GetAllPairs().Single(Function(p) p.Value = 100).Status)
-        Assert.Contains("<input type=""text"" name=""vsp_status"" value=""Bright"">", Render("devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature))
+        Assert.Contains("<input type=""text"" name=""vsp_status"" value=""Bright"">", Render(Page, "devices.html", "ref=" & ref & "&subpage=devprop&tab=status&feature=" & feature))
 
-        Assert.Equal("devices.html", Part(Post("devprop.html", "action=delete&ref=" & ref), "pageCommands", "newpage"))
+        Assert.Equal("devices.html", Part(PostBack(Page, "devprop.html", "action=delete&ref=" & ref), "pageCommands", "newpage"))
         Assert.Null(Scheduler.Global_Utils.GetDeviceByRef(ref))
     End Sub
 End Class

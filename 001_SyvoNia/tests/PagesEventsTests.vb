@@ -18,16 +18,6 @@ Public Class PagesEventsTests
         SyvoNia.Global_Vars2.hsiface = Hs
     End Sub
 
-    Private Function Render(ByVal htmlpage As String, ByVal query As String) As String
-        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
-    End Function
-
-    ''' <summary>Posts as the page script does; the reply's parts by name, each a list of [key, value].</summary>
-    Private Function Post(ByVal htmlpage As String, ByVal data As String) As Dictionary(Of String, List(Of String()))
-        Dim json As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, data)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
-    End Function
-
     ''' <summary>The data of the first button on the page that posts the action (the text up to its closing quote).</summary>
     Private Shared Function Click(ByVal html As String, ByVal action As String, Optional ByVal after As String = "") As String
         Dim m As Match = Regex.Match(html, Regex.Escape(after) & ".*?jqPost\('[^']+','(action=" & action & "&[^']*)'", RegexOptions.Singleline)
@@ -68,21 +58,21 @@ Public Class PagesEventsTests
         Dim group As String = "Group" & Guid.NewGuid.ToString("N")
         Dim name As String = "Event" & Guid.NewGuid.ToString("N")
         Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef(name, group, ""))
-        Dim html As String = Render("events.html", "")
+        Dim html As String = Render(Page, "events.html", "")
         Assert.Matches("<h3>" & group & "</h3>(?:(?!<h3>).)*href=""/events.html\?ref=" & ev.evRef & "&subpage=event.html"">" & name & "<", html.Replace(vbLf, ""))
 
         ' a new event in that group, named on the page, opens in the editor
         Dim named As String = "New" & Guid.NewGuid.ToString("N")
-        Dim created = Post("events.html", Form(html.Substring(html.IndexOf("<h3>" & group)), "new_event", "eventname", named))
+        Dim created = PostBack(Page, "events.html", Form(html.Substring(html.IndexOf("<h3>" & group)), "new_event", "eventname", named))
         Dim made As EventClass = Em.GetEvent(named)
         Assert.Equal(group, made.EvGroup.Group)
         Assert.Equal({"newpage", "events.html?ref=" & made.evRef & "&subpage=event.html"}, created("pageCommands").Single)
 
-        Post("events.html", Click(html, "disable_event", name))
+        PostBack(Page, "events.html", Click(html, "disable_event", name))
         Assert.True(ev.MiscCheck(evMISC.DISABLED))
-        Assert.Matches(">" & name & "</a> \(disabled\)", Render("events.html", ""))
+        Assert.Matches(">" & name & "</a> \(disabled\)", Render(Page, "events.html", ""))
 
-        Dim copied = Post("events.html", Click(html, "copy_event", name))
+        Dim copied = PostBack(Page, "events.html", Click(html, "copy_event", name))
         Assert.Equal("newpage", copied("pageCommands").Single()(0))
         Assert.NotNull(Em.GetEvent(name & " - Copy"))
     End Sub
@@ -92,32 +82,29 @@ Public Class PagesEventsTests
         Dim counter As New clsCOUNTER("c" & Guid.NewGuid.ToString("N"))
         Em.AddCounter(counter)
         Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Edit" & Guid.NewGuid.ToString("N"), "Tests", ""))
-        Dim html As String = Render("events.html", "ref=" & ev.evRef & "&subpage=event.html")
+        Dim html As String = Render(Page, "events.html", "ref=" & ev.evRef & "&subpage=event.html")
         Assert.Contains("<h2>Event: " & ev.Name & "</h2>", html)
         Assert.Contains("MANUALLY", html)
 
         ' a time condition: added, its kind picked, its time saved; each reply re-renders the trigger part
-        Dim triggers As String = Div(Post("event.html", Click(html, "add_trigger")), "event_trigger_html")
+        Dim triggers As String = Div(PostBack(Page, "event.html", Click(html, "add_trigger")), "event_trigger_html")
         Assert.Equal(1, Regex.Matches(triggers, ">The Time is\.\.\.<").Count)
-        triggers = Div(Post("event.html", Click(triggers, "select_sub_trigger", "<b>AND</b>") & "1"), "event_trigger_html")
-        triggers = Div(Post("event.html", Form(triggers, "edit_if", "time", "10:30")), "event_trigger_html")
+        triggers = Div(PostBack(Page, "event.html", Click(triggers, "select_sub_trigger", "<b>AND</b>") & "1"), "event_trigger_html")
+        triggers = Div(PostBack(Page, "event.html", Form(triggers, "edit_if", "time", "10:30")), "event_trigger_html")
         Assert.Contains("The time is <font class=""event_Txt_Selection"">10:30:00", triggers)
         Assert.Equal(10, CType(ev.Triggers.GetOne(1, 0), EvTrig_TIME).ev_time.Hour)
 
         ' an action: added, made a counter action, and saved with the counter's name
-        Dim actions As String = Div(Post("event.html", Click(html, "add_action")), "event_action_html")
-        actions = Div(Post("event.html", Click(actions, "select_action") & "10"), "event_action_html")
-        actions = Div(Post("event.html", Form(actions, "edit_then", "counter_name", counter.CounterName)), "event_action_html")
+        Dim actions As String = Div(PostBack(Page, "event.html", Click(html, "add_action")), "event_action_html")
+        actions = Div(PostBack(Page, "event.html", Click(actions, "select_action") & "10"), "event_action_html")
+        actions = Div(PostBack(Page, "event.html", Form(actions, "edit_then", "counter_name", counter.CounterName)), "event_action_html")
         Assert.Contains("counter <font class=""event_Txt_Selection"">" & counter.CounterName, actions)
         Assert.Contains(">Edit<", actions)
 
         ' the page's Run button runs it (the time condition is left out of the manual run)
         ev.Triggers.RemoveAt(1, 0)
-        Post("event.html", Click(html, "run_event"))
-        Dim until As Date = Now.AddSeconds(5)
-        Do While CDbl(counter.Value) = 0 AndAlso Now < until
-            Threading.Thread.Sleep(20)
-        Loop
+        PostBack(Page, "event.html", Click(html, "run_event"))
+        ServicesRoot.WaitFor(Function() CDbl(counter.Value) <> 0, 5)
         Assert.Equal(1.0, CDbl(counter.Value))
     End Sub
 
@@ -127,39 +114,39 @@ Public Class PagesEventsTests
         Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Ev" & Guid.NewGuid.ToString("N"), group, ""))
         Dim g As EventGroup = ev.EvGroup
         Dim query As String = "ref=" & g.Ref
-        Assert.Contains("<h2>Group Conditions: " & group & "</h2>", Render("group_conditions.html", query))
+        Assert.Contains("<h2>Group Conditions: " & group & "</h2>", Render(Page, "group_conditions.html", query))
 
-        Assert.Equal({"REFRESH", "TRUE"}, Post("group_conditions.html", Click(Render("group_conditions.html", query), "add_trigger")).Item("pageCommands").Single)
-        Post("group_conditions.html", Click(Render("group_conditions.html", query), "select_sub_trigger") & "2")
-        Post("group_conditions.html", Form(Render("group_conditions.html", query), "edit_if", "time", "10:30"))
+        Assert.Equal({"REFRESH", "TRUE"}, PostBack(Page, "group_conditions.html", Click(Render(Page, "group_conditions.html", query), "add_trigger")).Item("pageCommands").Single)
+        PostBack(Page, "group_conditions.html", Click(Render(Page, "group_conditions.html", query), "select_sub_trigger") & "2")
+        PostBack(Page, "group_conditions.html", Form(Render(Page, "group_conditions.html", query), "edit_if", "time", "10:30"))
 
         Assert.Equal(10, CType(g.GlobalConditions.GetOne(0, 0), EvTrig_TIME).ev_time.Hour)
-        Assert.Contains("The time is before <font class=""event_Txt_Selection"">10:30:00", Render("group_conditions.html", query))
+        Assert.Contains("The time is before <font class=""event_Txt_Selection"">10:30:00", Render(Page, "group_conditions.html", query))
     End Sub
 
     <Fact>
     Public Sub TheTimersAndCountersPageRunsTimersAndCountsUp()
         Dim counter As String = "c" & Guid.NewGuid.ToString("N")
         Dim timer As String = "t" & Guid.NewGuid.ToString("N")
-        Dim html As String = Render("timerscounters.html", "")
-        Post("timerscounters.html", Form(html, "new_counter", "countername", counter))
-        Post("timerscounters.html", Form(html, "new_timer", "timername", timer))
-        html = Render("timerscounters.html", "")
+        Dim html As String = Render(Page, "timerscounters.html", "")
+        PostBack(Page, "timerscounters.html", Form(html, "new_counter", "countername", counter))
+        PostBack(Page, "timerscounters.html", Form(html, "new_timer", "timername", timer))
+        html = Render(Page, "timerscounters.html", "")
         Assert.Matches("<td>" & counter & "</td><td>0</td>", html)
 
-        Assert.Equal({"REFRESH", "TRUE"}, Post("timerscounters.html", Click(html, "increment_counter", counter)).Item("pageCommands").Single)
+        Assert.Equal({"REFRESH", "TRUE"}, PostBack(Page, "timerscounters.html", Click(html, "increment_counter", counter)).Item("pageCommands").Single)
         Assert.Equal(1.0, CDbl(Em.CounterGet(counter).Value))
 
-        Post("timerscounters.html", Click(html, "restart", timer))
+        PostBack(Page, "timerscounters.html", Click(html, "restart", timer))
         Assert.True(Em.GetTimers.Single(Function(t) t.TimerName = timer).Running)
         Dim cell As String = Regex.Match(html, "<td>" & timer & "</td><td id=""(\w+)"">").Groups(1).Value
-        Assert.Matches("^0\.00:00:0", Div(Post("timerscounters.html", "action=update"), cell))
+        Assert.Matches("^0\.00:00:0", Div(PostBack(Page, "timerscounters.html", "action=update"), cell))
     End Sub
 
     <Fact>
     Public Sub TheRunScriptPageShowsTheScriptsAnswer()
-        Dim html As String = Render("runscript.html", "")
+        Dim html As String = Render(Page, "runscript.html", "")
         Assert.Contains("<div id=""response"">", html)
-        Assert.Equal("3", Div(Post("runscript.html", Form(html, "run_script_command", "scriptcommand", "1+2")), "response"))
+        Assert.Equal("3", Div(PostBack(Page, "runscript.html", Form(html, "run_script_command", "scriptcommand", "1+2")), "response"))
     End Sub
 End Class

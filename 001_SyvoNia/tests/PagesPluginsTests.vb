@@ -55,15 +55,6 @@ Public Class PagesPluginsTests
         If Page Is Nothing Then Page = New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
     End Sub
 
-    Private Function [Get](ByVal pageName As String, ByVal query As String) As String
-        Return Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = pageName, .Link = "/" & pageName}, query)
-    End Function
-
-    Private Function Post(ByVal pageName As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
-        Dim r As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = pageName, .Link = "/" & pageName}, body)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(r)
-    End Function
-
     ''' <summary>A plugin program of the install root with its package descriptor, as the updater leaves it.</summary>
     Private Function InstallPlugin(ByVal id As String, ByVal plugName As String) As Scheduler.Classes.clsPlugInfo
         Dim app As String = Path.Combine(F.Root, "HSPI_" & id)
@@ -87,29 +78,29 @@ Public Class PagesPluginsTests
         Dim pi = InstallPlugin(id, "Plug " & id)
         Dim index As Integer = SyvoNia.Global_Vars2.gHSPI.TifList.IndexOfValue(pi)
         Try
-            Dim html As String = [Get]("plugins.html", "")
+            Dim html As String = Render(Page, "plugins.html", "")
             Assert.Contains(">Plug " & id & "</a>", html)
             Assert.Contains("<td id=""plugin-status-" & id & """>Disabled</td>", html)
             Dim switch As String = "action=change_plugin_state&plugid=" & id & "&hs3index=" & index
             Assert.Contains("jqPost('plugins.html','" & switch & "')"">Enable<", html)
 
             ' the plugin's own page, opened from its name, switches it the same way
-            html = [Get]("plugins.html", "subpage=plugins_div_edit_plugin.html&id=" & id)
+            html = Render(Page, "plugins.html", "subpage=plugins_div_edit_plugin.html&id=" & id)
             Assert.Contains("<h2>Plug " & id & "</h2>", html)
             Assert.Contains("jqPost('plugins.html','" & switch & "')"">Enable<", html)
 
-            Assert.Equal({"refresh", "true"}, Assert.Single(Post("plugins.html", switch)("pageCommands")))
+            Assert.Equal({"refresh", "true"}, Assert.Single(PostBack(Page, "plugins.html", switch)("pageCommands")))
             Assert.True(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
             ' the status cell is what the page's timer updates
-            Assert.Contains(Post("plugins.html", "action=update_plugin_status")("divToUpdate"), Function(d) d(0) = "plugin-status-" & id AndAlso d(1).Contains("pending"))
-            Assert.Contains(">Disable<", [Get]("plugins.html", ""))
+            Assert.Contains(PostBack(Page, "plugins.html", "action=update_plugin_status")("divToUpdate"), Function(d) d(0) = "plugin-status-" & id AndAlso d(1).Contains("pending"))
+            Assert.Contains(">Disable<", Render(Page, "plugins.html", ""))
 
             ' a newer package in the catalogue is offered once the list is fetched again
             File.WriteAllText(Path.Combine(F.Root, "updater_override.json"), "{""Packages"":[{""PackageName"":""Plug " & id & """,""EXEFile"":""HSPI_" & id & ".exe"",""ID"":""" & id & """,""Version"":""2.0.0.0"",""UC"":63}]}")
-            Post("plugins.html", "action=sync_packages")
-            Assert.Contains("jqPost('plugins.html','action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0')"">Update to 2.0.0.0<", [Get]("plugins.html", ""))
+            PostBack(Page, "plugins.html", "action=sync_packages")
+            Assert.Contains("jqPost('plugins.html','action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0')"">Update to 2.0.0.0<", Render(Page, "plugins.html", ""))
 
-            Post("plugins.html", switch)
+            PostBack(Page, "plugins.html", switch)
             Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
         Finally
             Scheduler.PluginUtil.pluginSetting.RemovePlugin("Plug " & id, "")
@@ -128,21 +119,21 @@ Public Class PagesPluginsTests
             "{""PackageName"":""Other " & id & """,""EXEFile"":""HSPI_O" & id & ".exe"",""ID"":""O" & id & """,""Version"":""1.0.0.0"",""UC"":63,""Author"":""you"",""Tags"":[""" & tag & """]}]}")
         Try
             ' the list is fetched when the page asks for it and it is older than ten minutes
-            Post("shop.html", "action=sync_packages")
-            Dim html As String = [Get]("shop.html", "")
+            PostBack(Page, "shop.html", "action=sync_packages")
+            Dim html As String = Render(Page, "shop.html", "")
             Assert.Matches(">Shop " & id & "</a>.*\n.*\n<td>Installed <button [^>]*action=plug_remove&plugid=" & id & "&", html)
             Assert.Contains("jqPost('shop.html','action=plug_install&plugid=O" & id & "&hs3ulinekey=&version=1.0.0.0')", html)
 
-            html = [Get]("shop.html", "subpage=plugins_div_plugin_details.html&id=O" & id & "&version=1.0.0.0")
+            html = Render(Page, "shop.html", "subpage=plugins_div_plugin_details.html&id=O" & id & "&version=1.0.0.0")
             Assert.Contains("<h2>Other " & id & " 1.0.0.0</h2>", html)
             Assert.Contains("jqPost('shop.html','action=plug_install&plugid=O" & id & "&hs3ulinekey=&version=1.0.0.0')", html)
 
-            Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(Post("shop.html", "action=select_search&search=" & tag)("pageCommands")))
-            html = [Get]("shop.html", "")
+            Assert.Equal({"REFRESH", "TRUE"}, Assert.Single(PostBack(Page, "shop.html", "action=select_search&search=" & tag)("pageCommands")))
+            html = Render(Page, "shop.html", "")
             Assert.Contains(">Other " & id & "</a>", html)
             Assert.DoesNotContain(">Shop " & id & "</a>", html)
-            Post("shop.html", "action=clear_search")
-            Assert.Contains(">Shop " & id & "</a>", [Get]("shop.html", ""))
+            PostBack(Page, "shop.html", "action=clear_search")
+            Assert.Contains(">Shop " & id & "</a>", Render(Page, "shop.html", ""))
         Finally
             SyvoNia.Global_UtilsHS4.functions.selected_plugin_search = ""
             RemovePlugin(id, "Shop " & id)
@@ -180,26 +171,26 @@ Public Class PagesPluginsTests
             Directory.CreateDirectory(Path.Combine(F.Root, "html", "snapshots"))
             SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
             Try
-                Dim html As String = [Get]("cameras.html", "")
+                Dim html As String = Render(Page, "cameras.html", "")
                 Assert.Contains("<h3>Porch</h3>", html)
                 Assert.Contains("jqPost('cameras.html','action=updatecam&camid=cam-porch'", html)
                 Assert.Contains("jqPost('cameras.html','action=pan&direction=upstart&camid=cam-porch')", html)
 
-                Post("cameras.html", "action=updatecam&camid=cam-porch")
+                PostBack(Page, "cameras.html", "action=updatecam&camid=cam-porch")
                 Assert.Equal(cam.Jpeg, File.ReadAllBytes(Path.Combine(F.Root, "html", "snapshots", "cam-porch.jpg")))
-                Post("cameras.html", "action=pan&direction=upstart&camid=cam-porch")
+                PostBack(Page, "cameras.html", "action=pan&direction=upstart&camid=cam-porch")
                 Assert.Contains("up_start", cam.PanCommands)
 
                 ' on a new dashboard of the user's, as a card
                 If SyvoNia.Global_Vars2.hsiface Is Nothing Then SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
                 If SyvoNia.Global_Vars.gDashboardManager Is Nothing Then SyvoNia.Global_Vars.gDashboardManager = New HomeSeerUtil.DashboardManager.DashboardManager(SyvoNia.Global_Vars2.hsiface)
                 Dim dash As String = "Cams" & Guid.NewGuid.ToString("N")
-                Dim added = Post("cameras.html", "action=add_camera_to_dashboard&add_to_dash_camera_id=cam-porch&select_dashboard=&new_dashboard=" & dash)
+                Dim added = PostBack(Page, "cameras.html", "action=add_camera_to_dashboard&add_to_dash_camera_id=cam-porch&select_dashboard=&new_dashboard=" & dash)
                 Assert.Equal({"popsuccessmessage", "Camera added to dashboard successfully."}, added("pageCommands")(0))
                 Assert.Single(SyvoNia.Global_UtilsHS4.functions.widgets_for_dashboard(dash))
 
                 ' the tabs are pages of their own
-                Assert.Equal({"newpage", "cameras.html?tab=recordings"}, Assert.Single(Post("cameras.html", "id=recordings-tab-md")("pageCommands")))
+                Assert.Equal({"newpage", "cameras.html?tab=recordings"}, Assert.Single(PostBack(Page, "cameras.html", "id=recordings-tab-md")("pageCommands")))
             Finally
                 SyvoNia.Global_Vars2.HST_Server.Shutdown()
                 SyvoNia.Global_Vars2.HST_Server = Nothing
@@ -218,17 +209,17 @@ Public Class PagesPluginsTests
             New Scheduler.VELBEVAN.FoscamFinder.FileDesc With {.Filename = clip, .StartTime = Now, .CamName = "Porch", .Duration = 10, .Reason = "Motion"}))
 
         For Each pg In {"recordings.html", "cameras.html"}
-            Dim html As String = [Get](pg, "tab=recordings&viewdate=" & day)
+            Dim html As String = Render(Page, pg, "tab=recordings&viewdate=" & day)
             Assert.Matches("<tr id=""rec_" & clip & """><td>[^<]+</td><td>Porch</td><td>10</td><td>Motion</td>", html)
             Assert.Contains("<div id=""video_to_play""><iframe class=""embed-responsive"" src=""/captures/" & clip & """>", html)
             Assert.Contains("jqPost('" & pg & "','action=delete_video&file=" & clip & "&date=" & day & "')", html)
-            Assert.DoesNotContain("<tr id=""rec_", [Get](pg, "tab=recordings&viewdate=" & Date.Today.AddDays(-1).ToString("yyyy-MM-dd")))
+            Assert.DoesNotContain("<tr id=""rec_", Render(Page, pg, "tab=recordings&viewdate=" & Date.Today.AddDays(-1).ToString("yyyy-MM-dd")))
         Next
 
-        Dim played = Post("recordings.html", "action=play&file=" & clip & "&date=" & day)
+        Dim played = PostBack(Page, "recordings.html", "action=play&file=" & clip & "&date=" & day)
         Assert.Contains(played("divToUpdate"), Function(d) d(0) = "video_to_play" AndAlso d(1).Contains("/captures/" & clip))
 
-        Dim deleted = Post("recordings.html", "action=delete_video&file=" & clip & "&date=" & day)
+        Dim deleted = PostBack(Page, "recordings.html", "action=delete_video&file=" & clip & "&date=" & day)
         Assert.Equal({"newpage", "recordings.html?viewdate=" & day}, Assert.Single(deleted("pageCommands")))
         Assert.False(File.Exists(Path.Combine(captures, clip)))
         Assert.False(File.Exists(Path.Combine(captures, clip.Replace(".mp4", ".json"))))

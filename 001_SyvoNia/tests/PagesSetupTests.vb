@@ -21,7 +21,7 @@ Public Class PagesSetupTests
     End Function
 
     Private Shared Function Render(ByVal htmlpage As String, ByVal query As String, Optional ByVal user As String = "admin") As String
-        Return Builder().GetPage(New Scheduler.StateObject With {.UserName = user, .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+        Return PageRequests.Render(Builder(), htmlpage, query, user)
     End Function
 
     ''' <summary>
@@ -49,8 +49,7 @@ Public Class PagesSetupTests
         Dim b As Match = Regex.Match(form, "<button name=""([^""]+)"" value=""" & button & """")
         Assert.True(b.Success, button & " is not a button of the form")
         Dim body As String = String.Join("&", fields.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(kv.Value))) & "&" & b.Groups(1).Value & "=" & button
-        Dim json As String = Builder().postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
+        Return PostBack(Builder(), htmlpage, body)
     End Function
 
     <Fact>

@@ -21,7 +21,7 @@ Public Class PagesSysTests
     End Sub
 
     Private Function Render(ByVal htmlpage As String, Optional ByVal query As String = "") As String
-        Dim html As String = Page.GetPage(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+        Dim html As String = PageRequests.Render(Page, htmlpage, query)
         Assert.DoesNotContain("{{", html)
         Return html
     End Function
@@ -48,12 +48,7 @@ Public Class PagesSysTests
             Assert.Contains("<button type=""submit"" name=""" & name & """ value=""" & button.Substring(name.Length + 1) & """", form)
             body.Add(button)
         End If
-        Return PostBody(htmlpage, String.Join("&", body))
-    End Function
-
-    Private Function PostBody(ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
-        Dim reply As String = Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(reply)
+        Return PostBack(Page, htmlpage, String.Join("&", body))
     End Function
 
     <Fact>
@@ -148,7 +143,7 @@ Public Class PagesSysTests
         ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.backup_status = "Completed OK" OrElse SyvoNia.BackupManager.backup_status.StartsWith("Failed"), 60)
         ' the page's timer asks for the progress
         Assert.Contains("return 'action=status';", html)
-        Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Completed OK (100%)")
+        Assert.Contains(PostBack(Page, "backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "backup_status" AndAlso p(1) = "Completed OK (100%)")
 
         reply = Post("backup.html", html, "restore_date_form", Nothing, "date=" & Date.Today.ToString("yyyy-MM-dd"))
         Dim list As String = Assert.Single(reply("divToUpdate"), Function(p) p(0) = "restore_list")(1)
@@ -158,7 +153,7 @@ Public Class PagesSysTests
         reply = Post("backup.html", html, "restore_form", Nothing, "file=" & file)
         Assert.Contains(reply("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).Contains(file))
         ServicesRoot.WaitFor(Function() SyvoNia.BackupManager.restore_prep_progress = 100 OrElse SyvoNia.BackupManager.restore_error <> "")
-        Assert.Contains(PostBody("backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).StartsWith("Restore is ready"))
+        Assert.Contains(PostBack(Page, "backup.html", "action=status")("divToUpdate"), Function(p) p(0) = "restore_status" AndAlso p(1).StartsWith("Restore is ready"))
         Directory.Delete(Path.Combine(F.Root, "RestoreConfig"), True)
     End Sub
 

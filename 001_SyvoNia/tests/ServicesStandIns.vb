@@ -138,58 +138,11 @@ Public Class TunnelRelayStandIn
 End Class
 
 ''' <summary>
-''' Stand-in for an RSS feed server (the outside feed can't be had): answers every GET on
-''' 127.0.0.1 with the feed it was given.
+''' Stand-in for the outside servers that can't be had, on 127.0.0.1, one client at a time: an SMTP
+''' sink that keeps each message's recipients and data, a POP3 mailbox holding the given messages
+''' (uid, raw text; deletions apply at QUIT), or an RSS feed server that answers every GET with its feed.
 ''' </summary>
-Public Class FeedServerStandIn
-    Implements IDisposable
-
-    Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
-    Public ReadOnly Port As Integer
-    Public ReadOnly Feed As String
-
-    Public Sub New(feed As String)
-        Me.Feed = feed
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        Dim t As New Thread(AddressOf AcceptLoop)
-        t.IsBackground = True
-        t.Start()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Using c As TcpClient = listener.AcceptTcpClient()
-                    Dim s As NetworkStream = c.GetStream()
-                    Dim sr As New StreamReader(s, Encoding.ASCII)
-                    Dim line As String
-                    Do
-                        line = sr.ReadLine()
-                    Loop While Not String.IsNullOrEmpty(line)
-                    Dim body As Byte() = Encoding.UTF8.GetBytes(Feed)
-                    Dim head As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: application/rss+xml; charset=utf-8" & vbCrLf &
-                                                                  "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-                    s.Write(head, 0, head.Length)
-                    s.Write(body, 0, body.Length)
-                    s.Flush()
-                End Using
-            Loop
-        Catch ex As Exception
-        End Try
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        listener.Stop()
-    End Sub
-End Class
-
-''' <summary>
-''' Stand-in for a mail server (the outside one can't be had): an SMTP sink that keeps each
-''' message's recipients and data, or a POP3 mailbox holding the given messages (uid, raw text;
-''' deletions apply at QUIT), on 127.0.0.1, one client at a time.
-''' </summary>
-Public Class LocalMailServer
+Public Class LocalServer
     Implements IDisposable
 
     Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
@@ -221,8 +174,8 @@ Public Class LocalMailServer
         listener.Stop()
     End Sub
 
-    Public Shared Function Smtp(received As List(Of ([To] As List(Of String), Data As String))) As LocalMailServer
-        Return New LocalMailServer(
+    Public Shared Function Smtp(received As List(Of ([To] As List(Of String), Data As String))) As LocalServer
+        Return New LocalServer(
             Sub(r, w)
                 w.WriteLine("220 localhost ready")
                 Dim rcpt As New List(Of String)
@@ -260,8 +213,8 @@ Public Class LocalMailServer
             End Sub)
     End Function
 
-    Public Shared Function Pop3(box As List(Of (Uid As String, Raw As String))) As LocalMailServer
-        Return New LocalMailServer(
+    Public Shared Function Pop3(box As List(Of (Uid As String, Raw As String))) As LocalServer
+        Return New LocalServer(
             Sub(r, w)
                 w.WriteLine("+OK ready")
                 Dim deleted As New HashSet(Of Integer)
@@ -305,6 +258,20 @@ Public Class LocalMailServer
                     End Select
                     line = r.ReadLine()
                 Loop
+            End Sub)
+    End Function
+
+    Public Shared Function Feed(rss As String) As LocalServer
+        Return New LocalServer(
+            Sub(r, w)
+                Dim line As String
+                Do
+                    line = r.ReadLine()
+                Loop While Not String.IsNullOrEmpty(line)
+                Dim body As Byte() = Encoding.UTF8.GetBytes(rss)
+                w.Write("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: application/rss+xml; charset=utf-8" & vbCrLf &
+                        "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                w.BaseStream.Write(body, 0, body.Length)
             End Sub)
     End Function
 End Class

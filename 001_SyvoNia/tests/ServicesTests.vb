@@ -151,7 +151,7 @@ Public Class ServicesTests
         Dim feed As String = "<?xml version=""1.0""?><rss version=""2.0""><channel><title>Weather</title>" &
             "<item><title>Monday</title><description>Sunny</description></item>" &
             "<item><title>Tuesday</title><description>Rain</description></item></channel></rss>"
-        Using server As New FeedServerStandIn(feed)
+        Using server As LocalServer = LocalServer.Feed(feed)
             Dim wr As New SyvoNia.clsWebRetrieval With {.Host = "127.0.0.1", .Port = server.Port, .WebPage = "/feed.xml"}
             wr.GetURL()
             ServicesRoot.WaitFor(Function() wr.Finished)

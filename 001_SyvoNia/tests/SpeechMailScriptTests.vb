@@ -196,7 +196,7 @@ Public Class SpeechMailScriptTests
     <Fact>
     Public Sub EmailActionReachesTheSmtpServerWithItsVariablesFilled()
         Dim received As New List(Of ([To] As List(Of String), Data As String))
-        Using smtp = LocalMailServer.Smtp(received)
+        Using smtp = LocalServer.Smtp(received)
             SyvoNia.Global_Vars.gSMTPServer = "127.0.0.1"
             SyvoNia.Global_Vars.gSMTPPortNumber = smtp.Port
             SyvoNia.Global_Vars.gSMTPFrom = "server@example.test"
@@ -216,7 +216,7 @@ Public Class SpeechMailScriptTests
     <Fact>
     Public Sub ReceivedMailFiresItsMailTrigger()
         Dim box As New List(Of (Uid As String, Raw As String))
-        Using pop = LocalMailServer.Pop3(box)
+        Using pop = LocalServer.Pop3(box)
             SyvoNia.Global_Vars.gPOPServer = "127.0.0.1:" & pop.Port
             SyvoNia.Global_Vars.gPOPUsername = "me"
             SyvoNia.Global_Vars.gPOPPassword = "pw"

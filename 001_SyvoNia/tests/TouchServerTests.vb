@@ -49,17 +49,7 @@ Public Class TouchServerFixture
 
         SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
         ' the listener starts on its own thread
-        Dim until As Date = Now.AddSeconds(10)
-        Do
-            Try
-                Using c As New TcpClient("127.0.0.1", Port)
-                End Using
-                Exit Do
-            Catch ex As SocketException
-                If Now > until Then Throw
-                Thread.Sleep(100)
-            End Try
-        Loop
+        CoreTests.Connect(Port).Close()
     End Sub
 
     Public Shared Function FreePort() As Integer

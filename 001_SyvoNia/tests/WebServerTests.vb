@@ -44,17 +44,7 @@ Public Class WebServerFixture
         SyvoNia.Global_Lists.UserList("admin") = New Scheduler.Users With {.username = "admin", .password = "pw", .Rights = SyvoNia.UserRights.USER_RIGHTS_ADMIN}
         If SyvoNia.Global_Vars.gWebServer Is Nothing Then SyvoNia.Global_Vars.gWebServer = New SyvoNia.Web_Server
         SyvoNia.Global_Vars.gWebServer.StartHTTPServer()
-        Dim until As Date = Now.AddSeconds(10)
-        Do
-            Try
-                Using c As New TcpClient("127.0.0.1", Port)
-                End Using
-                Exit Do
-            Catch ex As SocketException
-                If Now > until Then Throw
-                Thread.Sleep(100)
-            End Try
-        Loop
+        CoreTests.Connect(Port).Close()
     End Sub
 
     ''' <summary>Sends one GET with the given extra header lines; returns the whole reply as text.</summary>
@@ -86,6 +76,19 @@ Public Class WebServerFixture
         SyvoNia.Global_Lists.UserList.Remove("admin")
     End Sub
 End Class
+
+''' <summary>Requests to a page builder as the server hands them on behind the licence gate.</summary>
+Public Module PageRequests
+    Public Function Render(ByVal page As Scheduler.clsPageBuilder, ByVal htmlpage As String, ByVal query As String, Optional ByVal user As String = "admin") As String
+        Return page.GetPage(New Scheduler.StateObject With {.UserName = user, .htmlpage = htmlpage, .Link = "/" & htmlpage}, query)
+    End Function
+
+    ''' <summary>A post-back's reply as the page script reads it: part name to [key, value] pairs.</summary>
+    Public Function PostBack(ByVal page As Scheduler.clsPageBuilder, ByVal htmlpage As String, ByVal body As String) As Dictionary(Of String, List(Of String()))
+        Dim json As String = page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = htmlpage, .Link = "/" & htmlpage}, body)
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, List(Of String())))(json)
+    End Function
+End Module
 
 Public Class WebServerTests
     Implements IClassFixture(Of WebServerFixture)
@@ -188,10 +191,7 @@ Public Class WebServerTests
         Assert.Contains("S100", Json("request=getstatus&ref=" & lamp))
 
         Assert.Contains("ok", Json("request=runevent&group=Tests&name=" & evName & "&user=admin&pass=pw"))
-        Dim until As Date = Now.AddSeconds(5)
-        Do While CDbl(counter.Value) = 0 AndAlso Now < until
-            Threading.Thread.Sleep(20)
-        Loop
+        ServicesRoot.WaitFor(Function() CDbl(counter.Value) <> 0, 5)
         Dim counters = Newtonsoft.Json.Linq.JObject.Parse(Json("request=getcounter&counter=" & counter.CounterName))("Counters")
         Assert.Equal(1.0, CDbl(Assert.Single(counters)("value")))
 
