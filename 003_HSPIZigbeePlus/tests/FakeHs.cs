@@ -59,8 +59,9 @@ namespace HSPI_ZigbeePlus.Tests
                     case "DeleteDevice":
                         foreach (var f in Device((int)a[0])?.Features ?? new List<HsFeature>()) Items.Remove(f.Ref);
                         return Items.Remove((int)a[0]);
-                    case "GetPropertyByRef":
-                        return (EProperty)a[1] == EProperty.Value ? Items[(int)a[0]].Value : Items[(int)a[0]].GetPropertyByType((EProperty)a[1]);
+                    case "GetPropertyByRef": // null for an unknown ref, as the server answers
+                        if (!Items.TryGetValue((int)a[0], out var item)) return null;
+                        return (EProperty)a[1] == EProperty.Value ? item.Value : item.GetPropertyByType((EProperty)a[1]);
                     case "UpdatePropertyByRef": Items[(int)a[0]].SetPropertyByType((EProperty)a[1], a[2]); return null;
                     case "UpdateFeatureValueByRef": Items[(int)a[0]].SetPropertyByType(EProperty.Value, (double)a[1]); return true;
                     case "UpdateFeatureValueStringByRef": Items[(int)a[0]].SetPropertyByType(EProperty.Status, (string)a[1]); return true;

@@ -169,6 +169,39 @@ namespace HSPI_ZigbeePlus.Tests
         }
 
         [Fact]
+        public void SceneRecalledOnDevice_SetsScenesFeature()
+        {
+            var scenes = _fx.Host.Feature(Import(Light).Ref, "Scenes");
+
+            _fx.Controller.ControlDevices(new List<ControlEvent> { new ControlEvent(scenes.Ref) { ControlValue = 1 } });
+
+            PluginFixture.WaitFor(() => scenes.Value == 1);
+        }
+
+        [Fact]
+        public void PollTimer_PollsEachMappedDevice()
+        {
+            var mapped = _fx.Controller.DeviceMappings.Keys.ToList();
+            _fx.Published.Clear();
+
+            _fx.Controller.PollInXMs(10);
+
+            foreach (var ieee in mapped) _fx.WaitForMessage($"zigbee2mqtt/{ieee}/get");
+        }
+
+        [Fact]
+        public void UpdateStatusNow_PollsTheRefsDevice()
+        {
+            var dev = Import(Sensor);
+            _fx.Published.Clear();
+
+            Assert.Equal(EPollResponse.Ok, _fx.Controller.UpdateStatusNow(dev.Ref));
+
+            _fx.WaitForMessage($"zigbee2mqtt/{Sensor}/get");
+            Assert.Equal(EPollResponse.NotFound, _fx.Controller.UpdateStatusNow(99999));
+        }
+
+        [Fact]
         public void FrontEndPage_PointsAtBridgeFrontEnd()
         {
             var response = Post("z2m-frontend.html", "request", "load-page", "hostname", "127.0.0.1");

@@ -823,9 +823,9 @@ namespace HSPI_ZigbeePlus
 			{
 				if (!string.IsNullOrEmpty(e.FriendlyName))
 				{
-					DeviceMapping dm = _deviceMappings.Values.FirstOrDefault(m => m.FriendlyName == e.FriendlyName);
-					// Scene recalls are tried against devices first, then groups, both by friendly
-					// name.
+					DeviceMapping dm = _deviceMappings.Values.FirstOrDefault(m => m.FriendlyName == e.FriendlyName || m.IeeeAddress == e.FriendlyName);
+					// Scene recalls are tried against devices first (by friendly name or IEEE
+					// address, which the plugin's own commands use), then groups by friendly name.
 					if (dm != null)
 					{
 						dm.UpdateScenesFeature(e.SceneId);
@@ -1133,6 +1133,10 @@ namespace HSPI_ZigbeePlus
 		{
 			try
 			{
+				foreach (string ieeeAddress in _deviceMappings.Keys.ToList())
+				{
+					PollDevice(ieeeAddress);
+				}
 			}
 			finally
 			{
@@ -1351,7 +1355,13 @@ namespace HSPI_ZigbeePlus
 			EPollResponse returnCode = EPollResponse.Unknown;
 			try
 			{
-				returnCode = EPollResponse.Ok;
+				string ieeeAddress = Utils.GetExtraData(devOrFeatRef, PED_KEY_IEEE_ADDRESS);
+				returnCode = EPollResponse.NotFound;
+				if (ieeeAddress != null && _deviceMappings.ContainsKey(ieeeAddress))
+				{
+					PollDevice(ieeeAddress);
+					returnCode = EPollResponse.Ok;
+				}
 			}
 			catch (Exception ex)
 			{
