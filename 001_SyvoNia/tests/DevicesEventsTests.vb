@@ -62,11 +62,12 @@ Public Class DevicesEventsTests
         Return c
     End Function
 
-    Private Shared Function CountUp(ev As EventClass, c As clsCOUNTER) As EvACT_COUNTER
-        Return New EvACT_COUNTER With {.evRef = ev.evRef, .CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT}
+    ''' <summary>A counter action as the event page makes one: the event ref is left to the engine.</summary>
+    Private Shared Function CountUp(c As clsCOUNTER) As EvACT_COUNTER
+        Return New EvACT_COUNTER With {.CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT}
     End Function
 
-    Private Shared Function NewDevice(Name As String, ParamArray values() As Double) As DeviceClass
+    Friend Shared Function NewDevice(Name As String, ParamArray values() As Double) As DeviceClass
         Dim dv As New DeviceClass With {.HSRef = Global_Utils.GenDevRef(), .HSName = Name}
         For Each v As Double In values
             dv.VSPairs.SetValue(New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = "V" & v.ToString})
@@ -86,7 +87,7 @@ Public Class DevicesEventsTests
         Dim c As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Morning")
         ev.Triggers.Add(New EvTrig_TIME With {.evRef = ev.evRef, .TriggerSubType = EvTrig_TIME.TIME_SUBTYPE.Time, .ev_time = #7:30:00 AM#})
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = #3/16/2026 7:29:59 AM#})
         Thread.Sleep(300)
@@ -109,7 +110,7 @@ Public Class DevicesEventsTests
         cond.ValStart = 1
         ev.Triggers.Add(trig)
         ev.Triggers.Add(cond)
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         Thread.Sleep(500)
@@ -126,9 +127,9 @@ Public Class DevicesEventsTests
         Dim first As clsCOUNTER = NewCounter()
         Dim second As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Sequence")
-        ev.ConditionalActions(0).Add(CountUp(ev, first))
-        ev.ConditionalActions(0).Add(New EvACT_WAIT With {.evRef = ev.evRef, .WaitPeriod = TimeSpan.FromSeconds(2)})
-        ev.ConditionalActions(0).Add(CountUp(ev, second))
+        ev.ConditionalActions(0).Add(CountUp(first))
+        ev.ConditionalActions(0).Add(New EvACT_WAIT With {.WaitPeriod = TimeSpan.FromSeconds(2)})
+        ev.ConditionalActions(0).Add(CountUp(second))
 
         Assert.True(SyvoNia.Trigger.TriggerEvent_local(ev.evRef, "test"))
         ServicesRoot.WaitFor(Function() CDbl(first.Value) = 1)
@@ -147,10 +148,10 @@ Public Class DevicesEventsTests
 
         Dim evC As EventClass = NewEvent("Second visitor")
         evC.Triggers.Add(New EvTrig_COUNTER With {.evRef = evC.evRef, .TriggerSubType = 1, .CounterName = visitors.CounterName, .Value_Trigger = 2})
-        evC.ConditionalActions(0).Add(CountUp(evC, byCounter))
+        evC.ConditionalActions(0).Add(CountUp(byCounter))
         Dim evT As EventClass = NewEvent("Five seconds")
         evT.Triggers.Add(New EvTrig_TIMER With {.evRef = evT.evRef, .TriggerSubType = 1, .TimerName = timer.TimerName, .mvarTimerTimespan = TimeSpan.FromSeconds(5)})
-        evT.ConditionalActions(0).Add(CountUp(evT, byTimer))
+        evT.ConditionalActions(0).Add(CountUp(byTimer))
 
         page.postBackProc(Admin(), "id=Increment_" & SyvoNia.Global_Utils.EncodeHex(visitors.CounterName))
         Assert.Equal(1.0, CDbl(visitors.Value))
@@ -170,7 +171,7 @@ Public Class DevicesEventsTests
         Dim page As New SyvoNia.eventsPageBuilder("events" & Guid.NewGuid.ToString("N"))
         Dim c As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Manual")
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         page.postBackProc(Admin(), "Run_" & ev.evRef.ToString & "=Run")
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)

@@ -109,6 +109,19 @@ Public Class PagesEventsTests
     End Sub
 
     <Fact>
+    Public Sub ADeviceActionMadeOnTheEditorSetsItsDeviceWhenTheEventRuns()
+        Dim lamp As Scheduler.Classes.DeviceClass = DevicesEventsTests.NewDevice("Lamp", 0, 100)
+        Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Lamp" & Guid.NewGuid.ToString("N"), "Tests", ""))
+        Dim html As String = Render(Page, "events.html", "ref=" & ev.evRef & "&subpage=event.html")
+        Dim actions As String = Div(PostBack(Page, "event.html", Click(html, "add_action")), "event_action_html")
+        actions = Div(PostBack(Page, "event.html", Click(actions, "select_device_action") & lamp.HSRef), "event_action_html")
+        PostBack(Page, "event.html", Click(actions, "select_device_control") & "100")
+
+        PostBack(Page, "event.html", Click(html, "run_event"))
+        ServicesRoot.WaitFor(Function() lamp.HSdevValue = 100)
+    End Sub
+
+    <Fact>
     Public Sub AGroupConditionKeepsItsFirstSave()
         Dim group As String = "Cond" & Guid.NewGuid.ToString("N")
         Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Ev" & Guid.NewGuid.ToString("N"), group, ""))

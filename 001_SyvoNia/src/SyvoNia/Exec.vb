@@ -707,7 +707,7 @@ Module Exec
 
         Try
 
-            If eva.evRef = -1 Then eva.evRef = ev.evRef
+            If eva.evRef < 1 Then eva.evRef = ev.evRef
 
             Select Case eva.Action_Type
                 Case ACTION_TYPE.LAUNCH_APPLICATION
