@@ -122,6 +122,28 @@ Public Class PagesEventsTests
     End Sub
 
     <Fact>
+    Public Sub AnApiTimeTriggerFiresOnlyWhileItsAndTimeConditionMadeOnTheEditorHolds()
+        Dim counter As New clsCOUNTER("c" & Guid.NewGuid.ToString("N"))
+        Em.AddCounter(counter)
+        Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Timed" & Guid.NewGuid.ToString("N"), "Tests", ""))
+        Assert.True(Hs.EventSetTimeTrigger(ev.evRef, #7:30:00 AM#))
+        ev.ConditionalActions(0).Add(New EvACT_COUNTER With {.CounterName = counter.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT})
+
+        ' AND the time is after 07:00, then after 08:00
+        Dim html As String = Render(Page, "events.html", "ref=" & ev.evRef & "&subpage=event.html")
+        Dim triggers As String = Div(PostBack(Page, "event.html", Click(html, "add_trigger")), "event_trigger_html")
+        triggers = Div(PostBack(Page, "event.html", Click(triggers, "select_sub_trigger", "<b>AND</b>") & "3"), "event_trigger_html")
+        triggers = Div(PostBack(Page, "event.html", Form(triggers, "edit_if", "time", "07:00")), "event_trigger_html")
+        SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = #3/16/2026 7:30:00 AM#})
+        ServicesRoot.WaitFor(Function() CDbl(counter.Value) = 1)
+        triggers = Div(PostBack(Page, "event.html", Click(triggers, "edit_if", "<b>AND</b>")), "event_trigger_html")
+        PostBack(Page, "event.html", Form(triggers, "edit_if", "time", "08:00"))
+        SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = #3/17/2026 7:30:00 AM#})
+        Threading.Thread.Sleep(500)
+        Assert.Equal(1.0, CDbl(counter.Value))
+    End Sub
+
+    <Fact>
     Public Sub AGroupConditionKeepsItsFirstSave()
         Dim group As String = "Cond" & Guid.NewGuid.ToString("N")
         Dim ev As EventClass = Em.GetEvent(Hs.NewEventGetRef("Ev" & Guid.NewGuid.ToString("N"), group, ""))

@@ -27,13 +27,15 @@ Imports Newtonsoft.Json
 
     ''' <summary>
     ''' Adds Trig to the group its TriggerGroupID names, at position Index in that group (0 makes it
-    ''' the main trigger); an Index below 0 or past the end appends it.
+    ''' the main trigger); an Index below 0 or past the end appends it. One that goes after the
+    ''' group's main trigger is marked as a condition.
     ''' </summary>
     Public Sub Add(Trig As EvTrig_BASE, Optional Index As Integer = -1)
         If Trig Is Nothing Then Exit Sub
         If Trig.TriggerGroupID < 0 Then Trig.TriggerGroupID = 0
         SyncLock Items
             Dim grp As List(Of EvTrig_BASE) = InGroup(Trig.TriggerGroupID)
+            If Index <> 0 AndAlso grp.Count > 0 Then Trig.Condition = True
             If Index < 0 OrElse Index >= grp.Count Then
                 Items.Add(Trig)
             Else

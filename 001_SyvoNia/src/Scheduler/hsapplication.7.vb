@@ -530,7 +530,7 @@ Partial Public Class hsapplication
         ' remove any other trigger types
         Try
             ' This repeatedly takes the trigger at group 0, position 0 and removes it while it is
-            ' a simple timer or an empty trigger, or a date-day trigger when a date was given. It
+            ' a simple timer or an empty or manual trigger, or a date-day trigger when a date was given. It
             ' stops at the first other type or when nothing is left, so triggers after that point
             ' stay.
             Do
@@ -538,7 +538,7 @@ Partial Public Class hsapplication
                 If tb IsNot Nothing Then
                     If tb.TriggerType = TRIGGER_TYPE.TRIG_TIMER_SIMPLE Then
                         evt.Triggers.RemoveAt(0, 0)
-                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Then
+                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Or tb.TriggerType = TRIGGER_TYPE.trigMANUAL Then
                         evt.Triggers.RemoveAt(0, 0)
                     ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_DATE_DAY And NeedDOTAT Then
                         evt.Triggers.RemoveAt(0, 0)
@@ -603,14 +603,14 @@ Partial Public Class hsapplication
         End If
         ' remove any other trigger types
         Try
-            ' Leading recurring or empty triggers are removed until another type or an empty list
+            ' Leading recurring, empty or manual triggers are removed until another type or an empty list
             ' is reached. A time or voice trigger at the front stops the loop and stays in place.
             Do
                 tb = evt.Triggers.GetOne(0, 0)
                 If tb IsNot Nothing Then
                     If tb.TriggerType = TRIGGER_TYPE.TRIG_RECURRING Then
                         evt.Triggers.RemoveAt(0, 0)
-                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Then
+                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Or tb.TriggerType = TRIGGER_TYPE.trigMANUAL Then
                         evt.Triggers.RemoveAt(0, 0)
                     Else
                         Exit Do
@@ -661,14 +661,14 @@ Partial Public Class hsapplication
         End If
         ' remove any other trigger types
         Try
-            ' Only leading voice or empty triggers are removed. Any other trigger type at the
+            ' Only leading voice, empty or manual triggers are removed. Any other trigger type at the
             ' front ends the loop, and the new voice trigger is added alongside it.
             Do
                 tb = evt.Triggers.GetOne(0, 0)
                 If tb IsNot Nothing Then
                     If tb.TriggerType = TRIGGER_TYPE.TRIG_VR Then
                         evt.Triggers.RemoveAt(0, 0)
-                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Then
+                    ElseIf tb.TriggerType = TRIGGER_TYPE.TRIG_NONE Or tb.TriggerType = TRIGGER_TYPE.trigMANUAL Then
                         evt.Triggers.RemoveAt(0, 0)
                     Else
                         Exit Do
