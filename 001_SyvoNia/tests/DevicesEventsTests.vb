@@ -43,6 +43,8 @@ End Class
 Public Class DevicesEventsTests
     Implements IClassFixture(Of EngineFixture)
 
+    Private ReadOnly Hs As New Scheduler.hsapplication
+
     Private Shared Function NewEvent(Name As String) As EventClass
         Dim em As clsEventManager = Global_Vars2.EventManager
         Dim g As EventGroup = em.GetEvGroup("Tests")
@@ -97,7 +99,7 @@ Public Class DevicesEventsTests
     End Sub
 
     <Fact>
-    Public Sub DeviceChange_RunsItsEventOnlyWhileItsConditionHolds()
+    Public Sub DeviceChange_RunsItsEventOnlyWhileItsConditionHoldsAndItIsEnabled()
         Dim motion As DeviceClass = NewDevice("Motion", 0, 100)
         Dim mode As DeviceClass = NewDevice("Mode", 0, 1)
         Dim c As clsCOUNTER = NewCounter()
@@ -120,6 +122,16 @@ Public Class DevicesEventsTests
         SyvoNia.Global_Utils.SetDevValue(mode.HSRef, 1, True)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
+
+        Hs.DisableEventByRef(ev.evRef)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
+        Thread.Sleep(500)
+        Assert.Equal(1.0, CDbl(c.Value))
+        Hs.EnableEventByRef(ev.evRef)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
+        ServicesRoot.WaitFor(Function() CDbl(c.Value) = 2)
     End Sub
 
     <Fact>

@@ -704,8 +704,10 @@ NEXTBLOCK2:
     Function TriggerEval_REMAINING(TimeVal As Date, ByRef ev As Classes.EventClass, TriggerGroup As Short) As Boolean
 
         ' The starting trigger has already been checked. This returns True only if every other
-        ' trigger in its group holds, and a negative group ID is never accepted.
+        ' trigger in its group holds, and a negative group ID is never accepted. A disabled event
+        ' is never triggered.
         If ev Is Nothing Then Return False
+        If ev.MiscCheck(evMISC.Event_Disabled) Then Return False
         If TriggerGroup < 0 Then Return False
         Dim triggers() As EvTrig_BASE = ev.Triggers.GetAllButMain(TriggerGroup)
 
