@@ -204,6 +204,17 @@ Public Class DevicesEventsTests
     End Sub
 
     <Fact>
+    Public Sub ApiDeviceAction_SetsTheDeviceToItsControlsValue()
+        Dim fan As DeviceClass = NewDevice("Fan", 0, 50, 100)
+        Dim ev As EventClass = NewEvent("Fan fast")
+        Dim fast As HomeSeerAPI.CAPI.CAPIControl = Hs.CAPIGetControl(fan.HSRef).Single(Function(cc) cc.Label = "V100")
+        Assert.Equal("", Hs.AddDeviceActionToEvent(ev.evRef, fast))
+
+        Assert.True(Hs.TriggerEventByRef(ev.evRef))
+        ServicesRoot.WaitFor(Function() fan.HSdevValue = 100)
+    End Sub
+
+    <Fact>
     Public Sub DevicePage_CreatesEditsAndControlsADevice()
         Dim page As New SyvoNia.DeviceUtilityPageBuilder("deviceutility" & Guid.NewGuid.ToString("N"))
         Dim before As New HashSet(Of Object)(Global_Lists.DeviceListSync.Keys.Cast(Of Object))

@@ -661,6 +661,7 @@ restart:
         Dim nDevAct As New EvACT_DEVICE.clsDevAction
         Try
             nDevAct.ControlLabel = CC.Label
+            nDevAct.ControlValue = CC.ControlValue
             nDevAct.dvRef = CC.Ref
             nDevAct.dvString = CC.ControlString
 
