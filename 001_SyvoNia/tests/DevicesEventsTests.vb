@@ -15,6 +15,8 @@ Public Class EngineFixture
     Implements IDisposable
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "engine" & Guid.NewGuid.ToString("N"))
+    ' the server object the start makes: it handles what the model (002) raises up to the server
+    Public ReadOnly Server As New SyvoNia.SC_Main
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Root, "Config"))
@@ -212,6 +214,15 @@ Public Class DevicesEventsTests
 
         Assert.True(Hs.TriggerEventByRef(ev.evRef))
         ServicesRoot.WaitFor(Function() fan.HSdevValue = 100)
+    End Sub
+
+    <Fact>
+    Public Sub CounterDevice_FollowsItsCounter()
+        Global_Vars2.gCreateVirtDevicesForCountersTimers = True ' the setting's default
+        Dim c As clsCOUNTER = NewCounter()
+        Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(c.DeviceRef)
+        Hs.CounterIncrement(c.CounterName)
+        ServicesRoot.WaitFor(Function() dv.HSdevValue = 1)
     End Sub
 
     <Fact>

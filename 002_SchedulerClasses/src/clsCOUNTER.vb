@@ -3,6 +3,7 @@ Imports Newtonsoft.Json
 ''' <summary>
 ''' A named counter. A change marks New_Value_Set so that counter triggers see it; the trigger
 ''' check clears the mark. The plain forms mark only a change of value, the Always forms mark every call.
+''' Its virtual device (DeviceRef, when there is one) takes each value.
 ''' </summary>
 <Serializable()> Public Class clsCOUNTER
     Public CounterName As String = ""
@@ -22,6 +23,7 @@ Imports Newtonsoft.Json
     Private Sub SetValue(NewValue As Double, Always As Boolean)
         If Always OrElse NewValue <> Value Then New_Value_Set = True
         Value = NewValue
+        SyvoNiaEvents.SetDevValue(DeviceRef, Value, True)
     End Sub
 
     Public Sub Increment(Optional Amount As Double = 1)
