@@ -15,6 +15,8 @@ Public Class EngineFixture
     Implements IDisposable
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "engine" & Guid.NewGuid.ToString("N"))
+    ' the server object the start makes: it handles what the model (002) raises up to the server
+    Public ReadOnly Server As New SyvoNia.SC_Main
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Root, "Config"))
@@ -43,6 +45,8 @@ End Class
 Public Class DevicesEventsTests
     Implements IClassFixture(Of EngineFixture)
 
+    Private ReadOnly Hs As New Scheduler.hsapplication
+
     Private Shared Function NewEvent(Name As String) As EventClass
         Dim em As clsEventManager = Global_Vars2.EventManager
         Dim g As EventGroup = em.GetEvGroup("Tests")
@@ -62,11 +66,12 @@ Public Class DevicesEventsTests
         Return c
     End Function
 
-    Private Shared Function CountUp(ev As EventClass, c As clsCOUNTER) As EvACT_COUNTER
-        Return New EvACT_COUNTER With {.evRef = ev.evRef, .CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT}
+    ''' <summary>A counter action as the event page makes one: the event ref is left to the engine.</summary>
+    Private Shared Function CountUp(c As clsCOUNTER) As EvACT_COUNTER
+        Return New EvACT_COUNTER With {.CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.INCREMENT}
     End Function
 
-    Private Shared Function NewDevice(Name As String, ParamArray values() As Double) As DeviceClass
+    Friend Shared Function NewDevice(Name As String, ParamArray values() As Double) As DeviceClass
         Dim dv As New DeviceClass With {.HSRef = Global_Utils.GenDevRef(), .HSName = Name}
         For Each v As Double In values
             dv.VSPairs.SetValue(New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = "V" & v.ToString})
@@ -86,7 +91,7 @@ Public Class DevicesEventsTests
         Dim c As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Morning")
         ev.Triggers.Add(New EvTrig_TIME With {.evRef = ev.evRef, .TriggerSubType = EvTrig_TIME.TIME_SUBTYPE.Time, .ev_time = #7:30:00 AM#})
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         SyvoNia.Trigger.TriggerEvalEnqueue(New clsEventTriggerEval_TIME With {.TimeVal = #3/16/2026 7:29:59 AM#})
         Thread.Sleep(300)
@@ -96,7 +101,7 @@ Public Class DevicesEventsTests
     End Sub
 
     <Fact>
-    Public Sub DeviceChange_RunsItsEventOnlyWhileItsConditionHolds()
+    Public Sub DeviceChange_RunsItsEventOnlyWhileItsConditionHoldsAndItIsEnabled()
         Dim motion As DeviceClass = NewDevice("Motion", 0, 100)
         Dim mode As DeviceClass = NewDevice("Mode", 0, 1)
         Dim c As clsCOUNTER = NewCounter()
@@ -109,7 +114,7 @@ Public Class DevicesEventsTests
         cond.ValStart = 1
         ev.Triggers.Add(trig)
         ev.Triggers.Add(cond)
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         Thread.Sleep(500)
@@ -119,6 +124,16 @@ Public Class DevicesEventsTests
         SyvoNia.Global_Utils.SetDevValue(mode.HSRef, 1, True)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
+
+        Hs.DisableEventByRef(ev.evRef)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
+        Thread.Sleep(500)
+        Assert.Equal(1.0, CDbl(c.Value))
+        Hs.EnableEventByRef(ev.evRef)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
+        ServicesRoot.WaitFor(Function() CDbl(c.Value) = 2)
     End Sub
 
     <Fact>
@@ -126,9 +141,9 @@ Public Class DevicesEventsTests
         Dim first As clsCOUNTER = NewCounter()
         Dim second As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Sequence")
-        ev.ConditionalActions(0).Add(CountUp(ev, first))
-        ev.ConditionalActions(0).Add(New EvACT_WAIT With {.evRef = ev.evRef, .WaitPeriod = TimeSpan.FromSeconds(2)})
-        ev.ConditionalActions(0).Add(CountUp(ev, second))
+        ev.ConditionalActions(0).Add(CountUp(first))
+        ev.ConditionalActions(0).Add(New EvACT_WAIT With {.WaitPeriod = TimeSpan.FromSeconds(2)})
+        ev.ConditionalActions(0).Add(CountUp(second))
 
         Assert.True(SyvoNia.Trigger.TriggerEvent_local(ev.evRef, "test"))
         ServicesRoot.WaitFor(Function() CDbl(first.Value) = 1)
@@ -147,10 +162,10 @@ Public Class DevicesEventsTests
 
         Dim evC As EventClass = NewEvent("Second visitor")
         evC.Triggers.Add(New EvTrig_COUNTER With {.evRef = evC.evRef, .TriggerSubType = 1, .CounterName = visitors.CounterName, .Value_Trigger = 2})
-        evC.ConditionalActions(0).Add(CountUp(evC, byCounter))
+        evC.ConditionalActions(0).Add(CountUp(byCounter))
         Dim evT As EventClass = NewEvent("Five seconds")
         evT.Triggers.Add(New EvTrig_TIMER With {.evRef = evT.evRef, .TriggerSubType = 1, .TimerName = timer.TimerName, .mvarTimerTimespan = TimeSpan.FromSeconds(5)})
-        evT.ConditionalActions(0).Add(CountUp(evT, byTimer))
+        evT.ConditionalActions(0).Add(CountUp(byTimer))
 
         page.postBackProc(Admin(), "id=Increment_" & SyvoNia.Global_Utils.EncodeHex(visitors.CounterName))
         Assert.Equal(1.0, CDbl(visitors.Value))
@@ -170,7 +185,7 @@ Public Class DevicesEventsTests
         Dim page As New SyvoNia.eventsPageBuilder("events" & Guid.NewGuid.ToString("N"))
         Dim c As clsCOUNTER = NewCounter()
         Dim ev As EventClass = NewEvent("Manual")
-        ev.ConditionalActions(0).Add(CountUp(ev, c))
+        ev.ConditionalActions(0).Add(CountUp(c))
 
         page.postBackProc(Admin(), "Run_" & ev.evRef.ToString & "=Run")
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
@@ -188,6 +203,26 @@ Public Class DevicesEventsTests
         page.postBackProc(Admin(), "AddAction_" & ev.evRef.ToString & "_A0=Add")
         Assert.Single(ev.GetEventActions)
         Assert.IsType(Of EvACT_DEVICE)(ev.GetEventActions()(0))
+    End Sub
+
+    <Fact>
+    Public Sub ApiDeviceAction_SetsTheDeviceToItsControlsValue()
+        Dim fan As DeviceClass = NewDevice("Fan", 0, 50, 100)
+        Dim ev As EventClass = NewEvent("Fan fast")
+        Dim fast As HomeSeerAPI.CAPI.CAPIControl = Hs.CAPIGetControl(fan.HSRef).Single(Function(cc) cc.Label = "V100")
+        Assert.Equal("", Hs.AddDeviceActionToEvent(ev.evRef, fast))
+
+        Assert.True(Hs.TriggerEventByRef(ev.evRef))
+        ServicesRoot.WaitFor(Function() fan.HSdevValue = 100)
+    End Sub
+
+    <Fact>
+    Public Sub CounterDevice_FollowsItsCounter()
+        Global_Vars2.gCreateVirtDevicesForCountersTimers = True ' the setting's default
+        Dim c As clsCOUNTER = NewCounter()
+        Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(c.DeviceRef)
+        Hs.CounterIncrement(c.CounterName)
+        ServicesRoot.WaitFor(Function() dv.HSdevValue = 1)
     End Sub
 
     <Fact>
