@@ -9,7 +9,7 @@ Imports Scheduler
 Imports Scheduler.Classes
 
 ' The plugin host through its own code: the plugin API served by PluginInit, a plugin that connects,
-' registers and creates its device, a control reaching it, its page link, a dropped plugin started
+' registers and creates its device, a control reaching it, a rename on the device page reaching it, its page link, a dropped plugin started
 ' again, the launch line of a net10 plugin and the licence gate, and the legacy API's device calls.
 
 ''' <summary>A plugin of the plugin SDK run in the test process; it joins the host over TCP as a plugin process does.</summary>
@@ -17,6 +17,7 @@ Public Class HostTestPlugin
     Inherits AbstractPlugin
 
     Public ReadOnly Received As New List(Of ControlEvent)
+    Public ReadOnly Events As New Concurrent.ConcurrentQueue(Of Object())
     Public DeviceRef As Integer
 
     Public Overrides ReadOnly Property Id As String
@@ -37,9 +38,14 @@ Public Class HostTestPlugin
             .PrepareForHs()
         DeviceRef = HomeSeerSystem.CreateDevice(dd)
         HomeSeerSystem.RegisterFeaturePage(Id, "lamp.html", "Lamp page")
+        HomeSeerSystem.RegisterEventCB(Constants.HSEvent.CONFIG_CHANGE, Id)
     End Sub
 
     Protected Overrides Sub OnShutdown()
+    End Sub
+
+    Public Overrides Sub HsEvent(eventType As Constants.HSEvent, params() As Object)
+        Events.Enqueue(params)
     End Sub
 
     Public Overrides Sub SetIOMulti(controlEvents As List(Of ControlEvent))
@@ -74,6 +80,7 @@ Public Class PluginHostFixture
         SyvoNia.Global_Vars2.gHSPI = New SyvoNia.clsHSPI
         SyvoNia.Global_Vars2.hsiface = New hsapplication
         SyvoNia.Global_Vars2.gHSMedia = New SyvoNia.clsHSMedia
+        If SyvoNia.Global_Vars2.HSDB Is Nothing Then SyvoNia.Global_Vars2.HSDB = New SyvoNia.JsonDatabase
         SyvoNia.Global_Vars.gWebServer = New SyvoNia.Web_Server
         SyvoNia.Global_Vars.gStartPluginsInBackground = True
         If SyvoNia.Exec.ExecQ Is Nothing Then SyvoNia.Exec.InitExecThread()
@@ -164,6 +171,29 @@ Public Class PluginHostTests
             Assert.Equal(100.0, p.Received(0).ControlValue)
         Finally
             DropPlugin()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ADeviceRenamedOnItsPageIsTheNoticeThePluginsActOn()
+        PluginUtil.pluginSetting.AddPlugin("Host Test", "")
+        Dim p = ConnectPlugin()
+        Dim ref As Integer = SyvoNia.Global_Vars2.hsiface.NewDeviceRef("Desk lamp")
+        ' the server's save thread, as the start runs it after loading the configuration
+        Dim th As Thread = Nothing
+        SyvoNia.Global_Vars2.HSDB.SaveItemThreadInit(th)
+        Try
+            PageRequests.PostBack(New SyvoNia.Web_UI_BootstrapDefault("default" & Guid.NewGuid.ToString("N")), "devprop.html", "action=save_device_properties&ref=" & ref & "&name=Reading lamp&location=Study")
+            ' CONFIG_CHANGE: 1 device (0), 3 its ref, 4 changed, 5 what changed
+            ServicesRoot.WaitFor(Function() p.Events.Any(Function(e) CInt(e(0)) = Constants.HSEvent.CONFIG_CHANGE AndAlso CInt(e(1)) = 0 AndAlso CInt(e(3)) = ref AndAlso
+                CInt(e(4)) = Systems.EConfigChangeAction.DeviceEdit AndAlso CStr(e(5)).Contains("Name") AndAlso CStr(e(5)).Contains("Location")), 20)
+        Finally
+            SyvoNia.Global_Vars2.gInShutDown = True
+            SyvoNia.Global_Vars2.HSDB.StopSaveItemThread(th)
+            SyvoNia.Global_Vars2.gInShutDown = False
+            DropPlugin()
+            ' the plugin's own device goes with it, so the address stays its next device's
+            SyvoNia.Global_Vars2.hsiface.DeleteDevicesByInterface("HostTest")
         End Try
     End Sub
 

@@ -450,7 +450,7 @@ Partial Public Class hsapplication
 		End If
 		' This also runs after the priority branch, so the parent device is saved along with each
 		' feature.
-		Database_Utils.DoDBConfigItem(Classes.DBDoWhat.Save, dv, dv.HSRef)
+		SyvoNia.Global_Utils.SaveDevice(dv)
 
 	End Sub
 

@@ -91,6 +91,7 @@ Partial Public Class hsapplication
             Case Else
                 Call WriteMon("Warning", "In DeviceProperty_String property """ & Prop.ToString & """ not found.")
         End Select
+        DeviceSettingChanged(tdv, Prop.ToString)
 
     End Sub
 

@@ -497,6 +497,8 @@ Friend Class JsonDatabase
                                             If Now.Subtract(dc.SettingChanged_Time).TotalMilliseconds > 1999 Then
                                                 Dim s As String = dc.ChangedSetting_Process
                                                 AlvoTra.Database_Utils.DeviceSettingChanged(dc, s)
+                                            Else
+                                                QueueDeviceSave(DBDoWhat.SaveOneItem, dc) ' changed less than 2 seconds ago: told on the next pass
                                             End If
                                         End If
                                     Catch ex As Exception

@@ -1053,13 +1053,13 @@ Namespace SyvoNia
                                 dv.HSDevice_Type_String = device_type_string
                             End If
 
-                            If (name IsNot Nothing) AndAlso name <> dv.HSName Then dv.HSName = name
+                            If (name IsNot Nothing) AndAlso name <> dv.HSName Then dv.SetPropertyByType(EProperty.Name, name)
 
                             Dim old_location As String = dv.HSLocation
                             Dim old_location2 As String = dv.HSLocation2
 
-                            If (location IsNot Nothing) AndAlso location <> dv.HSLocation Then dv.HSLocation = location
-                            If (location2 IsNot Nothing) AndAlso location2 <> dv.HSLocation2 Then dv.HSLocation2 = location2
+                            If (location IsNot Nothing) AndAlso location <> dv.HSLocation Then dv.SetPropertyByType(EProperty.Location, location)
+                            If (location2 IsNot Nothing) AndAlso location2 <> dv.HSLocation2 Then dv.SetPropertyByType(EProperty.Location2, location2)
 
                             If dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root Then
                                 If (dv.HSAssociatedDevices IsNot Nothing) And (dv.HSAssociatedDevices.Count > 0) Then
