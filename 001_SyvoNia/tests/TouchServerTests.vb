@@ -264,6 +264,17 @@ Public Class TouchServerTests
     End Sub
 
     <Fact>
+    Public Sub ADeviceStringChange_IsPushed()
+        Dim kettle As Integer = SyvoNia.Global_Vars2.hsiface.NewDeviceRef("Kettle")
+        Using c = F.LoggedIn()
+            SyvoNia.Global_Vars2.hsiface.SetDeviceString(kettle, "Boiling", True)
+            Dim push = c.WaitFor(Function(m) m.StartsWith("DEVICECHANGE|" & kettle & Chr(3)))
+            Assert.NotNull(push)
+            Assert.Equal("Boiling", push.Split(Chr(3))(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ListsAndTriggersEvents()
         Using c = F.LoggedIn()
             Dim records = c.Ask("COMMAND|20|getallevents").Substring(3).Split(Chr(6))

@@ -414,8 +414,11 @@ Partial Module Global_Utils
     Public Sub SetValueSet(ByVal dv As Classes.DeviceClass, ByVal NewValue As Double, ByVal OldValue As Double)
     End Sub
 
+    ''' <summary>
+    ''' The ref is element 4, as for a value change (element 3 stays empty).
+    ''' </summary>
     Public Sub SetStringChangeEvent(ByVal dv As Classes.DeviceClass, ByVal NewString As String)
-        SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.STRING_CHANGE, {DeviceAddress(dv), NewString, dv.HSRef})
+        SendDeviceEvent(HomeSeerAPI.Enums.HSEvent.STRING_CHANGE, {DeviceAddress(dv), NewString, Nothing, dv.HSRef})
     End Sub
 
     ''' <summary>
