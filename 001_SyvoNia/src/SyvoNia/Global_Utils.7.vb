@@ -361,7 +361,7 @@ Partial Module Global_Utils
         WriteMon(System.Enum.GetName(GetType(Logging.ELogType), mType), msg, , 0, source)
     End Sub
 
-    Public Sub WriteMon(ByVal mType As Logging.ELogType, ByVal source As String, ByVal msg As String, ByVal DeviceID As Integer, ByVal EventID As Integer)
+    Public Sub WriteMon(ByVal mType As Logging.ELogType, ByVal source As String, ByVal msg As String, ByVal DeviceID As Integer, Optional ByVal EventID As Integer = 0)
         WriteMon(System.Enum.GetName(GetType(Logging.ELogType), mType), msg, , 0, source, , True, DeviceID, EventID)
     End Sub
 
