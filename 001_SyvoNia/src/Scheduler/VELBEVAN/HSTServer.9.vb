@@ -362,6 +362,8 @@ Partial Public Class HSTServer
                         ' The target always receives the frame "BROADCAST|title|text|", whether it
                         ' was named or broadcast to.
                         Dim command As String = "BROADCAST|" & Command_Args.dataArray(3) & "|" & Command_Args.dataArray(4) & "|"
+                        ' a broadcast goes to every client, with one reply to the sender after the loop
+                        If Command_Args.dataArray(5) = "BROADCAST" Then sender.SendData(command & Chr(2)) : Continue For
                         WriteDebug("Sending message to client...")
                         If Not sender.SendData(command & Chr(2)) Then
                             Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
@@ -375,6 +377,8 @@ Partial Public Class HSTServer
             End SyncLock
             If found = False Then
                 Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+            ElseIf Command_Args.dataArray(5) = "BROADCAST" Then
+                Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
             End If
         Catch ex As Exception
             WriteDebug("ERROR: Exception in OtherCommand_SendMessage  : " & ex.Message)
