@@ -32,7 +32,8 @@ namespace HomeSeerUtil
 
         public static ModernConst.editions ToModernType(this Enums.editions edition) => ByName<ModernConst.editions>(edition);
 
-        public static strEventData ToLegacyType(this EventData e) => new strEventData
+        // No event (Nothing from the host) gives the empty record.
+        public static strEventData ToLegacyType(this EventData e) => e == null ? default : new strEventData
         {
             Event_Ref = e.Event_Ref,
             Event_Name = e.Event_Name,

@@ -56,6 +56,7 @@ Partial Public Class hsapplication
     Public Function Event_Info_All() As HomeSeerAPI.strEventData() Implements HomeSeerAPI.IHSApplication.Event_Info_All
         Dim info_list As New List(Of HomeSeerAPI.strEventData)
         Dim real_info_list = SyvoNia.Global_Utils.Event_Info_All_Real()
+        If real_info_list Is Nothing Then Return info_list.ToArray
         For Each item In real_info_list
             info_list.Add(HomeSeerUtil.PluginLegacyTypeUtil.ToLegacyType(item))
         Next

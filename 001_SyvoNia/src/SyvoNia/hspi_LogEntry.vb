@@ -56,8 +56,9 @@ Public Module LogEntryExtensions
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()> Public Function ToLegacyType(inEcol As LogEntry()) As HomeSeerAPI.LogEntry()
         Dim legacyList = New List(Of HomeSeerAPI.LogEntry)
-        ' A Nothing array or element throws; an empty array gives an empty array, and the order is
-        ' kept.
+        ' A Nothing array (no entry matched) gives Nothing and a Nothing element throws; an empty
+        ' array gives an empty array, and the order is kept.
+        If inEcol Is Nothing Then Return Nothing
         For Each inE As LogEntry In inEcol
             Dim legacyLogEntry As HomeSeerAPI.LogEntry = New HomeSeerAPI.LogEntry() With {
                 .LogTime = inE.LogTime,
