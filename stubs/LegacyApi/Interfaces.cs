@@ -230,6 +230,7 @@ namespace HomeSeerAPI
         int MailTrigger();
         void Moon(DateTime dtStart, ref DateTime NMoon, ref DateTime FMoon, ref double CurCycle, ref string Desc);
         int NewDevice(string Name);
+        object NewDeviceEx(string Name);
         int NewDeviceRef(string Name);
         string OpenComPort(int port, string Config, int mode, string cb_script, string cb_func);
         string OpenComPortTerm(int port, string Config, int mode, string cb_script, string cb_func, string term);

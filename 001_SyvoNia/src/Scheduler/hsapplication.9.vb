@@ -767,7 +767,7 @@ Namespace Scheduler
 
             Return dref + 1
         End Function
-        Public Function NewDeviceEx(ByVal Name As String) As Scheduler.Classes.DeviceClass
+        Public Function NewDeviceEx(ByVal Name As String) As Object Implements HomeSeerAPI.IHSApplication.NewDeviceEx
 
             Dim d As Scheduler.Classes.DeviceClass = Nothing
             Dim dres As Boolean

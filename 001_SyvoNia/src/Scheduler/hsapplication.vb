@@ -301,7 +301,7 @@ Partial Public Class hsapplication
     End Function
 
     Public Function CreateDevice(deviceData As HomeSeer.PluginSdk.Devices.NewDeviceData) As Integer Implements HomeSeer.PluginSdk.IHsController.CreateDevice
-        Dim device = NewDeviceEx(deviceData.Device(EProperty.InterfaceInstance))
+        Dim device As DeviceClass = NewDeviceEx(deviceData.Device(EProperty.InterfaceInstance))
         ' Properties are set on the object stored in DeviceListSync under "K" plus the ref. That
         ' is the object that later lookups by ref read.
         device = DirectCast(DeviceListSync.Item("K" & device.HSRef), DeviceClass)
@@ -333,7 +333,7 @@ Partial Public Class hsapplication
         Dim counter As Integer = 1 'don't set actual device as primary status device forcefully
         For Each feature In deviceData.FeatureData
 
-            Dim fg = NewDeviceEx(feature(EProperty.InterfaceInstance))
+            Dim fg As DeviceClass = NewDeviceEx(feature(EProperty.InterfaceInstance))
             associatedDevicesHashSet.Add(fg.HSRef)
 
             fg = DirectCast(DeviceListSync.Item("K" & fg.HSRef), DeviceClass)
@@ -401,7 +401,7 @@ Partial Public Class hsapplication
         ' anything is created.
         If actualDeviceHashSet.Count <> 1 Then Throw New Exception("Cannot create feature: A feature can only be associated with one device.")
 
-        Dim feature = NewDeviceEx(featureData.Feature(EProperty.InterfaceInstance))
+        Dim feature As DeviceClass = NewDeviceEx(featureData.Feature(EProperty.InterfaceInstance))
         feature = DirectCast(DeviceListSync.Item("K" & feature.HSRef), DeviceClass)
         feature.Version = 4.0R
 
