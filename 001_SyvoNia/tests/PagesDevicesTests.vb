@@ -85,13 +85,17 @@ Public Class PagesDevicesTests
         Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" >", html)
 
         ' the settings form as the browser sends it: a checked box as "on", an unchecked one left out
-        Dim saved = PostBack(Page, "devprop.html", "action=save_device_properties&ref=" & ref & "&fromtab=settings&name=Porch2" & name & "&location=Garden&location2=Outside&dvmisc_8=on&user_Any=on")
+        Dim saved = PostBack(Page, "devprop.html", "action=save_device_properties&ref=" & ref & "&fromtab=settings&name=Porch2" & name & "&location=Garden&location2=Outside&dvmisc_8=on&user_Any=on&usernote=Front+door")
         Assert.Equal("devices.html", Part(saved, "pageCommands", "newpage"))
         Assert.Equal("Porch2" & name, dv.HSName)
         Assert.Equal("Garden", dv.HSLocation)
         Assert.True(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
         Assert.False(dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.SHOW_AS_SCENE))
-        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" checked>", Render(Page, "devices.html", "ref=" & ref & "&subpage=devprop"))
+        html = Render(Page, "devices.html", "ref=" & ref & "&subpage=devprop")
+        Assert.Contains("<input type=""checkbox"" name=""dvmisc_8"" checked>", html)
+        ' the note is shown whole, and the empty voice command empty
+        Assert.Contains("<textarea name=""usernote"">Front door</textarea>", html)
+        Assert.Contains("name=""voice_command"" value="""">", html)
 
         ' the features tab as the page loads it, and a feature's display set from it
         Assert.Contains("<tr id=""feature_" & feature & """>", Part(PostBack(Page, "devprop.html", "action=devprop_tab_html&tab=features&ref=" & ref), "divToUpdate", "featurestabhtml"))
