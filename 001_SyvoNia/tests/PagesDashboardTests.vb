@@ -72,6 +72,26 @@ Public Class PagesDashboardTests
     End Sub
 
     <Fact>
+    Public Sub ADeviceCardShowsTheFeaturesOfItsDeviceWithTheirControls()
+        Dim name As String = "Dash" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        Dim created = PostBack(Page, "devices.html", "action=new_device&device_type=virtual&virtual_device_name=Gate" & name)
+        Dim ref As Integer = CInt(Text.RegularExpressions.Regex.Match(created("pageCommands").First(Function(p) p(0) = "newpage")(1), "ref=(\d+)").Groups(1).Value)
+        Dim feature As Integer = Scheduler.Global_Utils.GetDeviceByRef(ref).HSAssociatedDevices(0)
+        PostBack(Page, "dashboard.html", "action=add_dashboard&new_dashboard=" & name)
+        Dim dash = Dashboards.GetDashboardByName(name)
+        Try
+            ' the device's settings tab puts it on the dashboard; its card lists its feature and the feature's buttons
+            PostBack(Page, "devices.html", "action=add_device_to_dashboard&add_to_dash_device_ref=" & ref & "&select_dashboard=" & name)
+            Dim html As String = Render(Page, "dashboard.html", "dashboard=" & name)
+            Assert.Contains("<span class=""feature_name"" style=""color:"">Control</span>", html)
+            Assert.Contains("dashPost('action=control_device_by_value&ref=" & feature & "&value=100')", html)
+        Finally
+            PostBack(Page, "dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)
+            PostBack(Page, "devprop.html", "action=delete&ref=" & ref)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ACustomCardIsListedAddedAndDrawnWithTheValuesItsEditFormSaved()
         Dim name As String = "Dash" & Guid.NewGuid.ToString("N").Substring(0, 10)
         Dim file As String = "card" & Guid.NewGuid.ToString("N").Substring(0, 10)
