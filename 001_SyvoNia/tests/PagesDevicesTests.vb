@@ -61,6 +61,22 @@ Public Class PagesDevicesTests
     End Sub
 
     <Fact>
+    Public Sub TheBulkEditPageMovesTheDevicesItsFormChecks()
+        Dim lamp As Integer = NewLamp("Lamp" & Guid.NewGuid.ToString("N"))
+        Dim session As String = Guid.NewGuid.ToString("N")
+        ' the posts of the page's session, as its script sends them (the session in the sessionlocal header)
+        Dim post = Function(body As String) Page.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .htmlpage = "devices.html", .Link = "/devices.html", .hdrs = New Collection From {"sessionlocal: " & session}}, body)
+        ' the devices page's bulk edit button in a new session: its device list built, then the bulk edit page
+        post("action=devices_main_html")
+        Assert.Contains("[""newpage"",""bulk_edit.html""]", post("action=set_bulk_edit"))
+        Assert.Contains("<input type=""checkbox"" name=""checked"" value=""" & lamp & """ >", Render(Page, "bulk_edit.html", ""))
+
+        ' its form as the browser sends it: the checked boxes, the new location, the pressed button
+        post("checked=" & lamp & "&newloc1=Attic&newloc2=&action=bulk_change_loc1")
+        Assert.Equal("Attic", Scheduler.Global_Utils.GetDeviceByRef(lamp).HSLocation)
+    End Sub
+
+    <Fact>
     Public Sub TheSearchPageLinksTheDevicesThatMatch()
         Dim name As String = "Heater" & Guid.NewGuid.ToString("N")
         Dim heater As Integer = NewLamp(name)

@@ -92,6 +92,8 @@
     var x = new XMLHttpRequest();
     x.open('POST', '/' + page.replace(/^\//, ''));
     x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded');
+    // a page that keeps a session of its own (bulk edit) names it to the server
+    if (window.sessionLocal) x.setRequestHeader('sessionlocal', window.sessionLocal);
     x.onload = function () { applyReply(x.responseText, page); if (done) done(x.responseText); };
     x.send(data);
   }
