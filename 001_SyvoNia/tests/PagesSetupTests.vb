@@ -163,16 +163,34 @@ Public Class PagesSetupTests
             Dim field As Match = Regex.Match(html, "<tr><td>" & name & "</td><td><input type=""text"" name=""(url_-[0-9A-Fa-f]+)""")
             Assert.True(field.Success)
 
-            Post(html, "setup.html", "<form id=""cameras_form""", "save_settings", field.Groups(1).Value, "http://127.0.0.1:1/snap.jpg")
+            Post(html, "setup.html", "<form id=""cameras_form""", "save_settings", field.Groups(1).Value, "http://127.0.0.1:1/snap.jpg", "gKeepRecordings", "True")
             Dim cam = SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList(name)
             Assert.Equal("http://127.0.0.1:1/snap.jpg", cam.CamURL)
+            Assert.True(SyvoNia.Global_Vars.gKeepRecordings)
 
             html = Render("setup.html", "tab=cameras")
             Post(Regex.Match(html, "<form data-post>" & name & " .*?</form>").Value, "setup.html", "<form", "delete_manual_camera")
             Assert.False(SyvoNia.Global_Vars2.HST_Server.ManualCameraAccess.CamList.ContainsKey(name))
         Finally
+            SyvoNia.Global_Vars.gKeepRecordings = False
             SyvoNia.Global_Vars2.HST_Server.Shutdown()
             SyvoNia.Global_Vars2.HST_Server = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ANewConfigurationIsRefusedTheNameOfOneThatExists()
+        Dim inUse As String = SyvoNia.Global_Vars.gConfigFilename
+        ' what the start reads: the configuration in use, a folder in the install root's Data
+        SyvoNia.Global_Vars.gConfigFilename = Path.Combine(F.Root, "Data", "Home.json")
+        Dim name As String = "Conf" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Directory.CreateDirectory(Path.Combine(F.Root, "Data", name & ".json"))
+        Try
+            Dim r = Post(Render("setup.html", "tab=general"), "setup.html", "<form id=""config_new""", "new_config", "newconfigname", name)
+            Assert.Contains(r("pageCommands"), Function(p) p(0) = "popwarningmessage")
+            Assert.Equal(Path.Combine(F.Root, "Data", "Home.json"), SyvoNia.Global_Vars.gConfigFilename)
+        Finally
+            SyvoNia.Global_Vars.gConfigFilename = inUse
         End Try
     End Sub
 

@@ -255,7 +255,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         If newConfigFilename.EndsWith(".json") = False Then newConfigFilename &= ".json"
                         Dim dirpath As String = Path.GetDirectoryName(gConfigFilename)
                         Dim fullFilePath = FixPath(dirpath & "\" & newConfigFilename)
-                        If File.Exists(fullFilePath) Then
+                        If File.Exists(fullFilePath) Or Directory.Exists(fullFilePath) Then
                             pageCommands.Add("popwarningmessage", "New config file already exists, pick a different name")
                         Else
                             gConfigFilename = fullFilePath
