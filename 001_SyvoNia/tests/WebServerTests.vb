@@ -107,6 +107,14 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub TheAboutAddressIsTheAboutPagePastTheLicenceGate()
+        If Scheduler.clsPageBuilder.findRegisteredPage("default") Is Nothing Then Dim p As New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+        Dim r As String = F.Get("/about", "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("admin:pw")))
+        Assert.StartsWith("HTTP/1.0 200", r)
+        Assert.Contains("<h2>About</h2>", r)
+    End Sub
+
+    <Fact>
     Public Sub AStaticFileIsServedWholeInPartAndNotAgainWhenUnchanged()
         Dim whole As String = F.Get("/css/t.css")
         Assert.StartsWith("HTTP/1.1 200", whole)

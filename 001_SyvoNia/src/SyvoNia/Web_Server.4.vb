@@ -47,6 +47,12 @@ Partial Class Web_Server
             lnk = lnk.Replace("help", "help.html")
             state.htmlpage = "help.html"
         End If
+        ' /about, which the licence gate lets through, is the about page
+        If nopageL = "about" Then
+            nopageL = "about.html"
+            lnk = lnk.Replace("about", "about.html")
+            state.htmlpage = "about.html"
+        End If
 
         If nopageL.EndsWith(".html") Then
             ' do default
