@@ -62,6 +62,8 @@ Partial Friend Class Web_Server
             s.Listen(400)
 
             RunStatus = Web_Server.run_status_values.RUN_STATUS_RUNNING   ' now running
+            ' the self-check of the connections, now that the server listens (its request waits for the accepts below)
+            ThreadPool.QueueUserWorkItem(Sub(o) gWebServer.CheckHTTPConnections())
             ' save the port in the config file in case it changed
             Dim cf = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "")
             ' The setting is written only when the stored value differs from the port in use.
