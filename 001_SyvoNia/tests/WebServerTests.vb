@@ -115,6 +115,17 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub AnAspNetPageCallsTheHostApplication()
+        Dim hs As New Scheduler.hsapplication
+        SyvoNia.Global_Vars2.hsiface = hs
+        File.WriteAllText(Path.Combine(F.Root, "html", "lamp.aspx"), "<%@ Page Language=""C#"" %><% var hs = (HomeSeerAPI.IHSApplication)AppDomain.CurrentDomain.GetData(""ParameterData""); Response.Write(hs.NewDeviceRef(""AspLamp"")); %>")
+        ' the host of the pages as the server makes it and hands it a page
+        Assert.True(SyvoNia.Global_Vars.gWebServer.CreateASPNETHost())
+        Dim ref As Integer = CInt(SyvoNia.Global_Vars2.ASPHostsCache.ProcessRequestToString("lamp.aspx", ""))
+        Assert.Equal("AspLamp", hs.DeviceName(ref))
+    End Sub
+
+    <Fact>
     Public Sub AStaticFileIsServedWholeInPartAndNotAgainWhenUnchanged()
         Dim whole As String = F.Get("/css/t.css")
         Assert.StartsWith("HTTP/1.1 200", whole)

@@ -3,8 +3,12 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.Linq;
 using System.Net.Sockets;
 using System.Reflection;
+using System.Runtime.Remoting;
+using System.Runtime.Remoting.Messaging;
+using System.Runtime.Remoting.Proxies;
 using System.Text;
 using System.Web;
 using System.Web.Hosting;
@@ -18,7 +22,7 @@ namespace ASPHost
         public string cApplicationBase = "";
         /// <summary>';'-separated assemblies that the pages use; copied into the web root's bin folder at Start.</summary>
         public string ShadowCopyAssemblies = "";
-        /// <summary>An object handed to the pages (the host application).</summary>
+        /// <summary>An object handed to the pages (the host application); one that can't cross to their domain by value is handed by reference.</summary>
         public object ParameterData;
         public bool bError;
         public string cErrorMsg = "";
@@ -47,10 +51,15 @@ namespace ASPHost
                 // The pages' domain loads this runner and the listed assemblies from the web root's bin folder.
                 var files = (ShadowCopyAssemblies ?? "").Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries);
                 File.Copy(typeof(PageRunner).Assembly.Location, Path.Combine(bin, "ASPHost.dll"), true);
+                // A listed assembly that isn't where the list says is taken from where the host loaded it.
                 foreach (var f in files)
-                    if (File.Exists(f)) File.Copy(f, Path.Combine(bin, Path.GetFileName(f)), true);
+                {
+                    string src = File.Exists(f) ? f : AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => !a.IsDynamic && a.GetName().Name == Path.GetFileNameWithoutExtension(f))?.Location;
+                    if (!string.IsNullOrEmpty(src)) File.Copy(src, Path.Combine(bin, Path.GetFileName(src)), true);
+                }
                 runner = (PageRunner)ApplicationHost.CreateApplicationHost(typeof(PageRunner), cVirtualPath, cPhysicalDirectory);
-                runner.SetParameterData(ParameterData);
+                bool byValue = ParameterData == null || ParameterData is MarshalByRefObject || ParameterData.GetType().IsSerializable;
+                runner.SetParameterData(byValue ? ParameterData : new HostObject(ParameterData));
             }
             catch (Exception ex)
             {
@@ -109,7 +118,16 @@ namespace ASPHost
     {
         public override object InitializeLifetimeService() => null;
 
-        public void SetParameterData(object data) => AppDomain.CurrentDomain.SetData("ParameterData", data);
+        /// <summary>The object is the pages' ParameterData; a host object as the first of its interfaces that the pages' domain knows.</summary>
+        public void SetParameterData(object data)
+        {
+            if (data is HostObject host)
+            {
+                var type = host.Interfaces().Select(n => Type.GetType(n, false)).FirstOrDefault(t => t != null);
+                if (type != null) data = new HostObjectProxy(host, type).GetTransparentProxy();
+            }
+            AppDomain.CurrentDomain.SetData("ParameterData", data);
+        }
 
         public void Unload() => HttpRuntime.UnloadAppDomain();
 
@@ -168,6 +186,50 @@ namespace ASPHost
             public override void SendUnknownResponseHeader(string name, string value) => result.Headers.Add(name + ": " + value);
             public override void SendResponseFromMemory(byte[] data, int length) => output.Write(data, 0, length);
             public override void FlushResponse(bool finalFlush) { }
+        }
+    }
+
+    /// <summary>An object of the host's domain that the pages call by reference: each call is made on it there.</summary>
+    public class HostObject : MarshalByRefObject
+    {
+        private readonly object target;
+
+        public HostObject(object target) { this.target = target; }
+
+        public override object InitializeLifetimeService() => null;
+
+        /// <summary>The assembly-qualified names of the object's interfaces.</summary>
+        public string[] Interfaces() => target.GetType().GetInterfaces().Select(i => i.AssemblyQualifiedName).ToArray();
+
+        /// <summary>Calls the method of the type (an interface of the object, or object) with these parameter types.</summary>
+        public object Call(string type, string method, string[] parameterTypes, object[] args)
+        {
+            var m = Type.GetType(type, true).GetMethod(method, parameterTypes.Select(p => Type.GetType(p, true)).ToArray());
+            try { return m.Invoke(target, args); }
+            catch (TargetInvocationException ex) { throw ex.InnerException; }
+        }
+    }
+
+    /// <summary>The pages' side of a host object: a proxy of one of its interfaces whose calls go to it.</summary>
+    internal class HostObjectProxy : RealProxy
+    {
+        private readonly HostObject host;
+
+        public HostObjectProxy(HostObject host, Type type) : base(type) { this.host = host; }
+
+        public override IMessage Invoke(IMessage msg)
+        {
+            var call = (IMethodCallMessage)msg;
+            try
+            {
+                var m = (MethodInfo)call.MethodBase;
+                var ret = host.Call(m.DeclaringType.AssemblyQualifiedName, m.Name, m.GetParameters().Select(p => p.ParameterType.AssemblyQualifiedName).ToArray(), call.Args);
+                return new ReturnMessage(ret, null, 0, call.LogicalCallContext, call);
+            }
+            catch (Exception ex)
+            {
+                return new ReturnMessage(ex, call);
+            }
         }
     }
 
