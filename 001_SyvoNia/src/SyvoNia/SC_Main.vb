@@ -2173,8 +2173,9 @@ Partial Public Class SC_Main
 
         If gUpdate Then
             Dim lc As New LinuxCommand
-            ' update.sh is launched without waiting (last argument False).
-            Dim s As Integer = lc.Execute("./update.sh", gUpdateFile & " " & UpdateFileMD5SUM, False)
+            ' update.sh is launched without waiting (last argument False). The MD5 sum is the release file's, so a
+            ' beta file goes without one.
+            Dim s As Integer = lc.Execute("./update.sh", gUpdateFile & " " & If(gUpdateFile = FixPath(UpdateFile), UpdateFileMD5SUM, ""), False)
         End If
 
         Try
