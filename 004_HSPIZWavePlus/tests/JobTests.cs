@@ -45,6 +45,14 @@ namespace HSPI_ZWavePlus.Tests
         }
 
         [Fact]
+        public void A_report_after_a_server_restart_changes_the_feature()
+        {
+            _f.RestartMock();
+            // Reports sent before the plugin has reconnected are lost, so the report is sent again until it arrives.
+            Assert.True(ZWaveFixture.WaitFor(() => { _f.Send("sensor 4 35"); return _f.Feature(4, MultilevelSensor).Value == 95.0; }, 60));
+        }
+
+        [Fact]
         public void A_control_event_sets_the_node_value_and_the_report_comes_back()
         {
             var feature = _f.Feature(2, BinarySwitch);

@@ -18,7 +18,7 @@ namespace HSPI_ZWavePlus.Tests
     /// </summary>
     public class ZWaveFixture : IDisposable
     {
-        public Process Mock { get; }
+        public Process Mock { get; private set; }
         public FakeHs Host;
         public IHsController HS { get; }
         internal Controller Plugin => Controller.GetInstance();
@@ -35,17 +35,8 @@ namespace HSPI_ZWavePlus.Tests
             int port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
 
-            Mock = Process.Start(new ProcessStartInfo("node", $"mock.js {port} --stdin")
-            {
-                WorkingDirectory = Path.Combine(dir, "stubs", "zwave-mock"),
-                UseShellExecute = false,
-                RedirectStandardInput = true,
-                RedirectStandardOutput = true,
-            });
-            var ready = new ManualResetEventSlim();
-            Mock.OutputDataReceived += (s, e) => { if (e.Data != null && e.Data.StartsWith("READY")) ready.Set(); };
-            Mock.BeginOutputReadLine();
-            if (!ready.Wait(TimeSpan.FromSeconds(60))) throw new TimeoutException("the Z-Wave mock did not start");
+            _mockDir = Path.Combine(dir, "stubs", "zwave-mock");
+            StartMock(port);
 
             HS = FakeHs.Create(out Host);
             var general = Host.Section("ZWavePlus.ini", "GENERAL");
@@ -64,6 +55,31 @@ namespace HSPI_ZWavePlus.Tests
                 Dispose();
                 throw new TimeoutException("the network did not start");
             }
+        }
+
+        private readonly string _mockDir;
+
+        private void StartMock(int port)
+        {
+            Mock = Process.Start(new ProcessStartInfo("node", $"mock.js {port} --stdin")
+            {
+                WorkingDirectory = _mockDir,
+                UseShellExecute = false,
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true,
+            });
+            var ready = new ManualResetEventSlim();
+            Mock.OutputDataReceived += (s, e) => { if (e.Data != null && e.Data.StartsWith("READY")) ready.Set(); };
+            Mock.BeginOutputReadLine();
+            if (!ready.Wait(TimeSpan.FromSeconds(60))) throw new TimeoutException("the Z-Wave mock did not start");
+        }
+
+        /// <summary>Stops the device stand-in and starts it again on its port, as a restart of the Z-Wave JS server.</summary>
+        public void RestartMock()
+        {
+            Mock.Kill();
+            Mock.WaitForExit();
+            StartMock(Network.ZWaveJsWsPort);
         }
 
         private readonly object _devicesLock = new object();

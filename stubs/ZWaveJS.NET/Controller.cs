@@ -52,13 +52,19 @@ namespace ZWaveJS.NET
         public DeviceConfig deviceConfig { get; private set; }
         public NodesCollection Nodes { get; } = new NodesCollection();
 
-        internal Controller(Driver driver, JObject state, JArray nodes)
+        /// <param name="known">the nodes of the controller before a reconnect: their objects (and their handlers) are kept, with the new state</param>
+        internal Controller(Driver driver, JObject state, JArray nodes, NodesCollection known)
         {
             _driver = driver;
             homeId = (long?)state["homeId"] ?? 0;
             ownNodeId = (int?)state["ownNodeId"] ?? 0;
             deviceConfig = state["deviceConfig"]?.ToObject<DeviceConfig>() ?? new DeviceConfig { label = "Z-Wave Controller" };
-            foreach (JObject n in nodes) Nodes.Set(new ZWaveNode(driver, n));
+            foreach (JObject n in nodes)
+            {
+                var node = known?.Get((int)n["nodeId"]);
+                if (node != null) node.Update(n);
+                Nodes.Set(node ?? new ZWaveNode(driver, n));
+            }
         }
 
         internal void HandleEvent(JObject ev)

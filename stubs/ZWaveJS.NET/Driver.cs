@@ -175,7 +175,7 @@ namespace ZWaveJS.NET
                 }
                 Raise(() =>
                 {
-                    Controller = new Controller(this, (JObject)state["controller"], (JArray)state["nodes"]);
+                    Controller = new Controller(this, (JObject)state["controller"], (JArray)state["nodes"], Controller?.Nodes);
                     DriverReady?.Invoke();
                 });
             }

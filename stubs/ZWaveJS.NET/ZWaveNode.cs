@@ -59,7 +59,7 @@ namespace ZWaveJS.NET
             Update(state);
         }
 
-        private void Update(JObject s)
+        internal void Update(JObject s)
         {
             id = (int)s["nodeId"];
             name = (string)s["name"];
