@@ -62,6 +62,30 @@ namespace HSPI_ZWavePlus.Tests
         }
 
         [Fact]
+        public void Reimporting_an_existing_device_renews_its_extra_data()
+        {
+            var mapping = _f.Network.DeviceMappings[2];
+            var stale = new PlugExtraData();
+            stale.AddNamed("home_id", mapping.ZWaveHomeIdAsHex);
+            stale.AddNamed("node_id", "2");
+            _f.HS.UpdatePropertyByRef(mapping.HsDeviceRef, EProperty.PlugExtraData, stale);
+            var res = _f.Post("manage-devices.html", new { request = "reimport-device", home_id = mapping.ZWaveHomeIdAsHex, node_id = "2" });
+            Assert.Contains("have been created or updated", res.ToString());
+            Assert.Equal("True", _f.Host.Items[mapping.HsDeviceRef].PlugExtraData.GetNamed("is_listening"));
+        }
+
+        [Fact]
+        public void Converting_all_legacy_devices_takes_over_a_legacy_device()
+        {
+            var homeId = _f.Network.ZWaveHomeIdAsHex;
+            _f.HS.DeleteDevice(_f.Network.DeviceMappings[3].HsDeviceRef);
+            var legacyRef = _f.HS.CreateDevice(DeviceFactory.CreateDevice("Z-Wave").WithName("Dimmer").WithAddress(homeId + "-3").PrepareForHs());
+            var res = _f.Post("manage-devices.html", new { request = "convert-all-legacy-devices", home_id = homeId, confirmed = "true" });
+            Assert.Contains("1 legacy device has been converted", res.ToString());
+            Assert.Equal("3", _f.Host.Items[legacyRef].PlugExtraData.GetNamed("node_id"));
+        }
+
+        [Fact]
         public void Polling_a_feature_asks_the_node()
         {
             Assert.Equal(EPollResponse.Ok, _f.Plugin.UpdateStatusNow(_f.Feature(2, BinarySwitch).Ref));

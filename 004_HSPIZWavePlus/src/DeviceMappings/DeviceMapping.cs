@@ -661,7 +661,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					// marks it as the new format.
 					Logger.LogInfo($"Updating Legacy Z-Wave Device {_hsDeviceRef} named '{FullName}' to new format");
 
-					_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.Address, extraData);
+					_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.PlugExtraData, extraData);
 					_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.Interface, "ZWavePlus");
 					_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.Version, 4D);
 				}
@@ -676,7 +676,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 				Logger.LogInfo($"Updating Z-Wave Plus Device {_hsDeviceRef} named '{FullName}'");
 
-				_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.Address, extraData);
+				_hs.UpdatePropertyByRef(_hsDeviceRef, EProperty.PlugExtraData, extraData);
 
 				try
 				{
