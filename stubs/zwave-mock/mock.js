@@ -75,7 +75,7 @@ const associationBehavior = {
 };
 
 async function main() {
-    const cacheDir = path.join(os.tmpdir(), `zwave-mock-${process.pid}`);
+    const cacheDir = require("node:fs").mkdtempSync(path.join(os.tmpdir(), "zwave-mock-")); // a folder of its own each start (a pid repeats in a new PID namespace)
     const { driver, continueStartup, mockPort, serial } = await createAndStartDriverWithMockPort({
         storage: { cacheDir, lockDir: cacheDir },
         logConfig: { enabled: false },
