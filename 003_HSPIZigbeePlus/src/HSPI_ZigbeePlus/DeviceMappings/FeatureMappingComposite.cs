@@ -40,7 +40,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
             {
                 foreach (var feat in _subFeatures.Values)
                 {
-                    feat.CreateUpdateHsFeatures(dev, forceUpdate);
+                    feat?.CreateUpdateHsFeatures(dev, forceUpdate);
                 }
             }
             catch (Exception ex)
