@@ -100,7 +100,8 @@ namespace HSPI_ZigbeePlus.FeaturePages
             var pageActions = new List<FeaturePageAction>();
             try
             {
-                _logs.Clear();
+                lock (_logs)
+                    _logs.Clear();
                 _deviceIeeeAddress = "";
                 _deviceJoined = false;
                 _deviceInterviewSuccessful = false;
@@ -175,7 +176,8 @@ namespace HSPI_ZigbeePlus.FeaturePages
                     return;
                 if (e?.LogEntry?.Message?.StartsWith("z2m:mqtt: MQTT publish") != false)
                     return;
-                _logs.Add(e.LogEntry);
+                lock (_logs)
+                    _logs.Add(e.LogEntry);
             }
             catch (Exception ex)
             {
@@ -218,10 +220,13 @@ namespace HSPI_ZigbeePlus.FeaturePages
             try
             {
                 var finishing = false;
-                if (_logs.Count > 0)
+                List<BridgeLogging> logsCopy;
+                lock (_logs)
+                    logsCopy = new List<BridgeLogging>(_logs);
+                if (logsCopy.Count > 0)
                 {
                     var logSb = new StringBuilder();
-                    foreach (var log in _logs)
+                    foreach (var log in logsCopy)
                     {
                         // Level and message are HTML-encoded because they are inserted as table
                         // markup.
