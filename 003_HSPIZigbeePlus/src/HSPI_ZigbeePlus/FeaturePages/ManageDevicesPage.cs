@@ -529,6 +529,7 @@ namespace HSPI_ZigbeePlus.FeaturePages
                 // Runs on every path, including timeout and exceptions. Without it, later removals
                 // would keep invoking this page's handler.
                 _controller.DeviceRemovedEvent -= this.DeviceRemovedEventHandler;
+                _deviceRemovedEvent?.Dispose();
             }
             return response;
         }
