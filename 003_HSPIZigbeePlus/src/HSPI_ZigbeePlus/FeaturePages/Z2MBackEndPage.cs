@@ -165,7 +165,7 @@ namespace HSPI_ZigbeePlus.FeaturePages
 
       string selectedPort = _controller.Zigbee2MqttServer.GetSerialPort();
       List<HsSystem> zNets = FindHsSystems.GetZNetSystems();
-      HsSystem zNetSelected = zNets?.FirstOrDefault(m => selectedPort != null && selectedPort.Contains(m.LocalIp));
+      HsSystem zNetSelected = zNets?.FirstOrDefault(m => selectedPort != null && (selectedPort.Contains("://" + m.LocalIp + ":") || selectedPort.EndsWith("://" + m.LocalIp)));
 
       // Build HTML for the Serial Port Settings
       pageActions.Add(new FeaturePageAction("set_html", "#serial-port-div", BuildSerialPortSelect(selectedPort)));
@@ -371,10 +371,6 @@ namespace HSPI_ZigbeePlus.FeaturePages
           pageActions.AddRange(GetPageActionsForAdapterSettingsUpdate());
           pageActions.AddRange(GetPageActionsForStatusUpdate());
         }
-        
-        var jsonReturn = new JsonRequest { Request = RefreshPageKey };
-        // Always re-arms the 500 ms poll, even with no changes, so status keeps updating.
-        pageActions.Add(new FeaturePageAction("callback", "500", jsonReturn.ToJson()));
       }
       catch (Exception ex)
       {
@@ -384,6 +380,10 @@ namespace HSPI_ZigbeePlus.FeaturePages
       }
       finally
       {
+        var jsonReturn = new JsonRequest { Request = RefreshPageKey };
+        // Always re-arms the 500 ms poll, even with no changes, so status keeps updating.
+        pageActions.Add(new FeaturePageAction("callback", "500", jsonReturn.ToJson()));
+
         // Stored in finally so the next refresh compares against the current state even after an
         // error.
         _z2mIsInstalling = _controller.Zigbee2MqttServer.IsInstalling;
