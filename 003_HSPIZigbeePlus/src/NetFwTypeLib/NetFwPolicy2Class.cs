@@ -12,6 +12,7 @@ namespace NetFwTypeLib
         /// <summary>
         /// Only the Rules property is declared, and its DispId has to match the COM type library.
         /// </summary>
+        void _VtblGap1_11();
         [System.Runtime.InteropServices.DispId(7)]
         INetFwRules Rules
         {
@@ -46,6 +47,7 @@ namespace NetFwTypeLib
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
             set;
         }
+        void _VtblGap1_2();
         [System.Runtime.InteropServices.DispId(3)]
         string ApplicationName
         {
@@ -59,6 +61,7 @@ namespace NetFwTypeLib
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
             set;
         }
+        void _VtblGap2_2();
         /// <summary>
         /// The protocol is a raw int, for example 6 for TCP and 17 for UDP as in IANA protocol
         /// numbering.
@@ -74,6 +77,7 @@ namespace NetFwTypeLib
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
             set;
         }
+        void _VtblGap3_10();
         [System.Runtime.InteropServices.DispId(11)]
         NET_FW_RULE_DIRECTION_ Direction
         {
@@ -85,6 +89,7 @@ namespace NetFwTypeLib
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
             set;
         }
+        void _VtblGap4_2();
         /// <summary>
         /// A comma-separated string of interface types, such as "All".
         /// </summary>
@@ -112,6 +117,7 @@ namespace NetFwTypeLib
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
             set;
         }
+        void _VtblGap5_6();
         [System.Runtime.InteropServices.DispId(18)]
         NET_FW_ACTION_ Action
         {
@@ -135,11 +141,13 @@ namespace NetFwTypeLib
     [System.Runtime.InteropServices.TypeIdentifier]
     public interface INetFwRules : System.Collections.IEnumerable
     {
+        void _VtblGap1_1();
         [System.Runtime.InteropServices.DispId(2)]
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall)]
         void Add([System.Runtime.InteropServices.In] [System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.Interface)] INetFwRule rule);
 
 
+        void _VtblGap2_2();
         /// <summary>
         /// DispId -4 is the standard COM enumerator id, and the custom marshaler turns it into a
         /// .NET IEnumerator so that foreach works.
