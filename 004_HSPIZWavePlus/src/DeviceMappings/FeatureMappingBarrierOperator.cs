@@ -137,10 +137,12 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                 // update all (new) features
                 Version devVersion = Util.Utils.GetDeviceVersion(_stateFeatRef);
-                // Only the state feature's version decides whether all features get rebuilt, so a
-                // newly created position or signal feature is only set up when the state feature
-                // is also stale or forceUpdate is set.
-                if (devVersion == null || devVersion < Assembly.GetEntryAssembly().GetName().Version || forceUpdate)
+                // The state feature's version decides whether all features get rebuilt; a position
+                // or signal feature that carries no version yet (newly created) also triggers it.
+                if (devVersion == null || devVersion < Assembly.GetEntryAssembly().GetName().Version || forceUpdate
+                    || (_positionFeatRef > 0 && Util.Utils.GetDeviceVersion(_positionFeatRef) == null)
+                    || (_audibleSignalFeatRef > 0 && Util.Utils.GetDeviceVersion(_audibleSignalFeatRef) == null)
+                    || (_visualSignalFeatRef > 0 && Util.Utils.GetDeviceVersion(_visualSignalFeatRef) == null))
                 {
                     // Cleared first because the Add calls append, and a rerun would otherwise
                     // duplicate controls and graphics.
