@@ -364,7 +364,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     return "New Battery Installed";
 
                 default:
-                    return "images/HomeSeer/status/nostatus.gif";
+                    return "Unknown Event";
             }
         }
 
