@@ -255,10 +255,6 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
         public override Tuple<ValueID, object> GetCommandValue(ControlEvent cc)
         {
-            // Only a control value of 0 produces a command; any other value returns null.
-            if (cc.ControlValue != 0)
-                return null;
-
             string prop = Utils.GetExtraData(cc.TargetRef, "property");
             if (prop == PROPERTY_VALUE_V1)
             {
