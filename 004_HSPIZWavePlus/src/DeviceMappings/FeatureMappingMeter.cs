@@ -387,7 +387,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                         if (electricScale == EMeterElectricScale.kWh
                                 || electricScale == EMeterElectricScale.kVAh
                                 || electricScale == EMeterElectricScale.PulseCount
-                                || electricScale == EMeterElectricScale.kVar)
+                                || electricScale == EMeterElectricScale.kVarh)
                         {
                             return true;
                         }
