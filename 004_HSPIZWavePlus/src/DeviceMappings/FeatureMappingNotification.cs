@@ -203,7 +203,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     var notiType = NotificationTypes.Get(notification.Key);
                     // Features are keyed by the notification type name. HandleNotification looks
                     // them up by the event's label, so the two strings must match.
-                    var property = notiType.Name;
+                    var property = notiType?.Name ?? $"UNKNOWN_0x{notification.Key:x2}";
                     var name = (property + " Notification").ToTitleCase();
                     //Special case for HSPS100 motion sensor
                     if (_node.IsHSPS100() && notification.Key == 0x07)
@@ -264,12 +264,12 @@ namespace HSPI_ZWavePlus.DeviceMappings
                                 // events nor its variable states.
                                 stateName = "Unknown";
                                 //Check if this is one of the events
-                                if (notiType.Events != null && notiType.Events.ContainsKey(eventIdHex))
+                                if (notiType?.Events != null && notiType.Events.ContainsKey(eventIdHex))
                                 {
                                     stateName = notiType.Events[eventIdHex].Label;
                                 }
                                 //Check if in one of the variables
-                                else if (notiType.Variables != null)
+                                else if (notiType?.Variables != null)
                                 {
                                     foreach (var v in notiType.Variables)
                                     {
