@@ -95,7 +95,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                         // Controls and graphics are rebuilt only when the feature was stamped by
                         // an older build (or never), or when forced, so normal restarts keep user
                         // edits.
-                        if ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true)
+                        if (states != null && ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true))
                         {
                             // Clearing first stops repeated rebuilds from stacking duplicate
                             // buttons and graphics.
