@@ -229,7 +229,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                                 subType = 8;
                                 break;
                             case EThermostatSetpointType.Moist_Air:
-                                subType = 5;
+                                subType = 9;
                                 break;
                             case EThermostatSetpointType.Auto_Changeover:
                                 subType = 10;
