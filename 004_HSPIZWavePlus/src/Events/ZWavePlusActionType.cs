@@ -280,7 +280,8 @@ namespace HSPI_ZWavePlus.Events
                 {
                 // Convert.ToInt64 throws on text that is not a number, and an empty value becomes
                 // 0.
-                long v = Convert.ToInt64(configViewChange.GetStringValue());
+                string paramText = configViewChange.GetStringValue();
+                long v = string.IsNullOrEmpty(paramText) ? 0 : Convert.ToInt64(paramText);
                 // The accepted range covers both signed and unsigned forms at each size. For
                 // example, for 1 byte, -128 to 255 is allowed, and 200 passes as unsigned. Size 0
                 // ("Auto") and sizes not listed here accept any value that fits in a long.
@@ -295,8 +296,8 @@ namespace HSPI_ZWavePlus.Events
                             return false;
                         break;
                     case 4:
-                        // 4294967295 does not fit in Int32, and OnRunAction later converts the
-                        // value with Convert.ToInt32.
+                        // OnRunAction sends a value above the Int32 maximum as the same 4 bytes in
+                        // Int32 form.
                         if (v < -2147483648 || v > 4294967295)
                             return false;
                         break;
@@ -386,13 +387,14 @@ namespace HSPI_ZWavePlus.Events
                         break;
 
                     case EEventActionType.ZW_Set_Configuration:
+                        long configValue = Convert.ToInt64(GetConfigParameterValue());
                         eventAction = new EventActionSetConfiguration
                             {
                             HomeId = GetSelectedNetworkHomeId(),
                             DevOrFeatRef = GetSelectedConfigDeviceRef(),
                             Parameter = Convert.ToInt32(GetSelectedConfigParameterNum()),
                             Size = Convert.ToInt32(GetSelectedConfigParameterSize()),
-                            Value = Convert.ToInt32(GetConfigParameterValue())
+                            Value = configValue > int.MaxValue ? unchecked((int)Convert.ToUInt32(configValue)) : Convert.ToInt32(configValue)
                             };
                         break;
 
@@ -1209,13 +1211,14 @@ namespace HSPI_ZWavePlus.Events
                     int ledNum = GetSelectedHswx200LedNumber();
                     int statusColorIdx = GetSelectedHswx200Color();
                     int blinkState = GetSelectedHswx200BlinkState();
+                    if (ledNum != -1 && statusColorIdx < 0)
+                        return PrettyStringNotConfigured;
                     switch (ledNum)
                         {
                         // -2 means the device has no LED number list, so the colour applies to the
                         // device as a whole.
                         case -2:
-                            // statusColorIdx is not checked here before indexing. On this path it
-                            // relies on the colour having been chosen.
+                            // statusColorIdx has already been checked above before indexing.
                             ret.Append(" Set Status Mode Color to " + Hswx200StatusColorOptions[statusColorIdx]);
                             break;
                         case -1:
