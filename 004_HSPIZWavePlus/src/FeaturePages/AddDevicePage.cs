@@ -347,7 +347,8 @@ namespace HSPI_ZWavePlus.FeaturePages
             }
         }
         /// <summary>
-        /// The security classes the device requested are granted as they are. Both fields are
+        /// The user is asked, through GetStatus, which of the requested security classes to grant.
+        /// If no answer arrives in time, the requested classes are granted. Both fields are
         /// recorded so GetStatus and SecurityClassesGranted can use them.
         /// </summary>
         private InclusionGrant GrantSecurityClassesEventHandler(InclusionGrant requested)
@@ -356,6 +357,12 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 _secClassesRequested = requested;
                 _secClassesGranted = requested;
+                _promptForSecurityClassesGrant = true;
+                var time = DateTime.Now;
+                while (_promptForSecurityClassesGrant && ((DateTime.Now - time).TotalSeconds < 120))
+                {
+                    Thread.Sleep(100);
+                }
             }
             catch (Exception ex)
             {
