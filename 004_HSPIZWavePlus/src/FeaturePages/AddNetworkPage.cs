@@ -34,7 +34,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         private List<LogLine> _logs = new List<LogLine>();
         private bool _addNetworkRunning;
         /// <summary>
-        /// Stays empty if the background add throws, so the summary step then shows no text.
+        /// Set to a failure message if the background add throws, so the summary step still shows text.
         /// </summary>
         private string _resultMsg = "";
 
@@ -187,17 +187,17 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                 // The install or connect can run long, so it runs in the background. This request
                 // returns at once, and progress is read by GetStatus polls.
+                // Set before the task starts, so a poll that arrives before the task runs still
+                // sees "running".
+                _addNetworkRunning = true;
                 System.Threading.Tasks.Task.Run(() =>
                 {
+                    Action detachLog = null;
                     try
                     {
-                        // Set inside the task, not before it. A poll that arrives before the task
-                        // starts sees "not running" and shows the summary early with an empty
-                        // message.
-                        _addNetworkRunning = true;
                         // Clears output from any earlier add, so each run starts with an empty
                         // log.
-                        _logs.Clear();
+                        lock (_logs) { _logs.Clear(); }
                         _resultMsg = "";
 
                         var networkName = addRequest.NetworkName;
@@ -212,6 +212,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                             // same controller comes back again.
                             newController.LogListener -= LogEventHandler;
                             newController.LogListener += LogEventHandler;
+                            detachLog = () => { newController.LogListener -= LogEventHandler; };
 
                             // Set before Init so that Init knows which mode it is preparing.
                             newController.ZWaveJsExternal = addRequest.IsExternal();
@@ -225,7 +226,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                             {
                                 newController.ZWaveJsIpAddress = addRequest.IpAddress;
                                 // Throws if a port is missing text or not numeric. The catch below
-                                // then logs it and leaves the result message empty.
+                                // then logs it and sets a failure message.
                                 newController.ZWaveJsWsPort = addRequest.GetWsPort();
                                 newController.ZWaveJsUiPort = addRequest.GetUiPort();
                             }
@@ -268,8 +269,8 @@ namespace HSPI_ZWavePlus.FeaturePages
                                 }
                             }
 
-                            // Detached only on a normal finish. If Start or Init throws, the
-                            // handler stays attached.
+                            // Detached here on a normal finish, and again in the finally block if
+                            // Start or Init throws.
                             newController.LogListener -= LogEventHandler;
                         }
                         else
@@ -281,9 +282,11 @@ namespace HSPI_ZWavePlus.FeaturePages
                     {
                         Logger.LogError(ex.Message);
                         Logger.LogDebug(ex.ToString());
+                        _resultMsg = "Failed to add a new Z-Wave JS Network. Check the logs for more information.";
                     }
                     finally
                     {
+                        detachLog?.Invoke();
                         // Always cleared, so polling ends even after an exception.
                         _addNetworkRunning = false;
                     }
@@ -323,7 +326,8 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                     // Loops over a snapshot, so log lines added by the background task during the
                     // loop don't disturb it.
-                    var logCopy = new List<LogLine>(_logs);
+                    List<LogLine> logCopy;
+                    lock (_logs) { logCopy = new List<LogLine>(_logs); }
                     foreach (var log in logCopy)
                     {
                         // Trace lines are kept in the list but never shown.
@@ -387,7 +391,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add(new LogLine(message, level));
+                lock (_logs) { _logs.Add(new LogLine(message, level)); }
             }
             catch (Exception ex)
             {
