@@ -284,7 +284,7 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                 // Every start clears the log and the state of the previous function, so a new run
                 // never shows old lines or an old result.
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
 
                 _controllerFunctionRunning = false;
                 _controllerFunctionAborted = false;
@@ -322,8 +322,8 @@ namespace HSPI_ZWavePlus.FeaturePages
                         // polling.
                         case "restart-interface":
                             msg = RestartInterface();
-                            // An exception inside RestartInterface or ResetInterface returns an
-                            // empty message, which leaves an empty summary.
+                            // An exception inside RestartInterface or ResetInterface returns a
+                            // failure message for the summary.
                             break;
 
                         case "reset-interface":
@@ -382,7 +382,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 var backupRequest = new StartBackupRestoreJsonRequest(request);
 
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
 
                 // No network lookup happens here; _network is the one chosen by the previous
                 // GetBackupFileName request.
@@ -416,7 +416,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                             string filename = GetBackupFilePath(backupDir, backupRequest.FileName);
 
                             // write the stuff
-                            _logs.Add(new LogLine("Writing interface data to " + filename));
+                            lock (_logs) _logs.Add(new LogLine("Writing interface data to " + filename));
                             File.WriteAllBytes(filename, R.Result.ResultPayload);
 
                             _controllerFunctionMsgResult = "Backup Interface SUCCEEDED";
@@ -503,11 +503,14 @@ namespace HSPI_ZWavePlus.FeaturePages
                 var msg = $"Backup in progress: {percent}% done";
 
                 // get the last log msg and check if it's the same. If it is, don't add
-                var lastLog = _logs.LastOrDefault();
-
-                if (lastLog?.Message != msg)
+                lock (_logs)
                 {
-                    _logs.Add(new LogLine(msg));
+                    var lastLog = _logs.LastOrDefault();
+
+                    if (lastLog?.Message != msg)
+                    {
+                        _logs.Add(new LogLine(msg));
+                    }
                 }
 
             }
@@ -526,7 +529,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 var restoreRequest = new StartBackupRestoreJsonRequest(request);
 
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
 
                 _controllerFunctionRunning = true;
                 _controllerFunctionAborted = false;
@@ -537,7 +540,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 string filename = GetBackupFilePath(_network.GetNvmBackupDir(), restoreRequest.FileName);
 
                 // read the stuff
-                _logs.Add(new LogLine("Loading interface data from " + filename));
+                lock (_logs) _logs.Add(new LogLine("Loading interface data from " + filename));
                 // The file is read before the restore starts; a missing or unreadable file throws
                 // here and the request goes straight to the failure step without touching the
                 // controller.
@@ -607,11 +610,14 @@ namespace HSPI_ZWavePlus.FeaturePages
                 var msg = $"Restore in progress: {percent}% done";
                 
                 // get the last log msg and check if it's the same. If it is, don't add
-                var lastLog = _logs.LastOrDefault();
-
-                if (lastLog?.Message != msg)
+                lock (_logs)
                 {
-                    _logs.Add(new LogLine(msg));
+                    var lastLog = _logs.LastOrDefault();
+
+                    if (lastLog?.Message != msg)
+                    {
+                        _logs.Add(new LogLine(msg));
+                    }
                 }
 
             }
@@ -637,11 +643,14 @@ namespace HSPI_ZWavePlus.FeaturePages
                 var msg = $"Conversion in progress: {percent}% done";
 
                 // get the last log msg and check if it's the same. If it is, don't add
-                var lastLog = _logs.LastOrDefault();
-
-                if (lastLog?.Message != msg)
+                lock (_logs)
                 {
-                    _logs.Add(new LogLine(msg));
+                    var lastLog = _logs.LastOrDefault();
+
+                    if (lastLog?.Message != msg)
+                    {
+                        _logs.Add(new LogLine(msg));
+                    }
                 }
             }
             catch (Exception ex)
@@ -665,7 +674,8 @@ namespace HSPI_ZWavePlus.FeaturePages
 
                     // A copy of the list is taken before iterating, because background tasks and
                     // event handlers keep appending to _logs while this request renders it.
-                    var logs = _logs.ToList();
+                    List<LogLine> logs;
+                    lock (_logs) logs = _logs.ToList();
 
                     foreach (var logentry in logs)
                     {
@@ -737,7 +747,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             List<FeaturePageAction> actions = new List<FeaturePageAction>();
             try
             {
-                _logs.Add(new LogLine("Aborting..."));
+                lock (_logs) _logs.Add(new LogLine("Aborting..."));
 
                 _controllerFunctionAborted = true;
 
@@ -786,7 +796,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 HashSet<int> toSkip = new HashSet<int>();
                 HashSet<int> toDo = new HashSet<int>();
 
-                _logs.Add(new LogLine("Obtaining a list of nodes to be contacted..."));
+                lock (_logs) _logs.Add(new LogLine("Obtaining a list of nodes to be contacted..."));
 
                 foreach (var dev in _network.DeviceMappingsList)
                 {
@@ -799,9 +809,9 @@ namespace HSPI_ZWavePlus.FeaturePages
                 }
 
                 if (toSkip.Count > 0)
-                    _logs.Add(new LogLine($"{toDo.Count} nodes will be contacted, the following nodes will be skipped: {String.Join(", ", toSkip)}"));
+                    lock (_logs) _logs.Add(new LogLine($"{toDo.Count} nodes will be contacted, the following nodes will be skipped: {String.Join(", ", toSkip)}"));
                 else
-                    _logs.Add(new LogLine($"{toDo.Count} nodes will be contacted."));
+                    lock (_logs) _logs.Add(new LogLine($"{toDo.Count} nodes will be contacted."));
 
                 // ping everything
                 foreach (var mapping in _network.DeviceMappingsList)
@@ -810,7 +820,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                     // completes before the loop stops.
                     if (_controllerFunctionAborted)
                     {
-                        _logs.Add(new LogLine("Abort selected - stopping ping test."));
+                        lock (_logs) _logs.Add(new LogLine("Abort selected - stopping ping test."));
                         break;
                     }
 
@@ -820,11 +830,11 @@ namespace HSPI_ZWavePlus.FeaturePages
                     // run the test and indicate SUCCESS or FAIL
                     if (await mapping.Ping())
                     {
-                        _logs.Add(new LogLine($"Node {mapping.NodeId} (\"{mapping.FullName}\") successfully contacted."));
+                        lock (_logs) _logs.Add(new LogLine($"Node {mapping.NodeId} (\"{mapping.FullName}\") successfully contacted."));
                         successCnt++;
                     }
                     else
-                        _logs.Add(new LogLine($"Node {mapping.NodeId} (\"{mapping.FullName}\") did not respond.", true));
+                        lock (_logs) _logs.Add(new LogLine($"Node {mapping.NodeId} (\"{mapping.FullName}\") did not respond.", true));
                 }
 
                 // After an abort no count is stored, so GetStatus shows "Controller Function
@@ -836,11 +846,12 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 Logger.LogError(ex.Message);
                 Logger.LogTrace(ex.ToString());
+                _controllerFunctionMsgResult = $"Ping test FAILED. {ex.Message}";
             }
             finally
             {
-                // Cleared even on an exception, so polling always ends; an exception leaves no
-                // result message, so the page then shows the default "COMPLETED" text.
+                // Cleared even on an exception, so polling always ends; an exception stores a
+                // failure message, which the page then shows as the result.
                 _controllerFunctionRunning = false;
             }
         }
@@ -905,7 +916,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add(new LogLine($"Rebuild Routes Done:"));
+                lock (_logs) _logs.Add(new LogLine($"Rebuild Routes Done:"));
 
                 // summary of the healed/skipped/failed
                 _controllerFunctionMsgResult = "Rebuild Routes COMPLETED";
@@ -915,19 +926,19 @@ namespace HSPI_ZWavePlus.FeaturePages
                 // Routes COMPLETED, Healed 3 nodes, Failed to heal 1 node".
                 var healStr = $"Healed {args.HealedNodes.Length} node{(args.HealedNodes.Length > 1 ? "s" : "")}";
                 _controllerFunctionMsgResult += ", " + healStr;
-                _logs.Add(new LogLine(healStr + " (" + string.Join(", ", args.HealedNodes) + ")"));
+                lock (_logs) _logs.Add(new LogLine(healStr + " (" + string.Join(", ", args.HealedNodes) + ")"));
 
                 if (args.SkippedNodes.Length > 0)
                 {
                     var skipStr = $"Skipped {args.SkippedNodes.Length} node{(args.SkippedNodes.Length > 1 ? "s" : "")}";
-                    _logs.Add(new LogLine(skipStr + " (" + string.Join(", ", args.SkippedNodes) + ")"));
+                    lock (_logs) _logs.Add(new LogLine(skipStr + " (" + string.Join(", ", args.SkippedNodes) + ")"));
                     _controllerFunctionMsgResult += ", " + skipStr;
                 }
 
                 if (args.FailedNodes.Length > 0)
                 {
                     var failStr = $"Failed to heal {args.FailedNodes.Length} node{(args.FailedNodes.Length > 1 ? "s" : "")}";
-                    _logs.Add(new LogLine(failStr + " (" + string.Join(", ", args.FailedNodes) + ")"));
+                    lock (_logs) _logs.Add(new LogLine(failStr + " (" + string.Join(", ", args.FailedNodes) + ")"));
                     _controllerFunctionMsgResult += ", " + failStr;
                 }
 
@@ -954,7 +965,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add(new LogLine($"Rebuild Routes In Progress: healed {args.HealedNodes.Length} node{(args.HealedNodes.Length > 1 ? "s" : "")}, {args.PendingNodes.Length} pending node{(args.PendingNodes.Length > 1 ? "s" : "")}"));
+                lock (_logs) _logs.Add(new LogLine($"Rebuild Routes In Progress: healed {args.HealedNodes.Length} node{(args.HealedNodes.Length > 1 ? "s" : "")}, {args.PendingNodes.Length} pending node{(args.PendingNodes.Length > 1 ? "s" : "")}"));
             }
             catch (Exception ex)
             {
@@ -986,6 +997,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 Logger.LogError(ex.Message);
                 Logger.LogTrace(ex.ToString());
+                msg = "Restart Interface FAILED. " + ex.Message;
             }
 
             return msg;
@@ -1013,6 +1025,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 Logger.LogError(ex.Message);
                 Logger.LogTrace(ex.ToString());
+                msg = "Reset Interface FAILED. " + ex.Message;
             }
 
             return msg;
