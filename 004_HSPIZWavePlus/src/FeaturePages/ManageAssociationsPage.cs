@@ -294,7 +294,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                     }
                     // The association list is re-read whether the command succeeded or failed, so
                     // the table shows the device's actual state after the attempt.
-                    _associations = Task.Run(async () => await device.GetAllAssociations(0)).GetAwaiter().GetResult();
+                    _associations = Task.Run(async () => await device.GetAllAssociations(srcDevice.endpoint ?? 0)).GetAwaiter().GetResult();
                     pageActions.Add(new FeaturePageAction("set_html", "#hs-association-table-body", BuildHtmlAssociationTableBody(network, _associations)));
                     pageActions.Add(new FeaturePageAction("next_step", "#process-stepper"));
                 }
