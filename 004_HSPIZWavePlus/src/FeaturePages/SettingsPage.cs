@@ -420,7 +420,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             htmlBuilder.AppendLine("</div>");
 
             htmlBuilder.AppendLine("<div class=\"streakhs grey lighten-2\">Status</div>");
-            htmlBuilder.AppendLine("<div class=\"row mt-1 mb-1 no-gutters\"></div>");
+            htmlBuilder.AppendLine("<div class=\"row mt-1 mb-1 no-gutters\">");
             htmlBuilder.AppendLine("  <div id=\"status-div-" + network.Id + "\" class=\"col\">");
             htmlBuilder.AppendLine("  </div>");
             htmlBuilder.AppendLine("</div>");
