@@ -189,7 +189,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             try
             {
                 UpdateDeviceFirmwareRequest req = new UpdateDeviceFirmwareRequest(request);
-                _logs.Clear();
+                lock (_logs) { _logs.Clear(); }
                 _firmwareUpdateRunning = true;
                 _firmwareUpdateAborted = false;
                 _firmwareUpdateMsgResult = "";
@@ -341,14 +341,25 @@ namespace HSPI_ZWavePlus.FeaturePages
             try
             {
                 string logText = String.Format("Firmware Update in progress: {0}% done", args.progress);
-                if ( _logs.LastOrDefault()?.Message != logText )
+                lock (_logs)
                 {
-                    _logs.Add(new LogLine(logText));
+                    if ( _logs.LastOrDefault()?.Message != logText )
+                    {
+                        _logs.Add(new LogLine(logText));
+                    }
                 }
             } catch (Exception ex)
             {
                 Logger.LogError(ex.Message);
                 Logger.LogTrace(ex.ToString());
+            }
+        }
+
+        private List<LogLine> SnapshotLogs()
+        {
+            lock (_logs)
+            {
+                return _logs.ToList();
             }
         }
 
@@ -362,7 +373,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 if ( _logs.Count > 0 )
                 {
                     StringBuilder sb = new StringBuilder();
-                    foreach( var log in _logs.ToList() )
+                    foreach( var log in SnapshotLogs() )
                     {
                         if ( log.IsError )
                         {
@@ -427,7 +438,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 NetworkController network = _controller.GetNetworkControllerByHomeId(homeId);
                 if ( network?.DeviceMappings.ContainsKey(nodeId) == true )
                 {
-                    _logs.Add(new LogLine("Aborting..."));
+                    lock (_logs) { _logs.Add(new LogLine("Aborting...")); }
                     DeviceMapping device = network.DeviceMappings[nodeId];
                     var AbortResult = Task.Run<bool>(async () => await device.AbortFirmwareUpdate()).GetAwaiter().GetResult();
                     if ( AbortResult )
