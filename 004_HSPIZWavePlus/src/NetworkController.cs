@@ -65,6 +65,7 @@ namespace HSPI_ZWavePlus
         private string _iniSection;
 
         private Dictionary<int, DeviceMapping> _deviceMappings = new Dictionary<int, DeviceMapping>();
+        private readonly object _deviceMappingsLock = new object();
 
         private ManualResetEvent _zwaveJsClientInitEvent;
 
@@ -93,7 +94,16 @@ namespace HSPI_ZWavePlus
 
         public Dictionary<int, DeviceMapping> DeviceMappings => _deviceMappings;
 
-        public List<DeviceMapping> DeviceMappingsList => _deviceMappings.Values.ToList();
+        public List<DeviceMapping> DeviceMappingsList
+        {
+            get
+            {
+                lock (_deviceMappingsLock)
+                {
+                    return _deviceMappings.Values.ToList();
+                }
+            }
+        }
 
         public string ZWaveHomeIdAsHex
         {
@@ -301,7 +311,10 @@ namespace HSPI_ZWavePlus
             {
                 ShutClient();
                 ZWaveJsUi?.Stop();
-                _deviceMappings.Clear();
+                lock (_deviceMappingsLock)
+                {
+                    _deviceMappings.Clear();
+                }
             }
             catch (Exception ex)
             {
@@ -401,6 +414,7 @@ namespace HSPI_ZWavePlus
         {
             try
             {
+                var mappings = DeviceMappingsList;
                 Stop();
 
                 // Delete ZWaveJSUI store
@@ -411,7 +425,7 @@ namespace HSPI_ZWavePlus
                 }
 
                 // Deleting the HS devices will remove them from the device mappings
-                foreach (var mapping in DeviceMappingsList)
+                foreach (var mapping in mappings)
                 {
                     mapping.DeleteHsDevices();
                 }
@@ -684,11 +698,15 @@ namespace HSPI_ZWavePlus
         {
             try
             {
-                if (_deviceMappings.ContainsKey(node.id))
+                var mapping = FindDeviceMapping(node.id);
+                if (mapping != null)
                 {
-                    _deviceMappings[node.id].DeleteHsDevices();
+                    mapping.DeleteHsDevices();
 
-                    _deviceMappings.Remove(node.id);
+                    lock (_deviceMappingsLock)
+                    {
+                        _deviceMappings.Remove(node.id);
+                    }
                 }
             }
             catch (Exception ex)
@@ -722,12 +740,16 @@ namespace HSPI_ZWavePlus
                     return;
                 }
 
-                if (!_deviceMappings.ContainsKey(node.id))
+                var existing = FindDeviceMapping(node.id);
+                if (existing == null)
                 {
                     // The mapping is stored and announced before Init, so listeners and any
                     // lookups during Init already find it by node ID.
                     var mapping = new DeviceMapping(this, node);
-                    _deviceMappings.Add(node.id, mapping);
+                    lock (_deviceMappingsLock)
+                    {
+                        _deviceMappings.Add(node.id, mapping);
+                    }
 
                     DeviceMappingAdded?.Invoke(mapping);
 
@@ -737,7 +759,7 @@ namespace HSPI_ZWavePlus
                 {
                     // A node already mapped, as after a reconnect, keeps its mapping and devices
                     // and only gets the new node object.
-                    _deviceMappings[node.id].UpdateZWaveNode(node);
+                    existing.UpdateZWaveNode(node);
                 }
             }
             catch (Exception ex)
@@ -785,9 +807,10 @@ namespace HSPI_ZWavePlus
                     if (homeId == ZWaveHomeIdAsHex)
                     {
                         var nodeId = Convert.ToInt32(Utils.GetExtraData(deviceRef, "node_id"));
-                        if (_deviceMappings.ContainsKey(nodeId))
+                        var mapping = FindDeviceMapping(nodeId);
+                        if (mapping != null)
                         {
-                            configPage = _deviceMappings[nodeId].GetConfigPage().ToJsonString();
+                            configPage = mapping.GetConfigPage().ToJsonString();
                         }
                         else
                         {
@@ -833,9 +856,10 @@ namespace HSPI_ZWavePlus
                     if (homeId == ZWaveHomeIdAsHex)
                     {
                         var nodeId = Convert.ToInt32(Utils.GetExtraData(deviceRef, "node_id"));
-                        if (_deviceMappings.ContainsKey(nodeId))
+                        var mapping = FindDeviceMapping(nodeId);
+                        if (mapping != null)
                         {
-                            result = _deviceMappings[nodeId].OnConfigChange(deviceConfigPage);
+                            result = mapping.OnConfigChange(deviceConfigPage);
                         }
                         else
                         {
@@ -906,9 +930,10 @@ namespace HSPI_ZWavePlus
                     // sent.
                     try
                     {
-                        if (_deviceMappings.ContainsKey(entry.Key))
+                        var mapping = FindDeviceMapping(entry.Key);
+                        if (mapping != null)
                         {
-                            _deviceMappings[entry.Key].ControlDevice(entry.Value);
+                            mapping.ControlDevice(entry.Value);
                         }
                         else
                         {
@@ -943,7 +968,8 @@ namespace HSPI_ZWavePlus
                 }
 
                 var nodeId = Convert.ToInt32(Utils.GetExtraData(devOrFeatRef, "node_id"));
-                if (_deviceMappings.ContainsKey(nodeId))
+                var mapping = FindDeviceMapping(nodeId);
+                if (mapping != null)
                 {
                     // No async method for this right now, so wrapping it
                     bool result;
@@ -952,11 +978,11 @@ namespace HSPI_ZWavePlus
                         // HomeSeer calls this synchronously, so the async poll is run on the
                         // thread pool and blocked on; running it through Task.Run avoids waiting
                         // on a captured context.
-                        result = Task.Run(async () => { return await _deviceMappings[nodeId].PollDevice(); }).GetAwaiter().GetResult();
+                        result = Task.Run(async () => { return await mapping.PollDevice(); }).GetAwaiter().GetResult();
                     }
                     else
                     {
-                        result = Task.Run(async () => { return await _deviceMappings[nodeId].PollFeature(devOrFeatRef); }).GetAwaiter().GetResult();
+                        result = Task.Run(async () => { return await mapping.PollFeature(devOrFeatRef); }).GetAwaiter().GetResult();
                     }
 
                     if (result)
@@ -987,6 +1013,15 @@ namespace HSPI_ZWavePlus
         public DeviceMapping GetDeviceMappingByDeviceRef(int dvRef)
         {
             return DeviceMappingsList?.FirstOrDefault(m => m.HsDeviceRef == dvRef);
+        }
+
+        private DeviceMapping FindDeviceMapping(int nodeId)
+        {
+            lock (_deviceMappingsLock)
+            {
+                _deviceMappings.TryGetValue(nodeId, out var mapping);
+                return mapping;
+            }
         }
 
         public void SaveIniSetting(string key, string value)
