@@ -57,8 +57,10 @@ namespace HSPI_ZWavePlus.Util {
             double Y = prepR * 0.283881 + prepG * 0.668433 + prepB * 0.047685;
             double Z = prepR * 0.000088 + prepG * 0.072310 + prepB * 0.986039;
 
-            // Black (0,0,0) makes the sum zero, so cieX and cieY become NaN, and NaN has no
-            // defined ushort value.
+            // Black (0,0,0) makes the sum zero, so it takes the chromaticity of white instead.
+            if (X + Y + Z == 0) {
+                return RgbToCie(255, 255, 255);
+            }
             double cieX = X / (X + Y + Z);
             double cieY = Y / (X + Y + Z);
 
