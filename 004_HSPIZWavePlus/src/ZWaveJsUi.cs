@@ -324,7 +324,10 @@ namespace HSPI_ZWavePlus
 
                     _networkController.LogInfo("Waiting 10s before attempting to restart ZWave JS UI");
                     Thread.Sleep(10000);
-                    Start();
+                    if (!_stopCalled)
+                    {
+                        Start();
+                    }
                 }
             }
             catch (Exception ex)
