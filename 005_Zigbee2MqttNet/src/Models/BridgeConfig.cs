@@ -57,7 +57,7 @@ namespace Zigbee2MqttNet.Models
                 {
                     bc.AvailabilityEnabled = obj["availability"].Value<bool>();
                 }
-                else
+                else if (obj["availability"] != null && obj["availability"].Type != Newtonsoft.Json.Linq.JTokenType.Null)
                 {
                     bc.AvailabilityEnabled = true;
                 }
