@@ -11,7 +11,7 @@ namespace Zigbee2MqttNet
     {
         #region Attributes
 
-        private ManualResetEvent _responseReceivedEvent;
+        private ManualResetEventSlim _responseReceivedEvent;
 
         #endregion Attributes
 
@@ -27,7 +27,7 @@ namespace Zigbee2MqttNet
         public PendingRequest(string id)
         {
             Id = id;
-            _responseReceivedEvent = new ManualResetEvent(false);
+            _responseReceivedEvent = new ManualResetEventSlim(false);
         }
 
         #endregion Constructor
@@ -36,7 +36,7 @@ namespace Zigbee2MqttNet
 
         public bool WaitForResponse(int timeouMs)
         {
-            return _responseReceivedEvent.WaitOne(timeouMs);
+            return _responseReceivedEvent.Wait(timeouMs);
         }
 
         public void SetResponseReceived(RequestResponse response)
