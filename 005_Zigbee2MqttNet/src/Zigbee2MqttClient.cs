@@ -493,7 +493,11 @@ namespace Zigbee2MqttNet
             }
 
             // create unique transaction id for request
-            string requestIdString = $"hs-{++_transactionCnt}";
+            string requestIdString;
+            lock (_pendingRequests)
+            {
+                requestIdString = $"hs-{++_transactionCnt}";
+            }
             data.Add("transaction", requestIdString);
 
             // prepare the request and add it to the pending request dictionary
