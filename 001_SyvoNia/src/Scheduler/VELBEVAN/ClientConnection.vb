@@ -148,6 +148,8 @@ Namespace Scheduler.VELBEVAN
                                 Me.Disconnect()
                                 Return False
                             End If
+                        Else
+                            Return False
                         End If
                         Exit Do
                     Catch SocketEx As SocketException
@@ -264,11 +266,12 @@ Namespace Scheduler.VELBEVAN
                     End Try
 
                     Dim j As Integer
+                    Command_args.parms = ""
                     Try
                         If UBound(Command_args.dataArray) > 3 Then
                             Command_args.parms = ""
                             For j = 3 To UBound(Command_args.dataArray)
-                                If Command_args.parms.Trim <> "" Then
+                                If j > 3 Then
                                     Command_args.parms &= "|"
                                 End If
                                 Command_args.parms &= Command_args.dataArray(j)
