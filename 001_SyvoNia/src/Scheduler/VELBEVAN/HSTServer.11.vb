@@ -61,11 +61,11 @@ Partial Public Class HSTServer
                                         Dim cMatchName As String = xName.ToLower
                                         Dim CamIndex As Integer = -1
                                         If cMatchName.EndsWith("_0") Then
-                                            cMatchName = cMatchName.TrimEnd("_0")
+                                            cMatchName = cMatchName.Substring(0, cMatchName.Length - 2)
                                             CamIndex = 0
                                         End If
                                         If cMatchName.EndsWith("_1") Then
-                                            cMatchName = cMatchName.TrimEnd("_1")
+                                            cMatchName = cMatchName.Substring(0, cMatchName.Length - 2)
                                             CamIndex = 1
                                         End If
                                         If agCam.CamName.ToLower = cMatchName Then
@@ -208,40 +208,46 @@ Partial Public Class HSTServer
                     Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(imagebuffer) & Chr(2))
                     Exit Sub
                 End If
-                Dim dimage As Drawing.Image
+                Dim dimage As Drawing.Image = Nothing
                 Dim fi As New FileStream(fpath, FileMode.Open, FileAccess.Read)
-                dimage = Drawing.Image.FromStream(fi)
+                Dim width As Integer = 0
+                Dim height As Integer = 0
+                Try
+                    dimage = Drawing.Image.FromStream(fi)
 
-                Dim width As Integer = dimage.Width
-                Dim height As Integer = dimage.Height
-                fi.Close()
+                    width = dimage.Width
+                    height = dimage.Height
+                Finally
+                    If dimage IsNot Nothing Then dimage.Dispose()
+                    fi.Close()
+                End Try
                 If icx <> 0 And icy <> 0 And ((width > icx) Or (height > icy)) Then
-                    Dim srcbmp As New Drawing.Bitmap(fpath)
-                    Dim newBmp As New Drawing.Bitmap(icx, icy)
-                    Dim dg As Drawing.Graphics = Drawing.Graphics.FromImage(newBmp)
-                    dg.InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
-                    dg.DrawImage(srcbmp, 0, 0, icx, icy)
+                    Dim tempPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(fpath), IO.Path.GetFileNameWithoutExtension(fpath) & ".temp." & Guid.NewGuid().ToString("N") & IO.Path.GetExtension(fpath))
+                    Using srcbmp As New Drawing.Bitmap(fpath), newBmp As New Drawing.Bitmap(icx, icy)
+                        Using dg As Drawing.Graphics = Drawing.Graphics.FromImage(newBmp)
+                            dg.InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
+                            dg.DrawImage(srcbmp, 0, 0, icx, icy)
+                        End Using
 
-                    Select Case IO.Path.GetExtension(urlPath).ToLower
-                        Case ".jpg then"
-                            newBmp.Save(fpath.Replace(".", ".temp."), Drawing.Imaging.ImageFormat.Jpeg)
-                        Case ".png"
-                            newBmp.Save(fpath.Replace(".", ".temp."), Drawing.Imaging.ImageFormat.Png)
-                        Case ".gif"
-                            newBmp.Save(fpath.Replace(".", ".temp."), Drawing.Imaging.ImageFormat.Gif)
-                        Case ".bmp"
-                            newBmp.Save(fpath.Replace(".", ".temp."), Drawing.Imaging.ImageFormat.Bmp)
-                        Case Else
-                            newBmp.Save(fpath.Replace(".", ".temp."), Drawing.Imaging.ImageFormat.Jpeg)
-                    End Select
-                    imagebuffer = File.ReadAllBytes(fpath.Replace(".", ".temp."))
-                    Try
-                        File.Delete(fpath.Replace(".", ".temp."))
-                    Catch ex As Exception
+                        Select Case IO.Path.GetExtension(urlPath).ToLower
+                            Case ".jpg then"
+                                newBmp.Save(tempPath, Drawing.Imaging.ImageFormat.Jpeg)
+                            Case ".png"
+                                newBmp.Save(tempPath, Drawing.Imaging.ImageFormat.Png)
+                            Case ".gif"
+                                newBmp.Save(tempPath, Drawing.Imaging.ImageFormat.Gif)
+                            Case ".bmp"
+                                newBmp.Save(tempPath, Drawing.Imaging.ImageFormat.Bmp)
+                            Case Else
+                                newBmp.Save(tempPath, Drawing.Imaging.ImageFormat.Jpeg)
+                        End Select
+                        imagebuffer = File.ReadAllBytes(tempPath)
+                        Try
+                            File.Delete(tempPath)
+                        Catch ex As Exception
 
-                    End Try
-                    srcbmp.Dispose()
-                    newBmp.Dispose()
+                        End Try
+                    End Using
                 Else
                     imagebuffer = File.ReadAllBytes(fpath)
                 End If
