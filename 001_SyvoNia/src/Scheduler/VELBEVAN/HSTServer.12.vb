@@ -315,6 +315,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Dim mdt = HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType)
 
                 If ThermFeatureType = mdt.Type Then
@@ -346,6 +347,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -391,6 +393,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
