@@ -93,7 +93,7 @@ Namespace Scheduler.VELBEVAN
 								' see if these are two pair or disjoint items, we'ver already got the "current" one, so if it's Control or Dispaly do the pair
 								If meh.ControlUse = ePairControlUse._On Or meh.ControlUse = ePairControlUse._Dim Then
 									For Each xx As CAPI.CAPIControl In arrCC
-										If xx.ControlUse = ePairControlUse._Off Then
+										If xx IsNot Nothing AndAlso xx.ControlUse = ePairControlUse._Off Then
 											If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
 											Else
 												WriteMon("Warning", "HSTouch was not able to control device with reference number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -104,7 +104,7 @@ Namespace Scheduler.VELBEVAN
 									Next
 								ElseIf meh.ControlUse = ePairControlUse._Off Then
 									For Each xx As CAPI.CAPIControl In arrCC
-										If xx.ControlUse = ePairControlUse._On Then
+										If xx IsNot Nothing AndAlso xx.ControlUse = ePairControlUse._On Then
 											If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
 											Else
 												WriteMon("Warning", "HSTouch was not able to control device with reference number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -121,7 +121,7 @@ Namespace Scheduler.VELBEVAN
 									If meh.Label.ToLower = "on" Then
 										' look for the verbose off
 										For Each xx As CAPI.CAPIControl In arrCC
-											If xx.Label.ToLower = "off" Then
+											If xx IsNot Nothing AndAlso xx.Label.ToLower = "off" Then
 												If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
 												Else
 													WriteMon("Warning", "HSTouch was not able to control device with reference number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -132,7 +132,7 @@ Namespace Scheduler.VELBEVAN
 									ElseIf meh.Label.ToLower = "off" Then
 										' look for the verbose on
 										For Each xx As CAPI.CAPIControl In arrCC
-											If xx.Label.ToLower = "on" Then
+											If xx IsNot Nothing AndAlso xx.Label.ToLower = "on" Then
 												If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
 												Else
 													WriteMon("Warning", "HSTouch was not able to control device with reference number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -161,6 +161,7 @@ Namespace Scheduler.VELBEVAN
 							Else
 								WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 							End If
+							didacc = True
 						Else
 							' found a DIM, but check for limits
 							If ccobj.ControlValue <= minval Then
@@ -188,11 +189,12 @@ Namespace Scheduler.VELBEVAN
 									Exit For
 								End If
 							Next
-							If ccobj Is Nothing Then             ' didn't find a Control_On, but maybe it does dimming
+							If Not didacc Then             ' didn't find a Control_On, but maybe it does dimming
 								' just turn it on
 								Dim maxDimvalue As Integer = GetMaxDimValue(dvref)
 								ccobj = GetTheOneIWant(dvref, maxDimvalue)
 								If ccobj IsNot Nothing Then
+									didacc = True
 									If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -214,10 +216,11 @@ Namespace Scheduler.VELBEVAN
 								End If
 							Next
 						End If
-						If ccobj Is Nothing Then             ' need to find the dimval
+						If Not didacc Then             ' need to find the dimval
 							Dim minDimvalue As Integer = GetMinDimValue(dvref)
 							ccobj = GetTheOneIWant(dvref, minDimvalue)
 							If ccobj IsNot Nothing Then
+								didacc = True
 								If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 								Else
 									WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -323,6 +326,7 @@ Namespace Scheduler.VELBEVAN
 				If meh Is Nothing Then Continue For
 				If meh.Range IsNot Nothing Then
 					If Value >= meh.Range.RangeStart And Value <= meh.Range.RangeEnd Then
+						meh.ControlValue = Value
 						Return meh
 					End If
 				Else
@@ -458,7 +462,7 @@ Namespace Scheduler.VELBEVAN
 
 			Try
 
-				Dim image As System.Drawing.Image = hsiface.Energy_GetGraph(Dev_ID, Graph_Type, Start, Duration, options)
+				Using image As System.Drawing.Image = hsiface.Energy_GetGraph(Dev_ID, Graph_Type, Start, Duration, options)
 
 				If image IsNot Nothing Then
 					Dim xConverter As New System.Drawing.ImageConverter
@@ -471,6 +475,7 @@ Namespace Scheduler.VELBEVAN
 				Else
 					Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
 				End If
+				End Using
 
 			Catch ex As Exception
 				Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
