@@ -82,7 +82,7 @@ Namespace Scheduler.VELBEVAN
 						data.Append(((CType(Command_Args.dv.Relationship(Nothing), Integer))).ToString() & Chr(3)) ' Relation
 						data.Append(assoc & Chr(3)) ' Associated Devices
 						data.Append(FormatDate(Command_Args.dv.Last_Change(Nothing), True))
-						data.Append(assoc & Chr(3))
+						data.Append(Chr(3))
 						'include cat info
 						Try
 							' Any failure in the category lookup is swallowed, so the device
@@ -158,6 +158,7 @@ Namespace Scheduler.VELBEVAN
 							statusP = Nothing
 							Continue For
 						End Try
+						If statusP Is Nothing Then Continue For
 
 						' Image fallback order: a local file under gExePath\html, then the
 						' device's own image, then custom.gif. For example, "images/x.gif" becomes
@@ -226,8 +227,8 @@ Namespace Scheduler.VELBEVAN
 					ccstr = ""
 					For Each CC As CAPI.CAPIControl In [cobj]
 						If CC IsNot Nothing Then
-							If Command_Args.sRet.Trim <> "" Then
-								Command_Args.sRet &= Chr(6)
+							If ccstr.Trim <> "" Then
+								ccstr &= Chr(6)
 							End If
 							If CC.Label IsNot Nothing Then
 								ccstr &= CC.Label & Chr(3)
@@ -301,7 +302,6 @@ Namespace Scheduler.VELBEVAN
 
 			Command_Args.sRet = ""
 
-			Dim one_first As Boolean = True ' the first one doesn't have the special characters.
 			For Each dv As Scheduler.Classes.DeviceClass In [ENUM].LocalCopy
 				Dim num_cont As Integer
 				If dv IsNot Nothing Then ref = dv.Ref(Nothing)
@@ -320,10 +320,7 @@ Namespace Scheduler.VELBEVAN
 						data.Append(ref.ToString)
 						For Each CC As CAPI.CAPIControl In CobjAll
 							If CC IsNot Nothing Then
-								If one_first = False Then
-									data.Append(Chr(6))
-									one_first = False
-								End If
+								data.Append(Chr(6))
 								If CC.Label IsNot Nothing Then
 									data.Append(CC.Label & Chr(3))
 									If (CC.Label.ToLower = "off") Or (CC.Label.ToLower = "on") Or (CC.ControlUse = ePairControlUse._On) Or (CC.ControlUse = ePairControlUse._Off) Then num_cont += 1
