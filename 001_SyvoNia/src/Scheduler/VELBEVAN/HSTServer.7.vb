@@ -22,6 +22,8 @@ Partial Public Class HSTServer
                 dv_ref = Convert.ToInt32(Command_Args.parms.Trim)
             Catch e As Exception
                 WriteMon("HSTouch Server", "Error in GetDeviceValue (Bad parameter):" & e.Message)
+                Command_Args.sender.SendData(Command_Args.id & "|GetDeviceValue was given an invalid device reference parameter." & Chr(2))
+                Exit Sub
             End Try
 
             Command_Args.sRet = ""
@@ -258,6 +260,7 @@ Partial Public Class HSTServer
                                 Dim TControl As CAPI.CAPIControl
 
                                 For Each TControl In CControls
+                                    If TControl Is Nothing Then Continue For
                                     If TControl.ControlUse = ePairControlUse._Off Then
                                         If (hsiface.CAPIControlHandler(TControl) <> CAPI.CAPIControlResponse.All_Success) Then
                                             WriteMon("Warning", "HSTouch was not able to control device with reference number " & dv_ref.ToString)
@@ -270,6 +273,7 @@ Partial Public Class HSTServer
                                 Dim TControl As CAPI.CAPIControl
 
                                 For Each TControl In CControls
+                                    If TControl Is Nothing Then Continue For
                                     If TControl.ControlUse = ePairControlUse._On Then
                                         If (hsiface.CAPIControlHandler(TControl) <> CAPI.CAPIControlResponse.All_Success) Then
                                             WriteMon("Warning", "HSTouch was not able to control device with reference number " & dv_ref.ToString)
@@ -284,6 +288,7 @@ Partial Public Class HSTServer
                             If ControlOK = False Then
                                 If Control.Label.ToLower = "on" Then
                                     For Each TControl As CAPI.CAPIControl In CControls
+                                        If TControl Is Nothing Then Continue For
                                         If TControl.Label.ToLower = "off" Then
                                             If (hsiface.CAPIControlHandler(TControl) <> CAPI.CAPIControlResponse.All_Success) Then
                                                 WriteMon("Warning", "HSTouch was not able to control device with reference number " & dv_ref.ToString)
@@ -293,6 +298,7 @@ Partial Public Class HSTServer
                                     Next
                                 ElseIf Control.Label.ToLower = "off" Then
                                     For Each TControl As CAPI.CAPIControl In CControls
+                                        If TControl Is Nothing Then Continue For
                                         If TControl.Label.ToLower = "on" Then
                                             If (hsiface.CAPIControlHandler(TControl) <> CAPI.CAPIControlResponse.All_Success) Then
                                                 WriteMon("Warning", "HSTouch was not able to control device with reference number " & dv_ref.ToString)
