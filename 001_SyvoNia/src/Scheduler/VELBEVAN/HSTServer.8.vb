@@ -79,11 +79,12 @@ Partial Public Class HSTServer
         Select Case mc
             Case music_commands.INPUTSOURCE
                 Try
-                    ' Errors here are swallowed, so the client still receives the success reply
-                    ' even if the input source was not changed.
+                    ' Errors here send the ERROR reply, so the client does not receive success
+                    ' when the input source was not changed.
                     MusicAPI.API.SetInputSource(shuffleOrRepeat, playListURI)
                 Catch ex As Exception
-
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR" & Chr(2))
+                    Exit Sub
                 End Try
             Case music_commands.PLAY
                 Try
@@ -422,7 +423,7 @@ Partial Public Class HSTServer
             Exit Sub
         End If
 
-        If Command_Args.dataArray.Length < 7 Then
+        If Command_Args.dataArray.Length < 10 Then
             Command_Args.sender.SendData(Command_Args.id & "|ERROR - Need all 8 music parameters" & Chr(2))
             Exit Sub
         End If
