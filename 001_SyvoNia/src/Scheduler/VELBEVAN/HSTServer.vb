@@ -127,7 +127,11 @@ Partial Public Class HSTServer
             Do While 1
                 If EventQueue.Count > 0 Then
                     parms = EventQueue.Dequeue
-                    HSEventReal(parms)
+                    Try
+                        HSEventReal(parms)
+                    Catch evEx As Exception
+                        WriteDebug("Error processing Event: " & evEx.Message)
+                    End Try
                 Else
                     AREV_EVentQueue.WaitOne(200)
                 End If
@@ -136,7 +140,7 @@ Partial Public Class HSTServer
                 End If
             Loop
         Catch ex As Exception
-            ' An exception from HSEventReal ends the thread, and no later queued event is handled.
+            ' An exception here ends the thread, and no later queued event is handled.
             WriteDebug("Error processing Event, thread exiting: " & ex.Message)
         End Try
     End Sub
