@@ -404,19 +404,21 @@ Namespace Scheduler.VELBEVAN
             Next
 
             ' Each type has its own required fields. A message needs text, clients and a duration.
-            ' The screen types need clients and a screen name. set_url needs clients and a URL.
-            ' Press and release need clients and an element. Here the duration is only checked for
-            ' presence; its format is checked when the form is posted. With no HSType key, hstype
-            ' stays not_set and none of these cases applies.
+            ' The screen types need clients and a screen name. set_url needs clients, an element
+            ' and a URL. Press and release need clients and an element. Here the duration is only
+            ' checked for presence; its format is checked when the form is posted. With no HSType
+            ' key, hstype stays not_set and the action counts as not configured.
             Select Case hstype
                 Case ActionSubType.message
                     If message = "" Or client = "" Or duration = "" Then configured = False
                 Case ActionSubType.screen, ActionSubType.screen_top, ActionSubType.close_screen
                     If client = "" Or screen = "" Then configured = False
                 Case ActionSubType.set_url
-                    If client = "" Or url = "" Then configured = False
+                    If client = "" Or url = "" Or elementname = "" Then configured = False
                 Case ActionSubType.sim_press, ActionSubType.sim_release
                     If client = "" Or elementname = "" Then configured = False
+                Case Else
+                    configured = False
             End Select
 
             Return configured
@@ -564,14 +566,16 @@ Namespace Scheduler.VELBEVAN
             Dim oPostData As Collections.Specialized.NameValueCollection = PostData
             Dim val As String = ""
             Dim ActionTarget As String = ""
-            ' Checkbox names have the form client_<name>-<UID><sUnique>. The text after the first
-            ' "-" is the action target, and the client name is the text between the first "_" and
-            ' the first "-". For "client_Kitchen-7ab" the target is "7ab" and the name is
+            ' Checkbox names have the form client_<name>-<UID><sUnique>. The text after the "-"
+            ' that precedes UID is the action target, and the client name is the text between
+            ' "client_" and that "-". For "client_Kitchen-7ab" the target is "7ab" and the name is
             ' "Kitchen".
             For Each sKey As String In oPostData.Keys
                 If sKey.StartsWith("client_") Then
-                    ActionTarget = sKey.Split("-")(1)
-                    Dim clientname As String = sKey.Split("-")(0).Split("_")(1)
+                    Dim sepPos As Integer = sKey.LastIndexOf("-" & UID)
+                    If sepPos < 0 Then sepPos = sKey.IndexOf("-")
+                    ActionTarget = sKey.Substring(sepPos + 1)
+                    Dim clientname As String = sKey.Substring(7, sepPos - 7)
                     ' The All box ends the scan and stores the sentinel "All Clients". Any names
                     ' gathered before it are still passed to action.Add after the loop.
                     If clientname = "all" Then
@@ -735,6 +739,8 @@ Namespace Scheduler.VELBEVAN
                         Dim ts As New TimeSpan
                         Dim isospan As Boolean = TimeSpan.TryParse(duration, ts)
                         If isospan = False Then
+                            WriteMon("HSTouch Server", "Error executing HSTouch action: duration is not in the correct format: " & duration, "", 0, "HomeSeer", 0, True, 0, 0)
+                            Exit Select
                         End If
                         ' The duration is re-sent as days.hours:minutes:seconds with no zero
                         ' padding, so "1:05:30" becomes "0.1:5:30". TimeSpan.TryParse reads a bare
