@@ -76,6 +76,7 @@ Namespace Scheduler.VELBEVAN
 
             Catch ex As Exception
                 Console.WriteLine("HSTouch error connecting speaker client: " & ex.Message)
+                Return False
             End Try
             Return True
         End Function
