@@ -153,7 +153,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         For Each kvp As KeyValuePair(Of String, AbstractPluginHolder) In PluginUtil.IOobjs
             IOObj = kvp.Value
             If Not IOObj Is Nothing Then
-                If IOObj.PluginName.ToLower = plugname.ToLower And IOObj.InstanceName.ToLower = pluginstance.ToLower Then
+                If IOObj.PluginName.ToLower = plugname.ToLower And IOObj.InstanceName.ToLower = pluginstance?.ToLower Then
                     ret = IOObj.PluginPropertyGet(prop, parms)
                 End If
             End If
@@ -322,6 +322,8 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
 
     End Sub
 
+    Private Shared ReadOnly StatusChangeCBLock As New Object
+
     ''' <history>
     ''' 1/1/2011 - Added True/False return code
     ''' </history>
@@ -336,6 +338,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         If func Is Nothing Then func = ""
         Try
 
+            SyncLock StatusChangeCBLock
             If gStatusChangeCBScript Is Nothing Then
                 gStatusChangeCBScript = New List(Of StatusChangeItem)
             End If
@@ -344,6 +347,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
             cbo.script = script
             cbo.func = func
             gStatusChangeCBScript.Add(cbo)
+            End SyncLock
             Return True
         Catch ex As Exception
             Call WriteMon("Error", "Registering callback script: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -567,7 +571,11 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
                                         If Not gStatusChangeCBScript Is Nothing Then
                                             If gStatusChangeCBScript.Count > 0 Then
 
-                                                For Each cbitem As StatusChangeItem In gStatusChangeCBScript
+                                                Dim scItems As StatusChangeItem()
+                                                SyncLock StatusChangeCBLock
+                                                    scItems = gStatusChangeCBScript.ToArray
+                                                End SyncLock
+                                                For Each cbitem As StatusChangeItem In scItems
 
                                                     If cbitem.script Is Nothing Then Continue For
                                                     If String.IsNullOrEmpty(cbitem.script.Trim) = True Then Continue For
