@@ -52,12 +52,16 @@ Partial Public Class hsapplication
                     ' evtype is a bit mask, and any nonzero overlap counts as a match. For
                     ' example, evtype 5 (bits 1 and 4) with EventType 4 gives 4, which VB converts
                     ' to True.
-                    If (event_cb.evtype And EventType) Then
+                    If event_cb IsNot Nothing AndAlso CBool(event_cb.evtype And EventType) Then
                         ' An in-process callback is invoked by name with Parms as an object array.
-                        ' It has no per-entry Try, so an exception here reaches the outer Catch
-                        ' and the remaining entries are not called for this event.
+                        ' It has its own Try, so an exception here is logged and the remaining
+                        ' entries are still called for this event.
                         If event_cb.LocalFunction <> "" Then
-                            CallByNameLocal(event_cb.LocalObject, event_cb.LocalObject.GetType(), event_cb.LocalFunction, Microsoft.VisualBasic.CallType.Method, CType(Parms, Object()))
+                            Try
+                                CallByNameLocal(event_cb.LocalObject, event_cb.LocalObject.GetType(), event_cb.LocalFunction, Microsoft.VisualBasic.CallType.Method, CType(Parms, Object()))
+                            Catch ex As Exception
+                                WriteMon("Warning", "In event " & evName(EventType) & " callback for local function " & event_cb.LocalFunction & ", error:  " & ex.Message & " Source: " & ex.Source, "", 0, "", 0, False)
+                            End Try
                         Else
                             ' A blank Script marks a plug-in callback, which goes to HSEvent. A
                             ' non-blank Script is run as a script.
@@ -576,11 +580,10 @@ Again:
 			If UnZipTask.Finished Then Exit Do
 
 
-			' Once the loop reaches this line, Finished is False, so "Not UnZipTask.Finished" is
-			' always True and the Else branch never runs. The loop ends only through the three
-			' checks above, and the minute count does not limit the wait. DoEvents keeps the
+			' Once the loop reaches this line, Finished is False, so the wait goes on until the
+			' thread ends, Finished is set, or more than 10 minutes pass. DoEvents keeps the
 			' calling thread pumping messages while it waits.
-			If t.ThreadState = Threading.ThreadState.Running Or t.ThreadState = Threading.ThreadState.WaitSleepJoin Or Not UnZipTask.Finished Or Math.Abs(DateDiff(DateInterval.Minute, theOldestItem, Date.Now)) > 10 Then
+			If (t.ThreadState = Threading.ThreadState.Running Or t.ThreadState = Threading.ThreadState.WaitSleepJoin Or Not UnZipTask.Finished) AndAlso Math.Abs(DateDiff(DateInterval.Minute, theOldestItem, Date.Now)) <= 10 Then
 				Application.DoEvents()
             Else
                 Exit Do
