@@ -289,7 +289,7 @@ Partial Public Class hsapplication
 							End If
 							Throw New ArgumentException("Feature Priority List does not match Associated Devices List. All elements in the Associated Devices list must also be in the Feature Priority List.")
 						End If
-						Dim fpl As List(Of Integer) = CType(kvp.Value, List(Of Integer))
+						Dim fpl As List(Of Integer) = New List(Of Integer)(CType(kvp.Value, ICollection(Of Int32)))
 						Dim cnt = fpl.Count
 						' Priorities are 1-based positions in the list. For example {12, 7, 30}
 						' gives feature 12 priority 1, feature 7 priority 2 and feature 30
@@ -411,7 +411,7 @@ Partial Public Class hsapplication
 				Throw New ArgumentException($"Invalid type for property {Devices.EProperty.FeaturePriorityList}")
 			End If
 
-			Dim fpl As List(Of Integer) = CType(value, List(Of Integer))
+			Dim fpl As List(Of Integer) = New List(Of Integer)(CType(value, ICollection(Of Int32)))
 			If Not HomeSeerUtil.Util.Comparisons.IsEqual(
 					CType(dv.HSAssociatedDevices, ICollection),
 					CType(fpl, ICollection)
