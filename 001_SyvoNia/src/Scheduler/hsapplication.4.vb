@@ -147,8 +147,8 @@ Partial Public Class hsapplication
             If ph Is Nothing Then Throw New KeyNotFoundException($"A plugin with the ID of {plugId} is not present on this HomeSeer system.")
             Return ph?.PluginFunction(procName, params)
         Catch ex As Exception
-            WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}")
-            Throw New AggregateException($"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}", ex)
+            WriteMon(ELogType.Error, plugId, $"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}")
+            Throw New AggregateException($"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}", ex)
         End Try
 
     End Function
@@ -308,7 +308,7 @@ Partial Public Class hsapplication
     End Function
 
     Public Function GetAllCategories() As Dictionary(Of String, String) Implements IHSApplication.GetAllCategories
-        Return gCategories.GetAllCategoriesByID()
+        Return gCategories?.GetAllCategoriesByID()
     End Function
 
     Public Function GetCategoryNameById(ByVal id As String) As String Implements IHSApplication.GetCategoryNameById
