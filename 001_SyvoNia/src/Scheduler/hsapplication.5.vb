@@ -453,7 +453,7 @@ nextt:
                         Try
                             Global_Utils.RemoveDeviceFromHomeSeer(dv)
                         Catch ex As Exception
-
+                            Continue While
                         End Try
                         If DeviceListSync.Count = 0 Then
                             Exit Sub
@@ -577,6 +577,7 @@ nextt:
             Catch ex As Exception
                 trdenum = ""
             End Try
+            num = 0
             Try
                 If dv.HSCode.Trim <> "" Then
                     If IsNumeric(dv.HSCode.Trim.Substring(1).Trim) Then
