@@ -623,6 +623,7 @@ Partial Public Class hsapplication
             If tdv Is Nothing Then Return -1
             Return Convert.ToInt32(tdv.HSdevValue)
         Catch
+            Return -1
         End Try
     End Function
 
