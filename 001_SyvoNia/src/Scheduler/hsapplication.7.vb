@@ -493,7 +493,7 @@ Partial Public Class hsapplication
         Return Global_Utils.EventName(evRef)
     End Function
 
-    Public Function EventNoLog(ByVal evRef As Integer) As Boolean Implements HomeSeerAPI.IHSApplication.EventNoLog, HomeSeer.PluginSdk.IHsController.IsEventLoggingEnabledByRef
+    Public Function EventNoLog(ByVal evRef As Integer) As Boolean Implements HomeSeerAPI.IHSApplication.EventNoLog
         If evRef < 1 Then Return False
         Dim EV As EventClass = Nothing
         Try
@@ -506,6 +506,12 @@ Partial Public Class hsapplication
         ' This returns True when the DontWriteToEventLog flag is set. Refs below 1 and unknown
         ' events give False.
         Return EV.MiscCheck(evMISC.DontWriteToEventLog)
+    End Function
+
+    Private Function IsEventLoggingEnabledByRefSdk(ByVal evRef As Integer) As Boolean Implements HomeSeer.PluginSdk.IHsController.IsEventLoggingEnabledByRef
+        ' Unknown events and refs below 1 give False; otherwise True when the event is logged.
+        If evRef < 1 OrElse Not EventExistsByRef(evRef) Then Return False
+        Return Not EventNoLog(evRef)
     End Function
 
     Public Function EventSetTimeTrigger(ByVal evRef As Integer, ByVal DT As Date) As Boolean Implements HomeSeerAPI.IHSApplication.EventSetTimeTrigger, HomeSeer.PluginSdk.IHsController.EventSetTimeTrigger
