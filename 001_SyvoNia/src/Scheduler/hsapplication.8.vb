@@ -194,6 +194,7 @@ Partial Public Class hsapplication
                 SyvoNia.Global_Lists.EnergyList.Add("K" + dvRef.ToString, EM)
                 SyvoNia.Global_Vars2.HSDBEnergy.AddUpdateEnergy(EM)
             Catch ex As Exception
+                If SyvoNia.Global_Lists.EnergyList.ContainsKey("K" + dvRef.ToString) AndAlso SyvoNia.Global_Lists.EnergyList("K" + dvRef.ToString) Is EM Then SyvoNia.Global_Lists.EnergyList.Remove("K" + dvRef.ToString)
                 Return False
             End Try
             Return True
