@@ -117,6 +117,7 @@ Partial Public Class hsapplication
 
                 WriteMon("Info", "Plugin " & PluginId & " has connected. IP:" & CurrentClient.ipaddress.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
             End If
+            Return True
 
         Catch ex As Exception
             ' CurrentClient is read again here, so the client address is still logged when
@@ -522,7 +523,7 @@ Partial Public Class hsapplication
                 Throw New Exception($"Error while converting {devRef} to HsDevice : {convex.Message}", convex)
             End Try
 
-            Dim sortedFeaturesDict As New SortedDictionary(Of Integer, Integer)()
+            Dim sortedFeaturesDict As New SortedDictionary(Of Tuple(Of Integer, Integer), Integer)()
 
             ' A feature that fails to look up or convert fails the whole call here. GetAllDevices
             ' instead drops just that feature.
@@ -535,12 +536,12 @@ Partial Public Class hsapplication
 
 
                     ' A priority of 0 is keyed by the current entry count, so unprioritized
-                    ' features keep their enumeration order. Two features that end up on the same
-                    ' key make Add throw, and that fails the whole call.
+                    ' features keep their enumeration order. Features that end up on the same
+                    ' priority keep their enumeration order among themselves.
                     If hsFeature.DisplayPriority = 0 Then
-                        sortedFeaturesDict.Add(sortedFeaturesDict.Count, hsFeature.Ref)
+                        sortedFeaturesDict.Add(Tuple.Create(sortedFeaturesDict.Count, sortedFeaturesDict.Count), hsFeature.Ref)
                     Else
-                        sortedFeaturesDict.Add(hsFeature.DisplayPriority, hsFeature.Ref)
+                        sortedFeaturesDict.Add(Tuple.Create(CInt(hsFeature.DisplayPriority), sortedFeaturesDict.Count), hsFeature.Ref)
                     End If
 
                     device.Features.Add(hsFeature)
