@@ -9,12 +9,16 @@ Class ASCIIControl
 
     Protected ListenerThread As System.Threading.Thread
     Protected Listener As System.Net.Sockets.TcpListener
-    Private _Buffer() As Byte = New Byte(4095) {}
-    Protected sReceivedCommand As String = ""
 
     Dim AuthorizedIPS As New SortedList
 
     Dim clients As New System.Collections.ArrayList
+
+    Private Class ClientState
+        Public Client As System.Net.Sockets.TcpClient
+        Public Buffer() As Byte = New Byte(4095) {}
+        Public Received As String = ""
+    End Class
 
     Function Init() As String
 
@@ -66,8 +70,15 @@ Class ASCIIControl
         Dim client As System.Net.Sockets.TcpClient
         Try
             client = Listener.EndAcceptTcpClient(result)
-            clients.Add(client)
+            SyncLock clients
+                clients.Add(client)
+            End SyncLock
         Catch ex As Exception
+            Try
+                ' keep accepting unless the listener has been stopped
+                If Listener IsNot Nothing Then Listener.BeginAcceptTcpClient(AddressOf DoAcceptClient, Nothing)
+            Catch ex2 As Exception
+            End Try
             Exit Sub
         End Try
 
@@ -80,7 +91,9 @@ Class ASCIIControl
         ' start reading data
 
         Try
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, AddressOf DoReadData, client)
+            Dim state As New ClientState
+            state.Client = client
+            client.GetStream.BeginRead(state.Buffer, 0, state.Buffer.Length, AddressOf DoReadData, state)
         Catch ex As Exception
         End Try
 
@@ -93,7 +106,8 @@ Class ASCIIControl
 
         Try
 
-            client = CType(result.AsyncState, System.Net.Sockets.TcpClient)
+            Dim state As ClientState = CType(result.AsyncState, ClientState)
+            client = state.Client
 
             If Not client.Connected Then
                 ForgetConnection(client)
@@ -104,15 +118,17 @@ Class ASCIIControl
 
             If bytesRead > 0 Then
                 ' Add the data to the received string
-                sReceivedCommand += System.Text.Encoding.Default.GetString(_Buffer, 0, bytesRead)
+                state.Received += System.Text.Encoding.Default.GetString(state.Buffer, 0, bytesRead)
 
-                sReceivedCommand = sReceivedCommand.Replace(Convert.ToChar(10), "")
+                state.Received = state.Received.Replace(Convert.ToChar(10), "")
                 ' commands must end in carriage return char
 
-                If sReceivedCommand.EndsWith(Convert.ToChar(13)) Then
-                    ProcessCommand(sReceivedCommand, client)
-                    sReceivedCommand = ""
-                End If
+                Dim idx As Integer = state.Received.IndexOf(Convert.ToChar(13))
+                Do While idx >= 0
+                    ProcessCommand(state.Received.Substring(0, idx + 1), client)
+                    state.Received = state.Received.Substring(idx + 1)
+                    idx = state.Received.IndexOf(Convert.ToChar(13))
+                Loop
 
             Else
                 ' If 0 bytes where read, the client has disconnected
@@ -122,7 +138,7 @@ Class ASCIIControl
             End If
 
             ' Continue reading
-            client.GetStream.BeginRead(_Buffer, 0, _Buffer.Length, AddressOf DoReadData, client)
+            client.GetStream.BeginRead(state.Buffer, 0, state.Buffer.Length, AddressOf DoReadData, state)
 
         Catch ex As Exception
             ForgetConnection(client)
@@ -137,7 +153,20 @@ Class ASCIIControl
 
     Private Sub ForgetConnection(client As System.Net.Sockets.TcpClient)
         Try
-            If client IsNot Nothing Then AuthorizedIPS.Remove(ConnectionKey(client))
+            If client IsNot Nothing Then
+                SyncLock AuthorizedIPS
+                    AuthorizedIPS.Remove(ConnectionKey(client))
+                End SyncLock
+            End If
+        Catch ex As Exception
+        End Try
+        Try
+            If client IsNot Nothing Then
+                SyncLock clients
+                    clients.Remove(client)
+                End SyncLock
+                client.Close()
+            End If
         Catch ex As Exception
         End Try
     End Sub
@@ -208,7 +237,12 @@ Class ASCIIControl
 
         ' send changes to all connected clients
 
-        For Each client In clients
+        Dim snapshot() As Object
+        SyncLock clients
+            snapshot = clients.ToArray()
+        End SyncLock
+
+        For Each client In snapshot
 
             If client IsNot Nothing AndAlso client.Connected Then
                 SendToClient("DC," & dv.HSRef.ToString & "," & newval.ToString & "," & oldval.ToString, client)
@@ -219,12 +253,14 @@ Class ASCIIControl
         ' cleanup expired objects
 
         Try
-            For Each client In clients
-                If client Is Nothing OrElse (client IsNot Nothing AndAlso Not client.Connected) Then
-                    clients.RemoveAt(i)
-                End If
-                i += 1
-            Next
+            SyncLock clients
+                For i = clients.Count - 1 To 0 Step -1
+                    client = CType(clients(i), System.Net.Sockets.TcpClient)
+                    If client Is Nothing OrElse (client IsNot Nothing AndAlso Not client.Connected) Then
+                        clients.RemoveAt(i)
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -253,7 +289,11 @@ Class ASCIIControl
             Dim sCmd As String = sCommand.Substring(0, 2).ToUpper
 
             ' all commands except authorization require an authorized connection
-            If sCmd <> "AU" AndAlso Not AuthorizedIPS.ContainsKey(sKey) Then
+            Dim bAuthorized As Boolean
+            SyncLock AuthorizedIPS
+                bAuthorized = AuthorizedIPS.ContainsKey(sKey)
+            End SyncLock
+            If sCmd <> "AU" AndAlso Not bAuthorized Then
                 WriteMon("Warning", "ASCII command rejected, IP " & sIP & " not authorized")
                 SendToClient("error, not authorized", client)
                 Return
@@ -263,7 +303,9 @@ Class ASCIIControl
 
                 Case "LO"
                     Try
-                        AuthorizedIPS.Remove(sKey)
+                        SyncLock AuthorizedIPS
+                            AuthorizedIPS.Remove(sKey)
+                        End SyncLock
                         SendToClient("ok", client)
                     Catch ex As Exception
                         SendToClient("error, no IP", client)
@@ -287,7 +329,9 @@ Class ASCIIControl
                                 If CheckUserAccess(2, user) Or CheckUserAccess(8, user) Then
                                     ' user passed checks
                                     Try
-                                        AuthorizedIPS.Add(sKey, sKey)
+                                        SyncLock AuthorizedIPS
+                                            AuthorizedIPS.Add(sKey, sKey)
+                                        End SyncLock
                                     Catch ex As Exception
                                     End Try
 
