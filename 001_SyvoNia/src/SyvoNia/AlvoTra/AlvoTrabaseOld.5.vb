@@ -304,7 +304,7 @@ Partial Public Class AlvoTrabaseOld
         Dim ldevs As New List(Of Integer)
         Try
             cmd = cn.CreateCommand
-            cmd.CommandText = "SELECT ref from Devices"
+            cmd.CommandText = "SELECT COUNT(*) from Devices"
             Dim o As Object = cmd.ExecuteScalar
             cmd.Dispose()
             If TypeOf o Is Long Then devcount = CLng(o)
@@ -457,7 +457,7 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding event record to the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            cTrans.Dispose()
+            If cTrans IsNot Nothing Then cTrans.Dispose()
             cmd.Dispose()
             cn.Close()
             cn.Dispose()
@@ -524,7 +524,7 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating event record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            cTrans.Dispose()
+            If cTrans IsNot Nothing Then cTrans.Dispose()
             cmd.Dispose()
             cn.Close()
             cn.Dispose()
