@@ -61,6 +61,7 @@ Namespace SyvoNia.AlvoTra
         fDEBUG_DATABASE("Exception in GetEvent, evRef=" & evRef.ToString & ": " & ex.Message)
         Return Nothing
       Finally
+        If SQLreader IsNot Nothing Then SQLreader.Close()
         SQLcommand.Dispose()
         SQLconnection.Close()
         SQLconnection.Dispose()
@@ -308,6 +309,7 @@ Namespace SyvoNia.AlvoTra
                   Catch ex As Exception
                     fDEBUG_DATABASE("Exception deserializing Counter from the database: " & ex.Message)
                     WriteMon("Error", "Exception deserializing Counter from the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    theret = Nothing
                   End Try
               End Select
             Next
@@ -332,6 +334,7 @@ Namespace SyvoNia.AlvoTra
         fDEBUG_DATABASE("Exception in GetAllCounters: " & ex.Message)
         Return Nothing
       Finally
+        If SQLreader IsNot Nothing Then SQLreader.Close()
         SQLcommand.Dispose()
         SQLconnection.Close()
         SQLconnection.Dispose()
@@ -638,6 +641,7 @@ Namespace SyvoNia.AlvoTra
                   Catch ex As Exception
                     fDEBUG_DATABASE("Exception deserializing Timer from the database: " & ex.Message)
                     WriteMon("Error", "Exception deserializing Timer from the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    theret = Nothing
                   End Try
               End Select
             Next
