@@ -134,8 +134,8 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding Timer record to the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            tran.Dispose()
-            cmd.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
+            If cmd IsNot Nothing Then cmd.Dispose()
             rc.Close()
             rc.Dispose()
         End Try
@@ -335,12 +335,14 @@ Partial Public Class AlvoTrabaseOld
         ' category gets Error_Occurred, and none is written.
         CheckCreateCategoriesTable()
 
+        Dim bRet As Boolean = True
         ' Each category is saved on its own connection and in its own transaction, and a failure
         ' on one does not stop the rest.
         For Each kvp As KeyValuePair(Of String, clsCategoryManager.category) In gCategories.AllCategories
-            CategoryAddUpdate(kvp.Value)
+            If Not CategoryAddUpdate(kvp.Value) Then bRet = False
         Next
 
+        Return bRet
     End Function
     Private Function CategoryAddUpdate(ByVal Category As clsCategoryManager.category) As Boolean
         If StringIsNullOrEmpty(Category.Name) Then Return False
@@ -495,12 +497,16 @@ Partial Public Class AlvoTrabaseOld
             End If
         Catch ex As Exception
         Finally
-            r.Close()
-            cmd.Dispose()
+            If r IsNot Nothing Then r.Close()
+            If cmd IsNot Nothing Then cmd.Dispose()
+            If rc IsNot Nothing Then
+                rc.Close()
+                rc.Dispose()
+            End If
         End Try
 
         ' If the lookup threw, the flag is still True and creation is attempted anyway. Any error
-        ' from CREATE TABLE is swallowed.
+        ' from CREATE TABLE is logged.
         If bTableNotExist Then
             'The table does not exist, create it...
             rc = GetConnectionADODB(DBOpenMode.ReadWrite, "")
@@ -525,9 +531,14 @@ Partial Public Class AlvoTrabaseOld
                 cmd.CommandText = sSQLU
                 cmd.ExecuteNonQuery()
             Catch ex As Exception
+                WriteMon("Error", "Exception creating Categories table in the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Finally
-                r.Close()
-                cmd.Dispose()
+                If r IsNot Nothing Then r.Close()
+                If cmd IsNot Nothing Then cmd.Dispose()
+                If rc IsNot Nothing Then
+                    rc.Close()
+                    rc.Dispose()
+                End If
             End Try
 
         End If
