@@ -51,11 +51,11 @@ Namespace SyvoNia.AlvoTra
 
             Dim LCSecCurr As String = "Load Config"
 
-            If Not Has_DB_Integrity(filename) Then
+            If FileExists(filename) AndAlso Not Has_DB_Integrity(filename) Then
                 WriteMon("Error", "Configuration file is corrupt, attempting to restore from backup", "", 0, "HomeSeer", 0, True, 0, 0)
-                ' Example: house.hsd gives the backup name house.last.hsd. Replace matches only
-                ' the lowercase ".hsd".
-                Dim backup As String = filename.Replace(".hsd", ".last.hsd")
+                ' Example: house.hsd gives the backup name house.last.hsd. Replace ignores case,
+                ' so ".HSD" matches as well.
+                Dim backup As String = Microsoft.VisualBasic.Replace(filename, ".hsd", ".last.hsd", 1, -1, Microsoft.VisualBasic.CompareMethod.Text)
                 If File.Exists(backup) Then
                     Try
                         ' File.Copy does not overwrite, so if a .bad copy already exists the older
@@ -501,8 +501,8 @@ Namespace SyvoNia.AlvoTra
 #End Region
 
         ''' <summary>
-        ''' Read mode opens read-only, but a missing file is created and opened read/write
-        ''' regardless of Mode.
+        ''' Read mode opens read-only (read/write on the last retry), but a missing file is
+        ''' created and opened read/write regardless of Mode.
         ''' </summary>
         Private Function GetConnectionADODB(ByVal Mode As DBOpenMode, Optional ByVal sDBFilename As String = "") As SQLiteConnection
 
@@ -529,8 +529,8 @@ Namespace SyvoNia.AlvoTra
             Dim con As SQLiteConnection = Nothing
 
             ' Open retries: the first four failures each wait 5 seconds (20 s in all), the fifth
-            ' deletes the "-journal" rollback file once, and the sixth returns Nothing. Deleting
-            ' the journal discards any rollback data SQLite would have replayed on open.
+            ' retries once read/write so SQLite can roll back a leftover "-journal" file itself,
+            ' and the sixth returns Nothing.
             Do
                 Try
                     con = New SQLiteConnection
@@ -550,13 +550,10 @@ Namespace SyvoNia.AlvoTra
                                 Threading.Thread.Sleep(5000)
                                 iTimes += 1
                             ElseIf Not bKilledJournal Then
-                                Try
-                                    File.Delete(dbfile & "-journal")
-                                Catch ex2 As Exception
-                                End Try
+                                IsReadOnly = False
                                 bKilledJournal = True
                             Else
-                                WriteMon("Error", "Database failed to open.  File: " & mDBFileName & ", Exception=" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                                WriteMon("Error", "Database failed to open.  File: " & dbfile & ", Exception=" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                                 Return Nothing
                             End If
                             Continue Do
@@ -572,7 +569,7 @@ Namespace SyvoNia.AlvoTra
                             SQLiteConnection.CreateFile(dbfile)
                             con.Open()
                         Catch ex As Exception
-                            WriteMon("Error", "Database failed to be created or opened. File: " & mDBFileName & ", Exception=" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                            WriteMon("Error", "Database failed to be created or opened. File: " & dbfile & ", Exception=" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                             Return Nothing
                         End Try
                     End If
