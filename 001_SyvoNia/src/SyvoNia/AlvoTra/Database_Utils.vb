@@ -119,7 +119,7 @@ Module Database_Utils
                         DBPriority = True
                     Case "Dev_Type_String".ToLower
                         DBPriority = False
-                    Case "DeviceType"
+                    Case "DeviceType".ToLower
                         DBPriority = True
                     Case "Interface".ToLower
                         DBPriority = True
