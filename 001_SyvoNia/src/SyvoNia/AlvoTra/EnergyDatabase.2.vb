@@ -1,5 +1,6 @@
 Imports System.Data.Common
 Imports System.Data.SQLite
+Imports System.Linq
 Imports System.Text
 
 Namespace SyvoNia.AlvoTra
@@ -320,7 +321,7 @@ All_3s_Complete:
 
 
         ' The loop repeats until the file is no larger than gEnergySizeMB. It also leaves on a
-        ' connection or query failure.
+        ' connection or query failure, or when a pass does not shrink the file.
         Do While Not All_done
 
             ' Vacuuming first makes the file size reflect space freed by the previous pass.
@@ -335,6 +336,9 @@ All_3s_Complete:
                 WriteMon("Energy DB", "Database is " & CurSize_MBytes & " MB in size. No further compaction needed.")
                 Exit Function
             End If
+
+            If CurSize_Acct > 0 And CurSize_MBytes >= CurSize_Acct Then Exit Do
+            CurSize_Acct = CurSize_MBytes
 
             WriteMon("Energy DB", "Database is " & (CurSize_MBytes - Global_Vars.gEnergySizeMB) & " MB larger than required and will have the data compacted.")
 
@@ -360,7 +364,7 @@ All_3s_Complete:
             Start_Of_Period = DateAdd(DateInterval.Month, -4, Now)
             sql = "SELECT COUNT(ID) as Total, SUM(Duration) as TimeTotal FROM [EnergyData] WHERE [Amount_Start] >= '" & Start_Of_Period.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             dt = ProcessSQL(sql)
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("TimeTotal")) Then
                 ' This is the average Duration per record for readings from the last 4 months. It
                 ' is recomputed on every size pass, so it grows as earlier passes merge records.
                 Adjustment = dt.Rows(0)("TimeTotal") / dt.Rows(0)("Total")
@@ -408,7 +412,7 @@ All_3s_Complete:
                         line_ender = ""
                         'Delete all the rows that need compaction. We will add new ones back in.
                         'This also starts our transaction.
-                        sql_txt.Append("DELETE FROM [EnergyData] WHERE [dvRef] = " & Ref & " AND [Amount_Start] >= '" & Start_Of_Period.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND [Direction] = 1 AND [Duration] < " & CED_Period & ";")
+                        sql_txt.Append("DELETE FROM [EnergyData] WHERE [dvRef] = " & Ref & " AND [Amount_Start] >= '" & Start_Of_Period.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND [Amount_Start] < '" & CED_List.Max(Function(x) x.Amount_Start).AddSeconds(1).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' AND [Direction] = 1 AND [Duration] < " & CED_Period & " AND [Duration] >= 0;")
                         For Each CED In CED_List
 
                             ' Formatting with the culture's short-date and long-time patterns and
@@ -420,21 +424,29 @@ All_3s_Complete:
                             ' in year 1. This marks that no block is open yet.
                             If NeedSTARTOfPeriod.Date.Year = 1 Then NeedSTARTOfPeriod = StartOfHour
 
-                            CEDAmount += CED.Amount
-                            CEDDuration += CED.Duration
+                            ' A record after a gap closes the open block before it is added.
+                            Force_Wite = StartOfHour > (DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod))
+                            If Force_Wite And CEDDuration = 0 And RecordCounter = 0 Then
+                                NeedSTARTOfPeriod = StartOfHour
+                                Force_Wite = False
+                            End If
+                            If Not Force_Wite Then
+                                CEDAmount += CED.Amount
+                                CEDDuration += CED.Duration
 
-                            CEDRate += CED.Rate
-                            RecordCounter += 1
+                                CEDRate += CED.Rate
+                                RecordCounter += 1
+                            End If
 
                             ' A block closes when its summed duration reaches CED_Period, or when
                             ' the current record starts more than CED_Period seconds after the
                             ' block start. The second test stops a gap in the data from being
                             ' folded into one block.
-                            If CEDDuration >= CED_Period Or StartOfHour > (DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod)) Then
+                            If CEDDuration >= CED_Period Or Force_Wite Then
                                 OverAmount = CEDDuration - CED_Period
                                 ' Rate is the plain mean of the records in the block, not weighted
                                 ' by duration.
-                                CEDRate = CEDRate / RecordCounter
+                                If RecordCounter > 0 Then CEDRate = CEDRate / RecordCounter
 
 
                                 If OverAmount > 0 Then
@@ -454,7 +466,7 @@ All_3s_Complete:
                                 ' Tuples are grouped 100 to an INSERT statement. A new INSERT
                                 ' keyword is written when ReWrite_Count is 0 or a multiple of 100.
                                 If ReWrite_Count Mod 100 = 0 Or ReWrite_Count = 0 Then sql_txt.Append("INSERT INTO [EnergyData] ([dvRef],[Direction],[Amount],[Amount_Start],[Amount_End],[Duration],[Rate],[UserCode]) VALUES ")
-                                sql_txt.Append("(" & Ref & ",1," & CEDAmount & ",'" & NeedSTARTOfPeriod.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & CEDDuration & "," & CEDRate & ",0)")
+                                sql_txt.Append("(" & Ref & ",1," & CEDAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & NeedSTARTOfPeriod.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & CEDDuration.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & CEDRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0)")
 
                                 ReWrite_Count += 1
                                 'Must multipule inserts into a single statement, comma separate but do not use one csv list.
@@ -474,6 +486,13 @@ All_3s_Complete:
                                 CEDDuration = OverAmount
                                 CEDRate = 0
                                 RecordCounter = 0
+                                ' After a gap close, the current record seeds the next block.
+                                If Force_Wite Then
+                                    CEDAmount = CED.Amount
+                                    CEDDuration = CED.Duration
+                                    CEDRate = CED.Rate
+                                    RecordCounter = 1
+                                End If
                             End If
 
                         Next
@@ -483,7 +502,7 @@ All_3s_Complete:
                         ' otherwise.
                         If CEDDuration > 0 Then
                             If Not line_ender = "," Then sql_txt.Append("INSERT INTO [EnergyData] ([dvRef],[Direction],[Amount],[Amount_Start],[Amount_End],[Duration],[Rate],[UserCode]) VALUES ")
-                            sql_txt.Append("(" & Ref & ",1," & CEDAmount & ",'" & NeedSTARTOfPeriod.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & CEDDuration & "," & CEDRate & ",0);")
+                            sql_txt.Append("(" & Ref & ",1," & CEDAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",'" & NeedSTARTOfPeriod.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & DateAdd(DateInterval.Second, CED_Period, NeedSTARTOfPeriod).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & CEDDuration.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & If(RecordCounter > 0, CEDRate / RecordCounter, CEDRate).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",0);")
                         ElseIf line_ender = "," Then
                             'Remove the last comma and ; needed for the next sql statement
                             sql_txt.Remove(sql_txt.Length - 1, 1)
@@ -565,7 +584,7 @@ All_3s_Complete:
 
                         ' CDate parses the old text using the current culture, so the session's
                         ' culture decides the day and month order.
-                        Update_Dates.Append("(" & dr.Item("dvRef") & ",1," & dr.Item("Amount") & ",'" & CDate(dr.Item("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & CDate(dr.Item("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & dr.Item("Duration") & "," & dr.Item("Rate") & ",0)")
+                        Update_Dates.Append("(" & dr.Item("dvRef") & ",1," & Convert.ToString(dr.Item("Amount"), System.Globalization.CultureInfo.InvariantCulture) & ",'" & CDate(dr.Item("Amount_Start")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','" & CDate(dr.Item("Amount_End")).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," & Convert.ToString(dr.Item("Duration"), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(dr.Item("Rate"), System.Globalization.CultureInfo.InvariantCulture) & ",0)")
 
 
                     End If
@@ -594,6 +613,7 @@ All_3s_Complete:
                                 Edit_Comm.ExecuteNonQuery()
                             Catch ex As Exception
                                 WriteMon("Error", "Exception editing record(s) in the ENERGY database(" & Erl.ToString & "): " & ex.Message)
+                                Deleted_rows.Clear()
                             Finally
                                 Edit_Comm.Dispose()
                                 DBEdittCon.Close()
