@@ -52,8 +52,8 @@ Partial Class EnergyDatabase
                 ' if event starts after the start date of the current compacted record
                 '   then pull it in to the compacted record and don't create a new one
                 bamtIn = False
-                ' A record is refused only when it starts before NewRec.Amount_Start, or when it
-                ' starts after NewRec.Amount_End yet ends before it. NewRec.Amount_End is never
+                ' A record is refused when it starts before NewRec.Amount_Start, or when it
+                ' starts after NewRec.Amount_End. NewRec.Amount_End is never
                 ' moved by adding records.
                 If ED.Amount_Start.Subtract(NewRec.Amount_Start).Ticks >= 0 Then
                     ' ED start is after compact start
@@ -63,8 +63,8 @@ Partial Class EnergyDatabase
                     Else
                         ' ED start is after NewRec end
                         If ED.Amount_End.Subtract(NewRec.Amount_End).Ticks >= 0 Then
-                            ' ED end is after Newrec end: bring it into the Compacted record
-                            bamtIn = True
+                            ' ED lies outside the Compacted record: it starts a new one
+                            bamtIn = False
                         End If
                     End If
                 End If
@@ -320,7 +320,7 @@ Partial Class EnergyDatabase
             NewRec.Device = ED.Device
             NewRec.dvRef = ED.dvRef
             NewRec.Rate = ED.Rate
-            NewRec.UserCode = NewRec.UserCode
+            NewRec.UserCode = ED.UserCode
 
             ' ToDelete is ByRef, so the caller's list is replaced by a fresh one holding just the
             ' seed record.
@@ -400,7 +400,7 @@ Partial Class EnergyDatabase
             Finally
                 cmd.Dispose()
                 cn.Close()
-                cn.Close()
+                cn.Dispose()
             End Try
         End SyncLock
 
@@ -447,7 +447,7 @@ Partial Class EnergyDatabase
             Finally
                 cmd.Dispose()
                 cn.Close()
-                cn.Close()
+                cn.Dispose()
             End Try
         End SyncLock
 
