@@ -526,7 +526,7 @@ Namespace SyvoNia.AlvoTra
                 End If
                 sSQLWhere &= "[Amount_End] <= '" & EndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
             End If
-            If dvRef > -1 Then
+            If dvRef <> "-1" Then
                 For Each refPart As String In dvRef.Split(","c)
                     Dim refNum As Integer
                     If Not Integer.TryParse(refPart.Trim().Trim("'"c, """"c), refNum) Then Return Nothing
