@@ -152,6 +152,7 @@ Namespace SyvoNia.AlvoTra
                         comm.Parameters.AddWithValue("@dvRefs", If(Data.dvRefs, ""))
                         comm.ExecuteNonQuery()
 
+                        comm.Dispose()
                         'get maxid
                         obj = "SELECT MAX(ID) as NewID FROM Graphs"
 
@@ -212,10 +213,10 @@ Namespace SyvoNia.AlvoTra
                         obj = obj & "[Type]=" & CInt(Data.Type).ToString & ","
                         obj = obj & "[Interval]=" & CInt(Data.Interval).ToString & ","
                         ' GetGraphData reads StartDate and EndDate back only in yyyy-MM-dd
-                        ' HH:mm:ss form. The text stored here comes from the default
-                        ' Date-to-String conversion, so both sides must agree on that format.
-                        obj = obj & "[StartDate]='" & Data.StartDate & "',"
-                        obj = obj & "[EndDate]='" & Data.EndDate & "',"
+                        ' HH:mm:ss form. The text stored here is written in that same form with
+                        ' the invariant culture, so both sides agree on that format.
+                        obj = obj & "[StartDate]='" & If(Data.StartDate.HasValue, Data.StartDate.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), "") & "',"
+                        obj = obj & "[EndDate]='" & If(Data.EndDate.HasValue, Data.EndDate.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), "") & "',"
                         obj = obj & "[GoBack]=" & Data.GoBack & ", "
                         obj = obj & "[gbInterval]=" & CInt(Data.gbInterval).ToString & ","
                         obj = obj & "[Timespan]=" & Data.Timespan & ", "
@@ -263,8 +264,8 @@ Namespace SyvoNia.AlvoTra
                         obj = obj & "@Name,"
                         obj = obj & CInt(Data.Type).ToString & ","
                         obj = obj & CInt(Data.Interval).ToString & ","
-                        obj = obj & "'" & Data.StartDate & "',"
-                        obj = obj & "'" & Data.EndDate & "',"
+                        obj = obj & "'" & If(Data.StartDate.HasValue, Data.StartDate.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), "") & "',"
+                        obj = obj & "'" & If(Data.EndDate.HasValue, Data.EndDate.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), "") & "',"
                         obj = obj & Data.GoBack & ","
                         obj = obj & CInt(Data.gbInterval).ToString & ","
                         obj = obj & Data.Timespan & ","
@@ -287,6 +288,7 @@ Namespace SyvoNia.AlvoTra
                         comm.Parameters.AddWithValue("@dvRefs", If(Data.dvRefs, ""))
                         comm.ExecuteNonQuery()
 
+                        comm.Dispose()
                         'get maxid
                         obj = "SELECT MAX(ID) as NewID FROM GraphData"
 
@@ -384,6 +386,7 @@ Namespace SyvoNia.AlvoTra
             Dim obj As String
             Dim rcd As EnergyAPIModule.EnergyGraphData = Nothing
             Dim sDT As String = ""
+            Dim dtRead As Date
 
             SyncLock DBLock
                 conn = GetConnectionADODB(DBOpenMode.Read)
@@ -415,11 +418,11 @@ Namespace SyvoNia.AlvoTra
                         ' was created with.
                         sDT = rs.GetString(4).ToString
                         If (sDT <> "") Then
-                            Date.TryParseExact(sDT, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, rcd.StartDate)
+                            If Date.TryParseExact(sDT, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtRead) Then rcd.StartDate = dtRead
                         End If
                         sDT = rs.GetString(5).ToString
                         If (sDT <> "") Then
-                            Date.TryParseExact(sDT, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, rcd.EndDate)
+                            If Date.TryParseExact(sDT, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtRead) Then rcd.EndDate = dtRead
                         End If
                         rcd.GoBack = CInt(rs.Item("GoBack"))
                         rcd.gbInterval = CType(CInt(rs.Item("gbInterval")), EnergyAPIModule.eGraphInterval)
@@ -489,6 +492,7 @@ Namespace SyvoNia.AlvoTra
                     For Each ItemID In Col
                         ' Each ID in Col becomes one LinkedGraphs row, in list order.
                         obj = "INSERT INTO LinkedGraphs(PrimaryID,LinkedID) VALUES (" & ID & "," & ItemID & ")"
+                        comm.Dispose()
                         comm = conn.CreateCommand
                         comm.CommandText = obj
                         comm.ExecuteNonQuery()
@@ -501,6 +505,7 @@ Namespace SyvoNia.AlvoTra
                     Else
                         obj = "UPDATE Graphs SET MultiLayered = 0 WHERE ID=" & ID
                     End If
+                    comm.Dispose()
                     comm = conn.CreateCommand
                     comm.CommandText = obj
                     comm.ExecuteNonQuery()
@@ -542,6 +547,7 @@ Namespace SyvoNia.AlvoTra
                     comm = conn.CreateCommand
                     comm.CommandText = obj
                     comm.ExecuteNonQuery()
+                    comm.Dispose()
 
                     obj = "DELETE FROM LinkedGraphs WHERE PrimaryID=" & ID
                     comm = conn.CreateCommand
@@ -591,6 +597,7 @@ Namespace SyvoNia.AlvoTra
                     ' Removes this series from every graph that links to it. MultiLayered on those
                     ' graphs is left as it was.
                     obj = "DELETE FROM LinkedGraphs WHERE LinkedID=" & ID
+                    comm.Dispose()
                     comm = conn.CreateCommand
                     comm.CommandText = obj
                     comm.ExecuteNonQuery()
