@@ -513,6 +513,7 @@ Partial Friend Class EnergyDatabase
             Try
 
                 dbConn = GetConnectionADODB(DBOpenMode.ReadWrite)
+                If dbConn Is Nothing Then Exit Sub
 
                 ' Clearing every row first leaves at most one default after the update. With
                 ' SetNewDefault False, or an ID that has no row, no graph is the default.
@@ -531,10 +532,12 @@ Partial Friend Class EnergyDatabase
             Catch ex As Exception
                 WriteMon("ERROR", "Error in SetDefaultGraphData:" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Finally
-                dbCmd.Dispose()
+                If dbCmd IsNot Nothing Then dbCmd.Dispose()
 
-                dbConn.Close()
-                dbConn.Dispose()
+                If dbConn IsNot Nothing Then
+                    dbConn.Close()
+                    dbConn.Dispose()
+                End If
             End Try
         End SyncLock
 
@@ -606,17 +609,17 @@ Partial Friend Class EnergyDatabase
                         dtEndDate = DateAdd(DateInterval.Hour, -dtEndDate.Hour, dtEndDate)
                         dtStartDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, dtEndDate))
                     Case EnergyDatabase.eGraphStat.Yesterday
-                        dtEndDate = DateAdd(DateInterval.Day, -1, dtEndDate)
+                        dtEndDate = DateAdd(DateInterval.Day, -1, dtEndDate.Date)
                         dtStartDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, dtEndDate))
                     Case EnergyDatabase.eGraphStat.ThisMonth, EnergyDatabase.eGraphStat.ProjectedMonth
-                        dtEndDate = DateAdd(DateInterval.Day, -dtEndDate.Day, dtEndDate)
+                        dtEndDate = New Date(dtEndDate.Year, dtEndDate.Month, 1)
                         dtStartDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, dtEndDate))
                     Case EnergyDatabase.eGraphStat.LastMonth
-                        dtEndDate = DateAdd(DateInterval.Day, -dtEndDate.Day, dtEndDate)
+                        dtEndDate = New Date(dtEndDate.Year, dtEndDate.Month, 1)
                         dtEndDate = DateAdd(DateInterval.Month, -1, dtEndDate)
                         dtStartDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, dtEndDate))
                     Case EnergyDatabase.eGraphStat.ThisYear
-                        dtEndDate = DateAdd(DateInterval.Month, -dtEndDate.Month, dtEndDate)
+                        dtEndDate = New Date(dtEndDate.Year, 1, 1)
                         dtStartDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Year, 1, dtEndDate))
                 End Select
 
@@ -624,8 +627,8 @@ Partial Friend Class EnergyDatabase
                 ' later one. sStartDate and sEndDate put them back in order for the WHERE clause.
                 ' The fixed yyyy-MM-dd HH:mm:ss text sorts in time order, which the text
                 ' comparison against Amount_Start and Amount_End needs.
-                sStartDate = dtEndDate.ToString("yyyy-MM-dd HH:mm:ss")
-                sEndDate = dtStartDate.ToString("yyyy-MM-dd HH:mm:ss")
+                sStartDate = dtEndDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+                sEndDate = dtStartDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
                 'Generate the SQL for all selected stats.
 
@@ -723,9 +726,11 @@ Partial Friend Class EnergyDatabase
             statsArray(0, 0) = 0
             statsArray(0, 1) = 0
         Finally
-            dbCmd.Dispose()
-            dbConn.Close()
-            dbConn.Dispose()
+            If dbCmd IsNot Nothing Then dbCmd.Dispose()
+            If dbConn IsNot Nothing Then
+                dbConn.Close()
+                dbConn.Dispose()
+            End If
         End Try
 
         Return statsArray
