@@ -101,25 +101,28 @@ Namespace SyvoNia.AlvoTra
                             StartDate = CDate(Now.ToString(shortDate))
                             StartDate = DateAdd(DateInterval.Day, -1, StartDate)
                             EndDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, StartDate))
+                        Case eGraphStat.Month
+                            StartDate = New DateTime(CInt(d), Month, 1)
+                            EndDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, StartDate))
                         Case eGraphStat.ThisMonth, eGraphStat.ProjectedMonth
-                            StartDate = DateTime.Now
-                            StartDate = DateAdd(DateInterval.Day, -StartDate.Day, StartDate)
+                            StartDate = DateTime.Today
+                            StartDate = DateAdd(DateInterval.Day, 1 - StartDate.Day, StartDate)
                             EndDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, StartDate))
                         Case eGraphStat.LastMonth
-                            StartDate = DateTime.Now
-                            StartDate = DateAdd(DateInterval.Day, -StartDate.Day, StartDate)
+                            StartDate = DateTime.Today
+                            StartDate = DateAdd(DateInterval.Day, 1 - StartDate.Day, StartDate)
                             StartDate = DateAdd(DateInterval.Month, -1, StartDate)
                             EndDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Month, 1, StartDate))
                         Case eGraphStat.ThisYear
-                            StartDate = DateTime.Now
-                            StartDate = DateAdd(DateInterval.Month, -StartDate.Month, StartDate)
-                            StartDate = DateAdd(DateInterval.Day, -StartDate.Day, StartDate)
+                            StartDate = DateTime.Today
+                            StartDate = DateAdd(DateInterval.Month, 1 - StartDate.Month, StartDate)
+                            StartDate = DateAdd(DateInterval.Day, 1 - StartDate.Day, StartDate)
                             EndDate = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Year, 1, StartDate))
                     End Select
                     ' A fixed-width, year-first text format makes string comparison in SQL follow
                     ' time order whatever the current culture is.
-                    dtAmtStart = StartDate.ToString("yyyy-MM-dd HH:mm:ss")
-                    dtAmtEnd = EndDate.ToString("yyyy-MM-dd HH:mm:ss")
+                    dtAmtStart = StartDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+                    dtAmtEnd = EndDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                     ' Only records lying wholly inside the window are summed. A record that
                     ' crosses either boundary is left out.
                     SQL = "SELECT Sum(Amount) as Usage, Sum(Amount * Rate) as Cost FROM EnergyData WHERE Amount_Start >= '" & dtAmtStart & "' AND Amount_End <= '" & dtAmtEnd & "'"
@@ -304,9 +307,11 @@ Namespace SyvoNia.AlvoTra
                 Catch ex As Exception
                     WriteMon("Error", "Failed to process SQL : " & ex.Message & " : " & SQL, "", 0, "HomeSeer", 0, True, 0, 0)
                 Finally
-                    command.Dispose()
-                    DBc.Close()
-                    DBc.Dispose()
+                    If command IsNot Nothing Then command.Dispose()
+                    If DBc IsNot Nothing Then
+                        DBc.Close()
+                        DBc.Dispose()
+                    End If
                 End Try
             End SyncLock
             Return dt
@@ -331,6 +336,7 @@ Namespace SyvoNia.AlvoTra
                     command.CommandText = SQL
                     command.ExecuteNonQuery()
                     SQL = "DELETE FROM EnergyData"
+                    command.Dispose()
                     command = DBc.CreateCommand()
                     command.CommandText = SQL
                     command.ExecuteNonQuery()
@@ -338,9 +344,11 @@ Namespace SyvoNia.AlvoTra
                 Catch ex As Exception
                     WriteMon("Error", "Failed to delete records from Energy Database : " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 Finally
-                    command.Dispose()
-                    DBc.Close()
-                    DBc.Dispose()
+                    If command IsNot Nothing Then command.Dispose()
+                    If DBc IsNot Nothing Then
+                        DBc.Close()
+                        DBc.Dispose()
+                    End If
                 End Try
             End SyncLock
         End Sub
