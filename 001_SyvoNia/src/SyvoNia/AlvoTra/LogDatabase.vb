@@ -630,7 +630,7 @@ Namespace SyvoNia.AlvoTra
                 Try
 
                     ADOCMD = ADO.CreateCommand
-                    ADOCMD.CommandText = "SELECT last_insert_rowid()"
+                    ADOCMD.CommandText = "SELECT MAX([ID]) AS [last_insert_rowid()] FROM [Log]"
                     ADOReader = ADOCMD.ExecuteReader
                     If ADOReader.HasRows Then
                         While ADOReader.Read
@@ -989,9 +989,9 @@ Namespace SyvoNia.AlvoTra
                 End If
             End If
 
-            ' EndID is applied only when it is set and not below StartID. With Reverse the two
-            ' bounds swap roles: StartID becomes the upper ID limit and EndID the lower.
-            If EndID > -1 And EndID >= StartID Then
+            ' EndID is applied only when it is set and, unless Reverse, not below StartID. With
+            ' Reverse the two bounds swap roles: StartID becomes the upper ID limit and EndID the lower.
+            If EndID > -1 And (EndID >= StartID Or Reverse) Then
                 If StringIsNullOrEmpty(where) Then
                     where = " WHERE "
                 Else
@@ -1061,7 +1061,7 @@ Namespace SyvoNia.AlvoTra
                     Else
                         where &= " AND "
                     End If
-                    where &= "[Log_Priority] = 0"
+                    where &= "([Log_Priority] = 0"
                 End If
             End If
 
@@ -1087,6 +1087,7 @@ Namespace SyvoNia.AlvoTra
                 End If
                 where &= "[Log_Priority] <= " & Log_Pri_End.ToString(P)
             End If
+            If Log_Pri_Show_Zero And Not (Log_Pri_Start < 0 And Log_Pri_End < 0) Then where &= ")"
 
             ' ErrorCode has three meanings. Above 0 matches that code, 0 matches any entry whose
             ' error code is above 0, and a negative value applies no filter.
@@ -1200,7 +1201,7 @@ Namespace SyvoNia.AlvoTra
                 ' no range of priorities
             Else
                 If Log_Pri_Show_Zero Then
-                    where = where & " AND [Log_Priority] = 0"
+                    where = where & " AND ([Log_Priority] = 0"
                 End If
             End If
 
@@ -1216,6 +1217,7 @@ Namespace SyvoNia.AlvoTra
             If (Log_Pri_End > -1 And Log_Pri_End >= Log_Pri_Start) Then
                 where = where & " AND [Log_Priority] <= " & Log_Pri_End.ToString(P)
             End If
+            If Log_Pri_Show_Zero And Not (Log_Pri_Start < 0 And Log_Pri_End < 0) Then where = where & ")"
 
             If (ErrorCode > 0) Then
                 where = where & " AND [ErrorCode] = " & ErrorCode.ToString(P)
