@@ -47,6 +47,7 @@ Public Class ConnectionInfo
     Public BackupFilePrepReturn As BackupFilePrepResponse = Nothing
     Public Sub ConnectNow(address As IPAddress, port As Integer)
         Try
+            If _Client IsNot Nothing Then _Client.Close()
             _Client = New TcpClient()
             _Client.NoDelay = True
             _Client.ReceiveTimeout = 30000
@@ -56,6 +57,7 @@ Public Class ConnectionInfo
             AwaitData(Me)
             ErrorConnecting = False
         Catch ex As Exception
+            If _Client IsNot Nothing Then _Client.Close()
             _Client = Nothing
             If ErrorConnecting = False Then
                 ' Connection failed 
@@ -246,6 +248,7 @@ Public Class ConnectionInfo
                         message.Data = a.DecryptToBytes(message.Data)
                     Catch ex As Exception
                         Console.WriteLine("Error decrypting tunnel data: " & ex.Message)
+                        Return
                     End Try
                 End If
                 LastReadTime = Date.Now
@@ -301,7 +304,7 @@ Public Class ConnectionInfo
                         If s IsNot Nothing Then
                             If s.Contains(":") Then
                                 luser = s.Split(":")(0)
-                                lpassword = s.Split(":")(1)
+                                lpassword = s.Split(New Char() {":"c}, 2)(1)
                                 If gMyHSAutoCreateHSTouchUsers Then
                                     If Global_Utils.CheckUserExists(luser, lpassword) = False Then
                                         Dim newuser As New Scheduler.Users
@@ -641,7 +644,7 @@ Public Class ConnectionInfo
                     Do
                         l = fs.Read(data, 0, CHUNK_SIZE)
                         total_sent += l
-                        If l < CHUNK_SIZE Or l = 0 Then
+                        If l < CHUNK_SIZE Or l = 0 Or total_sent = orig_length Then
                             up_file.chunk = -1
                             ReDim Preserve data(l - 1)
                         End If
@@ -680,7 +683,13 @@ Public Class ConnectionInfo
                 message.Data = System.Text.Encoding.UTF8.GetBytes(json)
                 LastChunkAck = -1000
                 StreamMessage(message)
+                Dim swtimer As New Stopwatch
+                swtimer.Start()
                 Do
+                    If swtimer.ElapsedMilliseconds > 10000 Then
+                        Console.WriteLine("Error, no ACK for file upload after waiting 10 seconds")
+                        Return False
+                    End If
                     Thread.Sleep(100)
                     If LastChunkAck = up_file.chunk Then Exit Do
                     If LastChunkAck <> -1000 Then
