@@ -13,7 +13,7 @@ Friend Class ConsoleUtils
         Dim ProcessId As UInteger = CUInt(p.Id)
         ' UseShellExecute must be False for CreateNoWindow to apply. The helper executable has to
         ' sit in ffmpegToolPath.
-        Dim ptiProcess As Process = Process.Start(New ProcessStartInfo(Path.Combine(ffmpegToolPath, "NReco.VideoConverter.SendCtrlC.exe"), ProcessId.ToString()) With {
+        Using ptiProcess As Process = Process.Start(New ProcessStartInfo(Path.Combine(ffmpegToolPath, "NReco.VideoConverter.SendCtrlC.exe"), ProcessId.ToString()) With {
             .WindowStyle = ProcessWindowStyle.Hidden,
             .CreateNoWindow = True,
             .UseShellExecute = False,
@@ -23,6 +23,7 @@ Friend Class ConsoleUtils
         ptiProcess.WaitForExit()
         ' True only means the helper exited with 0; p itself is not checked here.
         Return (ptiProcess.ExitCode = 0)
+        End Using
     End Function
 End Class
 End Namespace
