@@ -29,8 +29,8 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "save_settings"
                     Dim key, value As String
                     For i = 0 To parts.Count - 1
-                        key = HttpUtility.UrlDecode(parts.GetKey(i))
-                        value = HttpUtility.UrlDecode(parts(key).Trim)
+                        key = parts.GetKey(i)
+                        value = parts(i).Trim
                         If SettingsManager.checkIsVar(key) Then
                             If value = "on" Then
                                 value = "True"
@@ -192,6 +192,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case Else
             End Select
         Catch ex As Exception
+            pageCommands.Add("popwarningmessage", "Error: " & ex.Message)
         End Try
     End Sub
 
