@@ -150,7 +150,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                             Do
 
-                                vsp2 = dv.VSPairs.GetPairByValue(newVSP.Value, newVSP.ControlStatus)
+                                vsp2 = dv.VSPairs.GetPairByValue(newVSP.RangeStart, newVSP.ControlStatus)
                                 If vsp2 Is Nothing Then Exit Do
                                 newVSP.RangeStart += 1
                                 newVSP.RangeEnd += 1
@@ -201,7 +201,7 @@ Partial Public Class DeviceUtilityPageBuilder
                             newVSG.Graphic = "/images/HomeSeer/status/custom.gif"
 
                             Do
-                                vsp2 = dv.VGPairs.GetPairByValue(newVSG.Value)
+                                vsp2 = dv.VGPairs.GetPairByValue(newVSG.RangeStart)
                                 If vsp2 Is Nothing Then Exit Do
 
                                 ' If the clash is a range ending above 500000, stepping by 1 would
@@ -332,7 +332,6 @@ Partial Public Class DeviceUtilityPageBuilder
 
                         Case "SetControlUse"
 
-                            dv.VSPairs.GetAllPairs()(index).Status = getValue("controluse", parts)
                             dv.VSPairs.GetAllPairs()(index).ControlUse = CInt(getValue("controluse", parts))
 
                         Case "setrangestart"
@@ -381,8 +380,6 @@ Partial Public Class DeviceUtilityPageBuilder
                             dv.VSPairs.GetAllPairs()(index).HasScale = Convert.ToBoolean(IIf(getValue("HasScale", parts) = "checked", True, False))
 
                         Case "ControlType"
-
-                            dv.VSPairs.GetAllPairs()(index).Render = CInt(getValue("controltype", parts))
 
                             If dv.VSPairs.GetAllPairs()(index).ControlStatus = ePairStatusControl.Both Or dv.VSPairs.GetAllPairs()(index).ControlStatus = ePairStatusControl.Control Then
                                 dv.VSPairs.GetAllPairs()(index).Render = CInt(getValue("controltype", parts))
