@@ -80,7 +80,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                 ' If the array is empty or Nothing, no pair rows are written, but the header and
                 ' the Add New buttons still appear, so a first pair can be added.
-                Dim vsparray() As VSVGPairs.VSPair = dv.VSPairs.GetAllPairs
+                Dim vsparray() As VSVGPairs.VSPair = If(dv.VSPairs Is Nothing, Nothing, dv.VSPairs.GetAllPairs)
 
                 If vsparray IsNot Nothing AndAlso vsparray.Count > 0 Then
                     ' hashtable to get a numerical sort of the status values
