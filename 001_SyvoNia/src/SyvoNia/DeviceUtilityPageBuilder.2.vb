@@ -31,11 +31,13 @@ Namespace SyvoNia
 
             Try
 
-                If PostBusy = True Then
-                    GoTo PostDone
-                End If
+                SyncLock Me
+                    If PostBusy = True Then
+                        Return MyBase.postBackProc(state, Data)
+                    End If
 
-                PostBusy = True
+                    PostBusy = True
+                End SyncLock
 
                 Dim parts As Collections.Specialized.NameValueCollection
                 parts = HttpUtility.ParseQueryString(Data)
@@ -254,6 +256,8 @@ Namespace SyvoNia
                                 sbTree.Append(vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & folder & subDir.Name & "/"">" & subDir.Name & "</a></li>" & vbLf)
                             Next
                         Catch ae
+                            PostBusy = False
+                            Return ""
                         End Try
                         Dim exts As String() = Split(ext, ",")
                         For Each filter As String In exts
@@ -377,7 +381,7 @@ Namespace SyvoNia
 
                         Case "dev_delete_confirmed"
 
-                            If dv.HSRelationship = Enums.eRelationship.Parent_Root Then
+                            If dv IsNot Nothing AndAlso dv.HSRelationship = Enums.eRelationship.Parent_Root Then
                                 For Each id In dv.HSAssociatedDevices
                                     hsiface.DeleteDevice(Convert.ToInt32(id))
                                 Next
