@@ -365,7 +365,7 @@ Partial Public Class DeviceUtilityPageBuilder
         For Each de As DictionaryEntry In UserList
             usr = CType(de.Value, Users)
 
-            If useraccess.Contains(usr.username) Then
+            If Array.IndexOf(useraccess.Split("|"c), usr.username) >= 0 Then
                 anyisselected = True
             Else
                 anyisselected = False
