@@ -231,7 +231,7 @@ Partial Public Class DeviceUtilityPageBuilder
                             datavaluestr = HttpUtility.UrlDecode(parts.Item(datanamestr).Trim)
 
                             ' Nameless entries are skipped so they cannot match a filter name.
-                            If String.IsNullOrEmpty(datanamestr.Trim) Then
+                            If datanamestr Is Nothing OrElse String.IsNullOrEmpty(datanamestr.Trim) Then
                                 Continue For
                             End If
 
@@ -424,9 +424,9 @@ Partial Public Class DeviceUtilityPageBuilder
                 If VD.DeviceSort.Value = "" Then
                     VD.bSortASC = True
                 Else
-                    ' Any value starting with "dec", in any case, means descending, so "desc" and
+                    ' Any value starting with "des", in any case, means descending, so "desc" and
                     ' "descending" both work; everything else sorts ascending.
-                    VD.bSortASC = IIf(Left(VD.DeviceSort.Value.ToLower, 3) = "dec", False, True)
+                    VD.bSortASC = IIf(Left(VD.DeviceSort.Value.ToLower, 3) = "des", False, True)
                 End If
 
                 ' Unknown sort names leave the display text empty, so no "Sorted by" text and no
@@ -615,7 +615,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
         stb.Append("</td>")
 
-        stb.Append(HTML_StartCell("tablecell", VD.NumCols, HTML_Align.al_RIGHT) & vbCrLf)
+        stb.Append(HTML_StartCell("tablecell", VD.NumCols - 3, HTML_Align.al_RIGHT) & vbCrLf)
 
         ' The add, width and hide buttons appear only when CheckUserAccess(2) is true; polling and
         ' grouping are always shown.
