@@ -46,9 +46,8 @@ Namespace SyvoNia
 
             DevEn = DV_Request(DeviceList_Request.GetAll, "")
 
-            ' A missing enumeration gives 0. With devices present, the header then reports 0 of N
-            ' shown.
-            If DevEn Is Nothing Then Return 0
+            ' A missing enumeration gives the full count, so no filter note is shown.
+            If DevEn Is Nothing Then Return DeviceListSync.Count
             ' With no devices this returns 0, and 0 < 0 is false, so no filter note is shown.
             If DeviceListSync.Count < 1 Then Return 0
 
@@ -444,12 +443,14 @@ Namespace SyvoNia
                                     devprior = Nothing
                                 End Try
                                 If devprior Is Nothing Then Continue For
+                                iPriorAssociated = 0
                                 If devprior.HSAssociatedDevices IsNot Nothing Then
                                     If devprior.HSAssociatedDevices.Count > 0 Then
                                         iPriorAssociated = devprior.HSAssociatedDevices.ElementAt(0)
                                     End If
                                 End If
                                 If i < col_associate.Count - 1 Then
+                                    iAssociatedDeviceLoopEnd = 0
                                     Try
                                         Dim devpost As DeviceClass
                                         devpost = col_associate.GetByIndex(i + 1)
@@ -461,7 +462,7 @@ Namespace SyvoNia
                                     ' still open.
                                     iAssociatedDeviceLoopEnd = 0
                                 End If
-                                If iPriorAssociated = iAssociatedDeviceLoopEnd Then
+                                If iPriorAssociated <> 0 AndAlso iPriorAssociated = iAssociatedDeviceLoopEnd Then
                                     If iAssociatedDeviceLoopStart = 0 Then
                                         stb.Append(GetStatusRow(devprior, VD, "tablecellfirst"))
                                     Else
@@ -509,7 +510,7 @@ Namespace SyvoNia
                 ' With no root, every device is a candidate. With a root, only refs in its
                 ' associated device list pass.
                 If Not IsNothing(RootDevice) Then
-                    If RootDevice.HSAssociatedDevices.Contains(dc.HSRef) Then
+                    If dc IsNot Nothing AndAlso RootDevice.HSAssociatedDevices IsNot Nothing AndAlso RootDevice.HSAssociatedDevices.Contains(dc.HSRef) Then
                         isChild = True
                     Else
                         isChild = False
