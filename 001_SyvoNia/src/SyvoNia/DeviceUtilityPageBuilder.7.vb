@@ -370,7 +370,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
         ' Any StatusHTML containing "img" in any case is output as is, without the attention icon
         ' or the image table.
-        If cst.StatusHTML.ToLower.Contains("img") Then
+        If Not StringIsNullOrEmpty(cst.StatusHTML) AndAlso cst.StatusHTML.ToLower.Contains("img") Then
             st_Status.Append(cst.StatusHTML)
         Else
             If dv.HSAttention <> "" Then
