@@ -124,7 +124,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
             tb = New clsJQuery.Tab
             tb.tabTitle = "Advanced"
-            tb.tabDIVID = "Device InformationID"
+            tb.tabDIVID = "Device_InformationID"
             tb.tabContent = DeviceInfo(dv)
             out.tabs.Add(tb)
 
