@@ -192,6 +192,10 @@ Module Device_Code
                 ElseIf OldPair.ControlStatus = HomeSeerAPI.ePairStatusControl.Status Then
                     VSPairs.ClearStatusOnlyValue(Pair.Value)
                     Return VSPairs.SetValue(Pair)
+                Else
+                    If Not VSPairs.ChangePairStatusControl(OldPair, HomeSeerAPI.ePairStatusControl.Status) Then Return False
+                    VSPairs.ClearStatusOnlyValue(Pair.Value)
+                    Return VSPairs.SetValue(Pair)
                 End If
             Else
                 Return VSPairs.SetValue(Pair)
