@@ -130,8 +130,10 @@ Module EnergyMod
             Try
                 ' The same object goes into the save queue and the in-memory list, so a Duration
                 ' that EnergyCalc.Update fills in later also changes the queued object.
-                mvarNotSaved.Enqueue(Data)
-                mvarCol.Add(Data)
+                SyncLock mvarCol
+                    mvarNotSaved.Enqueue(Data)
+                    mvarCol.Add(Data)
+                End SyncLock
             Catch ex As Exception
                 WriteMon("Error", "Exception adding energy data: " & ex.Message, "#FF0000", 0, "HomeSeer", 0, True, 0, 0)
                 Return False
@@ -181,8 +183,10 @@ Module EnergyMod
                     ' as 1 here. AddData keeps the Rate it is given.
                     If objData.Rate = 0 Then objData.Rate = 1
 
-                    mvarNotSaved.Enqueue(objData)
-                    mvarCol.Add(objData)
+                    SyncLock mvarCol
+                        mvarNotSaved.Enqueue(objData)
+                        mvarCol.Add(objData)
+                    End SyncLock
                 Catch ex As Exception
                     WriteMon("Error", "Exception adding energy data element from array: " & ex.Message, "#FF0000", 0, "HomeSeer", 0, True, 0, 0)
                     bError = True
@@ -268,6 +272,7 @@ Module EnergyMod
                                         ' the first Dequeue cannot find the queue empty. Continue
                                         ' Do jumps to the Until test, so Nothing entries are
                                         ' dropped without ending the loop.
+                                        SyncLock mvarCol
                                         Do
                                             'Process the dequeue now
                                             oData = DirectCast(mvarNotSaved.Dequeue, EnergyData)
@@ -277,6 +282,7 @@ Module EnergyMod
                                                 ColSave.Add(oData)
                                             End If
                                         Loop Until mvarNotSaved.Count < 1
+                                        End SyncLock
 
                                         ' Everything taken from the queue is written as one batch.
                                         If HSDBEnergy.AddDataRecords(ColSave) = False Then
@@ -289,7 +295,11 @@ Module EnergyMod
                                                 bDBError = True
                                             End If
 
-                                            mvarNotSaved.Enqueue(oData)
+                                            SyncLock mvarCol
+                                                For Each oFailed As EnergyData In ColSave
+                                                    mvarNotSaved.Enqueue(oFailed)
+                                                Next
+                                            End SyncLock
 
                                         End If
                                     End If
@@ -351,7 +361,7 @@ Module EnergyMod
 Dispose_Finished:
                         If Not mvarNotSaved Is Nothing Then
                             ' After a database failure the loop waits instead of retrying at once.
-                            If mvarNotSaved.Count > 0 And bDBError = False Then
+                            If mvarNotSaved.Count > 0 And bDBError = False And gEnergySizeMB > 0 And HSDBEnergy Is Nothing = False Then
                                 'More data is waiting to be saved - process it right away
                                 Continue Do
                             End If
@@ -524,6 +534,7 @@ Dispose_Finished:
             Dim bDataMatch As Boolean = False
             ' If some reading already starts at or before the oldest window start, memory covers
             ' the window and is only pruned. Otherwise it is reloaded from the database.
+            SyncLock mvarCol
             For Each oData As EnergyData In mvarCol
                 If oData Is Nothing Then
                 Else
@@ -533,6 +544,7 @@ Dispose_Finished:
                     End If
                 End If
             Next
+            End SyncLock
 
             If bDataMatch = False Then
                 'we need to re-fill in our mvarCol
@@ -551,6 +563,11 @@ Dispose_Finished:
                     mvarCol.Clear()
 
                     For Each oData As EnergyData In colD
+                        If oData Is Nothing Then Continue For
+                        mvarCol.Add(oData)
+                    Next
+
+                    For Each oData As EnergyData In mvarNotSaved
                         If oData Is Nothing Then Continue For
                         mvarCol.Add(oData)
                     Next
@@ -680,6 +697,7 @@ Dispose_Finished:
 
             Dim cost As Double = 0
 
+            SyncLock mvarCol
             For Each data As EnergyData In mvarCol
                 If data Is Nothing Then Continue For
 
@@ -696,8 +714,10 @@ Dispose_Finished:
                     'we are good
                 ElseIf (DateTime.Compare(data.Amount_End, Late) <= 0 And DateTime.Compare(data.Amount_End, Early) >= 0) Then
                     'good
+                ElseIf (DateTime.Compare(data.Amount_Start, Early) < 0 And DateTime.Compare(data.Amount_End, Late) > 0) Then
+                    'good
                 Else
-                    ' Only readings that start or end inside the window reach the totals.
+                    ' Readings wholly outside the window do not reach the totals.
                     Continue For
                 End If
 
@@ -763,6 +783,20 @@ Dispose_Finished:
                                 ECD.mvCost -= cost
                             End If
                         End If
+                    ElseIf DateTime.Compare(data.Amount_Start, Early) < 0 And DateTime.Compare(data.Amount_End, Late) > 0 Then
+                        ' Only the part between Early and Late counts.
+                        amt = data.Amount * (Late.Subtract(Early).TotalHours)
+                        cost = ((amt / 1000) * data.Rate)
+
+                        If amt > 0 Then
+                            If data.Direction = enumEnergyDirection.Consumed Then
+                                ECD.mvAmount += amt
+                                ECD.mvCost += cost
+                            Else
+                                ECD.mvAmount -= amt
+                                ECD.mvCost -= cost
+                            End If
+                        End If
                     ElseIf DateTime.Compare(data.Amount_Start, Early) < 0 And DateTime.Compare(data.Amount_End, Late) <= 0 Then
                         ' Only the part after Early counts. A reading ending 30 minutes after
                         ' Early gives half its Amount.
@@ -781,6 +815,7 @@ Dispose_Finished:
                     End If
                 End If
             Next
+            End SyncLock
         End Sub
 
     End Class
