@@ -681,6 +681,7 @@ Module Exec
         If eva.ActionConfigured = False Then
             If ev.MiscCheck(evMISC.Event_Disabled) = False Then
                 ' errors notfiy user of the problem just once -also server -not client
+                SyncLock NotConfiguredLog
                 If Not NotConfiguredLog.ContainsKey(ev.evRef) Then
                     WriteMon("Event", "Event " & EventName(ev) & ", Action of " & eva.ActionName & " could not be carried out because its configuration is not complete.")
                     Try
@@ -696,7 +697,9 @@ Module Exec
                     Catch
                     End Try
                 End If
+                End SyncLock
             End If
+            Return bExit
         End If
 
         If voice_command Is Nothing Then voice_command = ""
@@ -1063,6 +1066,7 @@ Module Exec
 
         nRetDevValOfScript = TriggerRunScript(eventactionScript.Script, eventactionScript.script_single_instance, Phone_Line, host, eventactionScript.script_wait, CalledFrom, UName, URights, eventactionScript.mvarMethod, eventactionScript.mvarParams, eventactionScript.evRef, True)
         eventactionScript = Nothing
+        Return True
     End Function
 
     Public Function ACTION_RUN_EVENT_Handle(ByRef eva As EvACT_RUN_EVENT, ByRef ref_time As Date, ByRef voice_command As String, Phone_Line As Integer, ByRef host As String, force_thread As Boolean) As Boolean
@@ -1888,7 +1892,7 @@ Module Exec
 
                 Dim split2() As String = lines.Split(":"c)
 
-                If lines.Length < 3 Then Continue For ' not enough data to process
+                If split2.Length < 3 Then Continue For ' not enough data to process
 
                 Select Case split2(0).ToLower
                     Case "triggerevent"
@@ -1973,6 +1977,7 @@ Module Exec
         Dim DelayTime As DateTime
         Dim Ett As EvTrig_TIME
         Dim eoa As EvACT_DEVICE.clsDevAction = Nothing
+        Dim dvName As String = ""
 
         Try
             evnow = EventManager.GetEvent(evactdev.evRef)
@@ -2020,6 +2025,7 @@ Module Exec
                         dvToControl = Nothing
                     End Try
                     If dvToControl Is Nothing Then Continue For
+                    dvName = dvToControl.HSName
                     eva_dv.DVAdd(eoa)
                 Next
 
@@ -2056,7 +2062,7 @@ Module Exec
                 If evgr IsNot Nothing Then eve.SetEvGroup = evgr.Ref
                 If Not EventManager Is Nothing Then EventManager.EvGroupChangeCheck(eve, "")
 
-                eve.Name = EventManager.MakeNameUnique(dvToControl.HSName & " (Delayed Action)")
+                eve.Name = EventManager.MakeNameUnique(dvName & " (Delayed Action)")
 
                 EventManager.AddEvent(eve, True)
 
