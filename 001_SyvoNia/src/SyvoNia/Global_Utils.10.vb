@@ -15,6 +15,7 @@ Imports HomeSeerAPI
 Namespace SyvoNia
 Partial Module Global_Utils
 #Region "Private Variables"
+    Private whthLock As New Object
 #End Region
 
 #Region "Public Function Escape"
@@ -130,6 +131,7 @@ Partial Module Global_Utils
                 Exit Sub
             End If
 
+            SyncLock CBObjList.SyncRoot
             If CBObjList.Count > 0 Then
                 For Each de In CBObjList
                     ocb = DirectCast(de.Value, objcb)
@@ -165,6 +167,7 @@ Partial Module Global_Utils
                     WriteMon("Error", "In Remove callbacks, could not remove callback " & de_to_delete.Key.ToString & ", error: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 End Try
             Next
+            End SyncLock
         Catch
         End Try
     End Sub
@@ -383,7 +386,7 @@ Partial Module Global_Utils
 
         ' Only the last extra part of version2 is examined. For example, "1.2" against "1.2.0"
         ' gives 0, and against "1.2.3" gives -1.
-        If UBound(strVersions2) > UBound(strVersions1) Then
+        If sOutcome = 0 AndAlso UBound(strVersions2) > UBound(strVersions1) Then
             If Val(strVersions2(UBound(strVersions2))) <> 0 Then
                 sOutcome = -1
             End If
@@ -427,10 +430,12 @@ Partial Module Global_Utils
                 whqueue.Enqueue(ref)
                 ' The worker is started when the first change is queued. whev wakes it early
                 ' instead of leaving it to its 100 ms poll.
-                If whth Is Nothing Then
-                    whth = New Thread(AddressOf WebHookThreadProc)
-                    whth.Start()
-                End If
+                SyncLock whthLock
+                    If whth Is Nothing Then
+                        whth = New Thread(AddressOf WebHookThreadProc)
+                        whth.Start()
+                    End If
+                End SyncLock
                 whev.Set()
             End If
         Catch ex As Exception
@@ -483,8 +488,11 @@ Partial Module Global_Utils
                                         httpw.ContentLength = bytes.Length
                                         httpw.ContentType = "application/json"
                                         Dim s = httpw.GetRequestStream()
-                                        s.Write(bytes, 0, bytes.Length)
-                                        s.Close()
+                                        Try
+                                            s.Write(bytes, 0, bytes.Length)
+                                        Finally
+                                            s.Close()
+                                        End Try
                                         Dim response As WebResponse = httpw.GetResponse()
                                         response.Close()
                                         ' A success re-arms the warning for this URL, so each run
@@ -492,6 +500,7 @@ Partial Module Global_Utils
                                         WebHookErrorMessageDisplayed.Item(webhook.url) = False
                                     End If
                                 Catch ex As Exception
+                                    If TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Response IsNot Nothing Then DirectCast(ex, WebException).Response.Close()
                                     If Not WebHookErrorMessageDisplayed.ContainsKey(webhook.url) OrElse Not WebHookErrorMessageDisplayed(webhook.url) Then
                                         WebHookErrorMessageDisplayed.Item(webhook.url) = True
                                         WriteMon(ELogType.Warning, "HomeSeer", "Posting to webhook failed: " & ex.Message & " URL: " & url)
