@@ -56,8 +56,7 @@ Partial Module Global_Utils
 
                 'search event triggers
                 triggers = ev_list.Triggers.GetAll
-                If triggers Is Nothing Then Continue For
-                If triggers.Count < 1 Then Continue For
+                If triggers IsNot Nothing AndAlso triggers.Count > 0 Then
                 For Each trigger_root In triggers
                     Select Case trigger_root.TriggerType
                         Case TRIGGER_TYPE.trigCount
@@ -85,6 +84,7 @@ Partial Module Global_Utils
                         Case TRIGGER_TYPE.trigHSEvent
                     End Select
                 Next
+                End If
 
                 'search event actions 
                 Dim e_actions() As EvAct_BASE = ev_list.GetAllEventActionsForSearch
@@ -542,10 +542,13 @@ Partial Module Global_Utils
 
             If IPPrefix > maxPossibleIPPrefix Or IPPrefix < 0 Then Return False
 
-            ' The first IPPrefix bits start true. Growing Length to the full width adds false
-            ' bits, so the array holds the mask in the same bit order as the address arrays.
-            Dim netRemote As New BitArray(IPPrefix, True) ' remote subnet BitArray --- Elements of currently assigned length are initialized to true
+            ' The mask starts all false; the first IPPrefix address bits are then set true, most
+            ' significant bit first within each byte, matching the bit order of the address arrays.
+            Dim netRemote As New BitArray(maxPossibleIPPrefix, False) ' remote subnet BitArray
             netRemote.Length = maxPossibleIPPrefix  ' use entire length of BitArray for subnet mask
+            For K As Integer = 0 To IPPrefix - 1
+                netRemote((K \ 8) * 8 + 7 - (K Mod 8)) = True
+            Next
             ' BitArray(byte()) stores each byte least significant bit first, so index J*8+7 is the
             ' top bit of byte J. That is why the loop below steps downward inside each byte.
             Dim arrWork As New BitArray(localIP.GetAddressBytes) 'get bytes of pc IP address
