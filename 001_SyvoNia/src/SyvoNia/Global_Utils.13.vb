@@ -240,8 +240,10 @@ Partial Module Global_Utils
 
             Catch ex As Exception
                 ' A malformed URL, or a call made while another operation is still pending, lands
-                ' here. busy is reset and done is not set by this call.
+                ' here. The error is logged, busy is reset and done is set so pollers stop waiting.
+                WriteMon(ELogType.Error, "HomeSeer", "Error downloading file: " & ex.Message)
                 busy = False
+                done = True
             End Try
         End Sub
         Public Sub New()
