@@ -344,7 +344,7 @@ Partial Module Global_Utils
             ' out free pages.
             DBSizeBytes = HSDBLog.GetSizeWithoutFreePages
             DBSizeMB = DBSizeBytes / (1024 * 1024)
-            If DBSizeMB > gLogSizeMB Then
+            If gLogSizeMB > 0 AndAlso DBSizeMB > gLogSizeMB Then
                 Do While True
                     ' The cutoff moves forward in one-hour steps while it is more than two hours
                     ' old, then in five-minute steps until it is within five minutes of now.
@@ -457,7 +457,7 @@ Partial Module Global_Utils
             If DBSizeMB <= gEnergySizeMB Then GoTo NextStep
 
             Dim last As HomeSeerAPI.EnergyAPIModule.EnergyData = HSDBEnergy.GetEnergyLast()
-            If last Is Nothing Then Exit Sub
+            If last Is Nothing Then GoTo NextStep
 
             ' Deletion starts one hour past Amount_End of the record GetEnergyLast returns and
             ' moves forward an hour at a time, stopping before the current time.
