@@ -681,6 +681,7 @@ GetConfigError:
             If (alternateLabel IsNot Nothing) And (alternateLabel <> "") Then
                 For Each Control In controls
                     If Control Is Nothing Then Continue For
+                    If StringIsNullOrEmpty(Control.Label) Then Continue For
                     If Control.Label.Trim.ToLower = alternateLabel.Trim.ToLower Then
                         Return Control
                     End If
