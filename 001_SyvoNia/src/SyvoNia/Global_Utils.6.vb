@@ -58,11 +58,11 @@ Partial Module Global_Utils
 
 	Public Sub SaveToFileBinary(ByVal fname As String, ByRef data() As Byte)
 		Try
-			Dim fs As System.IO.FileStream
 			' File.Create replaces any existing file. Errors are logged, not raised.
-			fs = System.IO.File.Create(FixPath(fname))
-			fs.Write(data, 0, data.Length)
-			fs.Close()
+			Using fs As System.IO.FileStream = System.IO.File.Create(FixPath(fname))
+				fs.Write(data, 0, data.Length)
+				fs.Close()
+			End Using
 		Catch ex As Exception
 			WriteMon("Error", "Error in SaveToFileBinary: " & ex.Message)
 		End Try
@@ -162,7 +162,7 @@ Partial Module Global_Utils
 
 				ri2 = InStr(lp, st, vbLf)
 
-				If ri2 > lp Then ' we found a line feed
+				If ri2 >= lp Then ' we found a line feed
 					FindLine = Mid(st, lp, ri2 - lp)
 				Else
 					FindLine = Mid(st, lp)
@@ -222,7 +222,7 @@ Partial Module Global_Utils
 		begin_i = InStr(1, tagstr, "<")
 		If begin_i <> 0 Then
 			end_i = InStr(begin_i, tagstr, ">")
-			ExtractTag = Mid(tagstr, begin_i, end_i - begin_i + 1)
+			If end_i <> 0 Then ExtractTag = Mid(tagstr, begin_i, end_i - begin_i + 1) Else ExtractTag = ""
 		Else
 			ExtractTag = ""
 		End If
@@ -616,7 +616,7 @@ Partial Module Global_Utils
 			Return "Yesterday"
 		ElseIf DateDiff(DateInterval.Day, dt.Date, Today) = -1 Then
 			Return "Tomorrow"
-		ElseIf DateDiff(DateInterval.Day, dt.Date, Today) < 7 Then
+		ElseIf DateDiff(DateInterval.Day, dt.Date, Today) > 0 And DateDiff(DateInterval.Day, dt.Date, Today) < 7 Then
 			Return cal.GetDayOfWeek(dt).ToString
 		Else
 			Return ""
@@ -755,6 +755,22 @@ Partial Module Global_Utils
 		' the minutes the same way.
 		intHoursDisplay = shtHours - (shtMinutes > 30)
 		intMinutesDisplay = shtMinutes - (shtSeconds > 30)
+
+		' A rounded-up 60 minutes or 24 hours carries into the next unit for the formats that
+		' show the rounded value.
+		If intMinutesDisplay = 60 And (strFormat = "D H M" Or strFormat = "D H:MM" Or strFormat = "D HH:MM" Or strFormat = "H M" Or strFormat = "H:MM") Then
+			intMinutesDisplay = 0
+			shtHours = shtHours + 1
+			intHours = intHours + 1
+			If shtHours = 24 Then
+				shtHours = 0
+				intDays = intDays + 1
+			End If
+		End If
+		If intHoursDisplay = 24 And strFormat = "D H" Then
+			intHoursDisplay = 0
+			intDays = intDays + 1
+		End If
 
 		strDaysDisplay = "Days"
 		strHoursDisplay = "Hours"
