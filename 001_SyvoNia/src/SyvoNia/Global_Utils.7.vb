@@ -38,8 +38,8 @@ Partial Module Global_Utils
 
         Dim span As New TimeSpan(0, 0, Math.Abs(secs))
 
-        If span.Hours > 0 Then
-            result = span.Hours.ToString & ":"
+        If span.TotalHours >= 1 Then
+            result = Math.Floor(span.TotalHours).ToString & ":"
 
             result &= IIf(Len(span.Minutes.ToString) = 1, "0" & span.Minutes.ToString, span.Minutes.ToString) & ":"
 
@@ -344,12 +344,12 @@ Partial Module Global_Utils
             mn_s = Convert.ToString(mn)
         End If
 
-        If hr < 13 Then
+        If hr < 12 Then
             ' Hour 0 is shown as 12 AM.
             If hr = 0 Then hr = 12
             TimePart = Convert.ToString(hr) & ":" & mn_s & " AM"
         Else
-            hr = hr - 12
+            If hr > 12 Then hr = hr - 12
             TimePart = Convert.ToString(hr) & ":" & mn_s & " PM"
         End If
 
@@ -540,9 +540,9 @@ Partial Module Global_Utils
                 i = Len(attr)
             Else
                 o = Mid(attr, j + 1, k - j - 1).Trim
-                ' Stepping back one character makes the next search find backslash k, which
-                ' becomes the start of the following option.
-                i = k - 1
+                ' Starting the next search at backslash k makes it the start of the following
+                ' option.
+                i = k
             End If
 
             ' An option needs a key letter followed by "=". The key is matched case-insensitively.
@@ -679,6 +679,7 @@ Partial Module Global_Utils
                     ' temp file.
                     sW.Close()
                 Catch ex As Exception
+                    Throw
                 End Try
 
                 ' The file is written to the temp file first and then copied over users.cfg. A
