@@ -148,7 +148,9 @@ Partial Module Global_Utils
 
 			Catch
 			End Try
-			Create_Default_Users()
+			If UserList.Count = 0 Then
+				Create_Default_Users()
+			End If
 			Exit Sub
 		End Try
 
