@@ -6,6 +6,9 @@ Imports SyvoNia.AlvoTra
 Namespace SyvoNia
 Partial Module Global_Utils
 
+    ' Script files currently being read through includes on this thread.
+    <ThreadStatic> Private includeChain As Generic.List(Of String)
+
     ' Get last trigger and time from all events
     Public Sub SetLastEventVariables(ByRef sLast As String, ByRef dtLast As DateTime)
         Dim ev As EventClass = Nothing
@@ -354,24 +357,38 @@ Partial Module Global_Utils
             ' bare resource name.
             reader = thisasm.GetManifestResourceStream("Scheduler." & resname)
         Catch ex As Exception
+            outs.Close()
             msgs = "Creating resource file stream for " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = msgs
             Exit Function
         End Try
+        If reader Is Nothing Then
+            outs.Close()
+            msgs = "Resource " & resname & " was not found in the assembly"
+            GetResourceToFile = msgs
+            Exit Function
+        End If
 
-        ReDim abyt(reader.Length)
+        ReDim abyt(reader.Length - 1)
 
         Try
             block = reader.Read(abyt, 0, reader.Length)
         Catch ex As Exception
+            reader.Close()
+            outs.Close()
             msgs = "Reading resource stream from " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = msgs
             Exit Function
         End Try
+        reader.Close()
 
         Try
             fstr.Write(abyt, 0, abyt.Length)
         Catch ex As Exception
+            Try
+                outs.Close()
+            Catch
+            End Try
             msgs = "Writing file from stream resource " & resname & ", Error returned is " & ex.Message
             GetResourceToFile = msgs
             Exit Function
@@ -398,8 +415,12 @@ Partial Module Global_Utils
             WriteMon("Error", "Creating resource file stream for " & resname & ", Error returned is " & ex.Message)
             Return False
         End Try
+        If reader Is Nothing Then
+            WriteMon("Error", "Resource " & resname & " was not found in the assembly")
+            Return False
+        End If
 
-        ReDim abyt(reader.Length)
+        ReDim abyt(reader.Length - 1)
 
         Try
             block = reader.Read(abyt, 0, reader.Length)
@@ -439,8 +460,12 @@ Partial Module Global_Utils
             WriteMon("Error", "Creating resource file stream for " & resname & ", Error returned is " & ex.Message)
             Return (False)
         End Try
+        If reader Is Nothing Then
+            WriteMon("Error", "Resource " & resname & " was not found in the assembly")
+            Return (False)
+        End If
 
-        ReDim Data(reader.Length)
+        ReDim Data(reader.Length - 1)
 
         Try
             block = reader.Read(Data, 0, reader.Length)
@@ -641,10 +666,21 @@ exitfunc:
                     i -= 1
                 Loop While i > 0
                 includ = Mid(fname, 1, i)
+                If base <> "" AndAlso includ.StartsWith(base, StringComparison.OrdinalIgnoreCase) Then includ = includ.Substring(base.Length)
                 incfnam = includ & incfnam
                 ' Included files are read recursively, so they may themselves contain includes.
-                ' The directive line itself is not emitted.
-                Return ReadScript(base & incfnam, base)
+                ' The directive line itself is not emitted. A file already being read is skipped.
+                If includeChain Is Nothing Then includeChain = New Generic.List(Of String)
+                includeChain.Add(FixPath(fname).ToLower)
+                Try
+                    If includeChain.Contains(FixPath(base & incfnam).ToLower) Then
+                        WriteMon("Error", "Reading script: " & fname & " include of " & base & incfnam & " is circular and was skipped.")
+                        Return ""
+                    End If
+                    Return ReadScript(base & incfnam, base)
+                Finally
+                    includeChain.RemoveAt(includeChain.Count - 1)
+                End Try
             End If
         Else
             Return ln & vbCrLf
