@@ -53,6 +53,7 @@ Partial Module Global_UtilsHS4
                 End If
 
             Catch ex As Exception
+                WriteMon(Logging.ELogType.Warning, "HomeSeer", "Unable to save widget size: " & ex.Message & " Widget: " & widget_id)
 
             End Try
         End Sub
@@ -173,6 +174,7 @@ Partial Module Global_UtilsHS4
                     Return obj
                 End SyncLock
             Catch ex As Exception
+                WriteMon(Logging.ELogType.Warning, "HomeSeer", "Unable to download JSON: " & ex.Message & " URL: " & url)
 
             End Try
 
