@@ -207,7 +207,7 @@ Partial Module Global_UtilsHS4
                 ' The first matching name wins, and its value is trimmed. A missing name gives "",
                 ' and so does an unset array, since the exception is caught.
                 For i As Integer = 0 To _postback_name_values.Length - 1
-                    If state.tPair(i).Name = varname Then
+                    If _postback_name_values(i).Name = varname Then
                         Return _postback_name_values(i).Value.Trim
                     End If
                 Next
