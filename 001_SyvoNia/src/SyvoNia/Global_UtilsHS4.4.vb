@@ -199,23 +199,23 @@ Partial Friend Module Global_UtilsHS4
                     Dim WANIP As String = ""
                     WANIP = GetMyWANIP()
 
-                    ' The WAN row is added only when the lookup returns non-blank text and the
-                    ' reverse DNS lookup succeeds. Any exception drops the row.
+                    ' The WAN row is added when the lookup returns non-blank text and the
+                    ' reverse DNS lookup succeeds, or with a note when the lookup is blank and
+                    ' both services are disabled. Any exception drops the row.
                     If WANIP.Trim.Length > 0 Then
 
                         Try
                             Dim h1 As New IPHostEntry
                             h1 = Dns.GetHostEntry(WANIP)
                             t_info.value = WANIP & " (" & h1.HostName & ")"
-                            ' Not binds only to gMyHomeSeerEnabled, so the note is appended when
-                            ' MyHS is disabled and the find service is disabled.
-                            If Not gMyHomeSeerEnabled And gDisableFindService Then
-                                t_info.value &= " Unable to get WAN IP, MyHS and Find service disabled in setup"
-                            End If
-                            
                             info.Add(t_info)
                         Catch ex As Exception
                         End Try
+                    ' Not binds only to gMyHomeSeerEnabled, so the note is shown when
+                    ' MyHS is disabled and the find service is disabled.
+                    ElseIf Not gMyHomeSeerEnabled And gDisableFindService Then
+                        t_info.value &= " Unable to get WAN IP, MyHS and Find service disabled in setup"
+                        info.Add(t_info)
                     End If
                 End If
 
