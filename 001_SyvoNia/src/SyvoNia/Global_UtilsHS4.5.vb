@@ -246,6 +246,8 @@ Partial Module Global_UtilsHS4
                 End Select
                 Return dev_list
             Catch
+                Dim err_item As SessionItem = Nothing
+                If SessionsList.TryGetValue(current_session, err_item) Then err_item.DevicesBuilding = False
             End Try
             Return New List(Of device)
         End Function
