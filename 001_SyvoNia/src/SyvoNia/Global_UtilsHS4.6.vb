@@ -164,6 +164,7 @@ Partial Module Global_UtilsHS4
                 Dim currentValue As Double = statusDev.HSdevValue
                 Return BuildControls(statusDev.HSRef.ToString, 0, True, True, currentValue, False)
             Catch ex As Exception
+                Return ""
             End Try
         End Function
 
@@ -176,6 +177,7 @@ Partial Module Global_UtilsHS4
                 Dim currentValue As Double = statusDev.HSdevValue
                 Return BuildControls(statusDev.HSRef.ToString, 0, True, False, currentValue, False)
             Catch ex As Exception
+                Return ""
             End Try
         End Function
 
