@@ -433,9 +433,9 @@ Partial Module Global_UtilsHS4
                     dv = Scheduler.Global_Utils.GetDeviceByRef(Convert.ToInt32(ref))
                 End If
 
-                ' A ref with no matching device throws here, which ends the method with just the
-                ' fixed tabs.
-                Dim isrc As String = dv.HSInterface
+                ' A ref with no matching device has no owning interface, so only the plugin
+                ' page tabs are added after the fixed tabs.
+                Dim isrc As String = If(dv IsNot Nothing, dv.HSInterface, "")
 
 
                 If dv IsNot Nothing Then
