@@ -164,6 +164,7 @@ Partial Module Global_UtilsHS4
                                 Catch ex As Exception
 
                                 End Try
+                                Continue For
                             End If
 
                             If sday Is Nothing Then
@@ -784,7 +785,7 @@ Partial Module Global_UtilsHS4
                 If smplugin IsNot Nothing Then
                     ' The plug-in's result is converted with CStr, so it must be convertible to a
                     ' string or the error is logged.
-                    Return CStr(smplugin.PluginPropertyGet(prop, Nothing))
+                    Return CStr(smplugin.PluginPropertyGet(prop, If(scrparms IsNot Nothing AndAlso scrparms.Count > 0, scrparms.ToArray(), Nothing)))
                 End If
 
             Catch ex As Exception
