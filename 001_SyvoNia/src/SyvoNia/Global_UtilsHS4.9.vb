@@ -335,9 +335,9 @@ Partial Module Global_UtilsHS4
                 ' nothing returns False straight away.
                 Dim t1() As String = selected_plugin_search.Split(" ")
                 For Each s2 As String In t1
-                    ret = False
                     s2 = s2.Trim
                     If s2 = "" Then Continue For
+                    ret = False
                     s2 = s2.ToLower
                     If ui.PackageName.ToLower.Contains(s2) Then
                         ret = True
@@ -352,7 +352,7 @@ Partial Module Global_UtilsHS4
                         Continue For
                     End If
                     ' With no tags, the word is matched only on name, description and author.
-                    If ui.Tags Is Nothing Then Continue For
+                    If ui.Tags Is Nothing Then Return False
                     For Each x As String In ui.Tags
                         If x.ToLower.Contains(s2) Then
                             ret = True
@@ -380,6 +380,11 @@ Partial Module Global_UtilsHS4
         Public Shared Property selected_plugin_id As String
         Public Shared Property selected_plugin_version As String
         Public Shared Property selected_plugin_beta As String
+
+        Private Shared Function LineField(ByVal fields() As String, ByVal index As Integer) As String
+            If fields Is Nothing OrElse index > UBound(fields) OrElse fields(index) Is Nothing Then Return ""
+            Return fields(index)
+        End Function
 
         Public Shared Function updater_get_packages(ByVal filter As Boolean, ByVal mobile_browser As Boolean) As List(Of UpdaterV2.clsUpdaterItem)
             Try
@@ -493,16 +498,15 @@ Partial Module Global_UtilsHS4
                     Catch ex As Exception
                     End Try
 
-                    ' Fields up to 14 are read without a bounds check. A line with fewer than 15
-                    ' fields throws into the outer catch, which drops every package and returns an
-                    ' empty list.
-                    ui.PackageName = colUpdaterList.LineSource(0)
-                    ui.Version = colUpdaterList.LineSource(3)
-                    ui.Author = colUpdaterList.LineSource(11)
-                    ui.ReleaseNotesURL = colUpdaterList.LineSource(14)
-                    ui.ZipFile = colUpdaterList.LineSource(8)
-                    ui.EXEFile = colUpdaterList.LineSource(1)
-                    ui.Price = colUpdaterList.LineSource(10)
+                    ' Fields up to 14 are read through LineField. A field missing from a shorter
+                    ' line reads as an empty string.
+                    ui.PackageName = LineField(colUpdaterList.LineSource, 0)
+                    ui.Version = LineField(colUpdaterList.LineSource, 3)
+                    ui.Author = LineField(colUpdaterList.LineSource, 11)
+                    ui.ReleaseNotesURL = LineField(colUpdaterList.LineSource, 14)
+                    ui.ZipFile = LineField(colUpdaterList.LineSource, 8)
+                    ui.EXEFile = LineField(colUpdaterList.LineSource, 1)
+                    ui.Price = LineField(colUpdaterList.LineSource, 10)
                     ui.StoreURL = ui.Price
                     If ui.StoreURL.Contains("href") Then
                         ' The store link starts 6 characters after "href=", which skips the
@@ -514,10 +518,9 @@ Partial Module Global_UtilsHS4
                         ui.StoreURL = ""
                     End If
                     If ui.Price.Contains("$") Then
-                        ' Takes exactly five characters after the first "$", so "$19.95" gives
-                        ' "19.95". Fewer than five characters after the "$" throws into the outer
-                        ' catch.
-                        ui.Price = ui.Price.Substring(ui.Price.IndexOf("$") + 1, 5)
+                        ' Takes the digits, dots and commas right after the first "$", so "$19.95"
+                        ' gives "19.95".
+                        ui.Price = Regex.Match(ui.Price.Substring(ui.Price.IndexOf("$") + 1), "^[0-9.,]*").Value
                     Else
                         ui.Price = "Free"
                     End If
