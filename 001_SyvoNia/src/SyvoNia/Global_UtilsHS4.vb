@@ -424,6 +424,9 @@ Partial Module Global_UtilsHS4
                                 is_phantom_feature = True
                                 WriteMon("Warning", "Device " & Scheduler.Global_Utils.DeviceName(dv.HSAssociatedDevices(0)) & " is set a feature but points to a non existent device, try the repair option in setup", "", 0, "HomeSeer", 0, True, 0, 0)
                             End If
+                        Else
+                            is_phantom_feature = True
+                            WriteMon("Warning", "Device " & Scheduler.Global_Utils.DeviceName(dv.HSRef) & " is set a feature but points to a non existent device, try the repair option in setup", "", 0, "HomeSeer", 0, True, 0, 0)
                         End If
                     Else
                         is_phantom_feature = True
@@ -680,6 +683,7 @@ Partial Module Global_UtilsHS4
                         i += 1
                         device.DisplayPriority.Add(dp)
                     Next
+                    device.DisplayPriorityCount = device.DisplayPriority.Count
                 End If
             End If
         Catch ex As Exception
