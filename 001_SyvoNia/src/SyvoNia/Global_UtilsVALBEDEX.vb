@@ -174,7 +174,7 @@ Partial Module Global_UtilsHS4
                                     sval = SetDecPlacesForDouble(dv.HSRef, dv.HSdevValue).ToString
 
                                 Else
-                                    sval = dv.HSdevString
+                                    sval = System.Net.WebUtility.HtmlEncode(dv.HSdevString)
                                 End If
 
                                 c.control_html.Append("<form id='devicecontrol_" & ref.ToString & "'>" & vbCrLf)
@@ -189,7 +189,7 @@ Partial Module Global_UtilsHS4
                                     If (spoofGrid) Then
                                         grid(spoof_row, spoof_col) = c
                                         spoof_col = spoof_col + 1
-                                        If spoof_col > 3 Then
+                                        If spoof_col > 2 Then
                                             spoof_col = 0
                                             spoof_row += 1
                                         End If
@@ -235,7 +235,7 @@ Partial Module Global_UtilsHS4
                                         c.control_html.Append("<button id='but_" & ref & "' ref='" & ref & "' class='btn btn-default dropdown-toggle flex-fill' type='button' id='dropdownMenuButton' data-toggle='dropdown' aria-haspopup='true' aria-expanded='false'>" & CAPICode.CAPIGetStatus(dv.HSRef).Status & "</button>")
                                         c.control_html.Append("<div class='dropdown-menu' aria-labelledby='dropdownMenuButton'>" & vbCrLf)
                                         For Each ccl As CAPI.CAPIControl In lst_statuses
-                                            c.control_html.Append("<button ccindex='" & ccl.CCIndex.ToString() & "' ref='" & ref & "' value='" & ccl.ControlValue.ToString & "' action='control' class='dropdown-item' type='button'>" & ccl.Label & "</button>" & vbCrLf)
+                                            c.control_html.Append("<button ccindex='" & ccl.CCIndex.ToString() & "' ref='" & ref & "' value='" & ccl.ControlValue.ToString & "' action='control' class='dropdown-item' type='button'>" & System.Net.WebUtility.HtmlEncode(ccl.Label) & "</button>" & vbCrLf)
                                         Next
                                         c.control_html.Append("</div>" & vbCrLf)
 
@@ -243,7 +243,7 @@ Partial Module Global_UtilsHS4
                                             If (spoofGrid = True) Then
                                                 grid(spoof_row, spoof_col) = c
                                                 spoof_col = spoof_col + 1
-                                                If spoof_col > 3 Then
+                                                If spoof_col > 2 Then
                                                     spoof_col = 0
                                                     spoof_row += 1
                                                 End If
@@ -266,7 +266,7 @@ Partial Module Global_UtilsHS4
                                     'highlight
                                     active = "active"
                                 End If
-                                c.control_html.Append("<button id='but_" & ref & "' ref='" & ref & "' ccindex='" & cc.CCIndex.ToString & "' action='control' type='button' class='" & active & " mr-1 ml-1 btn btn-default flex-fill'  value='" & cc.ControlValue & "'>" & cc.Label & "</button>")
+                                c.control_html.Append("<button id='but_" & ref & "' ref='" & ref & "' ccindex='" & cc.CCIndex.ToString & "' action='control' type='button' class='" & active & " mr-1 ml-1 btn btn-default flex-fill'  value='" & cc.ControlValue & "'>" & System.Net.WebUtility.HtmlEncode(cc.Label) & "</button>")
 
                                 c.CC = cc
 
@@ -274,7 +274,7 @@ Partial Module Global_UtilsHS4
                                     If (spoofGrid = True) Then
                                         grid(spoof_row, spoof_col) = c
                                         spoof_col = spoof_col + 1
-                                        If spoof_col > 3 Then
+                                        If spoof_col > 2 Then
                                             spoof_col = 0
                                             spoof_row += 1
                                         End If
@@ -338,7 +338,7 @@ Partial Module Global_UtilsHS4
                                     If (spoofGrid = True) Then
                                         grid(spoof_row, spoof_col) = c
                                         spoof_col = spoof_col + 1
-                                        If spoof_col > 3 Then
+                                        If spoof_col > 2 Then
                                             spoof_col = 0
                                             spoof_row += 1
                                         End If
@@ -370,7 +370,7 @@ Partial Module Global_UtilsHS4
                                     If (spoofGrid = True) Then
                                         grid(spoof_row, spoof_col) = c
                                         spoof_col = spoof_col + 1
-                                        If spoof_col > 3 Then
+                                        If spoof_col > 2 Then
                                             spoof_col = 0
                                             spoof_row += 1
                                         End If
@@ -406,7 +406,7 @@ Partial Module Global_UtilsHS4
                                             Else
                                                 newselected = ""
                                             End If
-                                            c.control_html.Append("<option " & newselected & " action='control' value='" & c_but2.ControlValue.ToString & "' ref='" & ref & "' ccindex='" & c_but2.CCIndex.ToString & "' >" & c_but2.Label & "</Option> ")
+                                            c.control_html.Append("<option " & newselected & " action='control' value='" & c_but2.ControlValue.ToString & "' ref='" & ref & "' ccindex='" & c_but2.CCIndex.ToString & "' >" & System.Net.WebUtility.HtmlEncode(c_but2.Label) & "</Option> ")
                                         Next
                                         c.control_html.Append("</select>")
 
@@ -416,7 +416,7 @@ Partial Module Global_UtilsHS4
                                             If (spoofGrid = True) Then
                                                 grid(spoof_row, spoof_col) = c
                                                 spoof_col = spoof_col + 1
-                                                If spoof_col > 3 Then
+                                                If spoof_col > 2 Then
                                                     spoof_col = 0
                                                     spoof_row += 1
                                                 End If
@@ -466,8 +466,16 @@ Partial Module Global_UtilsHS4
                                     End If
                                 Else
                                     c.control_html.Append("<button onclick='ShowColorPicker(" & ref & "," & cc.CCIndex.ToString() & ");' type='button' id='color-picker-control_" & ref.ToString & "' class='hscolor-picker btn btn-default' value='#" & out_val & "'>Color</button>" & vbCrLf)
-                                    grid(count_row, 0) = c
-                                    count_row += 1
+                                    If (spoofGrid) Then
+                                        grid(spoof_row, spoof_col) = c
+                                        spoof_col = spoof_col + 1
+                                        If spoof_col > 2 Then
+                                            spoof_col = 0
+                                            spoof_row += 1
+                                        End If
+                                    Else
+                                        grid(cc.ControlLoc_Row - 1, cc.ControlLoc_Column - 1) = c
+                                    End If
                                 End If
 
                         End Select
@@ -600,7 +608,8 @@ Partial Module Global_UtilsHS4
 
                 Return sb.ToString
             Catch ex As Exception
-
+                Console.WriteLine("Error building controls: " & ex.Message)
+                Return ""
             End Try
         End Function
 
