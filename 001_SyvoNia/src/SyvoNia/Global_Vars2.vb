@@ -109,10 +109,10 @@ Module Global_Vars2
     Friend gclsComPorts As clsComPorts
 
     ''' <summary>
-    ''' In .NET format strings "hh" is the 12-hour clock and there is no AM/PM marker, so 01:00 and
-    ''' 13:00 both print as "01". "ffff" gives ten-thousandths of a second.
+    ''' In .NET format strings "HH" is the 24-hour clock, so 01:00 prints as "01" and 13:00 as "13".
+    ''' "ffff" gives ten-thousandths of a second.
     ''' </summary>
-    Friend Const TIME_STAMP As String = "hh:mm:ss:ffff"
+    Friend Const TIME_STAMP As String = "HH:mm:ss:ffff"
     Friend gInConfigSave As Boolean
 
     Friend gSettingsRestored As Boolean
