@@ -499,7 +499,11 @@ Class GVars_Timers_Counters_PageBuilder
                 Try
                     sTimer = EventManager.TimerGet(resetToTimerName.Trim)
                     If sTimer IsNot Nothing Then
-                        sTimer.T_ResetTo(tSpanColl.Item(resetToTimerName), Now)
+                        If tSpanColl.ContainsKey(resetToTimerName) Then
+                            sTimer.T_ResetTo(tSpanColl.Item(resetToTimerName), Now)
+                        Else
+                            sErr = "The time span entered for Timer " & resetToTimerName & " could not be read."
+                        End If
                     Else
                         sErr = "Timer " & resetToTimerName & " was not found."
                     End If
@@ -1566,7 +1570,7 @@ Class GVars_Timers_Counters_PageBuilder
             stb.Append("</td>")
             stb.Append(HTML_StartCell("tablecell", 10, HTML_Align.left, False))
             Dim jTba As New clsJQuery.jqTextBox("NewVar_Value", "text", "", PageName, 30, False)
-            jTbN.dialogCaption = "Variable Name"
+            jTba.dialogCaption = "Initial Value"
             jTba.editable = False
             stb.Append("Initial Value: " & jTba.Build)
 
