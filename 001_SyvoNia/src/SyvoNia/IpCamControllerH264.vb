@@ -76,24 +76,24 @@ Namespace SyvoNia
                      Case camtype.MANUAL
                         _videoRelative = _url
                      Case camtype.FOSCAM_LOWDEF
-                        _videoRelative = "http://" + _url + "/videostream.cgi?resolution=32&rate=0&user=" + _user + "&pwd=" + _pass
+                        _videoRelative = "http://" + _url + "/videostream.cgi?resolution=32&rate=0&user=" + Uri.EscapeDataString(_user) + "&pwd=" + Uri.EscapeDataString(_pass)
                      Case camtype.FOSCAM_HIDEF
-                        _videoRelative = "rtsp://" + _user + ":" + _pass + "@" + _url + "/videoMain"
+                        _videoRelative = "rtsp://" + Uri.EscapeDataString(_user) + ":" + Uri.EscapeDataString(_pass) + "@" + _url + "/videoMain"
 
                   End Select
 
                Case Scheduler.VELBEVAN.FoscamFinder.CameraTypes.AMCREST
-                  _videoRelative = "rtsp://" + _user + ":" + _pass + "@" + _url + "/cam/realmonitor?channel=1&subtype=0"
+                  _videoRelative = "rtsp://" + Uri.EscapeDataString(_user) + ":" + Uri.EscapeDataString(_pass) + "@" + _url + "/cam/realmonitor?channel=1&subtype=0"
 
                Case Scheduler.VELBEVAN.FoscamFinder.CameraTypes.VSTARCAM
-                  _videoRelative = "rtsp://" + _user + ":" + _pass + "@" + _url + "/tcp/av0_0"
+                  _videoRelative = "rtsp://" + Uri.EscapeDataString(_user) + ":" + Uri.EscapeDataString(_pass) + "@" + _url + "/tcp/av0_0"
 
                   ' This make gets its RTSP feed pulled over TCP through the input arguments.
                   _customInputArgs = "-rtsp_transport tcp"
 
 
                Case Scheduler.VELBEVAN.FoscamFinder.CameraTypes.HOMESEER  ' this can handle multiple camera feeds
-                  _videoRelative = "rtsp://" + _user + ":" + _pass + "@" + _url + "/live/ch0"
+                  _videoRelative = "rtsp://" + Uri.EscapeDataString(_user) + ":" + Uri.EscapeDataString(_pass) + "@" + _url + "/live/ch0"
 
                Case Scheduler.VELBEVAN.FoscamFinder.CameraTypes.MANUAL
                   _videoRelative = _url
@@ -228,6 +228,7 @@ Namespace SyvoNia
       Public Function StartProcessing() As Boolean
 
          Try
+            _last_image_read_time = Date.Now
             decodeth = New Thread(AddressOf DecodeLiveStreamUrl)
             decodeth.Start()
          Catch ex As Exception
@@ -278,6 +279,7 @@ Namespace SyvoNia
             _ffmpeg_path = Scheduler.Global_Utils.FixPath(Scheduler.Global_Vars2.gExePath & "/bin/homeseer/")
          Else
             Global_Utils.WriteMon("4", "Cannot find FFMPEG process is it installed?", "", 0, "HomeSeer", 0, True, 0, 0)
+            _running = False
             Return
          End If
 
