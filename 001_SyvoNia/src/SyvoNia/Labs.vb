@@ -12,7 +12,7 @@ Module Labs
          Dim dev As Scheduler.Classes.DeviceClass
          Dim the_relationship As HomeSeerAPI.Enums.eRelationship
 
-         If enumerator Is Nothing Then Exit Sub
+         If enumerator Is Nothing Then Exit Try
 
          Do While enumerator.Finished = False
             dev = enumerator.GetNext
