@@ -37,9 +37,9 @@ Module MCheckSum
 
         ' Example: 0x8000 + 0x9000 = 0x11000 folds to 0x1 + 0x1000 = 0x1001. The final complement
         ' is 0xEFFE.
-        v.w32 = v.msw.w16 + v.lsw.w16
+        v.w32 = (v.msw.w16 And &HFFFF) + (v.lsw.w16 And &HFFFF)
         v.w32 = v.w32 + v.msw.w16
-        Calculate = Convert.ToUInt16(v.lsw.w16 Xor &HFFFF)
+        Calculate = Convert.ToUInt16((v.lsw.w16 And &HFFFF) Xor &HFFFF)
     End Function
 End Module
 End Namespace
