@@ -31,7 +31,7 @@ Partial Public Class SC_Main
 
     ''' <summary>
     ''' Device and event updates or deletes mark the devices-in-events cache for rebuild before the
-    ''' item is handed to the database. Exceptions are ignored.
+    ''' item is handed to the database. Exceptions are logged.
     ''' </summary>
     Private Sub DoDBConfigItem_Event(ByVal DoWhat As Classes.DBDoWhat, ByVal SaveThis As Object, ByVal ref As Integer) Handles ClsSyvoNiaEvents.DoDBConfigItemRaise
         Try
@@ -41,7 +41,7 @@ Partial Public Class SC_Main
             End Select
             AlvoTra.DoDBConfigItem(DoWhat, SaveThis, ref)
         Catch ex As Exception
-
+            WriteMon("Error", "DoDBConfigItem failed (" & DoWhat.ToString & ", ref " & ref.ToString & "): " & ex.Message, "", 0, "DoDBConfigItem_Event", 0, False)
         End Try
     End Sub
     Private Sub SetSetupChangeEvent_Event(ByVal section As String, ByVal key As String, ByVal value As String) Handles ClsSyvoNiaEvents.SetSetupChangeEventRaise
