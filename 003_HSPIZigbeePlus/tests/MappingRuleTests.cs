@@ -100,6 +100,15 @@ namespace HSPI_ZigbeePlus.Tests
         }
 
         [Fact]
+        public void Composite_SubFeatureAfterAnUnmappedOneIsStillCreated()
+        {
+            var (_, f) = Map(new ExposeComposite { Name = "schedule", Property = "schedule", Access = 7, Features = new List<ExposeGeneric> {
+                new ExposeGeneric { Type = EExposeType.List, Name = "days", Property = "days", Access = 7 },
+                new ExposeNumeric { Name = "heat", Property = "heat", Access = 7 } } });
+            Assert.Equal("heat", Utils.GetExtraData(f, "subproperty"));
+        }
+
+        [Fact]
         public void Color_PickerSendsHueSaturationWithBrightnessAndValuesSpreadToSubFeatures()
         {
             var device = JsonConvert.DeserializeObject<Device>(@"{ ieee_address: '0xhs', friendly_name: 'hs lamp', type: 'Router',
