@@ -1,9 +1,11 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
+using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
 using Zigbee2MqttNet.Events;
+using Zigbee2MqttNet.Models;
 using Zigbee2MqttNet.Models.Devices;
 using Zigbee2MqttNet.Models.Devices.Exposes;
 
@@ -30,6 +32,13 @@ namespace Zigbee2MqttNet.Tests
             Assert.Equal(8080, c.BridgeInfo.Config.Frontend.Port);
             Assert.Equal("disable", c.BridgeInfo.Config.Advanced.LastSeen);
             Assert.False(c.BridgeInfo.PermitJoin);
+        }
+
+        [Fact]
+        public void BridgeConfigWithNullAvailabilityHasItDisabled()
+        {
+            var config = JsonConvert.DeserializeObject<BridgeConfig>("{ availability: null }", new BridgeConfigJsonConverter());
+            Assert.False(config.AvailabilityEnabled);
         }
 
         [Fact]
