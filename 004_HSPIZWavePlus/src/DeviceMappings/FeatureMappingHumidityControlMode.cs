@@ -86,14 +86,11 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     // Update the device if the plugin has been updated since this device was last updated
                     var lastUpdated = Utils.GetDeviceVersion(_featRef);
 
-                    if ((lastUpdated == null || lastUpdated < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate)
+                    if (states != null && ((lastUpdated == null || lastUpdated < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate))
                     {
                         _hs.ClearStatusControlsByRef(_featRef);
                         _hs.ClearStatusGraphicsByRef(_featRef);
 
-                        // With no states in the metadata, the feature gets no buttons or graphics
-                        // but is still stamped with the version. It is not rebuilt again until the
-                        // plugin version changes or a rebuild is forced.
                         if (states != null)
                         {
                             foreach (var s in states)

@@ -85,7 +85,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     // Update the device if the plugin has been updated since this device was last updated
                     var lastUpdated = Utils.GetDeviceVersion(_featRef);
 
-                    if ((lastUpdated == null || lastUpdated < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate)
+                    if (states != null && ((lastUpdated == null || lastUpdated < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate))
                     {
                         _hs.ClearStatusControlsByRef(_featRef);
                         _hs.ClearStatusGraphicsByRef(_featRef);

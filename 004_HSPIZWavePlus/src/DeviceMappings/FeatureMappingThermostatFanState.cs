@@ -92,7 +92,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                         // Graphics are rebuilt only for features stamped by an older build, never
                         // stamped, or when forced.
-                        if ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true)
+                        if (states != null && ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true))
                         {
                             // Controls are cleared too even though none are added, so any buttons
                             // left from an earlier setup are removed.

@@ -95,7 +95,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                         // Controls and graphics are rebuilt only for features stamped by an older
                         // build, never stamped, or when forced.
-                        if ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true)
+                        if (states != null && ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true))
                         {
                             // Clearing first keeps repeated rebuilds from adding duplicate buttons
                             // and graphics.

@@ -90,7 +90,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                         // Graphics are rebuilt only for features stamped by an older build, never
                         // stamped, or when forced.
-                        if ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true)
+                        if (states != null && ((curVer == null || curVer < System.Reflection.Assembly.GetEntryAssembly().GetName().Version) || forceUpdate == true))
                         {
                             // Controls are cleared too, removing any buttons from an earlier setup
                             // although none are added here.
