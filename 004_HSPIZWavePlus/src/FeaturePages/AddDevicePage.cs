@@ -151,7 +151,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 // Resets all per-inclusion state. Every field is shared by the page's request
                 // callbacks and the driver's event threads, and a value left from a previous run
                 // would send GetStatus into the wrong branch.
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
                 _abortRequestSent = false;
                 _inclusionProcessRunning = false;
                 _aborted = false;
@@ -230,7 +230,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             var pageActions = new List<FeaturePageAction>();
             try
             {
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
                 _abortRequestSent = false;
                 _inclusionProcessRunning = false;
                 _aborted = false;
@@ -306,7 +306,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                         }
                         else
                         {
-                            _logs.Add("Waiting for device to announce itself.");
+                            lock (_logs) _logs.Add("Waiting for device to announce itself.");
                             pageActions.Add(new FeaturePageAction("set_step", "#process-stepper", "2"));
                             pageActions.Add(new FeaturePageAction("show", "#step2-log", null));
                             var jsonReq = new JsonRequest() { Request = GetIncludeStatusKey };
@@ -337,7 +337,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add("Inclusion process aborted.");
+                lock (_logs) _logs.Add("Inclusion process aborted.");
                 _aborted = true;
             }
             catch(Exception ex)
@@ -377,7 +377,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             {
                 _dsk = dsk;
                 _promptForDsk = true;
-                _logs.Add($"Validate DSK ({dsk}) and enter PIN.");
+                lock (_logs) _logs.Add($"Validate DSK ({dsk}) and enter PIN.");
                 var time = DateTime.Now;
                 // Blocks the driver's callback thread, polling every 100 ms, until DskSubmitted
                 // clears _promptForDsk or 120 seconds pass. The page learns of the prompt through
@@ -415,7 +415,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             try
             {
                 _nodeFound = true;
-                _logs.Add($"Node {nodeId} found.");
+                lock (_logs) _logs.Add($"Node {nodeId} found.");
             }
             catch(Exception ex)
             {
@@ -431,15 +431,15 @@ namespace HSPI_ZWavePlus.FeaturePages
                 // subscription per event.
                 RemoveNodeInterviewEventHandlers(node);
                 AddNodeInterviewEventHandlers(node);
-                _logs.Add($"Node {node.id} has been added.");
+                lock (_logs) _logs.Add($"Node {node.id} has been added.");
                 _nodeAdded = true;
                 // lowSecurity means the node was added with lower security than requested, so a
                 // warning is logged for the user.
                 if (args.lowSecurity)
                 {
-                    _logs.Add($"Warning: node {node.id} has been added insecurely, to try a secure inclusion again, remove it first.");
+                    lock (_logs) _logs.Add($"Warning: node {node.id} has been added insecurely, to try a secure inclusion again, remove it first.");
                 }
-                _logs.Add($"Starting interview for node {node.id}...");
+                lock (_logs) _logs.Add($"Starting interview for node {node.id}...");
             }
             catch(Exception ex)
             {
@@ -451,7 +451,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add($"Interview failed for node {node.id}, attempt {args.attempt}/{args.maxAttempts}: {args.errorMessage}");
+                lock (_logs) _logs.Add($"Interview failed for node {node.id}, attempt {args.attempt}/{args.maxAttempts}: {args.errorMessage}");
                 // Interview handlers stay attached across retries and are only detached on the
                 // final failed attempt, so the log shows every attempt, for example "attempt 1/3",
                 // "attempt 2/3".
@@ -470,7 +470,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add($"Interview completed for node {node.id}.");
+                lock (_logs) _logs.Add($"Interview completed for node {node.id}.");
                 RemoveNodeInterviewEventHandlers(node);
             }
             catch(Exception ex)
@@ -483,7 +483,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add($"Interview started for node {node.id}.");
+                lock (_logs) _logs.Add($"Interview started for node {node.id}.");
             }
             catch(Exception ex)
             {
@@ -496,7 +496,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             try
             {
                 _addedDeviceMapping = deviceMapping;
-                _logs.Add($"Device mapping for node {deviceMapping.NodeId} has been added.");
+                lock (_logs) _logs.Add($"Device mapping for node {deviceMapping.NodeId} has been added.");
                 // Removing before adding keeps a single Ready subscription if the same mapping is
                 // reported more than once.
                 deviceMapping.Ready -= DeviceMappingReadyEventHandler;
@@ -518,7 +518,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 if (deviceMapping.NodeId == _addedDeviceMapping.NodeId)
                 {
                     _deviceMappingReady = true;
-                    _logs.Add($"Device mapping for node {deviceMapping.NodeId} ({deviceMapping.FullName}) is ready.");
+                    lock (_logs) _logs.Add($"Device mapping for node {deviceMapping.NodeId} ({deviceMapping.FullName}) is ready.");
                     deviceMapping.Ready -= DeviceMappingReadyEventHandler;
                 }
             }
@@ -532,7 +532,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add("Inclusion process stopped.");
+                lock (_logs) _logs.Add("Inclusion process stopped.");
                 _inclusionProcessRunning = false;
                 // Abort sets _abortRequestSent before calling StopInclusion, so a stop the user
                 // asked for ends the flow at once instead of waiting for the timer.
@@ -567,7 +567,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                 // inclusion is still in progress.
                 if (!_nodeFound && !_promptForDsk && string.IsNullOrEmpty(_dsk) && !_promptForSecurityClassesGrant && !_nodeAdded)
                 {
-                    _logs.Add("No changes detected after inclusion process stopped");
+                    lock (_logs) _logs.Add("No changes detected after inclusion process stopped");
                     _aborted = true;
                 }
             }
@@ -584,7 +584,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         {
             try
             {
-                _logs.Add("Inclusion process started.");
+                lock (_logs) _logs.Add("Inclusion process started.");
                 _inclusionProcessRunning = true;
             }
             catch(Exception ex)
@@ -604,7 +604,9 @@ namespace HSPI_ZWavePlus.FeaturePages
                     var rows = new StringBuilder();
                     // Iterates over a copy, because driver event handlers may append to _logs on
                     // other threads while this request builds the table.
-                    foreach (var log in _logs.ToList())
+                    List<string> logs;
+                    lock (_logs) logs = _logs.ToList();
+                    foreach (var log in logs)
                     {
                         rows.AppendLine($"<tr><td>{log}</td></tr>");
                     }
@@ -776,21 +778,21 @@ namespace HSPI_ZWavePlus.FeaturePages
             var pageActions = new List<FeaturePageAction>();
             try
             {
-                _logs.Add("Aborting...");
+                lock (_logs) _logs.Add("Aborting...");
                 // A SmartStart provisioning entry stays on the controller until it is removed.
                 // Abort removes it so the device is not included later when it announces itself.
                 // This only applies when a DSK was recorded during SmartStart.
                 if (_smartStart && !string.IsNullOrEmpty(_dsk))
                 {
-                    _logs.Add($"Removing provisioning entry for DSK={_dsk}");
+                    lock (_logs) _logs.Add($"Removing provisioning entry for DSK={_dsk}");
                     var unprovisionResult = Task.Run(async () => { return await _network.ZWaveJsClient.Controller.UnprovisionSmartStartNode(_dsk); }).GetAwaiter().GetResult();
                     if (unprovisionResult.Success)
                     {
-                        _logs.Add("Provisioning entry removed successfully");
+                        lock (_logs) _logs.Add("Provisioning entry removed successfully");
                     }
                     else
                     {
-                        _logs.Add("Failed to remove provisioning entry: " + unprovisionResult.Message);
+                        lock (_logs) _logs.Add("Failed to remove provisioning entry: " + unprovisionResult.Message);
                     }
                 }
                 // If inclusion is not running, there is nothing to stop, so the flow is marked
@@ -799,11 +801,11 @@ namespace HSPI_ZWavePlus.FeaturePages
                 if (_inclusionProcessRunning)
                 {
                     _abortRequestSent = true;
-                    _logs.Add("Stopping inclusion process");
+                    lock (_logs) _logs.Add("Stopping inclusion process");
                     var stopResult = Task.Run(async () => { return await _network.ZWaveJsClient.Controller.StopInclusion(); }).GetAwaiter().GetResult();
                     if (!stopResult.Success)
                     {
-                        _logs.Add("Failed to stop inclusion process: " + stopResult.Message);
+                        lock (_logs) _logs.Add("Failed to stop inclusion process: " + stopResult.Message);
                     }
                 }
                 else

@@ -114,7 +114,7 @@ namespace HSPI_ZWavePlus.FeaturePages
             var pageActions = new List<FeaturePageAction>();
             try
             {
-                _logs.Clear();
+                lock (_logs) _logs.Clear();
                 _aborted = false;
                 _removedNodeId = 0;
                 _exclusionProcessRunning = false;
@@ -133,7 +133,7 @@ namespace HSPI_ZWavePlus.FeaturePages
                     }
                     else
                     {
-                        _logs.Add("Put the device in exclusion mode.");
+                        lock (_logs) _logs.Add("Put the device in exclusion mode.");
                         var jsonReq = new JsonRequest() { Request = GetExcludeStatusKey };
                         pageActions.Add(new CallbackPageAction(jsonReq.ToJson(), 2000));
                     }
@@ -156,7 +156,7 @@ namespace HSPI_ZWavePlus.FeaturePages
 
         private void ExclusionStartedEventHandler()
         {
-            _logs.Add("Exclusion process started.");
+            lock (_logs) _logs.Add("Exclusion process started.");
             _exclusionProcessRunning = true;
         }
 
@@ -166,7 +166,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         /// </summary>
         private void ExclusionStoppedEventHandler()
         {
-            _logs.Add("Exclusion process stopped.");
+            lock (_logs) _logs.Add("Exclusion process stopped.");
             _exclusionProcessRunning = false;
             if (_removedNodeId == 0)
             {
@@ -177,7 +177,7 @@ namespace HSPI_ZWavePlus.FeaturePages
         private void NodeRemovedEventHandler(ZWaveNode node, RemoveNodeReason reason)
         {
             _removedNodeId = node.id;
-            _logs.Add($"Node {node.id} has been removed ({reason}).");
+            lock (_logs) _logs.Add($"Node {node.id} has been removed ({reason}).");
         }
 
         private JsonResponse GetStatus(JsonRequest request)
@@ -189,7 +189,9 @@ namespace HSPI_ZWavePlus.FeaturePages
                 if (_logs.Count > 0)
                 {
                     var rows = new StringBuilder();
-                    foreach (var log in _logs.ToList())
+                    List<string> logs;
+                    lock (_logs) logs = _logs.ToList();
+                    foreach (var log in logs)
                     {
                         rows.AppendLine($"<tr><td>{log}</td></tr>");
                     }
@@ -230,13 +232,13 @@ namespace HSPI_ZWavePlus.FeaturePages
             var pageActions = new List<FeaturePageAction>();
             try
             {
-                _logs.Add("Aborting...");
+                lock (_logs) _logs.Add("Aborting...");
                 if (_exclusionProcessRunning && _network?.ZWaveJsClient?.Controller != null)
                 {
                     var stopResult = Task.Run(async () => { return await _network.ZWaveJsClient.Controller.StopExclusion(); }).GetAwaiter().GetResult();
                     if (!stopResult.Success)
                     {
-                        _logs.Add("Failed to stop exclusion process: " + stopResult.Message);
+                        lock (_logs) _logs.Add("Failed to stop exclusion process: " + stopResult.Message);
                     }
                 }
                 _aborted = true;
