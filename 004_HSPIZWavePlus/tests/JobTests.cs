@@ -12,12 +12,12 @@ namespace HSPI_ZWavePlus.Tests
 {
     /// <summary>
     /// One test per job, through the plugin's own code against the mock controller and its nodes
-    /// (2 binary switch, 3 multilevel switch, 4 multilevel sensor, 5 door lock).
+    /// (2 binary switch, 3 multilevel switch, 4 multilevel sensor with an indicator, 5 door lock).
     /// </summary>
     [Collection("zwave")]
     public class JobTests
     {
-        private const int BinarySwitch = 37, MultilevelSensor = 49, Configuration = 112;
+        private const int BinarySwitch = 37, MultilevelSensor = 49, Configuration = 112, Indicator = 135;
         private readonly ZWaveFixture _f;
 
         public JobTests(ZWaveFixture fixture)
@@ -112,6 +112,15 @@ namespace HSPI_ZWavePlus.Tests
         }
 
         [Fact]
+        public void The_on_button_of_an_indicator_sets_the_node()
+        {
+            var feature = _f.Feature(4, Indicator);
+            _f.Plugin.ControlDevices(new List<ControlEvent> { new ControlEvent(feature.Ref) { ControlValue = 255 } });
+            // The node sends no report of its own, so it is polled.
+            Assert.True(ZWaveFixture.WaitFor(() => _f.Plugin.UpdateStatusNow(feature.Ref) == EPollResponse.Ok && _f.Feature(4, Indicator).Value == 255, 20));
+        }
+
+        [Fact]
         public void A_config_parameter_is_set_and_read_back()
         {
             var homeId = _f.Network.ZWaveHomeIdAsHex;
@@ -150,6 +159,21 @@ namespace HSPI_ZWavePlus.Tests
             Assert.Equal("Upstairs", ini["friendly_name"]);
             Assert.Equal("8099", ini["ui_port"]);
             Assert.True(n.ZWaveJsClientInitialized);
+        }
+
+        [Fact]
+        public void Adding_a_network_with_a_port_that_is_no_number_reports_the_failure()
+        {
+            _f.Post("add-network.html", new { request = "add-network", network_name = "Spare", external = "True", ip_address = "127.0.0.1", ws_port = "x", ui_port = "8091" });
+            try
+            {
+                Assert.True(ZWaveFixture.WaitFor(() => _f.Post("add-network.html", new { request = "get-status" }).ToString().Contains("Failed to add a new Z-Wave JS Network"), 20));
+            }
+            finally
+            {
+                foreach (var spare in _f.Plugin.AllNetworkControllers.Where(n => n.FriendlyName == "Spare").ToList())
+                    _f.Plugin.DeleteNetworkController(spare.Id);
+            }
         }
 
         [Fact]

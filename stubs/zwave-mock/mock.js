@@ -22,7 +22,7 @@ const config = {
     "#": 1, valueSize: 1, name: "LED mode", minValue: 0, maxValue: 2, defaultValue: 0, format: 0,
 };
 
-// id, device classes, CCs: binary switch, multilevel switch, multilevel sensor, door lock
+// id, device classes, CCs: binary switch, multilevel switch, multilevel sensor with an indicator, door lock
 const nodes = [
     { id: 2, generic: 0x10, specific: 0x01, ccs: [
         { ccId: CommandClasses["Binary Switch"], version: 2 },
@@ -35,6 +35,7 @@ const nodes = [
     { id: 4, generic: 0x21, specific: 0x01, ccs: [
         { ccId: CommandClasses["Multilevel Sensor"], version: 11, sensors: { 1: { supportedScales: [0] } },
           getValue: () => sensorValues[4] ?? 21.5 },
+        { ccId: CommandClasses.Indicator, version: 1, getValue: () => indicatorValues[4] ?? 0 },
     ] },
     { id: 5, generic: 0x40, specific: 0x03, ccs: [
         { ccId: CommandClasses["Door Lock"], version: 4, supportedOperationTypes: [1], supportedDoorLockModes: [0, 0xff] },
@@ -42,6 +43,17 @@ const nodes = [
     ] },
 ];
 const sensorValues = {};
+const indicatorValues = {};
+
+// Indicator CC (zwave-js's mock only answers Get): a Set is kept and reported by the next Get.
+const indicatorBehavior = {
+    handleCC(controller, self, received) {
+        if (received instanceof cc.IndicatorCCSet) {
+            indicatorValues[self.id] = received.indicator0Value;
+            return { action: "ok" };
+        }
+    },
+};
 
 // Association CC (zwave-js has no default mock behaviour for it): two groups of up to 5 nodes.
 const GROUPS = 2, MAX_NODES = 5;
@@ -102,7 +114,7 @@ async function main() {
             },
         });
         controller.addNode(node);
-        node.defineBehavior(...createDefaultMockNodeBehaviors(), associationBehavior);
+        node.defineBehavior(...createDefaultMockNodeBehaviors(), associationBehavior, indicatorBehavior);
         mockNodes[n.id] = node;
     }
 
