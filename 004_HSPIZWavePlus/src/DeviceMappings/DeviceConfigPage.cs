@@ -141,7 +141,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 									vid.propertyKey = Convert.ToInt32(parts[2]);
 								}
 
-								int newValue = Convert.ToInt32(view.GetStringValue());
+								long newValue = Convert.ToInt64(view.GetStringValue());
 								// SetValue is async, and the save handler must wait for it.
 								// Running it on the thread pool and blocking on the result keeps
 								// the continuation off the caller's synchronization context.
@@ -194,20 +194,23 @@ namespace HSPI_ZWavePlus.DeviceMappings
 								var paramSizeView = updatedPage.GetViewById(ConfigGenericParamSizeViewId);
 								var paramFormatView = updatedPage.GetViewById(ConfigGenericParamFormatViewId);
 
-								int paramValue = Convert.ToInt32(paramValueView.GetStringValue());
+								// An unsigned 4-byte value above the Int32 maximum is sent as the same
+								// 4 bytes in signed form.
+								long value = Convert.ToInt64(paramValueView.GetStringValue());
+								int paramValue = value > int.MaxValue ? unchecked((int)Convert.ToUInt32(value)) : Convert.ToInt32(value);
 								int paramSize = Convert.ToInt32(paramSizeView.GetStringValue());
-								ConfigValueFormat paramFormat = (ConfigValueFormat)Convert.ToInt32(paramFormatView.GetStringValue());
+								ConfigValueFormat paramFormat = value > int.MaxValue ? ConfigValueFormat.SignedInteger : (ConfigValueFormat)Convert.ToInt32(paramFormatView.GetStringValue());
 
 								if (Task.Run(async () => await _device.SetRawConfigParameterValue(paramNumber, paramValue, paramSize, paramFormat)).GetAwaiter().GetResult() == true)
 								{
-									_genericSettingsOperationResult = string.Format("Parameter {0} has successfully been set to {1}", paramNumber, paramValue);
+									_genericSettingsOperationResult = string.Format("Parameter {0} has successfully been set to {1}", paramNumber, value);
 									// After a successful write the parameter is polled again, so
 									// the cached value reflects what the device actually stored.
 									Task.Run(async () => await _device.PollConfigParameterValue(paramNumber)).GetAwaiter().GetResult();
 								}
 								else
 								{
-									_genericSettingsOperationResult = string.Format("Failed to set parameter {0} to {1}.", paramNumber, paramValue);
+									_genericSettingsOperationResult = string.Format("Failed to set parameter {0} to {1}.", paramNumber, value);
 								}
 							}
 
