@@ -369,6 +369,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -419,6 +420,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -441,6 +443,7 @@ Namespace Scheduler.VELBEVAN
             Dim dv As DeviceClass
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -461,6 +464,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -482,6 +486,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -504,6 +509,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -531,6 +537,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -553,6 +560,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -577,6 +585,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -601,6 +610,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
 
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -621,6 +631,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -643,6 +654,7 @@ Namespace Scheduler.VELBEVAN
             Dim dv As DeviceClass
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -663,6 +675,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
 
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -681,6 +694,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -701,6 +715,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -721,6 +736,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
