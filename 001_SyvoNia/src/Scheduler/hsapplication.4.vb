@@ -162,8 +162,8 @@ Partial Public Class hsapplication
             ' ID-based PluginFunction above.
             Return Me.PluginFunction(plugName, plugInstance, procName, params)
         Catch ex As Exception
-            WriteMon(ELogType.Error, plugName, $"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}")
-            Throw New AggregateException($"Error while executing PluginFunction {procName} with {params.Length} parameters - {ex.Message}", ex)
+            WriteMon(ELogType.Error, plugName, $"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}")
+            Throw New AggregateException($"Error while executing PluginFunction {procName} with {If(params?.Length, 0)} parameters - {ex.Message}", ex)
         End Try
     End Function
 
