@@ -130,10 +130,10 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
                 End If
             Next
         Catch ex As Exception
-            WriteMon(ELogType.Error, plugname, $"Error while executing PluginFunction {func} with {parms.Length} parameters - {ex.Message}")
+            WriteMon(ELogType.Error, plugname, $"Error while executing PluginFunction {func} with {If(parms?.Length, 0)} parameters - {ex.Message}")
             ' The error is logged under the plug-in name, then rethrown wrapped, with the original
             ' as the inner exception.
-            Throw New AggregateException($"Error while executing PluginFunction {func} with {parms.Length} parameters - {ex.Message}", ex)
+            Throw New AggregateException($"Error while executing PluginFunction {func} with {If(parms?.Length, 0)} parameters - {ex.Message}", ex)
         End Try
         Return ret
     End Function
@@ -172,7 +172,7 @@ Partial Public Class hsapplication : Inherits ScsService : Implements IHsControl
         For Each kvp As KeyValuePair(Of String, AbstractPluginHolder) In PluginUtil.IOobjs
             IOObj = kvp.Value
             If Not IOObj Is Nothing Then
-                If IOObj.PluginName.ToLower = plugname.ToLower And IOObj.InstanceName.ToLower = pluginstance.ToLower Then
+                If IOObj.PluginName.ToLower = plugname.ToLower And IOObj.InstanceName.ToLower = pluginstance?.ToLower Then
                     IOObj.PluginPropertySet(prop, value)
                 End If
             End If
