@@ -264,6 +264,27 @@ Public Class TouchServerTests
     End Sub
 
     <Fact>
+    Public Sub ALineWithoutParameters_GetsNoneFromTheLineBefore()
+        Using c = F.LoggedIn()
+            ' two lines in one write; the second names no device
+            c.Send("COMMAND|15|getdevicevalue|" & F.LampRef & Chr(2) & "COMMAND|16|getdevicevalue")
+            Assert.NotNull(c.WaitFor(Function(m) m.StartsWith("15|")))
+            Assert.Equal("16|GetDeviceValue was given an invalid device reference parameter.", c.WaitFor(Function(m) m.StartsWith("16|")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OnForADimmerWithoutAnOnControl_SetsItsTopLevel()
+        Dim hs = SyvoNia.Global_Vars2.hsiface
+        Dim dimmer As Integer = hs.NewDeviceRef("Dimmer")
+        hs.DeviceVSP_AddPair(dimmer, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range, .RangeStart = 0, .RangeEnd = 99, .ControlUse = HomeSeerAPI.ePairControlUse._Dim})
+        Using c = F.LoggedIn()
+            Assert.Equal("17|OK", c.Ask("COMMAND|17|capihandlestatus|" & dimmer & "|on|0"))
+            Assert.NotNull(c.WaitFor(Function(m) m.StartsWith("DEVICECHANGE|" & dimmer & Chr(3) & "99" & Chr(3))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADeviceStringChange_IsPushed()
         Dim kettle As Integer = SyvoNia.Global_Vars2.hsiface.NewDeviceRef("Kettle")
         Using c = F.LoggedIn()
