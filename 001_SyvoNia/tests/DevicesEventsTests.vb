@@ -217,6 +217,27 @@ Public Class DevicesEventsTests
     End Sub
 
     <Fact>
+    Public Sub PluginApi_ReadsAnEventsLoggingTheRightWayRound()
+        Dim ev As EventClass = NewEvent("Logged")
+        Dim sdk As HomeSeer.PluginSdk.IHsController = Hs
+        Assert.True(sdk.IsEventLoggingEnabledByRef(ev.evRef))
+        ev.Misc_Set(evMISC.DontWriteToEventLog)
+        Assert.False(sdk.IsEventLoggingEnabledByRef(ev.evRef))
+    End Sub
+
+    <Fact>
+    Public Sub PluginApi_TakesAFeatureOrderGivenAsAnArray()
+        Dim dv As DeviceClass = NewDevice("Thermostat")
+        Dim heat As DeviceClass = NewDevice("Heat")
+        Dim cool As DeviceClass = NewDevice("Cool")
+        dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root
+        dv.HSAssociatedDevices = {heat.HSRef, cool.HSRef}
+        Hs.UpdatePropertyByRef(dv.HSRef, HomeSeer.PluginSdk.Devices.EProperty.FeaturePriorityList, New Integer() {cool.HSRef, heat.HSRef})
+        Assert.Equal(1, cool.GetPropertyByType(HomeSeer.PluginSdk.Devices.EProperty.FeaturePriorityList))
+        Assert.Equal(2, heat.GetPropertyByType(HomeSeer.PluginSdk.Devices.EProperty.FeaturePriorityList))
+    End Sub
+
+    <Fact>
     Public Sub CounterDevice_FollowsItsCounter()
         Global_Vars2.gCreateVirtDevicesForCountersTimers = True ' the setting's default
         Dim c As clsCOUNTER = NewCounter()
