@@ -635,6 +635,7 @@ Partial Public Class hsapplication
             ' The device's own reference is used here because only the name was passed in.
             Return SyvoNia.Global_Utils.SetDecPlacesForDouble(tdv.HSRef, tdv.HSdevValue)
         Catch
+            Return -1
         End Try
     End Function
 
