@@ -77,6 +77,44 @@ Public Class ServicesTests
     End Sub
 
     <Fact>
+    Public Sub GraphDataKeepsItsDatesAcrossASave()
+        Using r As New ServicesRoot
+            SyvoNia.Global_Vars.gEnableEnergy = True
+            SyvoNia.Global_Vars.gEnergySizeMB = 50
+            SyvoNia.Global_Vars2.HSDBEnergy = Nothing
+            SyvoNia.Global_Utils.StartUp_StartEnergy_Real()
+            Dim db = SyvoNia.Global_Vars2.HSDBEnergy
+            Dim id As Integer = db.SaveGraphData(New EnergyGraphData With {.Name = "Week", .StartDate = New Date(2026, 3, 4, 5, 6, 7), .EndDate = New Date(2026, 3, 11, 5, 6, 7)})
+            Dim back = db.GetGraphData(id)
+            Assert.Equal(New Date(2026, 3, 4, 5, 6, 7), back.StartDate.Value)
+            Assert.Equal(New Date(2026, 3, 11, 5, 6, 7), back.EndDate.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AsciiPortAnswersTwoCommandsSentInOneWrite()
+        Using r As New CoreRoot
+            Dim port As Integer = TouchServerFixture.FreePort()
+            File.WriteAllText(Path.Combine(r.Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gASCIIPort=" & port & vbLf)
+            SyvoNia.Global_Utils.AddUser(New Scheduler.Users With {.username = "admin", .password = "pw", .Rights = SyvoNia.USER_RIGHTS_ADMIN})
+            Dim ascii As New SyvoNia.ASCIIControl
+            ascii.Init()
+            Try
+                Using c As Net.Sockets.TcpClient = CoreTests.Connect(port)
+                    Dim b() As Byte = Text.Encoding.ASCII.GetBytes("AU,admin,pw" & vbCr & "LO" & vbCr)
+                    c.GetStream.Write(b, 0, b.Length)
+                    Using rd As New StreamReader(c.GetStream, Text.Encoding.ASCII)
+                        Assert.Equal("ok", rd.ReadLine())
+                        Assert.Equal("ok", rd.ReadLine())
+                    End Using
+                End Using
+            Finally
+                ascii.Shutdown()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BackupIsMadeListedAndRestoredAtTheNextStart()
         Using r As New ServicesRoot
             File.WriteAllText(Path.Combine(r.Root, "Data", "devices.json"), "original")
