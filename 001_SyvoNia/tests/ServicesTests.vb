@@ -115,6 +115,26 @@ Public Class ServicesTests
     End Sub
 
     <Fact>
+    Public Sub TheLogGivesItsHighestEntryID()
+        SyvoNia.Global_Vars.gPauseSystem = True
+        Try
+            Using r As New CoreRoot
+                Dim f As String = Path.Combine(r.Root, "Logs", "log.hsd")
+                SyvoNia.Global_Vars2.HSDBLog = New SyvoNia.AlvoTra.LogDatabase
+                SyvoNia.Global_Vars2.HSDBLog.SetDB(f)
+                SyvoNia.Global_Vars2.HSDBLog.CreateLogDB(f)
+                Dim log As New SyvoNia.clsLogging(100000)
+                log.Add(Now, "Info", "One", "", 0, "Backup", 0, 0, 0)
+                log.Add(Now, "Info", "Two", "", 0, "Backup", 0, 0, 0)
+                log.ShutdownLogging()
+                Assert.True(SyvoNia.Global_Vars2.HSDBLog.GetLogLastID() >= 2)
+            End Using
+        Finally
+            SyvoNia.Global_Vars.gPauseSystem = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BackupIsMadeListedAndRestoredAtTheNextStart()
         Using r As New ServicesRoot
             File.WriteAllText(Path.Combine(r.Root, "Data", "devices.json"), "original")
