@@ -196,7 +196,7 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating Timer record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             rc.Close()
         End Try
@@ -409,7 +409,7 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception updating Category record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             rc.Close()
         End Try
@@ -466,7 +466,7 @@ Partial Public Class AlvoTrabaseOld
             WriteMon("Error", "Exception adding Category record to the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
             Return False
         Finally
-            tran.Dispose()
+            If tran IsNot Nothing Then tran.Dispose()
             cmd.Dispose()
             rc.Close()
             rc.Dispose()
