@@ -416,7 +416,7 @@ Namespace SyvoNia.AlvoTra
                 WriteMon("Error", "Exception adding event group record to the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 Return False
             Finally
-                Trans.Dispose()
+                If Trans IsNot Nothing Then Trans.Dispose()
                 Cmd.Dispose()
                 dbCon.Close()
                 dbCon.Dispose()
@@ -492,7 +492,7 @@ Namespace SyvoNia.AlvoTra
                 WriteMon("Error", "Exception updating event group record in the database: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
                 Return False
             Finally
-                Trans.Dispose()
+                If Trans IsNot Nothing Then Trans.Dispose()
                 Cmd.Dispose()
                 dbCon.Close()
                 dbCon.Dispose()
