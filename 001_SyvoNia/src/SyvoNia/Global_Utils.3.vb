@@ -539,12 +539,12 @@ NextStep:
 
 #Region "Logging"
     ''' <summary>
-    ''' Each of these helpers writes only when its flag bit is set in gDebug. The hh format is a
-    ''' 12-hour clock with no AM/PM marker.
+    ''' Each of these helpers writes only when its flag bit is set in gDebug. The HH format is a
+    ''' 24-hour clock.
     ''' </summary>
     Public Sub fDEBUG_THREADPOOL(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_THREADPOOL) <> 0 Then
-            WriteMon("THREADPOOL DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("THREADPOOL DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_SCRIPTS(ByVal txt As String)
@@ -554,12 +554,12 @@ NextStep:
     End Sub
     Public Sub fDEBUG_EVENTS(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_EVENTS) <> 0 Then
-            WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_EMAIL(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_EMAIL) <> 0 Then
-            WriteMon("EMAIL DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("EMAIL DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
 
@@ -570,7 +570,7 @@ NextStep:
     End Sub
     Public Sub fDEBUG_STATUS_CHANGE(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_STATUS_CHANGES) <> 0 Then
-            WriteMon("STATUS DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("STATUS DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_TRACE(ByVal txt As String)
@@ -621,7 +621,7 @@ NextStep:
             d = gExePath & "\Debug Logs"
             If Directory.Exists(FixPath(d)) = False Then Directory.CreateDirectory(FixPath(d))
             ' Month and day are not zero-padded in this header.
-            tmp = vbCrLf & "-----------------------------------------------" & vbCrLf & Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "hh:mm:ss:ffff") & ": " & "Index=" & Index.ToString & vbCrLf
+            tmp = vbCrLf & "-----------------------------------------------" & vbCrLf & Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "HH:mm:ss:ffff") & ": " & "Index=" & Index.ToString & vbCrLf
             Try
                 ' Each write opens and closes the file; a failed write is reported and later
                 ' writes are still tried.
