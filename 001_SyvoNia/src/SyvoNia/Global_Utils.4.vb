@@ -61,8 +61,8 @@ Partial Module Global_Utils
                 strLogName = "\Debug_Other.log"
             End If
 
-            ' Month and day are not zero-padded, and hh is the 12-hour clock.
-            txt = Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "hh:mm:ss:ffff") & ": " & txt & vbCrLf
+            ' Month and day are not zero-padded, and HH is the 24-hour clock.
+            txt = Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "HH:mm:ss:ffff") & ": " & txt & vbCrLf
 
             Try
                 Dim writer As StreamWriter = File.AppendText(FixPath(tFilePath & strLogName))
