@@ -375,7 +375,7 @@ Partial Module Global_Utils
 
         ' The console line and the debug log are written before the gLogEnabled and shutdown
         ' checks, so they still appear when logging is off.
-        If LogToConsole Then Console.WriteLine(Format(Now, "hh:mm:ss:ffff") & ":[" & mtype & "]->" & msg)
+        If LogToConsole Then Console.WriteLine(Format(Now, "HH:mm:ss:ffff") & ":[" & mtype & "]->" & msg)
 
         Try
 
