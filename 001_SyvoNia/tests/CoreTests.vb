@@ -135,6 +135,36 @@ Public Class CoreTests
     End Sub
 
     <Fact>
+    Public Sub AUsersFileWithABadLineIsLeftAsItIs()
+        Using r As New CoreRoot
+            SyvoNia.Global_Utils.LoadUsers()
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "anna", .password = "a", .Rights = SyvoNia.USER_RIGHTS_NORMAL})
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = "bob", .password = "b", .Rights = SyvoNia.USER_RIGHTS_NORMAL})
+            Dim lines = r.FileText("Config", "users.cfg").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim anna = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHex("anna") & ","))
+            Dim bob = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHex("bob") & ","))
+            ' anna's line twice: the second one cannot be added
+            Dim text As String = "3" & vbCrLf & anna & vbCrLf & anna & vbCrLf & bob & vbCrLf
+            File.WriteAllText(Path.Combine(r.Root, "Config", "users.cfg"), text)
+
+            SyvoNia.Global_Lists.UserList.Clear()
+            SyvoNia.Global_Utils.LoadUsers()
+            Assert.Equal(text, r.FileText("Config", "users.cfg"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APrefixOfTwentyBitsKeepsOtherSubnetsOut()
+        Assert.True(SyvoNia.Global_Utils.SameSubnet("192.168.1.10", 20, "192.168.15.7"))
+        Assert.False(SyvoNia.Global_Utils.SameSubnet("192.168.1.10", 20, "192.168.17.7"))
+    End Sub
+
+    <Fact>
+    Public Sub ThePingChecksumTakesWordsWithTheTopBitSet()
+        Assert.Equal(CUShort(&H7FFF), SyvoNia.MCheckSum.Calculate({CUShort(&H8000)}, 1))
+    End Sub
+
+    <Fact>
     Public Sub TheLicenceCheckRefuses()
         Dim sc As New SyvoNia.SC_Main
         Assert.False(sc.IsRegistered)
