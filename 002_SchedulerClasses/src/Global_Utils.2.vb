@@ -56,15 +56,15 @@ Partial Public Module Global_Utils
     End Sub
 
     Public Sub fDEBUG_EVENTS(ByVal txt As String)
-        If (gDebug And DebugFlags.DF_EVENTS) <> 0 Then WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt)
+        If (gDebug And DebugFlags.DF_EVENTS) <> 0 Then WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt)
     End Sub
 
     Public Sub fDEBUG_EMAIL(ByVal txt As String)
-        If (gDebug And DebugFlags.DF_EMAIL) <> 0 Then WriteMon("EMAIL DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt)
+        If (gDebug And DebugFlags.DF_EMAIL) <> 0 Then WriteMon("EMAIL DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt)
     End Sub
 
     Public Sub fDEBUG_DATABASE(ByVal txt As String)
-        If (gDebug And DebugFlags.DF_DATABASE) <> 0 Then WriteMon("DATABASE DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt)
+        If (gDebug And DebugFlags.DF_DATABASE) <> 0 Then WriteMon("DATABASE DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt)
     End Sub
 
     Public Sub SetConfigChangeEvent(ByVal cond_type As EConfigChangeTarget, ByVal id As Integer, ByVal dev_or_ev_ref As Integer, ByVal DAC As EConfigChangeAction, ByVal WhatChanged As String)

@@ -922,7 +922,7 @@ Public Class ConnectionInfo
             End If
             If info.Stream IsNot Nothing AndAlso info.Stream.CanRead Then
                 info.LastReadLength = info.Stream.EndRead(result)
-                Console.WriteLine(Format(Now, "hh:mm:ss:fff") & ": Got data from web server, count: " & info.LastReadLength.ToString)
+                Console.WriteLine(Format(Now, "HH:mm:ss:fff") & ": Got data from web server, count: " & info.LastReadLength.ToString)
                 If info.LastReadLength > 0 Then
 
                     Dim newdata() As Byte

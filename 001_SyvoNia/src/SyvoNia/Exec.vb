@@ -83,7 +83,7 @@ Module Exec
                     End If
 
                     Try
-                        fDEBUG_EVENTS(Now.ToString("hh:mm:ss:ffff") & " Executing " & scc_peek.Count.ToString & " Exec Action(s): " & scc_peek.Item(0).Label)
+                        fDEBUG_EVENTS(Now.ToString("HH:mm:ss:ffff") & " Executing " & scc_peek.Count.ToString & " Exec Action(s): " & scc_peek.Item(0).Label)
                     Catch
                     End Try
 
@@ -210,9 +210,9 @@ Module Exec
                             If (gDebug And 2) = 2 Then
                                 Dim SW As New Stopwatch
                                 SW.Start()
-                                WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Sending control to plugin " & lastName)
+                                WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Sending control to plugin " & lastName)
                                 gHSPI.SetIOMulti(lastName, lastInst, msv2)
-                                WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Plugin control took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
+                                WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Plugin control took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
 
                             Else
                                 gHSPI.SetIOMulti(lastName, lastInst, msv2)
@@ -484,9 +484,9 @@ Module Exec
                             If (gDebug And 2) = 2 Then
                                 Dim SW As New Stopwatch
                                 SW.Start()
-                                WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running button script " & oScr.ScriptFile)
+                                WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Running button script " & oScr.ScriptFile)
                                 TriggerRunScript(oScr.ScriptFile, False, 0, "", False, DeviceName(dv), "", -1, s, parms, 0, True)
-                                WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running script " & oScr.ScriptFile & " took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
+                                WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Running script " & oScr.ScriptFile & " took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
                             Else
                                 TriggerRunScript(oScr.ScriptFile, False, 0, "", False, DeviceName(dv), "", -1, s, parms, 0, True)
                             End If
@@ -524,9 +524,9 @@ Module Exec
                 If (gDebug And 2) = 2 Then
                     Dim SW As New Stopwatch
                     SW.Start()
-                    WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running button script " & rs.dv.HSScriptName)
+                    WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Running button script " & rs.dv.HSScriptName)
                     TriggerRunScript(rs.dv.HSScriptName, True, 0, "", False, DeviceName(rs.dv), "", -1, rs.dv.HSScriptFunc, parm, 0, True)
-                    WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": Running script " & rs.dv.HSScriptName & " took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
+                    WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": Running script " & rs.dv.HSScriptName & " took " & SW.ElapsedMilliseconds.ToString & " milliseconds")
                 Else
                     TriggerRunScript(rs.dv.HSScriptName, True, 0, "", False, DeviceName(rs.dv), "", -1, rs.dv.HSScriptFunc, parm, 0, True)
                 End If
@@ -646,7 +646,7 @@ Module Exec
             End If
         Next
 
-        If (gDebug And 2) = 2 Then fDEBUG_EVENTS(Now.ToString("hh:mm:ss:ffff") & " Queuing Exec Action(s) - count is " & colAdditional.Count.ToString & " Queue size is: " & ExecQ.Count.ToString)
+        If (gDebug And 2) = 2 Then fDEBUG_EVENTS(Now.ToString("HH:mm:ss:ffff") & " Queuing Exec Action(s) - count is " & colAdditional.Count.ToString & " Queue size is: " & ExecQ.Count.ToString)
         ExecQ.Enqueue(colAdditional)
         AREV_EXEC_EV.Set()
 

@@ -26,7 +26,7 @@ Public Module Module1
 	End Function
 	Public Sub WriteDebug(ByVal txt As String)
 		If String.IsNullOrEmpty(txt) Then txt = ""
-		Dim sMsg As String = Format(Now, "hh:mm:ss:ffff") & " ~ " & txt & vbCrLf
+		Dim sMsg As String = Format(Now, "HH:mm:ss:ffff") & " ~ " & txt & vbCrLf
 		Try
 			If SyvoNia.Global_Vars.gDebugHSTouch = True Then
                 SyvoNia.Global_Utils.WriteMon("HSTouch Server Debug", sMsg, "", 0, "HomeSeer", 0, True, 0, 0)
