@@ -2314,7 +2314,9 @@ load_next:
             cbo.evtype = evtype
             cbo.Script = ""
             Try
-                CBObjList.Add("K" & cbo.PIName & ":" & cbo.PIInstance & "_" & evtype.ToString, cbo)
+                SyncLock CBObjList.SyncRoot
+                    CBObjList.Add("K" & cbo.PIName & ":" & cbo.PIInstance & "_" & evtype.ToString, cbo)
+                End SyncLock
             Catch ex As ArgumentException
 
             End Try
@@ -2334,7 +2336,9 @@ load_next:
             cbo.evtype = evtype
             cbo.Script = ""
             Try
-                CBObjList.Add("K" & cbo.ID & ":" & cbo.PIInstance & "_" & evtype.ToString, cbo)
+                SyncLock CBObjList.SyncRoot
+                    CBObjList.Add("K" & cbo.ID & ":" & cbo.PIInstance & "_" & evtype.ToString, cbo)
+                End SyncLock
             Catch ex As ArgumentException
 
             End Try
