@@ -151,8 +151,8 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "save_settings"
 
                     For z As Integer = 0 To parts.Count - 1
-                        Dim key As String = HttpUtility.UrlDecode(parts.GetKey(z))
-                        Dim k1 As String = HttpUtility.UrlDecode(parts.Item(key).Trim())
+                        Dim key As String = parts.GetKey(z)
+                        Dim k1 As String = parts.Item(z).Trim()
                         If key = "select_time_zone" Then
                             If Not k1 Is Nothing AndAlso k1.Contains("Choose") = False AndAlso Regex.IsMatch(k1, "^[A-Za-z0-9_+/-]+$") Then
                                 Try
