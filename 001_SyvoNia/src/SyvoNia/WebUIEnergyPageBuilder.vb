@@ -2100,13 +2100,13 @@ Class WebUIEnergyPageBuilder
                         dtStart = DateAdd(DateInterval.Day, -dtStart.DayOfWeek, dtStart)
                         dtEnd = DateAdd(DateInterval.Day, 6 - dtEnd.DayOfWeek, dtEnd)
                     Case eGraphInterval.Monthly
-                        dtStart = DateAdd(DateInterval.Day, -dtStart.Day, dtStart)
-                        dtEnd = DateAdd(DateInterval.Day, -dtEnd.Day, dtEnd)
+                        dtStart = DateAdd(DateInterval.Day, 1 - dtStart.Day, dtStart)
+                        dtEnd = DateAdd(DateInterval.Day, 1 - dtEnd.Day, dtEnd)
                         dtEnd = DateAdd(DateInterval.Month, 1, dtEnd)
                         dtEnd = DateAdd(DateInterval.Day, -1, dtEnd)
                     Case eGraphInterval.Quarterly
-                        dtStart = DateAdd(DateInterval.Day, -dtStart.Day, dtStart)
-                        dtEnd = DateAdd(DateInterval.Day, -dtEnd.Day, dtEnd)
+                        dtStart = DateAdd(DateInterval.Day, 1 - dtStart.Day, dtStart)
+                        dtEnd = DateAdd(DateInterval.Day, 1 - dtEnd.Day, dtEnd)
                         dtEnd = DateAdd(DateInterval.Month, 1, dtEnd)
                         dtEnd = DateAdd(DateInterval.Day, -1, dtEnd)
                         Select Case dtStart.Month
@@ -2122,8 +2122,8 @@ Class WebUIEnergyPageBuilder
                                 dtEnd = DateAdd(DateInterval.Month, 1, dtEnd)
                         End Select
                     Case eGraphInterval.Yearly
-                        dtStart = DateAdd(DateInterval.Month, -dtStart.Month, dtStart)
-                        dtStart = DateAdd(DateInterval.Day, -dtStart.Day, dtStart)
+                        dtStart = DateAdd(DateInterval.Month, 1 - dtStart.Month, dtStart)
+                        dtStart = DateAdd(DateInterval.Day, 1 - dtStart.Day, dtStart)
                         dtEnd = DateAdd(DateInterval.Month, 12 - dtEnd.Month, dtEnd)
                         dtEnd = DateAdd(DateInterval.Day, 31 - dtEnd.Day, dtEnd)
                 End Select
