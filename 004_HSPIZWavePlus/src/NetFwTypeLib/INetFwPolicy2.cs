@@ -14,6 +14,7 @@ namespace NetFwTypeLib
     [TypeIdentifier]
     public interface INetFwPolicy2
     {
+        void _VtblGap1_11();
         //
         // Summary:
         //     Gets the collection of firewall rules in the policy.

@@ -35,6 +35,7 @@ namespace NetFwTypeLib
             set;
         }
 
+        void _VtblGap1_2();
         //
         // Summary:
         //     Gets or sets the path of the application to which the rule applies.
@@ -52,6 +53,7 @@ namespace NetFwTypeLib
             set;
         }
 
+        void _VtblGap2_14();
         //
         // Summary:
         //     Gets or sets the traffic direction to which the firewall rule applies.
@@ -68,6 +70,7 @@ namespace NetFwTypeLib
             [param: In]
             set;
         }
+        void _VtblGap3_2();
         //
         // Summary:
         //     Gets or sets the network interface types to which the firewall rule applies. Use
@@ -104,6 +107,7 @@ namespace NetFwTypeLib
         }
 
 
+        void _VtblGap4_6();
         //
         // Summary:
         //     Gets or sets whether matching traffic is allowed or blocked.

@@ -16,6 +16,7 @@ namespace NetFwTypeLib
     [TypeIdentifier]
     public interface INetFwRules : IEnumerable
     {
+        void _VtblGap1_1();
         //
         // Summary:
         //     Creates a new firewall rule.
@@ -28,6 +29,7 @@ namespace NetFwTypeLib
         [MethodImpl(MethodImplOptions.InternalCall)]
         void Add([In][MarshalAs(UnmanagedType.Interface)] INetFwRule rule);
 
+        void _VtblGap2_2();
         //
         // Summary:
         //     Enumerates the firewall rules.
