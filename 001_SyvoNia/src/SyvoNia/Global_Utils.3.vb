@@ -344,7 +344,7 @@ Partial Module Global_Utils
             ' out free pages.
             DBSizeBytes = HSDBLog.GetSizeWithoutFreePages
             DBSizeMB = DBSizeBytes / (1024 * 1024)
-            If DBSizeMB > gLogSizeMB Then
+            If gLogSizeMB > 0 AndAlso DBSizeMB > gLogSizeMB Then
                 Do While True
                     ' The cutoff moves forward in one-hour steps while it is more than two hours
                     ' old, then in five-minute steps until it is within five minutes of now.
@@ -457,7 +457,7 @@ Partial Module Global_Utils
             If DBSizeMB <= gEnergySizeMB Then GoTo NextStep
 
             Dim last As HomeSeerAPI.EnergyAPIModule.EnergyData = HSDBEnergy.GetEnergyLast()
-            If last Is Nothing Then Exit Sub
+            If last Is Nothing Then GoTo NextStep
 
             ' Deletion starts one hour past Amount_End of the record GetEnergyLast returns and
             ' moves forward an hour at a time, stopping before the current time.
@@ -539,12 +539,12 @@ NextStep:
 
 #Region "Logging"
     ''' <summary>
-    ''' Each of these helpers writes only when its flag bit is set in gDebug. The hh format is a
-    ''' 12-hour clock with no AM/PM marker.
+    ''' Each of these helpers writes only when its flag bit is set in gDebug. The HH format is a
+    ''' 24-hour clock.
     ''' </summary>
     Public Sub fDEBUG_THREADPOOL(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_THREADPOOL) <> 0 Then
-            WriteMon("THREADPOOL DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("THREADPOOL DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_SCRIPTS(ByVal txt As String)
@@ -554,12 +554,12 @@ NextStep:
     End Sub
     Public Sub fDEBUG_EVENTS(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_EVENTS) <> 0 Then
-            WriteMon("EVENT DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("EVENT DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_EMAIL(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_EMAIL) <> 0 Then
-            WriteMon("EMAIL DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("EMAIL DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
 
@@ -570,7 +570,7 @@ NextStep:
     End Sub
     Public Sub fDEBUG_STATUS_CHANGE(ByVal txt As String)
         If (gDebug And Scheduler.DebugFlags.DF_STATUS_CHANGES) <> 0 Then
-            WriteMon("STATUS DEBUG", Format(Now, "hh:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
+            WriteMon("STATUS DEBUG", Format(Now, "HH:mm:ss:ffff") & ": " & txt, "", 0, "HomeSeer", 0, True, 0, 0)
         End If
     End Sub
     Public Sub fDEBUG_TRACE(ByVal txt As String)
@@ -621,7 +621,7 @@ NextStep:
             d = gExePath & "\Debug Logs"
             If Directory.Exists(FixPath(d)) = False Then Directory.CreateDirectory(FixPath(d))
             ' Month and day are not zero-padded in this header.
-            tmp = vbCrLf & "-----------------------------------------------" & vbCrLf & Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "hh:mm:ss:ffff") & ": " & "Index=" & Index.ToString & vbCrLf
+            tmp = vbCrLf & "-----------------------------------------------" & vbCrLf & Now.Year.ToString & "-" & Now.Month.ToString & "-" & Now.Day.ToString & "_" & Format(Now, "HH:mm:ss:ffff") & ": " & "Index=" & Index.ToString & vbCrLf
             Try
                 ' Each write opens and closes the file; a failed write is reported and later
                 ' writes are still tried.

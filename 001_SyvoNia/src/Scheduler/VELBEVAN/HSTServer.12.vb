@@ -315,6 +315,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Dim mdt = HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType)
 
                 If ThermFeatureType = mdt.Type Then
@@ -346,6 +347,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -367,6 +369,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -391,6 +394,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -416,6 +420,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -438,6 +443,7 @@ Namespace Scheduler.VELBEVAN
             Dim dv As DeviceClass
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -458,6 +464,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -479,6 +486,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -501,6 +509,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -528,6 +537,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -550,6 +560,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -574,6 +585,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -598,6 +610,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
 
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -618,6 +631,7 @@ Namespace Scheduler.VELBEVAN
                 For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                     Dim dv2 As DeviceClass = Nothing
                     dv2 = GetDeviceByRefLocal(d)
+                    If dv2 Is Nothing Then Continue For
                     Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                         Case 17
                             Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -640,6 +654,7 @@ Namespace Scheduler.VELBEVAN
             Dim dv As DeviceClass
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -660,6 +675,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
 
                 dv = GetDeviceByRefLocal(d)
+                If dv Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).Type
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType).SubType
@@ -678,6 +694,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -698,6 +715,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
@@ -718,6 +736,7 @@ Namespace Scheduler.VELBEVAN
             For Each d As Integer In dvRoot.AssociatedDevices(Nothing)
                 Dim dv2 As DeviceClass = Nothing
                 dv2 = GetDeviceByRefLocal(d)
+                If dv2 Is Nothing Then Continue For
                 Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).Type
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
