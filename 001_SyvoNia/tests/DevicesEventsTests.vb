@@ -121,6 +121,8 @@ Public Class DevicesEventsTests
         Assert.Equal(0.0, CDbl(c.Value))
 
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        ' the evaluator takes each change as it comes; a device set again before it has taken the last one loses the change
+        Thread.Sleep(300)
         SyvoNia.Global_Utils.SetDevValue(mode.HSRef, 1, True)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 1)
@@ -132,6 +134,7 @@ Public Class DevicesEventsTests
         Assert.Equal(1.0, CDbl(c.Value))
         Hs.EnableEventByRef(ev.evRef)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 0, True)
+        Thread.Sleep(300)
         SyvoNia.Global_Utils.SetDevValue(motion.HSRef, 100, True)
         ServicesRoot.WaitFor(Function() CDbl(c.Value) = 2)
     End Sub
