@@ -179,6 +179,7 @@ Partial Public Class SC_Main
         Catch ex As Exception
             WriteMon("Error", "DisplayHSMsgBox error " & ex.Message)
         End Try
+        Return HSMsgBoxResult
     End Function
 
 
@@ -416,7 +417,7 @@ Partial Public Class SC_Main
 
         ' ProgressBarValue is raised 25 times below, with values 1 to 25. When adding or removing
         ' a step, adjust this maximum as well.
-        RaiseEvent ProgressBarMax(27)
+        RaiseEvent ProgressBarMax(25)
 
         Try
             ' Seeds settings.ini with a [Settings] section and gFirstTimeStartup=True only when
@@ -1508,26 +1509,29 @@ Partial Public Class SC_Main
             Catch
             End Try
             Try
-                If File.Exists("/usr/local/HomeSeer/html/bin\Scheduler.dll") = True Then
-                    File.Delete("/usr/local/HomeSeer/html/bin\Scheduler.dll")
+                If File.Exists(FixPath("/usr/local/HomeSeer/html/bin\Scheduler.dll")) = True Then
+                    File.Delete(FixPath("/usr/local/HomeSeer/html/bin\Scheduler.dll"))
                 End If
-                If File.Exists("/usr/local/HomeSeer/html/bin\HomeSeerUtil.dll") = True Then
-                    File.Delete("/usr/local/HomeSeer/html/bin\HomeSeerUtil.dll")
+                If File.Exists(FixPath("/usr/local/HomeSeer/html/bin\HomeSeerUtil.dll")) = True Then
+                    File.Delete(FixPath("/usr/local/HomeSeer/html/bin\HomeSeerUtil.dll"))
                 End If
-                If File.Exists("/usr/local/HomeSeer/html/bin\PluginSdk.dll") = True Then
-                    File.Delete("/usr/local/HomeSeer/html/bin\PluginSdk.dll")
+                If File.Exists(FixPath("/usr/local/HomeSeer/html/bin\PluginSdk.dll")) = True Then
+                    File.Delete(FixPath("/usr/local/HomeSeer/html/bin\PluginSdk.dll"))
                 End If
-                If File.Exists("/usr/local/HomeSeer/html/bin\HSCF.dll") = True Then
-                    File.Delete("/usr/local/HomeSeer/html/bin\HSCF.dll")
+                If File.Exists(FixPath("/usr/local/HomeSeer/html/bin\HSCF.dll")) = True Then
+                    File.Delete(FixPath("/usr/local/HomeSeer/html/bin\HSCF.dll"))
                 End If
-                If File.Exists("/usr/local/HomeSeer/html/bin\HomeSeerAPI.dll") = True Then
-                    File.Delete("/usr/local/HomeSeer/html/bin\HomeSeerAPI.dll")
+                If File.Exists(FixPath("/usr/local/HomeSeer/html/bin\HomeSeerAPI.dll")) = True Then
+                    File.Delete(FixPath("/usr/local/HomeSeer/html/bin\HomeSeerAPI.dll"))
                 End If
             Catch ex As Exception
             End Try
             Try
                 Directory.Delete(FixPath(gExePath & "\Updates3"), True)
-                File.Delete(FixPath(gExePath) & "\updater.txt")
+            Catch
+            End Try
+            Try
+                File.Delete(FixPath(gExePath & "\updater.txt"))
             Catch
             End Try
 
@@ -2249,7 +2253,7 @@ Partial Public Class SC_Main
     ''' <summary>
     ''' Handshake: sets RestartThread and waits up to 6 × 500 ms = 3 s for the connection thread to
     ''' clear it. On start, a new thread is launched, and with WaitForConnect the call waits up to
-    ''' 45 s for MyHSIsConnected. On stop, the old thread is aborted after the wait.
+    ''' 45 s for MyHSIsConnected. On start and on stop, the old thread is aborted after the wait.
     ''' </summary>
     Public Sub MyHSStartStop(start As Boolean, WaitForConnect As Boolean)
 
@@ -2274,6 +2278,11 @@ Partial Public Class SC_Main
                     System.Threading.Thread.Sleep(500)
                     i += 1
                 Loop While RestartThread
+                Try
+                    MyHSThread.Abort()
+                Catch
+
+                End Try
                 MyHSThread = Nothing
             End If
             StartUp_MYHS()
