@@ -87,7 +87,7 @@ Namespace SyvoNia
                     ei.mbcc = mbcc
                 End If
 
-                If jobs Is Nothing Then jobs = New ConcurrentQueue(Of emailinfo)
+                If jobs Is Nothing Then Threading.Interlocked.CompareExchange(jobs, New ConcurrentQueue(Of emailinfo), Nothing)
 
                 jobs.Enqueue(ei)
 
@@ -119,7 +119,7 @@ Namespace SyvoNia
 
                 If gInShutDown Then Exit Sub
 
-                If jobs Is Nothing Then jobs = New ConcurrentQueue(Of emailinfo)
+                If jobs Is Nothing Then Threading.Interlocked.CompareExchange(jobs, New ConcurrentQueue(Of emailinfo), Nothing)
 
                 If (jobs.Count > 0) Then  'queue busy sending
 
