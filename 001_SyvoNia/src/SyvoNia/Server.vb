@@ -18,7 +18,7 @@ Public Class Server
         End If
     End Function
     Function HTMLEncode(ByRef stringval As String) As String
-        HTMLEncode = stringval
+        HTMLEncode = System.Net.WebUtility.HtmlEncode(stringval)
     End Function
 
     Sub GetLastError()
