@@ -813,8 +813,8 @@ gettheout:
         SaveConfigSetting("HomeSeer", "Settings", "gSelectedGroup", "All Groups")
 
 
-        SaveConfigSetting("HomeSeer", "Settings", "smtp_from", "user@HomeSeer")
-        SaveConfigSetting("HomeSeer", "Settings", "smtp_def_subj", "HomeSeer Event")
+        SaveConfigSetting("HomeSeer", "Settings", "gSMTPFrom", "user@HomeSeer")
+        SaveConfigSetting("HomeSeer", "Settings", "gSMTPDefSubj", "HomeSeer Event")
 
         SaveConfigSetting("HomeSeer", "Settings", "gWebSubnets", "")
         SaveConfigSetting("HomeSeer", "Settings", "ack_string", "yes sire")
