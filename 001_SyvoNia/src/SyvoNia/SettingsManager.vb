@@ -69,7 +69,7 @@ Public Class SettingsManager
             If varInfo.FieldType Is GetType(Integer) Then varValue = Convert.ToInt32(varValue)
             If varInfo.FieldType Is GetType(Double) Then varValue = Convert.ToDouble(varValue)
             If varInfo.FieldType Is GetType(DateTime) Then varValue = CDate(varValue)
-            If varInfo.FieldType Is GetType(TimeSpan) Then varValue = TimeSpan.Parse(CType(varValue, String))
+            If varInfo.FieldType Is GetType(TimeSpan) AndAlso Not TypeOf varValue Is TimeSpan Then varValue = TimeSpan.Parse(CType(varValue, String))
 
             ' Passing Nothing as the target works only for shared fields.
             varInfo.SetValue(Nothing, varValue)
@@ -91,12 +91,12 @@ Public Class SettingsManager
                             varValue = "-" & varValue
                         End If
                 End Select
-                ' Any exception, including a failed save, is swallowed, so the field may already
+                ' Any exception, including a failed save, is logged, not thrown, so the field may already
                 ' hold the new value when saving fails.
                 SyvoNia.Global_Utils.SaveConfigSetting("", section, var, varValue, True, inifile)
             End If
         Catch ex As Exception
-
+            Global_Utils.WriteMon("Error", "In SettingManager setVar " & var & ":" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
         End Try
 
     End Sub
