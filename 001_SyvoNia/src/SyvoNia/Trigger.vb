@@ -986,6 +986,7 @@ NEXTBLOCK2:
             Dim ev_name As String = ""
             Dim all_ga() As EvAct_BASE = Nothing
             Dim not_stopped As Boolean
+            Dim aborted As Boolean = False
 
             Try
                 ' The previous last-triggered values move to the PRE copies before this event's
@@ -994,7 +995,7 @@ NEXTBLOCK2:
                 gPRELastEventTriggeredTime = gLastEventTriggeredTime
                 gLastEventTriggered = evToRun.Name
                 gLastEventTriggeredTime = ev_time
-                gLastEventTriggeredFull = evToRun.EvGroup.Group & " " & evToRun.Name
+                gLastEventTriggeredFull = If(evToRun.EvGroup Is Nothing, "", evToRun.EvGroup.Group & " ") & evToRun.Name
                 If gPRELastEventTriggered Is Nothing Or gPRELastEventTriggered = "" Then SetLastEventVariables(gPRELastEventTriggered, gPRELastEventTriggeredTime)
 
                 evToRun.Last_Trigger_Time = ev_time
@@ -1067,8 +1068,15 @@ NEXTBLOCK2:
                     If process_event Then WriteMon("Event", "Deleting event after run: " & Chr(34) & ev_name & Chr(34))
                 End If
 
+            Catch exta As System.Threading.ThreadAbortException
+                aborted = True
+            Catch ex As Exception
+                WriteMon("Error", gLastEventTriggered & " Exception " & ex.Message & " at " & ex.StackTrace)
+            Finally
                 'remove thread from thread management dictionary
                 Try
+                    ' Not after an abort: the canceller holds the lock while it waits for this thread.
+                    If aborted Then Exit Try
                     SyncLock (gEventThreadsLock)
                         ' Only dedicated threads from ProcessEventItem are registered; runs on
                         ' other threads find no entry.
@@ -1080,10 +1088,6 @@ NEXTBLOCK2:
                     End SyncLock
                 Catch
                 End Try
-
-            Catch exta As System.Threading.ThreadAbortException
-            Catch ex As Exception
-                WriteMon("Error", gLastEventTriggered & " Exception " & ex.Message & " at " & ex.StackTrace)
             End Try
         End Sub
 
@@ -1233,9 +1237,10 @@ NEXTBLOCK2:
 
             ' When the expression wasn't in the table, scr still holds the "&" text, which is not
             ' an existing file, so a new file is written. An expression found in the table whose
-            ' file has been removed is also written again.
-            If System.IO.File.Exists(scr) Then
+            ' file has been removed or no longer holds that expression is also written again.
+            If System.IO.File.Exists(scr) AndAlso System.IO.File.ReadAllText(scr) = "Function Main(parm as object)" & vbCrLf & "dim result as object" & vbCrLf & "result=" & r & vbCrLf & "return(result)" & vbCrLf & "End Function" Then
             Else
+                SyncLock (immediate_script_table.SyncRoot)
                 scr = "/tmp/K" & immediate_script_index.ToString & ".vb"
 
                 ' For the expression 1+2 the file holds these lines: Function Main(parm as
@@ -1257,6 +1262,7 @@ NEXTBLOCK2:
                         immediate_script_index = 0
                         immediate_script_table.Clear()
                     End If
+                End SyncLock
                 End SyncLock
             End If
 
@@ -1331,7 +1337,7 @@ NEXTBLOCK2:
                     End If
                 End If
             End If
-            index1 = s2.IndexOf("(", index)
+            index1 = s2.IndexOf("(", Math.Max(index, 0))
             If index1 >= 0 Then
                 s2 = s2.Substring(0, index1)
                 ' Everything from the first "(" is the call part. For myscript.vb("Main","a,b")
