@@ -24,9 +24,9 @@ Partial Module VR_Utilities
         ' Remove all high numbers
         For pc = 1 To Len(txt)
             num = Asc(Mid(txt, pc, 1))
-            ' Clearing bit 7 folds every character into the 0-127 range, e.g. character 233
-            ' becomes 105.
-            If (num And 128) <> 0 Then
+            ' Clearing bit 7 folds every high character other than a letter into the 0-127 range,
+            ' so character 233 is kept as it is.
+            If (num And 128) <> 0 AndAlso Not Char.IsLetter(Mid(txt, pc, 1), 0) Then
                 num = num And (Not 128)
                 Mid(txt, pc, 1) = Chr(num)
             End If
@@ -425,7 +425,7 @@ nexti:
                 End If
             End With
         Catch ex As Exception
-
+            WriteMon("Error", "VoiceCommandDeviceCancel error, " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
         End Try
 
     End Sub
