@@ -104,18 +104,18 @@ Partial Module VR_Utilities
                 ' After a month name, "the" is skipped. When two number words follow, both go into
                 ' one "day:" token separated by a space.
                 Case "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
-                    words(I) = "mnth:" & CType([Enum].Parse(GetType(eMonth), words(I)), eMonth)
-                    If words(I + 1) = "the" Then
-                        If IsANumber(words(I + 3), True) Then
+                    words(I) = "mnth:" & CType([Enum].Parse(GetType(eMonth), words(I), True), eMonth)
+                    If I + 1 < words.Count AndAlso words(I + 1) = "the" Then
+                        If I + 3 < words.Count AndAlso IsANumber(words(I + 3), True) Then
                             words(I + 1) = "day:" & WordToNumber(words(I + 2), True) & " " & WordToNumber(words(I + 3), True)
                             words(I + 2) = ""
                             words(I + 3) = ""
-                        Else
+                        ElseIf I + 2 < words.Count Then
                             words(I + 1) = "day:" & WordToNumber(words(I + 2), True)
                             words(I + 2) = ""
                         End If
-                    Else
-                        If IsANumber(words(I + 2), True) Then
+                    ElseIf I + 1 < words.Count Then
+                        If I + 2 < words.Count AndAlso IsANumber(words(I + 2), True) Then
                             words(I + 1) = "day:" & WordToNumber(words(I + 1), False) & " " & WordToNumber(words(I + 2), True)
                             words(I + 2) = ""
                         Else
@@ -123,7 +123,7 @@ Partial Module VR_Utilities
                         End If
                     End If
                 Case Else
-                    If words(I).Contains("EVREF").Equals(False) And words(I).Contains(":") Then
+                    If words(I).ToLower.Contains("evref").Equals(False) And words(I).Contains(":") And Not words(I).StartsWith("day:") Then
                         Try
                             Dim time() As String = Split(words(I), ":")
                             words(I) = "HR::" & WordToNumber(time(0), False) & " " & "MN::" & WordToNumber(time(1), False)
@@ -139,14 +139,13 @@ Partial Module VR_Utilities
         VCommand = VCommand.Replace("   ", " ")
         VCommand = VCommand.Replace("  ", " ")
         VCommand = VCommand.Trim
+        PhraseLower = VCommand.ToLower
         Try
             If id = 92003 Then
                 F_Month = -1
                 F_Day = -1
                 F_Year = Year(Now)
-                ' The offset comes from the command as received, but Mid reads the rewritten
-                ' VCommand. Words before the marker must keep their length through the rewrite, or
-                ' the read lands in the wrong place.
+                ' The offset comes from the rewritten VCommand, the same text Mid reads.
                 If PhraseLower.Contains("mnth:") Then
                     Ht = InStr(PhraseLower, "mnth:") + 5
                     Temp = Mid(VCommand, Ht, 2)
@@ -155,16 +154,16 @@ Partial Module VR_Utilities
                     If Left(Temp, 1) = "+" Then
                         F_Month = Month(Now) + 1
                     End If
+                    If Left(Temp, 1) = "0" Then
+                        F_Month = Month(Now)
+                    End If
+                    If F_Month = -1 Then F_Month = Convert.ToInt32(Val(Temp.Trim))
                     If F_Month = 13 Then
                         F_Month = 1
                         F_Year += 1
                     ElseIf Month(Now) > F_Month Then
                         F_Year += 1
                     End If
-                    If Left(Temp, 1) = "0" Then
-                        F_Month = Month(Now)
-                    End If
-                    If F_Month = -1 Then F_Month = Convert.ToInt32(Val(Temp.Trim))
                     If F_Month = -1 Then
                         WriteMon("Warning", "Could not get month from """ & Temp & """ of """ & VCommand & """", "", 0, "HomeSeer", 0, True, 0, 0)
                         Exit Try
@@ -259,11 +258,11 @@ Partial Module VR_Utilities
                         ' checked.
                         If Temp_Array(I - 1).Trim.ToLower = "next" Then IsNxt = True
                     End If
-                ' Only the bare words am or pm set SAMPM. The "a.m." rewrite does not touch
+                ' The words am or pm, plain or dotted, set SAMPM. The "a.m." rewrite does not touch
                 ' Temp_Array.
-                Case "am"
+                Case "am", "a.m."
                     SAMPM = "AM"
-                Case "pm"
+                Case "pm", "p.m."
                     SAMPM = "PM"
             End Select
         Next
