@@ -261,7 +261,7 @@ NoParens:
 NoOpenParens:
     'There are no parens, so just convert what we have and move on to the next
     vcmd0 = vcmd0.Replace(")", "")
-    vcmd0 = vcmd0.Replace("]", "")
+    vcmd0 = vcmd0.Replace(" ]", "]")
     ocmd = vcmd0.Split(" ")
     scmd = ""
     For X = 0 To UBound(ocmd)
