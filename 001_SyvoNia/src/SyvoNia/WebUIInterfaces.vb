@@ -44,6 +44,7 @@ Friend Class WebUIInterfaces
     Friend Shared Cart_URL As String = ""
     Private Shared relid As Integer
     Private Shared UpdatedLinesQueue As Queue = New Queue
+    Private Shared ReadOnly UpdaterStartLock As New Object
 
     Public Sub New(pagename As String)
         MyBase.New(pagename)
@@ -1333,10 +1334,13 @@ Friend Class WebUIInterfaces
 
     Public Shared Sub StartUpdaterProcess()
         InitUpdater()
-        If UpdaterFetchInProgress Then Exit Sub
-        Control_Download_Thread = New Thread(AddressOf Check_Updater_Lines_Status_and_Download_Proc)
-        Control_Download_Thread.Name = "Updater_Control_File_Downloader_" & Now.ToShortTimeString
-        Control_Download_Thread.Start()
+        SyncLock UpdaterStartLock
+            If UpdaterFetchInProgress Then Exit Sub
+            UpdaterFetchInProgress = True
+            Control_Download_Thread = New Thread(AddressOf Check_Updater_Lines_Status_and_Download_Proc)
+            Control_Download_Thread.Name = "Updater_Control_File_Downloader_" & Now.ToShortTimeString
+            Control_Download_Thread.Start()
+        End SyncLock
     End Sub
 
     Private Shared Sub Check_Updater_Lines_Status_and_Download_Proc()
@@ -1383,6 +1387,8 @@ Friend Class WebUIInterfaces
             RefeshInstalledInterfacesTable = True 'comport may have changed
             StatusText.Add("Done processing update information.")
         Catch ex As Exception
+            WriteMon("Error", "Loading updater information: " & ex.Message, "")
+            RefreshUpdater = True
         End Try
         UpdaterFetchInProgress = False
     End Sub
@@ -1825,8 +1831,6 @@ Friend Class WebUIInterfaces
 
             End If
             Try
-                sb.Append(HTML_StartRow & vbCrLf)
-
                 sb.Append("<tr id='ULine_" & uLine.Key & "'>" & vbCrLf)
 
                 sb.Append(BuildUpdaterPage_Render_Control_Line_Checkbox(uLine.Key, uLine.LineSource, uLine.rcol) & BuildUpdaterPage_Render_Name(uLine.LineSource, uLine.rcol) & uLine.RestOfLine & vbCrLf)
