@@ -367,9 +367,9 @@ skiploop:
         For I = 0 To gRegLinks.Count - 1
             If gRegLinks(I) Is Nothing Then Continue For
             Try
-                ' The stored name and instance are lowered but pname and instance are not, so they
-                ' match only when passed in lower case.
-                If (gRegLinks(I).wpdObj.plugInName.ToLower = pname And gRegLinks(I).wpdObj.plugInInstance.ToLower = instance) Then
+                ' The stored name and instance are compared with pname and instance without regard
+                ' to case.
+                If (gRegLinks(I).wpdObj.plugInName.ToLower = pname.ToLower And gRegLinks(I).wpdObj.plugInInstance.ToLower = instance.ToLower) Then
                     gRegLinks.RemoveAt(I) ' found so remove the registered link from the collection.
                     Exit For
                 End If
@@ -398,7 +398,7 @@ nextone:
                 End If
                 I += 1
             Catch ex As Exception
-
+                I += 1
             End Try
 
         Next dbEntry
@@ -413,7 +413,7 @@ nextone:
         Dim s As String = ""
         Console.WriteLine("Verifying plugin links...")
         Dim I As Integer
-        For I = 0 To gRegLinks.Count - 1
+        For I = gRegLinks.Count - 1 To 0 Step -1
             If gRegLinks(I) Is Nothing Then Continue For
             Try
                 ' An entry whose descriptor cannot be read throws here and is dropped.
@@ -425,6 +425,7 @@ nextone:
 
         If gRegConfLinks Is Nothing Then Exit Sub
 
+verifyconf:
         I = 0
 
         Dim dbEntry As DictionaryEntry
@@ -434,7 +435,7 @@ nextone:
                 s = rl.wpdObj.link
             Catch ex As Exception
                 gRegConfLinks.RemoveAt(I)
-                I -= 1
+                GoTo verifyconf
             End Try
             I += 1
         Next dbEntry
