@@ -197,22 +197,23 @@ Partial Class Web_Server
             If (gDebug And 512) = 512 Then fDEBUG_SERVER("Authorized by WML")
             authorized = True
         ElseIf gate.Contains(" HTTP") Then
-            If gate.Contains(".ZIP HTTP") Or _
-             gate.Contains(".JPG HTTP") Or _
-             gate.Contains(".WAV HTTP") Or _
-             gate.Contains(".JPEG HTTP") Or _
-             gate.Contains(".MOV HTTP") Or _
-             gate.Contains(".WMA HTTP") Or _
-             gate.Contains(".GIF HTTP") Or _
-             gate.Contains(".CSS HTTP") Or _
-             gate.Contains(".MP3 HTTP") Or _
-             gate.Contains(".MPG HTTP") Or _
-             gate.Contains(".MPEG HTTP") Or _
-             gate.Contains(".PNG HTTP") Or _
-             gate.Contains(".SVG HTTP") Or _
-             gate.Contains(".WMV HTTP") Or _
-             gate.Contains(".ICO HTTP") Or _
-             gate.Contains(".AVI HTTP") Then
+            Dim gatePath As String = Regex.Replace(gate, "\?\S*", "")
+            If gatePath.Contains(".ZIP HTTP") Or _
+             gatePath.Contains(".JPG HTTP") Or _
+             gatePath.Contains(".WAV HTTP") Or _
+             gatePath.Contains(".JPEG HTTP") Or _
+             gatePath.Contains(".MOV HTTP") Or _
+             gatePath.Contains(".WMA HTTP") Or _
+             gatePath.Contains(".GIF HTTP") Or _
+             gatePath.Contains(".CSS HTTP") Or _
+             gatePath.Contains(".MP3 HTTP") Or _
+             gatePath.Contains(".MPG HTTP") Or _
+             gatePath.Contains(".MPEG HTTP") Or _
+             gatePath.Contains(".PNG HTTP") Or _
+             gatePath.Contains(".SVG HTTP") Or _
+             gatePath.Contains(".WMV HTTP") Or _
+             gatePath.Contains(".ICO HTTP") Or _
+             gatePath.Contains(".AVI HTTP") Then
                 fDEBUG_SERVER("Authorized by MEDIA")
                 authorized = True
             End If
