@@ -79,7 +79,7 @@ Partial Class Web_Server
 
             Catch ex As Exception
                 page = "Error generating page: " & ex.Message
-                Console.WriteLine("Error", "In web server generating requested page: " & ex.Message)
+                Console.WriteLine("Error: In web server generating requested page: " & ex.Message)
             End Try
 
             tcpsend_data(state, page, PB.ContentType)
@@ -316,8 +316,8 @@ Partial Class Web_Server
             Next
         End SyncLock
         '  *** Build option arrays and locate any previous entered devices
-        ReDim tPair(dvl.Count + 1)
-        ReDim pPair(dvl.Count + 1)
+        ReDim tPair(dvl.Count)
+        ReDim pPair(dvl.Count)
         tPair(0).Name = ""
         tPair(0).Value = "0"
         pPair(0).Name = ""
@@ -475,12 +475,12 @@ Partial Class Web_Server
                     If DevBD Is Nothing Then Return "The device to be deleted at the end of the operation could not be found in the system. (Was it removed already?)"
                 End If
             Else
-                If KeepRef = DeleteRef Then
-                    Return "Your Keep and Delete devices cannot be the same."
-                ElseIf KeepRef = 0 Then
+                If KeepRef <= 0 Then
                     Return "Please specify the device you wish to keep."
-                ElseIf DeleteRef = 0 Then
+                ElseIf DeleteRef <= 0 Then
                     Return "Please specify the device that will be deleted at the end of the operation."
+                ElseIf KeepRef = DeleteRef Then
+                    Return "Your Keep and Delete devices cannot be the same."
                 End If
 
             End If
