@@ -270,7 +270,7 @@ Namespace SyvoNia
                             Dcodebuff = System.Convert.FromBase64String(sPassword)
                             sPassword = ASCIIEncoding.Default.GetString(Dcodebuff, 0, Dcodebuff.Length)
 
-                            sUser = Split(sPassword, ":")
+                            sUser = Split(sPassword, ":", 2)
                             If CheckUser(sUser(0), sUser(1)) Then ' yep, user and pass are good, need to make sure user has not timed out
                                 If (gDebug And 512) = 512 Then
                                     fDEBUG_SERVER("Read_Authorization: User/Pass ACCEPTED, Checking Timeout")
