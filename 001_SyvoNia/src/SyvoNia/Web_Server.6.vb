@@ -74,13 +74,16 @@ DoAgain:   ' Label for recursive code, located below
                         fname = (Mid(directive, qpos1 + 1, (qpos2 - qpos1) - 1)).Trim
                         If InStr(1, fname, ":") <> 0 Then
                             'can't allow use of absolute paths
+                            fname = ""
                         ElseIf InStr(1, UCase(directive), "FILE") <> 0 Then ' this is a path name 
                             fname = cpath & fname
                         ElseIf InStr(1, UCase(directive), "VIRTUAL") <> 0 Then ' this is a path name
                             fname = gExePath & "\html\" & fname
                         End If
-                        tempstr = TextFileToString(fname, True, readError, False)
-                        retstr = retstr & tempstr
+                        If fname <> "" Then
+                            tempstr = TextFileToString(fname, True, readError, False)
+                            retstr = retstr & tempstr
+                        End If
                     End If
                 Else
                     retstr = retstr & directive 'put it back on our output
@@ -137,7 +140,7 @@ DoAgain:   ' Label for recursive code, located below
                 ASPNetStarted = True
                 WriteMon("Startup", "Creating ASP.NET application host...")
 
-                gWebServer.CreateASPNETHost()
+                If Not gWebServer.CreateASPNETHost() Then ASPNetStarted = False
                 WriteMon("Startup", "ASP.NET application host created")
 
                 If Not ASPNetStarted Then Exit Sub
@@ -168,6 +171,7 @@ DoAgain:   ' Label for recursive code, located below
 
             Try
                 If myhost Is Nothing Then Console.WriteLine("host1 is nothing")
+                SyncLock myhost
                 Do
                     System.Threading.Thread.Sleep(1)
                 Loop While myhost.busy
@@ -225,6 +229,7 @@ DoAgain:   ' Label for recursive code, located below
                     Dim s As String = ""
                     s = myhost.ProcessRequestToString(link, query_data)
                 End If
+                End SyncLock
 
 
             Catch ex As Exception
@@ -443,7 +448,7 @@ DoAgain:   ' Label for recursive code, located below
                         End If
                     End If
 
-                    If q <> "" Then
+                    If q <> "" AndAlso Not data.StartsWith(q & "&") Then
                         data = q & "&" & data
                     End If
 
@@ -555,6 +560,8 @@ DoAgain:   ' Label for recursive code, located below
                     Exit Sub
                 Catch ex As Exception
                     WriteMon("Error", "Processing upload file from web page: " & ex.Message & "->" & ex.StackTrace)
+                    tcpsend_data(state, "<html><body>Error processing upload file</body></html>")
+                    Exit Sub
                 End Try
             End If
 
@@ -601,7 +608,12 @@ LegacyPostCode:
                                 SendLoginChallenge(state)
                                 Exit Sub
                             End If
-                            tcpsend_data(state, plug.PostBackProc(pathbase, data, state.UserName, state.UserRights))
+                            Try
+                                tcpsend_data(state, plug.PostBackProc(pathbase, data, state.UserName, state.UserRights))
+                            Catch ex2 As Exception
+                                WriteMon("Error", "Processing plug-in post back: " & ex2.Message)
+                                tcpsend_data(state, "<html><body>Error processing post</body></html>")
+                            End Try
                             Exit Sub
                         End If
                     End If
