@@ -76,7 +76,7 @@ Partial Friend Class Web_Server
                             If new_page Is Nothing Then new_page = ""
                             If new_page.ToUpper.Contains("HTTP/1.0") Or new_page.ToUpper.Contains("HTTP/1.1") Then
                                 If (gDebug And 512) = 512 Then fDEBUG_SERVER("tcp_post->Empty PagePut Return, Returning plug-in GenPage data RAW: " & link)
-                                tcpsend_data(state, new_page, "text/html")
+                                tcp_start_send(state, new_page, True)
                             Else
                                 If (gDebug And 512) = 512 Then fDEBUG_SERVER("tcp_post->Empty PagePut Return, Returning plug-in GenPage data COOKED: " & link)
                                 pagetemp = New clsPageBuilder("temp")
@@ -326,7 +326,7 @@ Partial Friend Class Web_Server
             newHead.Append("transferMode.dlna.org: Streaming" & vbCrLf)
         ElseIf sRequest.EndsWith("SVG") Then
             newHead.Append("Content-Type: image/svg+xml" & vbCrLf)
-            newHead.Append("contentFeatures.dlna.org: DLNA.ORG_PN=PNG_LRG;DLNA.ORG_OP=01;DLNA.ORG_CI=1;DLNA.ORG_FLAGS=01500000000000000000000000000000" & vbCrLf)
+            newHead.Append("contentFeatures.dlna.org: DLNA.ORG_OP=01;DLNA.ORG_CI=1;DLNA.ORG_FLAGS=01500000000000000000000000000000" & vbCrLf)
             newHead.Append("transferMode.dlna.org: Streaming" & vbCrLf)
         ElseIf sRequest.EndsWith("HTM") Or sRequest.EndsWith("HTML") Then
             newHead.Append("Content-Type: text/html" & vbCrLf)
