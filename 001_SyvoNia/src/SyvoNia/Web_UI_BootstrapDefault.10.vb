@@ -137,8 +137,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     If sdate <> "" Then
                         Dim otheredate As DateTime
                         DateTime.TryParse(CStr(Log_Date_Start), otheredate)
-                        DateTime.TryParse(sdate, Log_Date_Start)
-                        Log_Date_Start = New Date(Log_Date_Start.Year, Log_Date_Start.Month, Log_Date_Start.Day, otheredate.Hour, otheredate.Minute, otheredate.Second)
+                        Dim parsedsdate As DateTime
+                        If DateTime.TryParse(sdate, parsedsdate) Then Log_Date_Start = New Date(parsedsdate.Year, parsedsdate.Month, parsedsdate.Day, otheredate.Hour, otheredate.Minute, otheredate.Second)
                     End If
 
                     Dim edate As String
@@ -146,8 +146,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     If edate <> "" Then
                         Dim otheredate As DateTime
                         DateTime.TryParse(CStr(Log_Date_End), otheredate)
-                        DateTime.TryParse(edate, Log_Date_End)
-                        Log_Date_End = New Date(Log_Date_End.Year, Log_Date_End.Month, Log_Date_End.Day, otheredate.Hour, otheredate.Minute, otheredate.Second)
+                        Dim parsededate As DateTime
+                        If DateTime.TryParse(edate, parsededate) Then Log_Date_End = New Date(parsededate.Year, parsededate.Month, parsededate.Day, otheredate.Hour, otheredate.Minute, otheredate.Second)
                     End If
 
                     Dim stime As String
@@ -226,6 +226,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Exit For
                 End If
             Next
+            If Not isTimer Then c = Nothing
         End If
 
         Try
@@ -249,6 +250,10 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "change_tab"
                     functions.timers_counters_selected_tab = parts("id")
                 Case "increment_counter"
+                    If c Is Nothing Then
+                        pageCommands.Add("popwarningmessage", "Counter not found.")
+                        Exit Sub
+                    End If
                     c.Increment()
                     Database_Utils.DoDBConfigItem(DBDoWhat.Load, Nothing, 0)
                     ce = New clsEventTriggerEval_COUNTER
@@ -257,6 +262,10 @@ Partial Public Class Web_UI_BootstrapDefault
                     ce.CounterName = cid
                     Trigger.TriggerEvalEnqueue(ce, False)
                 Case "decrement_counter"
+                    If c Is Nothing Then
+                        pageCommands.Add("popwarningmessage", "Counter not found.")
+                        Exit Sub
+                    End If
                     c.Decrement()
                     Database_Utils.DoDBConfigItem(DBDoWhat.Load, Nothing, 0)
                     ce = New clsEventTriggerEval_COUNTER
@@ -265,6 +274,10 @@ Partial Public Class Web_UI_BootstrapDefault
                     ce.CounterName = cid
                     Trigger.TriggerEvalEnqueue(ce, False)
                 Case "reset_counter"
+                    If c Is Nothing Then
+                        pageCommands.Add("popwarningmessage", "Counter not found.")
+                        Exit Sub
+                    End If
                     c.Reset()
                     Database_Utils.DoDBConfigItem(DBDoWhat.Load, Nothing, 0)
 
@@ -352,7 +365,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
             pageCommands.Add("REFRESH", "TRUE")
         Catch ex As Exception
-
+            pageCommands.Add("popwarningmessage", "Action failed: " & ex.Message)
         End Try
     End Sub
 #End Region
