@@ -64,24 +64,25 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("popwarningmessage", "JSON files are empty!")
                             Exit Try
                         End If
-                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
                         EventGroups = HSDB.ImportEventGroupsFromHS3(g_json)
                         If EventGroups Is Nothing Then
                             pageCommands.Add("popwarningmessage", "Failed to load groups!")
                             Exit Try
                         End If
-                        EventManager.DBSetGroups(EventGroups.ToArray())
 
                         NewEvents = HSDB.ImportEventsFromHS3File(e_json)
                         If NewEvents Is Nothing Then
                             pageCommands.Add("popwarningmessage", "Failed to load events!")
                             Exit Try
                         End If
+                        EventManager.RemoveAllEventsIHopeYouKnowWhatYouAreDoing()
+                        EventManager.DBSetGroups(EventGroups.ToArray())
                         For Each ev As Scheduler.Classes.EventClass In NewEvents
                             EventManager.AddEvent(ev, True)
                         Next
                         pageCommands.Add("popwarningmessage", "Events have been imported.")
                     Catch ex As Exception
+                        pageCommands.Add("popwarningmessage", "Error importing events: " & ex.Message)
                     End Try
                 Case "fix_parent_child"
                     Labs.FixParentChild()
@@ -92,11 +93,12 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim form As String = ""
                     Dim DNSSettingChanged As Boolean = False
                     Dim WiFiSettingsChanged As Boolean = False
+                    Dim EthSettingsFailed As Boolean = False
 
                     'zero through length-1
                     For i As Integer = 0 To parts.Count() - 1
-                        setting = HttpUtility.UrlDecode(parts.GetKey(i))
-                        SettingValue = HttpUtility.UrlDecode(parts(setting).Trim())
+                        setting = parts.GetKey(i)
+                        SettingValue = parts(setting).Trim()
                         'go through some special cases
                         Select Case setting
                             Case "select_tts_voice"
@@ -141,6 +143,8 @@ Partial Public Class Web_UI_BootstrapDefault
                                         DNSSettingChanged = True
                                         LinuxNetwork.PostEthernetSettingsChange(setting, SettingValue, True, Me)
                                     Catch ex As Exception
+                                        EthSettingsFailed = True
+                                        Console.WriteLine("Error posting Ethernet setting: " & ex.Message)
                                     End Try
                                 Case "gWIFISSID", "gWIFISecurity", "gWIFIPhrase", "gWIFIDHCP", "gWIFIIPAddress", "gWIFIIPSubnetMask", "gWIFIIPGateway", "gWIFIIPDNS"
                                     Try
@@ -193,6 +197,10 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     If DNSSettingChanged Then
                         pageCommands.Add("popmessage", "The system may need to be restarted before any settings will take effect.")
+                    End If
+
+                    If EthSettingsFailed Then
+                        pageCommands.Add("popwarningmessage", "One or more Ethernet settings could not be saved.")
                     End If
 
                     'check for special form cases
