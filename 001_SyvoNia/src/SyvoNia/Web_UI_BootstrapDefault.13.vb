@@ -72,8 +72,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                     Dim cv As String
                     For i = 0 To parts.Count - 1
-                        Dim k As String = System.Web.HttpUtility.UrlDecode(parts.GetKey(i))
-                        Dim v As String = System.Web.HttpUtility.UrlDecode(parts(k).Trim)
+                        Dim k As String = parts.GetKey(i)
+                        Dim v As String = parts(k).Trim
                         If k.StartsWith("user") Or k.StartsWith("pass") Then
                             SaveSettingWithFile("Cameras", k, v, "velbeVan.ini")
                         ElseIf k.StartsWith("myhscam") Then
@@ -169,7 +169,7 @@ Partial Public Class Web_UI_BootstrapDefault
             End Select
 
         Catch ex As Exception
-
+            Me.pageCommands.Add("popwarningmessage", "Error updating camera settings: " & ex.Message)
         End Try
 
 
@@ -257,8 +257,9 @@ Partial Public Class Web_UI_BootstrapDefault
             Next
             PollHTML &= "<div class='poll-text'><b>Done</b></div>"
 
+        Catch ex As System.Threading.ThreadAbortException
         Catch ex As Exception
-
+            PollHTML &= "<div class='poll-text'><b>Error: " & System.Web.HttpUtility.HtmlEncode(ex.Message) & "</b></div><div class='poll-text'><b>Done</b></div>"
         End Try
 
     End Sub
