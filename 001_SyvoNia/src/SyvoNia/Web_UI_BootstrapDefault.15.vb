@@ -86,7 +86,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 End If
 
                 If dash_cnt = 1 Then
-                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" + newdashboard)
+                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" + System.Web.HttpUtility.UrlEncode(newdashboard, System.Text.Encoding.UTF8))
                 End If
 
             Case "pollbackdb"
@@ -402,7 +402,10 @@ Partial Public Class Web_UI_BootstrapDefault
                 UpdateDevicesFilters(state, querystring)
                 UpdateDevicesMain(state, querystring)
             Case "set_bulk_edit"
-                functions.SessionsList(sessionLocal).BulkEditEnabled = True
+                Try
+                    functions.SessionsList(sessionLocal).BulkEditEnabled = True
+                Catch ex As Exception
+                End Try
                 pageCommands.Add("newpage", "bulk_edit.html")
             Case "set_gridview"
                 gDeviceViewFormat = DeviceViewFormatValues.Grid
