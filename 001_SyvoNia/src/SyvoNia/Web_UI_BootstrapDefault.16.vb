@@ -131,11 +131,12 @@ Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
                     CC = CAPICode.CAPIGetControlByRefAndIndex([ref], ccIndex)
                 Catch exg As Exception
+                    Throw
 
                 End Try
 
-                ' A failed lookup is swallowed above, and the request is then dropped without a
-                ' message.
+                ' A failed lookup is passed to the outer handler. A lookup that finds no control
+                ' drops the request without a message.
                 If CC Is Nothing Then
                     Return
                 End If
