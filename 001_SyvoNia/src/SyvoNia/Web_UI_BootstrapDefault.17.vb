@@ -294,8 +294,6 @@ Namespace SyvoNia
                                     For Each p In tempdev.DisplayPriorityTemp
                                         Dim lrdv As Classes.DeviceClass = GetDeviceByRef(p.Ref)
                                         If lrdv IsNot Nothing Then
-                                            lrdv.DisplayIndex = index
-                                            lrdv.DisplayType = p.DisplayType
                                             If p.DisplayType = Classes.Model.Devices.PriorityDisplayType.Prioritized Then
                                                 If CAPIGetAllControls(lrdv, True).Count > 0 Then 'has features
                                                     vis_count += 1
@@ -307,6 +305,13 @@ Namespace SyvoNia
                                                     Return
                                                 End If
                                             End If
+                                        End If
+                                    Next
+                                    For Each p In tempdev.DisplayPriorityTemp
+                                        Dim lrdv As Classes.DeviceClass = GetDeviceByRef(p.Ref)
+                                        If lrdv IsNot Nothing Then
+                                            lrdv.DisplayIndex = index
+                                            lrdv.DisplayType = p.DisplayType
                                         End If
                                         index += 1
                                     Next
@@ -672,7 +677,7 @@ Namespace SyvoNia
                             If Not success Then
                                 pageCommands.Add("popwarningmessage", "Unable to add range, could not find a free range to add. Adjust current ranges first to create space.")
                             End If
-                            edit_vgpair_ref = (pair_ref = 0)
+                            edit_vgpair_ref = pair_ref
                             Global_Utils.SaveDevice(dv)
                             Global_Utils.SetConfigChangeEvent(EConfigChangeTarget.Device, 0, pair_ref, EConfigChangeAction.Changed, "Device Range Graphic Added")
                         End If
@@ -761,6 +766,7 @@ Namespace SyvoNia
                         dv = GetDeviceByRef(pair_ref)
                         Dim value As Double
                         Dim found_value As Boolean = False
+                        If dv Is Nothing Then Exit Try
                         If dv.Version >= 4 Then
                             Dim pair As StatusGraphic = get_sgpair(pair_ref, index)
                             If pair IsNot Nothing Then
@@ -777,7 +783,7 @@ Namespace SyvoNia
                                     'Might be erroring with infinite range, clear range start by the end
                                     Dim vgpairsLegacy As VGPair() = dv.VGPairs.GetAllPairs()
                                     For Each legacyPair In vgpairsLegacy
-                                        If legacyPair.Range.RangeStart = value Then
+                                        If legacyPair.Range IsNot Nothing AndAlso legacyPair.Range.RangeStart = value Then
                                             dv.VGPairs.ClearValue(legacyPair.RangeStart)
                                             Exit For
                                         End If
@@ -860,7 +866,7 @@ Namespace SyvoNia
                                                         dv.VGPairs.ClearValue(orignialValue)
                                                     End If
                                                 Else
-                                                    If legacyPair.Range.RangeStart = rangeMin And modifiedValue.IsRange Then
+                                                    If legacyPair.Range IsNot Nothing AndAlso legacyPair.Range.RangeStart = rangeMin And modifiedValue.IsRange Then
                                                         dv.VGPairs.ClearValue(rangeMin)
                                                         Exit For
                                                     End If
@@ -1062,7 +1068,7 @@ Namespace SyvoNia
                             If (location2 IsNot Nothing) AndAlso location2 <> dv.HSLocation2 Then dv.SetPropertyByType(EProperty.Location2, location2)
 
                             If dv.HSRelationship = HomeSeerAPI.Enums.eRelationship.Parent_Root Then
-                                If (dv.HSAssociatedDevices IsNot Nothing) And (dv.HSAssociatedDevices.Count > 0) Then
+                                If (dv.HSAssociatedDevices IsNot Nothing) AndAlso (dv.HSAssociatedDevices.Count > 0) Then
                                     For Each assocDevice As Integer In dv.HSAssociatedDevices
                                         Dim v2dv As Classes.DeviceClass = GetDeviceByRef(assocDevice)
 
@@ -1221,7 +1227,7 @@ Namespace SyvoNia
                 Case "delete_child"
                     Try
                         Dim childdev = GetDeviceByRef(parts("childref"))
-                        If GetDeviceByRef(childdev.HSAssociatedDevices(0)).HSAssociatedDevices.Count = 1 Then
+                        If childdev IsNot Nothing AndAlso GetDeviceByRef(childdev.HSAssociatedDevices(0)).HSAssociatedDevices.Count = 1 Then
                             pageCommands.Add("popwarningmessage", "Cannot delete the last feature!")
                         Else
                             If childdev IsNot Nothing Then
@@ -1234,6 +1240,8 @@ Namespace SyvoNia
                                 hsiface.DeleteDevice(Convert.ToInt32(parts("childref")))
                                 devices(sort_mode_current, True)
 
+                            Else
+                                pageCommands.Add("newpage", "devices.html")
                             End If
                         End If
                     Catch
