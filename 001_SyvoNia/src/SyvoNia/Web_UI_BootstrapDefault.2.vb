@@ -25,6 +25,8 @@ Partial Public Class Web_UI_BootstrapDefault
             ' the Catch, leaving the list partly filled.
             functions.search_results.Clear()
 
+            Dim speak_refs As New HashSet(Of Integer)()
+
             For Each kvp As DictionaryEntry In Scheduler.Global_Lists.DeviceListSL
                 Dim d As DeviceClass = DirectCast(kvp.Value, DeviceClass)
                 If Not d Is Nothing Then
@@ -116,8 +118,8 @@ Partial Public Class Web_UI_BootstrapDefault
 
                                         functions.search_results.Add(item)
                                         ' This stops at the first action that refers to the
-                                        ' device. Speak matches below do not stop the loop, so one
-                                        ' event can be listed several times. A speak match before
+                                        ' device. Speak matches below do not stop the loop, but each
+                                        ' event gets at most one speak entry. A speak match before
                                         ' a device match also adds a second entry.
                                         Exit For
                                     Else
@@ -127,7 +129,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                             ' above. The text is matched against the search
                                             ' phrase, not against the device name.
                                             Dim ad As EvACT_SPEAK = DirectCast(CObj(act), EvACT_SPEAK)
-                                            If ad.speak_string.ToLower().Contains(phrase.ToLower()) Then
+                                            If ad.speak_string.ToLower().Contains(phrase.ToLower()) AndAlso speak_refs.Add(ev.evRef) Then
                                                 item = New functions.search_result_item()
 
                                                 item.result_type = functions.search_result_type.events
