@@ -163,7 +163,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
 	Private Sub HandleCardCommonSettings(widget As Widget, ByRef need_page_refresh As Boolean, ByRef parts As Collections.Specialized.NameValueCollection)
 		Dim ow, oh, obs As Integer
-		Dim oborr, obcol, obscol, obsc, oso As String
+		Dim oborr, obcol, obscol, obsc, oso, ob_opa As String
 		Try
 			' Any failure while reassigning the dashboard is ignored, so the size and appearance
 			' fields below are still applied.
@@ -188,9 +188,9 @@ Partial Public Class Web_UI_BootstrapDefault
 			obscol = widget.BackgroundColor
 			obsc = widget.BackgroundImage
 			oso = widget.StretchBackground
-			Dim ob_opa As String = widget.BackgroundOpacity
+			ob_opa = widget.BackgroundOpacity
 			' An absent field converts to 0. Non-numeric text throws, and the outer catch then
-			' leaves any fields already assigned in place.
+			' restores the stashed settings.
 			widget.Width = Convert.ToInt32(parts("width"))
 			widget.Height = Convert.ToInt32(parts("height"))
 			widget.BorderSize = Convert.ToInt32(parts("border_size"))
@@ -220,7 +220,16 @@ Partial Public Class Web_UI_BootstrapDefault
 				need_page_refresh = True
 			End If
 		Catch ex As Exception
-
+			widget.Width = ow
+			widget.Height = oh
+			widget.BorderSize = obs
+			widget.BorderRadius = oborr
+			widget.BorderColor = obcol
+			widget.BackgroundColor = obscol
+			widget.BackgroundImage = obsc
+			widget.StretchBackground = CBool(oso)
+			widget.BackgroundOpacity = ob_opa
+			WriteMon(ELogType.Error, "HomeSeer", "Error saving dashboard card settings: " & ex.Message)
 		End Try
 
 	End Sub
