@@ -87,6 +87,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Else
                     pageCommands.Add("popwarningmessage", "Username or Password formatted incorrectly")
                     pageCommands.Add("data", "step3")
+                    Exit Sub
                 End If
 
                 'change system password for HSTouch
@@ -145,6 +146,9 @@ Partial Public Class Web_UI_BootstrapDefault
                                 pageCommands.Add("popwarningmessage", "Unable to change the system password, perhaps it was already changed?")
                             End If
                         Catch ex As Exception
+                            pageCommands.Add("popwarningmessage", "Error changing the system password: " & ex.Message)
+                            pageCommands.Add("data", "step5")
+                            Exit Sub
                         End Try
                     End If
                 End If
