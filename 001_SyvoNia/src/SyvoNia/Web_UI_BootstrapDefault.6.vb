@@ -64,7 +64,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Scheduler.Global_Vars2.EventManager.AddEvent(newevent, True)
                     pageCommands.Add("newpage", "events.html?ref=" & newevent.evRef.ToString & "&subpage=event.html&editname_from_copy=true&source=event&sourceref=" & theEvent.evRef.ToString)
                 Catch ex As Exception
-
+                    pageCommands.Add("popwarningmessage", "Error copying event, reselect the event and try again.")
                 End Try
             Case "delete_event"
                 Try
@@ -820,6 +820,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             If Not Scheduler.Global_Vars2.EventManager.GetEvent(event_uid_new) Is Nothing Then
                                 pageCommands.Add("popwarningmessage", "Event name is in use, please choose a different name.")
                                 pageCommands.Add("newpage", "events.html?ref=" & theEvent.evRef.ToString & "&subpage=event.html&editname=true")
+                                Global_Vars2.HSDB.QueueEventSave(Classes.DBDoWhat.SaveSingleEvent, evRef)
                                 Exit Sub
                             End If
                             Scheduler.Global_Vars2.EventManager.RenameName(evRef, theEvent.Name, event_uid_new)
@@ -828,7 +829,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     pageCommands.Add("newpage", "events.html?ref=" & theEvent.evRef.ToString & "&subpage=event.html")
 
                 Catch ex As Exception
-
+                    pageCommands.Add("popwarningmessage", "Error saving event name or group, reselect the event and try again.")
                 End Try
                 result2 = True
 
@@ -2362,7 +2363,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     tmp = Scheduler.Global_Vars2.EventManager.CreateTrigger(newValueType)
 
-                    If tmp.TriggerType = 8 Then eventC.Misc_Set(Classes.evMISC.NoLog)
+                    If tmp.TriggerType = 8 AndAlso eventC IsNot Nothing Then eventC.Misc_Set(Classes.evMISC.NoLog)
 
                     tmp.Misc_Set(Classes.evTrigMISC.Unconfigured)
                     tmp.Misc_Clear(Classes.evTrigMISC.Disabled)
