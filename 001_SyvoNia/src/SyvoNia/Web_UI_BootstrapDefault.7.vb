@@ -133,7 +133,10 @@ Partial Public Class Web_UI_BootstrapDefault
             ' If user has no devices checked, they just want page refresh and don’t care about doing anything to zero devices
             Try
                 ' A missing session entry throws here and is also treated as nothing to do.
-                If functions.SessionsList(sess_local).checkedDevices.Count = 0 Then Return
+                If functions.SessionsList(sess_local).checkedDevices.Count = 0 Then
+                    pageCommands.Add("REFRESH", "TRUE")
+                    Return
+                End If
             Catch ex As Exception
                 Return
             End Try
@@ -280,9 +283,12 @@ Partial Public Class Web_UI_BootstrapDefault
                                             ' Child copies keep the source child's name, with no "
                                             ' Copy" suffix.
                                             Scheduler.Global_Utils.DV_Request(Classes.DeviceList_Request.AddDevice, dv_c_new)
+                                            AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.Add, dv_c_new)
+                                            SetConfigChangeEvent(Systems.EConfigChangeTarget.Device, 0, dv_c_new.HSRef, Systems.EConfigChangeAction.Added, "Device Added")
                                         End If
                                     End If
                                 Next
+                                Global_Utils.SaveDevice(dv_new)
                             End If
 
                         ElseIf dv.HSRelationship = Enums.eRelationship.Child Then
