@@ -180,6 +180,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     For k As Integer = 0 To gHSPI.TifList.Count - 1
                         plug = gHSPI.TifList.GetByIndex(k)
                         If plug.ID = _plug_id Then Exit For
+                        plug = Nothing
                     Next
                 End If
 
@@ -308,7 +309,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Dim video_file As String = parts("file")
                 Dim _date As String = parts("date")
                 functions._video_to_play = video_file
-                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & video_file & "'></iframe>")
+                divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & HttpUtility.HtmlEncode(video_file) & "'></iframe>")
         End Select
 
     End Sub
