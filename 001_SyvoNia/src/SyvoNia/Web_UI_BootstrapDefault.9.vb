@@ -68,7 +68,7 @@ Namespace SyvoNia
                             divToUpdate.Add("message", "10 Second Recording Started...")
                         End If
                     Catch ex As Exception
-
+                        divToUpdate.Add("message", "Unable to start recording: " & ex.Message)
                     End Try
 
                 Case "pan", "panstop"
@@ -84,6 +84,8 @@ Namespace SyvoNia
                             System.IO.File.Delete(target)
                         End If
                     Catch ex As Exception
+                        pageCommands.Add("popwarningmessage", "Unable to delete video: " & ex.Message)
+                        Exit Sub
                     End Try
                     Try
                         Dim target As String = FixPath(gExePath & "\html\captures\" & parts("file").Replace(".mp4", ".json"))
@@ -118,7 +120,7 @@ Namespace SyvoNia
 
                     functions._video_to_play = video_to_play
 
-                    divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & video_to_play & "'></iframe>")
+                    divToUpdate.Add("video_to_play", "<iframe class='embed-responsive' src='/captures/" & HttpUtility.HtmlEncode(video_to_play) & "'></iframe>")
 
                 Case "updatecam"
                     'setup variables
@@ -234,19 +236,20 @@ Namespace SyvoNia
                                 'Resize image using FFMPEG
                                 Dim inputimage As String = f.Replace(".jpg", "temp.jpg")
                                 Try
-                                    System.IO.File.Copy(f, inputimage)
+                                    System.IO.File.Copy(f, inputimage, True)
                                 Catch ex As Exception
                                     Exit Sub
                                 End Try
-                                Dim MyProcess As New Process()
-                                MyProcess.StartInfo.FileName = ffmpeg
-                                MyProcess.StartInfo.Arguments = "-loglevel quiet -y -i """ & inputimage & """ -vf scale=" & CamWidth & ":" & CamHeight & " """ & f & """"
-                                MyProcess.StartInfo.UseShellExecute = False
-                                MyProcess.StartInfo.RedirectStandardInput = False
-                                MyProcess.StartInfo.RedirectStandardOutput = False
-                                MyProcess.StartInfo.CreateNoWindow = True
-                                MyProcess.Start()
-                                MyProcess.WaitForExit(10000)
+                                Using MyProcess As New Process()
+                                    MyProcess.StartInfo.FileName = ffmpeg
+                                    MyProcess.StartInfo.Arguments = "-loglevel quiet -y -i """ & inputimage & """ -vf scale=" & CamWidth & ":" & CamHeight & " """ & f & """"
+                                    MyProcess.StartInfo.UseShellExecute = False
+                                    MyProcess.StartInfo.RedirectStandardInput = False
+                                    MyProcess.StartInfo.RedirectStandardOutput = False
+                                    MyProcess.StartInfo.CreateNoWindow = True
+                                    MyProcess.Start()
+                                    MyProcess.WaitForExit(10000)
+                                End Using
                                 Try
                                     File.Delete(inputimage)
                                 Catch ex As Exception
