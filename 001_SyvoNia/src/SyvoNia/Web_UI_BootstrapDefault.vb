@@ -58,6 +58,16 @@ Partial Public Class Web_UI_BootstrapDefault
         q = HttpUtility.ParseQueryString(queryString)
 
         If CheckUserAccess(ePAGE_ACCESS_LEVEL.SYSTEM_ADMINISTRATOR, state.UserName) Then
+            If page = "backup.html" Then
+                If q("action") = "downloadfile" Then
+                    Dim filename As String = q("file")
+                    Dim backupFolder As String = BackupManager.BackupFolder(False)
+                    If IsInsideFolder(backupFolder, backupFolder & filename) AndAlso File.Exists(backupFolder & filename) Then
+                        gWebServer.TCPSendFile(state, backupFolder & filename, False, True)
+                        Return ""
+                    End If
+                End If
+            End If
         Else
 
             Select Case page
@@ -109,17 +119,6 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
 
                 Case "setup.html", "backup.html", "shop.html", "runscript.html"
-                    If page = "backup.html" Then
-                        If q("action") = "downloadfile" Then
-                            Dim filename As String = q("file")
-                            Dim backupFolder As String = BackupManager.BackupFolder(False)
-                            If IsInsideFolder(backupFolder, backupFolder & filename) AndAlso File.Exists(backupFolder & filename) Then
-                                gWebServer.TCPSendFile(state, backupFolder & filename, False, True)
-                                Return ""
-                            End If
-                        End If
-                    End If
-
                     If Not CheckUserAccess(ePAGE_ACCESS_LEVEL.SYSTEM_ADMINISTRATOR, state.UserName) Then
                         functions.error_page_message = "Access Denied"
                         page = "error.html"
@@ -180,6 +179,10 @@ Partial Public Class Web_UI_BootstrapDefault
             End If
             If Not page.ToLower.EndsWith(".html") Then
                 page &= ".html"
+            End If
+            If Not IsInsideFolder(FixPath(gExePath & "\html\"), FixPath(gExePath & "\html\" & page)) Then
+                functions.error_page_message = "Access Denied"
+                page = "error.html"
             End If
         End If
 
@@ -408,11 +411,11 @@ Partial Public Class Web_UI_BootstrapDefault
                     functions.queries.Add("errorcode", "404")
                     pageHtml = IO.File.ReadAllText(fe)
                 Else
-                    Return "Error processing HTML file " & fn & "->" & ex.Message
+                    Return "Error processing HTML file " & HttpUtility.HtmlEncode(page) & "->" & "File not found"
                 End If
             Catch ex As Exception
                 WriteMon("Error", "Processing HTML file " & fn & "->" & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
-                Return "Error processing HTML file " & fn & "->" & ex.Message
+                Return "Error processing HTML file " & HttpUtility.HtmlEncode(page) & "->" & "Unable to read file"
             End Try
 
             If pageHtml = "" Then
