@@ -33,6 +33,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
             Dim l = New Global_Utils.LinuxCommand
             Dim Status = l.Execute("./check_passwd", ShellQuote(toolsuser) & " " & ShellQuote(toolspassword), True)
+            toolspassword = ""
 
             If Status = 0 Then
                 last_authorized = Now
@@ -103,7 +104,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
                 If web_enabled = True Then
                     Dim u = New Users
-                    u.username = "default"
+                    u.username = newuser
                     u.password = newpass
                     u.Rights = 6
                     UserList.Remove("default") ' remove web user so we can add it back with changes made
@@ -136,7 +137,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
         If parts("id") = "command" Then
             If last_authorized.AddMinutes(10) > Date.Now Then
                 Dim linuxcommand As String = parts("commandtext")
-                linuxcommand = "'" & linuxcommand & "'"
+                linuxcommand = ShellQuote(linuxcommand)
 
                 Dim l = New Global_Utils.LinuxCommand
                 Dim Status = l.Execute("./run_command.sh", linuxcommand, True)
