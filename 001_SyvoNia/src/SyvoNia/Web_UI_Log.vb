@@ -464,6 +464,7 @@ Public Class Web_UI_Log
                     sb_tab.Append(jtb.Build)
                     sb_tab.Append("<br>")
                     Dim jcbr As New clsJQuery.jqCheckBox("cb_regex", "Regular Expression", PAGE_NAME, True, False)
+                    jcbr.checked = Log_Entry_Regex
                     sb_tab.Append(jcbr.Build)
                     sb_tab.Append("</td>")
 
