@@ -210,15 +210,13 @@ Partial Public Class Web_UI_BootstrapDefault
                                         EventManager.RemoveEvent(ev.evRef)
                                     Next
 
-                                    ' Refresh is queued only when the group had events to remove.
-                                    pageCommands.Add("REFRESH", "TRUE")
-
                                 Catch ex As Exception
 
                                 End Try
                             End If
                         End If
                         Dim delGroup As EventGroup = EventManager.GetEvGroup(ref)
+                        pageCommands.Add("REFRESH", "TRUE")
                     End If
 
                 Catch ex As Exception
