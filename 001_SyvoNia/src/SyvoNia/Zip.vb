@@ -119,7 +119,7 @@ Namespace SyvoNia
                 Instream = New ICSharpCode.SharpZipLib.Zip.ZipInputStream(System.IO.File.OpenRead(filename))
             Catch ex As Exception
                 Global_Utils.WriteMon("Error", "Error setting up input stream for " & filename & ", " & ex.Message)
-
+                Exit Sub
             End Try
 
             Try
@@ -210,6 +210,7 @@ Namespace SyvoNia
                                 Catch ex As Exception
                                     Global_Utils.WriteMon("Error", "Zip Read exception: " & ex.Message)
                                     ' A read failure stops the whole archive, not only this entry.
+                                    Outstream.Close()
                                     Instream.Close()
                                     Exit Sub
                                 End Try
@@ -224,6 +225,10 @@ Namespace SyvoNia
                             Outstream.Close()
                         Catch ex As Exception
                             Global_Utils.WriteMon("Error", "Error processing file " & ZipEntry.Name & ", size is " & size.ToString & ", and error is " & ex.Message)
+                            Try
+                                Outstream.Close()
+                            Catch
+                            End Try
                         End Try
 
                         ' set the output file date/time stamp accordingly
