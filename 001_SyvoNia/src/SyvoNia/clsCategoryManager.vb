@@ -264,7 +264,7 @@ Class clsCategoryManager
             Console.WriteLine("error in GetCategoriesForDevice:" & ex.Message)
         End Try
 
-        Return New String(0) {}
+        Return New String() {}
 
     End Function
 
@@ -462,9 +462,9 @@ Class clsCategoryManager
         Try
             For Each element As KeyValuePair(Of String, category) In AllCategories
                 Try
-                    ' The key is the untrimmed name in upper case while Name is trimmed, so
-                    ' "Lights " and "Lights" get different keys.
-                    If element.Key.ToUpper = CategoryName.ToUpper Then
+                    ' The key is the trimmed name in upper case, matching Name, so
+                    ' "Lights " and "Lights" share one key.
+                    If element.Key.ToUpper = CategoryName.Trim.ToUpper Then
                         duplicate = True
                         Exit For
                     End If
@@ -472,7 +472,7 @@ Class clsCategoryManager
                 End Try
             Next
             If Not duplicate Then
-                AllCategories.TryAdd(CategoryName.ToUpper, cat)
+                AllCategories.TryAdd(CategoryName.Trim.ToUpper, cat)
                 ' A duplicate returns an empty string, and the file is still rewritten below.
                 response = cat.guid
             End If
@@ -515,6 +515,7 @@ Class clsCategoryManager
             AllCategories.TryRemove(name.ToUpper, Nothing)
             SaveCategories()
         Catch
+            Return False
         End Try
 
         Return True
@@ -533,6 +534,7 @@ Class clsCategoryManager
                         ' The entry is re-added under newname in upper case, with Name set
                         ' untrimmed. Returning right after stops the enumeration over the changed
                         ' dictionary.
+                        If newname.ToUpper <> element.Key AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
                         AllCategories.TryRemove(oldname.ToUpper, cat)
                         If cat Is Nothing Then Return False
                         cat.Name = newname
@@ -563,11 +565,11 @@ Class clsCategoryManager
                 Try
                     If element.Value.guid.ToLower = guid.ToLower Then
                         found = True
-                        ' The entry is removed by Name.ToUpper, so this only works while the key
-                        ' still equals the upper-cased Name. After SetNameForCategoryByGUID, or
-                        ' with a key stored with spaces, the remove finds nothing and the method
-                        ' returns False.
-                        AllCategories.TryRemove(element.Value.Name.ToUpper, cat)
+                        ' The entry is removed by its own key, so this also works after
+                        ' SetNameForCategoryByGUID has changed Name. A new name already used by
+                        ' another category returns False without changing anything.
+                        If newname.ToUpper <> element.Key AndAlso AllCategories.ContainsKey(newname.ToUpper) Then Return False
+                        AllCategories.TryRemove(element.Key, cat)
                         If cat Is Nothing Then Return False
                         cat.Name = newname
                         AllCategories.TryAdd(newname.ToUpper, cat)
