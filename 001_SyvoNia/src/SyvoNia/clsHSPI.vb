@@ -576,7 +576,7 @@ Again:
 
                         sName = pio.Name
                         sInstance = pio.InstanceName
-                        If sName = PlugName.Trim And sInstance = pio.InstanceName Then
+                        If sName = PlugName.Trim And sInstance = InstanceName Then
                             Found = False
                             For i = 0 To autolist.Count - 1
                                 If sName = autolist.Item(i).pluginName And sInstance = autolist.Item(i).instanceName Then
@@ -1251,6 +1251,7 @@ load_next:
         End Sub
 
         Private CheckInterfacesBusy As Boolean
+        Private ReadOnly CheckInterfacesLock As New Object
 
         Public Sub CheckInterfaces() Implements IAppCallbackAPI.CheckInterfaces
             Dim pio As AbstractPluginHolder
@@ -1262,8 +1263,10 @@ load_next:
                 fDEBUG_PI_CALLS("Plugin CheckInterfaces Cancelled")
                 Exit Sub
             End If
-            If CheckInterfacesBusy Then Exit Sub
-            CheckInterfacesBusy = True
+            SyncLock CheckInterfacesLock
+                If CheckInterfacesBusy Then Exit Sub
+                CheckInterfacesBusy = True
+            End SyncLock
 
             If PluginUtil.IOobjsPending IsNot Nothing Then
                 e = PluginUtil.IOobjsPending.Count
@@ -1396,7 +1399,7 @@ load_next:
                                 End If
                             Else
                                 WriteMon("Warning", "Cannot access remote plugin " & pio.PluginName)
-                                Exit For
+                                Continue For
                             End If
                         End If
                     End If
@@ -3011,7 +3014,7 @@ load_next:
                 Try
                     vobj = ass.CreateInstance(vstrClassName, False, Reflection.BindingFlags.CreateInstance, Nothing, vArgs, Nothing, Nothing)
                 Catch ex As Exception
-                    errorMessage &= "Error, Creating plugin instance: " & vstrAssemblyName & "->" & ex.Message & "->" & ex.InnerException.Message
+                    errorMessage &= "Error, Creating plugin instance: " & vstrAssemblyName & "->" & ex.Message & "->" & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, "")
                     Return Nothing
                 End Try
 
