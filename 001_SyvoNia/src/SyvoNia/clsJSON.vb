@@ -201,11 +201,11 @@ Public Class clsJSON
                                 If StringIsNullOrEmpty(cameraadminnewpassword) Then
                                 Else
                                     Dim client As New WebClient()
-                                    client.Credentials = New System.Net.NetworkCredential(camerausername, cameraadminnewpassword)
+                                    client.Credentials = New System.Net.NetworkCredential(camerausername, cameraspassword)
                                     client.Headers.Add(HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Dim response As String = ""
                                     Try
-                                        response = client.DownloadString("http://" & fdesc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & cameraspassword & "&at_newrolename=admin&at_userid=1")
+                                        response = client.DownloadString("http://" & fdesc.CamIPAdd & "/hy-cgi/user.cgi?cmd=edituser&at_username=admin&at_newpassword=" & cameraadminnewpassword & "&at_newrolename=admin&at_userid=1")
                                     Catch aex As Exception
                                         WriteMon("Error", "Attempting to set password to camera: " & aex.Message)
                                         Continue For
@@ -290,7 +290,7 @@ Public Class clsJSON
                                     client2.Headers.Add(HttpRequestHeader.UserAgent, "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
                                     Dim response2 As String = ""
                                     Try
-                                        response2 = client2.DownloadString("http://" & fdesc.CamIPAdd & "/hy-cgi/device.cgi?cmd=chgdevicename&devname=" & camname)
+                                        response2 = client2.DownloadString("http://" & fdesc.CamIPAdd & "/hy-cgi/device.cgi?cmd=chgdevicename&devname=" & Uri.EscapeDataString(camname))
                                     Catch aex As Exception
                                         WriteMon("Error", "Attempting to set camera name to camera: " & aex.Message)
                                         Continue For
@@ -798,6 +798,7 @@ Public Class clsJSON
                 End If
             End If
         Catch ex As Exception
+            Return "{ ""Response"":""Error, setting device status:" & ex.Message & """ }"
         End Try
 
         Return "{ ""Response"":""ok"" }"
@@ -953,10 +954,10 @@ Public Class clsJSON
             If (sRef <> "") Then
                 Dim hs As DeviceClass
                 hs = CType(DeviceListSync("K" & sRef), DeviceClass)
-                If (CheckUserHasAccess(user, hs.HSUserAccess) = False) Then
-                    Return "{ ""Response"":""Error, controlling device by label, user does not have access to device"" }"
-                End If
                 If hs IsNot Nothing Then
+                    If (CheckUserHasAccess(user, hs.HSUserAccess) = False) Then
+                        Return "{ ""Response"":""Error, controlling device by label, user does not have access to device"" }"
+                    End If
                     Dim dcAPI As HomeSeerAPI.CAPI.CAPIControl
                     dcAPI = GetDeviceCAPIControlMatch(hs, sLabel, "", "", "")
                     If dcAPI IsNot Nothing Then
@@ -986,6 +987,9 @@ Public Class clsJSON
                         WriteMon("Warning", "JSON controldevicebyvalue ref " & sRef & " value/label " & sLabel & " not found")
                         result = "{ ""Response"":""Error, controlling device, value/label not found"" }"
                     End If
+                Else
+                    WriteMon("Warning", "JSON controldevicebylabel ref " & sRef & " not found")
+                    result = "{ ""Response"":""Error, controlling device, not found"" }"
                 End If
             End If
         Catch ex As Exception
@@ -1012,7 +1016,7 @@ Public Class clsJSON
                         If dcAPI IsNot Nothing Then
                             'Save the current control value so we can use it a little later
                             Dim initialval As Double = hs.HSdevValue
-                            dcAPI.ControlValue = Convert.ToInt32(sValue)
+                            dcAPI.ControlValue = ParseDouble(sValue)
                             dcAPI.ControlString = sString
                             Console.WriteLine("CONTROL STRING FROM JSON: " & sString)
                             If source = "" Then
@@ -1105,6 +1109,7 @@ Public Class clsJSON
                 For Each de In DeviceListSync
                     hs = de.Value
                     If Not (hs Is Nothing) Then
+                        If Not CheckUserHasAccess(user, hs.HSUserAccess) Then Continue For
                         If SyvoNia.Global_Vars.bLocationFirst Then
                             l = hs.HSLocation & " " & hs.HSLocation2 & " " & hs.HSName & hs.HSRef.ToString
                         Else
@@ -1296,6 +1301,8 @@ Public Class clsJSON
                         'This is not a device in our ref list
                         val = False
                     End If
+                Else
+                    val = CheckUserHasAccess(user, hs.HSUserAccess)
                 End If
 
                 If val = True Then
@@ -1386,7 +1393,7 @@ Public Class clsJSON
                                 For Each ch As Integer In hs.HSAssociatedDevices
 
                                     Dim ds As DeviceClass = GetDeviceByRef(ch)
-                                    If ds IsNot Nothing Then
+                                    If ds IsNot Nothing AndAlso CheckUserHasAccess(user, ds.HSUserAccess) Then
                                         Dim det2 As device_datav2 = BuildDeviceV2(ds)
                                         det.children.Add(det2)
                                     End If
@@ -1479,9 +1486,11 @@ Public Class clsJSON
                 If Not (hs Is Nothing) Then
 
                     If voice_only Then
+                        val = False
                         If (hs.dvMISC_Check(CType(4194304, HomeSeerAPI.Enums.dvMISC)) = True Or hs.dvMISC_Check(CType(8388608, HomeSeerAPI.Enums.dvMISC)) = True) Then
                             val = True
                             If source <> "" Then
+                                val = False
                                 If (source.ToLower = "google" And hs.dvMISC_Check(CType(4194304, HomeSeerAPI.Enums.dvMISC)) = True) Then val = True
                                 If (source.ToLower = "echosh" And hs.dvMISC_Check(CType(8388608, HomeSeerAPI.Enums.dvMISC)) = True) Then val = True
                             Else
@@ -1961,7 +1970,7 @@ Public Class clsJSON
             End If
             Return result
         Catch ex As Exception
-
+            Return "{ ""header"": { ""messageId"": """ & Guid.NewGuid.ToString & """, ""namespace"": ""Alexa.ConnectedHome.Control"", ""name"": ""DriverInternalError"", ""payloadVersion"": ""2""  },  ""payload"": { ""code"": ""INTERNAL_ERROR"",  ""description"": ""Error controlling device""     } }"
         End Try
     End Function
 
