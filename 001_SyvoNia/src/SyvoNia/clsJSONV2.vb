@@ -29,6 +29,7 @@ Public Class clsJSONV2
     Catch ex As Exception
       Console.WriteLine("Error in HandleV2Post: " & ex.Message)
     End Try
+    Return "{ ""Response"":""Error, bad request"" }"
   End Function
 
   Public Shared Function HandleV2Query(ByRef state As Scheduler.StateObject, ByVal query As String) As String
@@ -69,6 +70,7 @@ Public Class clsJSONV2
     Catch ex As Exception
       Return "{ ""Response"":""Error, with log request"" }"
     End Try
+    Return "{ ""Response"":""Error, with log request"" }"
   End Function
   Private Shared Function getplugins(ByRef state As Scheduler.StateObject, parts() As String) As String
     Dim i As Integer
@@ -143,9 +145,9 @@ Public Class clsJSONV2
           Dim plugs As ArrayList = New ArrayList
           For i = 0 To gHSPI.TifList.Count - 1
             Dim plug As Plugin = GetPlugin(i)
-            ' id was lowercased with the link, so this case-sensitive comparison only matches an
-            ' add-on whose Id is lowercase.
-            If plug.Id = id Then
+            ' id was lowercased with the link, so the comparison ignores case; entries whose info
+            ' could not be read are skipped.
+            If plug IsNot Nothing AndAlso String.Equals(plug.Id, id, StringComparison.OrdinalIgnoreCase) Then
               json = Newtonsoft.Json.JsonConvert.SerializeObject(plug, settings)
               Return json
             End If
@@ -198,7 +200,7 @@ Public Class clsJSONV2
         Next
       Else
         For Each kvp As KeyValuePair(Of String, Dictionary(Of String, String)) In gJUIFeaturePages
-          If kvp.Key = plugin_id Then
+          If String.Equals(kvp.Key, plugin_id, StringComparison.OrdinalIgnoreCase) Then
             For Each kvp2 As KeyValuePair(Of String, String) In kvp.Value
               Dim ph As New PageHeader
               ph.Id = kvp2.Key
