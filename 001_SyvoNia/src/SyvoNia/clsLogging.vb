@@ -721,7 +721,7 @@ Friend Class clsLogging
 
         If Web_UI_Log_Globals.Log_ErrorCode > 0 Then ErrorCodeMin = Web_UI_Log_Globals.Log_ErrorCode
 
-        If StartPoint = #1/1/1900# And EndPoint = #12/31/2999# And MinPri = -1 And MaxPri = -1 And StringIsNullOrEmpty(Web_UI_Log_Globals.Log_Type) And ErrorCodeMin < 0 And StringIsNullOrEmpty(Web_UI_Log_Globals.Log_Entry_Text) Then
+        If StartPoint = #1/1/1900# And EndPoint = #12/31/2999# And MinPri = -1 And MaxPri = -1 And StringIsNullOrEmpty(Web_UI_Log_Globals.Log_Type) And StringIsNullOrEmpty(Web_UI_Log_Globals.Log_From) And ErrorCodeMin < 0 And StringIsNullOrEmpty(Web_UI_Log_Globals.Log_Entry_Text) Then
             'all entries set, the user wants all entries
             AllItems = True
         End If
@@ -1078,6 +1078,7 @@ Friend Class clsLogging
         If LaunchThread Then
             CheckLenThread = New Thread(AddressOf CheckLen_Proc)
             CheckLenThread.Name = "Logging Class CheckLen"
+            CheckLenThread.IsBackground = True
             CheckLenThread.Start()
         End If
 
