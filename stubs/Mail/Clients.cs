@@ -175,8 +175,8 @@ namespace Limilabs.Client.POP3
             using (var s = client.GetStream(number - 1, true)) return Bytes(s);
         }
 
-        /// <summary>Marks the message with the 1-based number for deletion (done when the session closes).</summary>
-        public void DeleteMessageByNumber(int number) => client.DeleteMessage(number - 1);
+        /// <summary>Marks the message with the unique id for deletion (done when the session closes).</summary>
+        public void DeleteMessageByUID(string uid) => client.DeleteMessage(IndexOfUid(uid));
     }
 }
 
@@ -205,10 +205,10 @@ namespace Limilabs.Client.IMAP
             using (var s = client.Inbox.GetStream(new UniqueId((uint)uid))) return Bytes(s);
         }
 
-        /// <summary>Deletes the message with the 1-based number from the open folder.</summary>
-        public void DeleteMessageByNumber(int number)
+        /// <summary>Deletes the message with the UID from the open folder.</summary>
+        public void DeleteMessageByUID(long uid)
         {
-            client.Inbox.AddFlags(number - 1, MessageFlags.Deleted, true);
+            client.Inbox.AddFlags(new UniqueId((uint)uid), MessageFlags.Deleted, true);
             client.Inbox.Expunge();
         }
     }

@@ -52,11 +52,11 @@ Namespace SyvoNia
 
                     If gEmailUseGmail Then
                         imap.SelectInbox()
-                        ' Server message numbers are one-based, so position 0 becomes message 1.
-                        ' gmlist itself is not changed here.
-                        imap.DeleteMessageByNumber(index + 1)
+                        ' The UID stored on the entry locates the message, so this does not depend
+                        ' on server numbering. gmlist itself is not changed here.
+                        imap.DeleteMessageByUID(CLng(gmlist.Item(index).UID))
                     Else
-                        pop3.DeleteMessageByNumber(index + 1)
+                        pop3.DeleteMessageByUID(gmlist.Item(index).UID)
                     End If
 
                 Else
@@ -65,7 +65,7 @@ Namespace SyvoNia
                 CloseConnection()
             End SyncLock
         Catch ex As Exception
-
+            WriteMon("Error", "Deleting email: " & ex.Message)
         End Try
     End Sub
 
@@ -144,7 +144,7 @@ Namespace SyvoNia
             retpos = InStr(1, sFrom, "<")
             If retpos <> 0 Then
                 sFrom = Mid(sFrom, retpos + 1)
-                sFrom = Left(sFrom, Len(sFrom) - 1)
+                sFrom = Left(sFrom, InStr(sFrom & ">", ">") - 1)
             End If
 
             Return sFrom
@@ -220,7 +220,7 @@ Namespace SyvoNia
 
     ''' <summary>
     ''' Runs forever and exits only when gInShutDown is seen at the top of a pass. The first pass
-    ''' only records existing messages. Later passes send each new message to HandlePOP once.
+    ''' that connects only records existing messages. Later passes send each new message to HandlePOP once.
     ''' </summary>
     Public Sub CheckMailThread()
         Dim i, index As Integer
@@ -269,6 +269,7 @@ Namespace SyvoNia
                 ' The lock is held across the whole fetch so GetMessageText or MessageDelete
                 ' cannot swap the client mid-loop.
                 SyncLock (POPLock)
+                    Try
                     Connected = OpenConnection()
                     If Not Connected Then GoTo CleanUp
 
@@ -415,6 +416,10 @@ Namespace SyvoNia
 
 CleanUp:
                     CloseConnection()
+                    Catch
+                        CloseConnection()
+                        Throw
+                    End Try
 
                 End SyncLock
 
@@ -426,6 +431,7 @@ CleanUp:
                         If email Is Nothing Then Continue For
                         email.handled = True
                     Next
+                    If Connected Then first = False
                 Else
                     For i = 0 To gmlist.Count - 1
                         email = gmlist.Item(i)
@@ -442,7 +448,6 @@ CleanUp:
 
 
 wait:
-                first = False
                 tNow = Now
                 ' Sleeps in 1 s steps until gPOPCheckTime minutes have passed; a value of 5 means
                 ' one check about every 5 minutes. With 0 or less this loop never exits.
@@ -456,8 +461,17 @@ wait:
                     End If
                 Loop
 
+            Catch ex As System.Threading.ThreadAbortException
+                Throw
             Catch ex As Exception
-
+                WriteMon("Error", "Checking email: " & ex.Message)
+                tNow = Now
+                Do
+                    aevent.WaitOne(1000)
+                    If gPOPCheckTime > 0 Then
+                        If Now.Subtract(tNow).TotalMinutes >= gPOPCheckTime Then Exit Do
+                    End If
+                Loop
             End Try
 
         Loop
