@@ -401,20 +401,23 @@ Public Class clsREMSpeech
                     If u.username = user And u.password = pw And ((u.Rights And 8) = 8 Or (u.Rights And 2) = 2) Then valid_user = True : Exit While
                 End While
 
-                If gNoPW192 Then
+                Dim realaddr As String = CurrentClient.ipaddress
+                If realaddr.Contains(":") Then realaddr = realaddr.Substring(0, realaddr.IndexOf(":"))
+                If gNoPW192 AndAlso Not String.IsNullOrEmpty(realaddr) Then
                     Try
                         Dim k As Int16 = 0
-                        If Global_Utils.SameSubnet(gHostIP, Global_Utils.NetMask2IPPrefix(gHostSubnetMask), ipaddr) Then
+                        If Global_Utils.SameSubnet(gHostIP, Global_Utils.NetMask2IPPrefix(gHostSubnetMask), realaddr) Then
                             GoTo Validated
                         End If
-                        If gWebSubnets Is Nothing OrElse gWebSubnets.Trim = "" Then GoTo Validated
-                        Dim allowableSubnets() As String = Split(gWebSubnets, ",")
-                        For k = 0 To UBound(allowableSubnets)
-                            Dim sa As Array = Global_Utils.FixSubnet(allowableSubnets(k))
-                            If SameSubnet(sa(cFixSubnetEnums.cSubNet_const), sa(cFixSubnetEnums.cNetworkPrefix_const), ipaddr) Then
-                                GoTo Validated
-                            End If
-                        Next
+                        If gWebSubnets IsNot Nothing AndAlso gWebSubnets.Trim <> "" Then
+                            Dim allowableSubnets() As String = Split(gWebSubnets, ",")
+                            For k = 0 To UBound(allowableSubnets)
+                                Dim sa As Array = Global_Utils.FixSubnet(allowableSubnets(k))
+                                If SameSubnet(sa(cFixSubnetEnums.cSubNet_const), sa(cFixSubnetEnums.cNetworkPrefix_const), realaddr) Then
+                                    GoTo Validated
+                                End If
+                            Next
+                        End If
                     Catch ex As Exception
                         WriteMon("Error", "Error determining local subnet status of " & ipaddr & " in Speaker Connect, " & ex.Message)
                         Return "Error determining local subnet status of " & ipaddr & " in Speaker Connect, " & ex.Message
@@ -805,7 +808,7 @@ Validated:
         Public txt As String
         Public host As String
     End Class
-    Private ClientSpeechQ As New Queue
+    Private ClientSpeechQ As Queue = Queue.Synchronized(New Queue)
     Private WithEvents ClientSpeechTimer As New Timers.Timer
 
     Public Sub SpeakFromClient(ByVal txt As String, ByVal host As String) ' created for client (mciSendString) calls
@@ -822,11 +825,13 @@ Validated:
     Private Sub ClientSpeechTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ClientSpeechTimer.Elapsed
 
         ClientSpeechTimer.Enabled = False
-        Try
-            Dim cq As ClientSpeechItem = CType(ClientSpeechQ.Dequeue, ClientSpeechItem)
-            hsiface.Speak(cq.txt, False, cq.host)
-        Catch ex As Exception
-        End Try
+        Do While ClientSpeechQ.Count > 0
+            Try
+                Dim cq As ClientSpeechItem = CType(ClientSpeechQ.Dequeue, ClientSpeechItem)
+                hsiface.Speak(cq.txt, False, cq.host)
+            Catch ex As Exception
+            End Try
+        Loop
 
     End Sub
 
@@ -996,11 +1001,16 @@ Validated:
         End Try
 
         If txt.StartsWith("/") Then
-            Dim processStartInfo As New ProcessStartInfo("./play_audio.sh", "'" & txt.Replace("'", "") & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            Using CmdProcess As Diagnostics.Process = Process.Start(processStartInfo)
-                Dim output As String = CmdProcess.StandardOutput.ReadToEnd()
-                CmdProcess.WaitForExit()
-            End Using
+            Try
+                Dim processStartInfo As New ProcessStartInfo("./play_audio.sh", "'" & txt.Replace("'", "") & "'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                Using CmdProcess As Diagnostics.Process = Process.Start(processStartInfo)
+                    Dim output As String = CmdProcess.StandardOutput.ReadToEnd()
+                    CmdProcess.WaitForExit()
+                End Using
+            Catch ex As Exception
+                WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Error playing audio using play_audio.sh: " & ex.Message)
+                Return speak_error_values.SP_OTHER
+            End Try
         Else
             ' testing speak wrapper, should move to a specific interface later but there is no way to be thread safe with the linux implementation
             ' as we need to wait on the external app to speak.
