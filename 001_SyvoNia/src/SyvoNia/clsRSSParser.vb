@@ -105,7 +105,7 @@ Public Class clsRSSParser
             ' A text node reuses the parent, content and name saved when its element was
             ' interpreted. This relies on ProcessChild interpreting an element before its
             ' children.
-            If NName.Trim.ToLower = "#text" Then
+            If NName.Trim.ToLower = "#text" OrElse NName.Trim.ToLower = "#cdata-section" Then
                 PName = PreTable
                 InnerXML = PreInnerXML
                 NName = PreName
