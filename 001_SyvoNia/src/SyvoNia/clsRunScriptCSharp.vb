@@ -33,8 +33,6 @@ Namespace SyvoNia
     Public cached_host As Boolean = False
     Public running As Boolean
     Public abort_now As Boolean
-    Private Shared ScrActiveLock As New Object
-    Private Shared ScrActive(40) As String
     Public MREV_Run As New ManualResetEvent(True)
     Public MREV_Done As New ManualResetEvent(False)
 
@@ -185,8 +183,8 @@ Namespace SyvoNia
                         End If
                         Dim sRefs() As String = Split(sScriptingReferences(i), ";")
                         oneNameSpace = sRefs(0)
-                        coding.Append("using " & sRefs(0) & ";" & vbCrLf)
                         CSScript.Evaluator.ReferenceAssembly(sRefs(1))
+                        coding.Append("using " & sRefs(0) & ";" & vbCrLf)
                     End If
                 Catch ex As Exception
                     WriteMon("Warning", "C# scripting, could not add assembly referenced from settings.ini (item is case sensitive): " & oneNameSpace, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -243,6 +241,7 @@ Namespace SyvoNia
         tmp = tmp.Replace("(", "")
         tmp = tmp.Replace(")", "")
         Dim p1_start As Integer = tmp.IndexOf("""")
+        If p1_start < 0 Then Exit Sub
         Dim p1_end As Integer = tmp.IndexOf("""", p1_start + 1)
         _func = tmp.Substring(p1_start + 1, p1_end - p1_start - 1)
         p1_start = tmp.IndexOf("""", p1_end + 1)
@@ -275,7 +274,7 @@ Namespace SyvoNia
                     Catch ex As Exception
                     End Try
                     Dim found As Boolean = False
-                    SyncLock ScrActiveLock
+                    SyncLock Global_Vars2.gScrActiveLock
                         For i = 0 To 40
                             If Global_Vars2.gScrActive(i) = "" Then
                                 found = True
@@ -286,12 +285,12 @@ Namespace SyvoNia
                             WriteMon("Error", "Too many scripts running, cannot run script: " & _name, "", 0, "HomeSeer", 0, True, 0, 0)
                             WriteMon("Warning", "The following scripts are running: ", "", 0, "HomeSeer", 0, True, 0, 0)
                             For i = 0 To 40
-                                WriteMon("Script", ScrActive(i), "", 0, "HomeSeer", 0, True, 0, 0)
+                                WriteMon("Script", Global_Vars2.gScrActive(i), "", 0, "HomeSeer", 0, True, 0, 0)
                             Next
                             running = False
                             GoTo script_done
                         End If
-                        ScrActive(i) = _name
+                        Global_Vars2.gScrActive(i) = _name
                     End SyncLock
                     If _script Is Nothing Then
                     Else
