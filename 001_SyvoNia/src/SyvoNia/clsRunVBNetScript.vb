@@ -168,7 +168,7 @@ Namespace SyvoNia
                     'Add Script specified Imports statements
                     Dim sLines() As String = scr.Split(vbLf)
                     For i = 0 To sLines.Count - 1
-                        If sLines(i).ToLower.Contains("imports") Then
+                        If sLines(i).Trim.ToLower.StartsWith("imports ") Then
                             sc.Append(sLines(i) & vbCrLf)
                             sLines(i) = ""
                         End If
@@ -228,14 +228,19 @@ Namespace SyvoNia
         End Sub
         ''' <summary>
         ''' Parses a name like file.vb("Func","arg"): _name becomes "file.vb", _func "Func" and
-        ''' _parm1 "arg". Only a "(" after the last "/" counts. With no "(", _func and _parm1 keep
+        ''' _parm1 "arg". Only a "(" after the last "/" before the first double quote counts. With no "(", _func and _parm1 keep
         ''' their current values. All parentheses are stripped, and at least four double quotes are
         ''' required; otherwise Substring gets a negative length and throws.
         ''' </summary>
         Private Sub ExtractParms()
             Dim parms As String = ""
             Dim index, index2, indexStart As Integer
-            indexStart = _name.LastIndexOf("/")
+            Dim quotePos As Integer = _name.IndexOf("""")
+            If quotePos >= 0 Then
+                indexStart = _name.Substring(0, quotePos).LastIndexOf("/")
+            Else
+                indexStart = _name.LastIndexOf("/")
+            End If
             If indexStart > 0 Then
                 'do nothing
             Else
