@@ -116,9 +116,9 @@ Partial Public Class clsVR
         For idx As Integer = 0 To words.Count - 1
             If IsANumber(words(idx), False) Then
                 If idx + 2 < words.Count Then
-                    ' Three words where the third is a number and the middle one is not "at"
-                    ' become hour:minutes. The minutes come from the last two words read together.
-                    If IsANumber(words(idx + 2), False) And words(idx + 1) <> "at" Then
+                    ' Three words where the middle and third are numbers too and the middle one is
+                    ' not "at" become hour:minutes. The minutes come from the last two words read together.
+                    If IsANumber(words(idx + 2), False) And IsANumber(words(idx + 1), False) And words(idx + 1) <> "at" Then
                         words(idx) = CStr(WordToNumber(words(idx), False)) & ":" & CStr(WordToNumber(words(idx + 1) & " " & words(idx + 2), False))
                         words(idx + 1) = ""
                         words(idx + 2) = ""
@@ -179,7 +179,7 @@ Partial Public Class clsVR
                         ' commands, 91xxx are reminders and 93001 is cancel.
                         Select Case strParse
                             Case "cancel" : i = 93001
-                            Case "turn", "shut", "lock", "unlock", "open", "close" : i = 90000 : If phrase.Contains("for") Then i = 90021
+                            Case "turn", "shut", "lock", "unlock", "open", "close" : i = 90000 : If words.Contains("for") Then i = 90021
                             Case "set", "cet", "dim", "bright", "brighten", "increase", "decrease", "raise", "lower", "change" : i = 90001
                             Case "on", "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
                                 i = 90041 : If phrase.Contains("remind") Or phrase.Contains("reminder") Or phrase.Contains("remind me") Then
