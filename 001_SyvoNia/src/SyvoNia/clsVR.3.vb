@@ -118,8 +118,12 @@ Partial Public Class clsVR
 										sro.DeviceName = y
 										sro.ResponseType = eResponseType.MULTIPLE_CANCELLED_DEVICE_NAMES
 										found_it = False
+									Else
+										found_it = False
 									End If
 								End If
+							Else
+								found_it = False
 							End If
 M1:
 							If found_it Then
