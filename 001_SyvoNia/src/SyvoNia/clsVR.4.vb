@@ -187,13 +187,13 @@ Partial Public Class clsVR
                             i += 1
                         Loop Until i > 2
                         If found_indirect Then
-                            ' This call gets the lowercased phrase; the other two calls get the
-                            ' phrase as given.
+                            ' This call and the next one get the lowercased phrase; the third
+                            ' call gets the phrase as given.
                             match_found = Qualify_The_Match(devices, p_phrase_lower, new_name)
                             If match_found = False Then sro.ResponseType = eResponseType.DEVICE_NOT_FOUND
                         Else
                             If new_name.DeviceCount > 1 Then
-                                match_found = Qualify_The_Match(devices, parsed_phrase, new_name)
+                                match_found = Qualify_The_Match(devices, p_phrase_lower, new_name)
                             Else
                                 match_found = True
                             End If
@@ -201,7 +201,9 @@ Partial Public Class clsVR
                     Case Else
                         ' Only DeviceCount is read afterwards: 1 is a match, more than 1 is
                         ' ambiguous, 0 is not found.
+                        Dim prior_count As Integer = new_name.DeviceCount
                         Qualify_The_Match(devices, parsed_phrase, new_name)
+                        If new_name.DeviceCount = 0 AndAlso prior_count = 1 AndAlso new_name.ComboIndex <> 4 Then new_name.DeviceCount = 1
                         If new_name.DeviceCount = 1 Then
                             match_found = True
                         Else
@@ -209,6 +211,7 @@ Partial Public Class clsVR
                                 match_found = False
                                 sro.ResponseType = eResponseType.MULTIPLE_DEVICE_NAMES
                             Else
+                                match_found = False
                                 sro.ResponseType = eResponseType.DEVICE_NOT_FOUND
                             End If
                         End If
@@ -219,9 +222,8 @@ Partial Public Class clsVR
             If match_found Then
                 sro.ResponseType = eResponseType.DEVICE_TRIGGER_SUCCESS
                 match = True
-                ' String.Replace is case-sensitive and replaces every occurrence, so only text
-                ' whose case equals the stored name is rewritten.
-                parsed_phrase = parsed_phrase.Replace(new_name.Name, "DVREF:" & new_name.Ref.ToString)
+                ' The replacement ignores case and replaces every occurrence of the stored name.
+                parsed_phrase = Regex.Replace(parsed_phrase, Regex.Escape(new_name.Name), "DVREF:" & new_name.Ref.ToString, RegexOptions.IgnoreCase)
                 If new_name.Command <> "" Then
                     parsed_phrase &= " " & new_name.Command 'adds "on" or "off" at the end of ""the desk lamp" if preceded by "turn"
                 End If
@@ -488,7 +490,11 @@ Partial Public Class clsVR
                     info = Nothing
                     info = RecognitionQueue.Dequeue
                     If Not info Is Nothing Then
-                        Recognize_Microphone(info)
+                        Try
+                            Recognize_Microphone(info)
+                        Catch exItem As Exception When Not TypeOf exItem Is System.Threading.ThreadAbortException
+                            WriteMon("Warning", "In Recognition thread: " & exItem.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                        End Try
                     End If
                 End If
             Loop
@@ -500,8 +506,8 @@ Partial Public Class clsVR
             WriteMon("ASR", "Speaker Client speech recognition stopped", "", 0, "HomeSeer", 0, True, 0, 0)
 
         Catch ex As Exception                                                  '  Else the error
-            ' Any exception ends the loop, so later queued requests are not processed by this
-            ' thread.
+            ' An exception outside the processing of a single request ends the loop, so later
+            ' queued requests are not processed by this thread.
             WriteMon("Warning", "In Recognition thread: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
 
         End Try
