@@ -160,6 +160,7 @@ Partial Public Class clsVR
                                         ' The first matching trigger ends the call here, so
                                         ' phrase-ID handling, the dupe queue and SetVRState are
                                         ' all skipped and the function returns Nothing.
+                                        mDoIt = False
                                         Exit Function
                                     End If
                                 End If
@@ -309,7 +310,7 @@ Partial Public Class clsVR
                             TES.TimeVal = Now()
                             TES.Voice_CMD = mLastCommand
                             TES.Host = vData.Host
-                            TES.Phrase = mLastVRPhrase
+                            TES.Phrase = mLastCommand
                             TES.RecID = mLastCommandID
                             TES.VRFrom = Scheduler.Classes.clsEventTriggerEval_VOICEREC.enumFrom.VR_Speach
                             Trigger.TriggerEvalEnqueue(TES, False)
@@ -506,6 +507,7 @@ Confirm:
                         ElseIf vData.Phrase_ID >= 93011 And vData.Phrase_ID <= 93012 Then 'Cancel Event 1-2
                             fDEBUG_VR("Recognize_Microphone: Executing: Cancel Event")
                             gSpeech.speakdev(100, mLastVRPhrase, 1, vData.Host, 1, 1)
+                            VR_Utilities.VoiceCommandEventCancel(b, vData.Phrase_ID, mLastVRPhrase, "")
                         Else
                             fDEBUG_VR("Recognize_Microphone: Executing: Device")
                             g = VR_Utilities.VoiceCommandDevice(b, vData.Phrase_ID, mLastVRPhrase, vData.Host)
