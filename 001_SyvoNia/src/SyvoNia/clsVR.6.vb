@@ -282,6 +282,7 @@ Partial Public Class clsVR
         Dim NameCollection As New SortedList
         Dim dupekeyStart As Integer = 410000
         Dim didchange As Boolean = False
+        Dim writeFailed As Boolean = False
         Dim EventRules_BLD As String
 
 
@@ -292,6 +293,7 @@ Partial Public Class clsVR
             mGrammarCommand = mCustomGrammar 'load the existing commands to start
 
             'remove event grammar so it doesn't get re-saved
+            strip = Replace(mHost, ":", "#")
             grammarfile = "Grammar_Data_" & strip & ".hs"
             If (Not grammarfile.Contains("_Data_.hs")) Then
                 If My.Computer.FileSystem.FileExists(FixPath(gExePath & "\Grammar\" & grammarfile)) Then
@@ -341,6 +343,7 @@ Partial Public Class clsVR
                             End If
 
                             'keep track of name duplicates so word spoken event name doesn't find the duplicate
+                            Dim NameIsDupe As Boolean = False
                             Try
                                 ' SortedList.Add throws when the key already exists, and that
                                 ' exception is the duplicate test. Names are trimmed first, so
@@ -348,19 +351,22 @@ Partial Public Class clsVR
                                 NameCollection.Add(ev.Name.Trim, ev.Name) 'this is to see if the event name is duplicated for voice recognition, it also tests that the name isn't already in the collection
                             Catch ex As Exception
                                 'no need to keep duplicates in the collection, this event won't be triggered by name
+                                NameIsDupe = True
                                 If DupeWarningPresented = False Then
                                     WriteMon("Warning", "Event " & EventName(ev) & " is a duplicate event name to another event in the system. This event cannot be triggered by speaking the event name.")
                                     DupeWarningPresented = True
                                 End If
                             End Try
 
-                            gGotVREventsName = True
+                            If Not NameIsDupe Then
+                                gGotVREventsName = True
 
-                            'build a rule to speak just the name of the event to trigger it
-                            EventRules_BLD &= MakeRule("RULEEvName" & RuleNum.ToString, CleanText(ev.Name.Trim), "EVREF:" & ev.evRef.ToString)
-                            RuleCollectionNames.Append(RuleRef("RULEEvName" & RuleNum.ToString) & vbCrLf)
+                                'build a rule to speak just the name of the event to trigger it
+                                EventRules_BLD &= MakeRule("RULEEvName" & RuleNum.ToString, CleanText(ev.Name.Trim), "EVREF:" & ev.evRef.ToString)
+                                RuleCollectionNames.Append(RuleRef("RULEEvName" & RuleNum.ToString) & vbCrLf)
 
-                            RuleNum = RuleNum + 1
+                                RuleNum = RuleNum + 1
+                            End If
 
                             Dim TList = ev.Triggers.GetAllOf(Scheduler.Classes.TRIGGER_TYPE.device_voice_recognition)
 
@@ -589,7 +595,7 @@ Partial Public Class clsVR
 
 
         'only save the file if it has changed
-        If mGrammarCommand <> mPreviousGrammar Then
+        If mGrammarCommand <> mPreviousGrammar AndAlso Not ForPhone Then
             ' The delete, directory creation and write run as one unit, so concurrent builds
             ' cannot interleave partial files.
             SyncLock GrammarSaveLock
@@ -624,10 +630,11 @@ Partial Public Class clsVR
                         My.Computer.FileSystem.WriteAllText(FixPath(gExePath & "\Grammar\" & grammarfile), mGrammarCommand, False, System.Text.Encoding.Default)
 
                     Catch ex As Exception
+                        writeFailed = True
                     End Try
                 End If
 
-                If gCustomCommandsActive = False Then
+                If gCustomCommandsActive = False AndAlso Not writeFailed Then
                     ' Only the event-built grammar is cached, so a change back from custom
                     ' commands always forces a rewrite.
                     mPreviousGrammar = mGrammarCommand 'only cache the default grammar
