@@ -24,7 +24,7 @@ Partial Public Class clsVR
                     ' when entries are Nothing. VALSTR keeps the list index i, so indexes can
                     ' skip, e.g. "RULERMLabel2" carrying "IND:3".
                     sb.Append("<RULE NAME=" + Chr(34) + "RULERMLabel" & LabelCount.ToString & Chr(34) + ">" + vbCrLf)
-                    sb.Append("" & vbTab & "<P PROPNAME=" & Chr(34) & "TYPE_STRING" & Chr(34) & " VALSTR=" & Chr(34) & "IND:" & i.ToString & Chr(34) & ">" & R.Label & "</P>" + vbCrLf)
+                    sb.Append("" & vbTab & "<P PROPNAME=" & Chr(34) & "TYPE_STRING" & Chr(34) & " VALSTR=" & Chr(34) & "IND:" & i.ToString & Chr(34) & ">" & System.Security.SecurityElement.Escape(R.Label) & "</P>" + vbCrLf)
                     sb.Append("</RULE>" + vbCrLf)
                 End If
             Next
