@@ -199,7 +199,7 @@ Partial Public Class clsVR
                                         sDevCombo = sLocation2 & IIf(sLocation2 = "", "", " ") & sLocation1 & IIf(sLocation1 = "", "", " ") & sDev1Name
                                         ' add the location to the final list of options
                                         Try
-                                            If Not slDeviceNameStrings.ContainsKey(sDevCombo.Trim.ToLower) Then slDeviceNameStrings.Add(sDevCombo.Trim.ToLower, sDevCombo)
+                                            slDeviceNameStrings.Add(sDevCombo.Trim.ToLower, sDevCombo)
                                         Catch
                                             bHasDupeProb = True
                                             Continue While
@@ -373,6 +373,7 @@ Partial Public Class clsVR
 
         If gGotVRDimDevices Then
             ' New style for bright and dark
+            sMasterList.Append(sList2Rule.ToString)
             sMasterList.Append("<RULE ID=""" & 90001 & """ TOPLEVEL=""ACTIVE"">" & vbCrLf)
             sMasterList.Append("<P>" & vbCrLf)
             ' Dim phrase: an optional dim or bright word, the device, optional by or to, optional
@@ -380,7 +381,7 @@ Partial Public Class clsVR
             ' less.
             sDevRuleDimString = "<OPT>" & RuleRef("DimBrightList") & " </OPT> " & vbCrLf
             sDevRuleDimString = sDevRuleDimString & "<OPT>the </OPT> " & vbCrLf
-            sDevRuleDimString = sDevRuleDimString & RuleRef(sList1RuleName) & " " & vbCrLf
+            sDevRuleDimString = sDevRuleDimString & RuleRef(sList2RuleName) & " " & vbCrLf
             sDevRuleDimString = sDevRuleDimString & "<OPT>" & RuleRef("ByToList") & " </OPT> " & vbCrLf
             sDevRuleDimString = sDevRuleDimString & "<OPT>" & RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
             ' limit the number to 2 digits also add the word percent here
@@ -497,7 +498,7 @@ Partial Public Class clsVR
                 ' sit under a gGotVRDimDevices check, so it is always rebuilt before they use it.
                 sDevRuleDimString = RuleRef("DimBrightList") & vbCrLf
                 sDevRuleDimString = sDevRuleDimString + "<OPT>the </OPT> " + vbCrLf
-                sDevRuleDimString = sDevRuleDimString + RuleRef(sList1RuleName) + " " + vbCrLf
+                sDevRuleDimString = sDevRuleDimString + RuleRef(sList2RuleName) + " " + vbCrLf
                 sDevRuleDimString = sDevRuleDimString + "<OPT>" & RuleRef("ByToList") & " </OPT> " & vbCrLf
                 sDevRuleDimString = sDevRuleDimString + "<OPT>" & RuleRef("PlusMinusList") & " </OPT> " & vbCrLf
                 ' limit the number to 2 digits also add the word percent here
