@@ -403,7 +403,7 @@ Partial Public Class clsVR
             sl.Append("</RULE>" & vbCrLf)
         Next
         sl.Append("<RULE NAME=""RULEMinute60"">" & vbCrLf)
-        sl.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00" & i.ToString & """>oh clock</P></P>" & vbCrLf)
+        sl.Append("<P><P PROPNAME=""TYPE_STRING"" VALSTR=""MN::00"">oh clock</P></P>" & vbCrLf)
         sl.Append("</RULE>" & vbCrLf)
 
         sl.Append("<RULE NAME=""MinuteNames"">" & vbCrLf)
