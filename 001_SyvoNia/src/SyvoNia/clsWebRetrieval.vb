@@ -233,7 +233,7 @@ Public Class clsWebRetrieval
         End Try
         'All else fails, use the default encoding
         Try
-            ' Reached when no meta charset is found; Strip_Tags is not applied on this path.
+            ' Reached when no meta charset is found.
             dta = System.Text.Encoding.Default.GetString(FileContent)
         Catch
 
@@ -245,8 +245,10 @@ Public Class clsWebRetrieval
 
             End Try
 
+            If Strip_Tags Then Return StripTags(dta)
             Return dta
         Else
+            If Strip_Tags Then Return StripTags(dta)
             Return dta
         End If
 
