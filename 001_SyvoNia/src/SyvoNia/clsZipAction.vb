@@ -217,7 +217,7 @@ Public Class clsZipAction
             FDir = System.IO.Path.GetDirectoryName(sFN)
 
             'Use the current directory of the file if none was specified
-            If sDDir.Trim = "" Then
+            If sDDir Is Nothing OrElse sDDir.Trim = "" Then
                 DDir = FDir
             Else
                 'If Destination starts with a dot, treat it as a subdirectory
@@ -231,7 +231,7 @@ Public Class clsZipAction
                         DDir = System.IO.Path.GetDirectoryName(FDir & "\" & sDDir.Trim & "\")
                     End If
 
-                ElseIf InStr(sDDir, ":\") = 0 And Not sDDir.StartsWith("/") Then
+                ElseIf InStr(sDDir, ":\") = 0 And Not sDDir.StartsWith("/") And Not sDDir.StartsWith("\\") Then
                     'Otherwise, if it isn't an absolute path then assume it is a subdirectory
                     If Right(sDDir.Trim, 1) = "\" Then
                         DDir = System.IO.Path.GetDirectoryName(FDir & "\" & sDDir.Trim)
@@ -249,6 +249,7 @@ Public Class clsZipAction
         Catch ex1 As Exception
             Global_Utils.WriteMon("Error", "Error establishing destination directory. FDir and DDir are " & FDir & ", " & DDir & ", and result is " & ex1.Message)
             mvarZipError = "Error establishing destination directory. FDir and DDir are " & FDir & ", " & DDir & ", and result is " & ex1.Message
+            m_bFinished = True
             Exit Sub
         End Try
 
@@ -273,6 +274,7 @@ Public Class clsZipAction
         Catch ex3 As Exception
             Global_Utils.WriteMon("Error", "Error setting up input stream for " & sFN & ", " & ex3.Message)
             mvarZipError = "Error setting up input stream for " & sFN & ", " & ex3.Message
+            m_bFinished = True
             Exit Sub
         End Try
 
@@ -387,6 +389,7 @@ Public Class clsZipAction
                         Catch ex9 As Exception
                             Global_Utils.WriteMon("Error", "Zip Read exception: " & ex9.Message)
                             mvarZipError = "Zip Read exception: " & ex9.Message
+                            CloseQuietly(bw)
                             z.Close()
                             m_bFinished = True
                             Exit Sub
@@ -401,13 +404,14 @@ Public Class clsZipAction
                         End If
                         ' Reading stops at end of entry or once the entry's declared size has been
                         ' reached.
-                        If totalRead >= zent.Size Then Exit Do
+                        If zent.Size >= 0 AndAlso totalRead >= zent.Size Then Exit Do
                     Loop
                     bw.Close()
 
                 Catch ex10 As Exception
                     Global_Utils.WriteMon("Error", "Error processing file " & zent.Name & ", size is " & bytesRead.ToString & ", and error is " & ex10.Message)
                     mvarZipError = "Error processing file " & zent.Name & ", size is " & bytesRead.ToString & ", and error is " & ex10.Message
+                    CloseQuietly(bw)
                 End Try
 
                 ' The file times come from the archive entry, not from the moment of extraction.
@@ -450,6 +454,13 @@ Public Class clsZipAction
         End Try
     End Function
 
+    Private Shared Sub CloseQuietly(ByVal o As System.IDisposable)
+        Try
+            If o IsNot Nothing Then o.Dispose()
+        Catch
+        End Try
+    End Sub
+
     Public Sub Start_ZipFile()
         'gets all subfolder names and zips to a zip file
 
@@ -473,7 +484,7 @@ Public Class clsZipAction
         Dim sFN As String = ""
         Dim sRootPath As String = ""
         Dim sFDir As String = ""
-        Dim Z As ICSharpCode.SharpZipLib.Zip.ZipOutputStream
+        Dim Z As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = Nothing
         Dim sToZip As String = ""
         Dim sZipFileName As String = ""
         Dim shrtLevel As Int16
@@ -517,6 +528,8 @@ Public Class clsZipAction
             Else
                 Global_Utils.WriteMon("Error", "Invalid zip file referenced passed to ZipFile: " & sToZip)
                 mvarZipError = "Invalid zip file referenced passed to ZipFile: " & sToZip
+                m_bFinished = True
+                Exit Sub
             End If
 
             ' An existing archive is always truncated and rewritten. OverWrite plays no part in
@@ -573,7 +586,7 @@ Public Class clsZipAction
                     ' dropping the leading separator leaves "a\b.txt".
                     If bRemoveBase = True Then
                         If InStr(sFN, sRootPath) > 0 Then
-                            sFN = Replace(sFN, sRootPath, "")
+                            sFN = Replace(sFN, sRootPath, "", 1, 1)
                             If Left(sFN, 1) = IO.Path.DirectorySeparatorChar Then
                                 sFN = sFN.Substring(1)
                             End If
@@ -606,6 +619,7 @@ Public Class clsZipAction
                     ' Errors are appended here, so several per-file failures can be reported
                     ' together while the remaining files are still zipped.
                     mvarZipError &= " Error in ZipFile, exception zipping files: " & ex.Message
+                    CloseQuietly(fs)
                 End Try
             Next
             ' With IsStreamOwner set, closing the zip stream also closes the underlying file, so
@@ -618,6 +632,7 @@ Public Class clsZipAction
         Catch ex As Exception
             Global_Utils.WriteMon("Error", "In Zip file handling: " & ex.Message)
             mvarZipError = "In Zip file handling: " & ex.Message
+            CloseQuietly(Z)
             m_bFinished = True
         End Try
         m_bFinished = True
