@@ -296,6 +296,8 @@ Partial Public Class eventsPageBuilder
                     If anuis.Text Is Nothing Then Continue For
                     If String.IsNullOrEmpty(anuis.Text.Trim) Then Continue For
 
+                    If anuis.PlugInInst Is Nothing Then anuis.PlugInInst	= ""
+                    If anuis.PlugIn Is Nothing Then anuis.PlugIn	= ""
                     If Action IsNot Nothing Then
                         If Action.Action_Type=ACTION_TYPE.PlugIn Then
                             PAI	= Nothing
