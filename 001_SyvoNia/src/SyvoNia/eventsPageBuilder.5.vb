@@ -140,7 +140,7 @@ Partial Public Class eventsPageBuilder
                 End Select 'CInfo.Name_or_ID
 
             Catch ex As Exception
-
+                Call Global_Utils.WriteMon("Error", "Exception in post processing of the Events page (0): " & ex.Message)
             End Try
         Next
 
@@ -493,7 +493,7 @@ Partial Public Class eventsPageBuilder
         ' Saves only when a handler reported a change and an event was resolved. Submissions that
         ' change nothing leave the stored event untouched.
         If EvChanged AndAlso evTrig IsNot Nothing Then
-            AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.Save, Trig, Trig.evRef)
+            AlvoTra.Database_Utils.DoDBConfigItem(Scheduler.Classes.DBDoWhat.Save, evTrig, evTrig.evRef)
             Dim t As Boolean
             If Global_Vars2.WebUserInformation IsNot Nothing Then
                 Try
