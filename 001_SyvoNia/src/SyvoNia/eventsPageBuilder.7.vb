@@ -569,8 +569,10 @@ Partial Public Class eventsPageBuilder
 				End If
 
 			End If
-			' ev is the event looked up last. Only that event is saved.
-			If EventChange = True Or (ItemChange = True AndAlso Not ev Is Nothing) Then
+			' ev is the event looked up last, or the last handled event when that lookup failed.
+			' Only that event is saved.
+			If ev Is Nothing Then ev = ev2
+			If (EventChange = True Or ItemChange = True) AndAlso Not ev Is Nothing Then
 				'save the event
 				SyvoNia.AlvoTra.Database_Utils.DoDBConfigItem(Classes.DBDoWhat.SaveEvent, ev, ev.evRef)
 
