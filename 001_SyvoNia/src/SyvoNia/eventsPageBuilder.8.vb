@@ -281,17 +281,18 @@ Namespace SyvoNia
                   If tHold Is Nothing Then Exit Function
                   If tHold.Count < 1 Then Exit Function
 
-                  Try
-                    For Each tEV As EventClass In tHold
+                  For Each tEV As EventClass In tHold
+                    Try
                       If tEV IsNot Nothing Then
                         ' The database row is deleted while the event object is still held, and
                         ' only then is the event removed from the manager.
                         DoDBConfigItem(DBDoWhat.DeleteEvent, tEV, tEV.evRef)
                         EventManager.RemoveEvent(tEV.evRef)
                       End If
-                    Next
-                  Catch ex As Exception
-                  End Try
+                    Catch ex As Exception
+                      WriteMon("Error", "Exception deleting an event in group " & tGRef.ToString & " of the Events page: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    End Try
+                  Next
 
                   ' reassign it to force a rebuild the the page main content below!
                   Dim AllEvs = EventManager.EventsbyGroup(True, True, state.UserName)
@@ -428,6 +429,9 @@ Namespace SyvoNia
                     ' Jumping to the end stops processing of any remaining parts in this post.
                     GoTo UpdateAndRefresh
                   Catch ex As Exception
+                    WriteMon("Error", "Exception adding the first event to new group " & DoUpdateGroup.Group & " of the Events page: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                    DoUpdateDatabase = True
+                    GoTo UpdateAndRefresh
                   End Try
                 End If
 
@@ -545,7 +549,9 @@ Namespace SyvoNia
                   GoTo UpdateAndRefresh
 
                 Catch ex As Exception
-
+                  WriteMon("Error", "Exception adding an event to group " & DoUpdateGroup.Group & " of the Events page: " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)
+                  GlobalRefreshErrMsg = "Unable to add a new event to this group: " & ex.Message
+                  GlobalRefreshErrDiv = "DivGlobalActionMessage_L" & DoUpdateGroup.Ref.ToString & "_A-1"
                 End Try
 
               Else
