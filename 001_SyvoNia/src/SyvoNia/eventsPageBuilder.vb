@@ -542,8 +542,7 @@ Partial Public Class eventsPageBuilder
         ' Without any groups there is nothing to pick, so the event falls back to a free-text
         ' group name.
         If Not ev.ReassignGroupTextBoxMode Then
-            If GroupList Is Nothing Then ev.ReassignGroupTextBoxMode = True
-            If GroupList.Count < 1 Then ev.ReassignGroupTextBoxMode = True
+            If GroupList Is Nothing OrElse GroupList.Count < 1 Then ev.ReassignGroupTextBoxMode = True
         End If
         If Not ev.ReassignGroupTextBoxMode Then
             DL = New Scheduler.clsJQuery.jqDropList("EventGroupName_" & ev.evRef.ToString, "Events", False)
@@ -590,7 +589,7 @@ Partial Public Class eventsPageBuilder
             ' Text box mode lasts one render. The flag is cleared here, so the next build shows
             ' the drop list again.
             ev.ReassignGroupTextBoxMode = False
-            TextBox = New Scheduler.clsJQuery.jqTextBox("EventGroupNameText_" & ev.evRef.ToString, "text", ev.EvGroup.Group, "Events", 20, False)
+            TextBox = New Scheduler.clsJQuery.jqTextBox("EventGroupNameText_" & ev.evRef.ToString, "text", If(ev.EvGroup Is Nothing, "", ev.EvGroup.Group), "Events", 20, False)
             sb.Append(TextBox.Build)
         End If
 
