@@ -472,7 +472,7 @@ Partial Module Global_UtilsHS4
                     nsort.vsp = vsp
                     skey = "B"
                     If vsp.PairType = VSVGPairs.VSVGPairType.Range Then
-                        While ssort.ContainsKey(vsp.RangeStart.ToString & "_" & skey & "R")
+                        While ssort.ContainsKey(vsp.RangeEnd.ToString & "_" & skey & "R")
                             skey &= skey
                         End While
                         Try
