@@ -477,7 +477,7 @@ Partial Module Global_UtilsHS4
                                     Try
                                         FakeL = modernFeature.StatusControls(SC3.ControlValue).GetLabelForValue(SC3.ControlValue, modernFeature.AdditionalStatusData.ToArray)
                                     Catch ex As Exception
-
+                                        FakeL = SC3.Label
                                     End Try
                                 Else
                                     FakeL = SC3.Label
