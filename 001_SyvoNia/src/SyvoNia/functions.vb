@@ -128,6 +128,7 @@ Partial Module Global_UtilsHS4
         Private Shared Sub DevicesInEventsCacheRebuild()
             Try
                 CacheIsBuilding = True
+                SyncLock DevicesInEventsCacheLock
                 WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Starting rebuild of device references cache...")
 
                 ' The cache is emptied before refilling, so readers see a partial cache until
@@ -143,6 +144,7 @@ Partial Module Global_UtilsHS4
                     find_device_in_events_real(dv.HSRef, Nothing)
                 Next
                 WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Info, "HomeSeer", "Done rebuild of device references cache")
+                End SyncLock
             Catch ex As Exception
                 WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Warning, "HomeSeer", "Error rebuilding device cache: " & ex.Message)
             End Try
@@ -168,6 +170,7 @@ Partial Module Global_UtilsHS4
 
         Private Shared Sub UdpateSingleEventCacheItemTH(th_parms As thread_parms)
             Try
+                SyncLock DevicesInEventsCacheLock
                 ' An event already in the cache is removed and re-scanned against every device, so
                 ' devices it no longer uses drop out.
                 If DevicesInEventsCache.ContainsKey(th_parms.evref) Then
@@ -194,6 +197,7 @@ Partial Module Global_UtilsHS4
                         Next
                     End If
                 End If
+                End SyncLock
             Catch ex As Exception
             End Try
         End Sub
@@ -422,6 +426,8 @@ Partial Module Global_UtilsHS4
 
 
         Public Const CONST_LOG_PAGE_SIZE As Integer = 1000
+
+        Private Shared ReadOnly DevicesInEventsCacheLock As New Object
 
         Public Shared Property user As String
 
