@@ -115,7 +115,7 @@ Partial Module VR_Utilities
                 ' "seven am" becomes "HR::7 AM". A previous token that already holds ":" (such as
                 ' "7:30", or its rewritten "HR::7 MN::30") is left alone.
                 Case "am", "a.m."
-                    If Not s(i - 1).Contains(":") Then
+                    If Not s(i - 1).Contains(":") AndAlso IsANumber(s(i - 1), False) Then
                         s(i - 1) = "HR::" & WordToNumber(s(i - 1), False)
                     End If
                     s(i) = "AM"
@@ -132,6 +132,8 @@ Partial Module VR_Utilities
 
                     End Try
                 Case "january", "february", "march", "april", "may", "june", "july", "august", "september", "october", "november", "december"
+                    ' A month word needs a day number after it, directly or after "the".
+                    If i + 1 <= UBound(s) AndAlso Not (WordToNumber(s(i + 1), True) > 0 OrElse (s(i + 1) = "the" AndAlso i + 2 <= UBound(s) AndAlso WordToNumber(s(i + 2), True) > 0)) Then Continue For
                     ' Stored as "mnth:" plus the enum value; only the two characters after "mnth:"
                     ' are read back later.
                     s(i) = "mnth:" & CType(System.Enum.Parse(GetType(eMonth), s(i)), eMonth)
@@ -316,9 +318,9 @@ Partial Module VR_Utilities
                             tomorrow = True
                         End If
                     End If
-                Case "am"
-                    myStatus = "AM"
-                Case "pm"
+                Case "am", "a.m."
+                    If i > 0 AndAlso (vcParts(i - 1).Contains(":") OrElse IsANumber(vcParts(i - 1), False)) Then myStatus = "AM"
+                Case "pm", "p.m."
                     myStatus = "PM"
             End Select
         Next
