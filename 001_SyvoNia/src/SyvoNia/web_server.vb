@@ -29,6 +29,7 @@ Partial Class Web_Server
     Public IPBlock_Perm As New Hashtable
 
     Private IPBlock_Timer As New List(Of IPAddressTrack)
+    Private IPBlock_Lock As New Object
     'Background thread used to decrment the IP address block timer.
     Public IPBlock_Thread As Thread
     Public IPBlock_Thread_Shutdown As Boolean = False
@@ -65,16 +66,18 @@ Partial Class Web_Server
             End Try
 
             If TempAddress IsNot Nothing Then
-                IPBlock_Timer.Add(TempAddress)
-                ' The timer thread is started lazily. It is started again if it ended after an
-                ' exception, so a new block is always counted down.
-                If IPBlock_Thread Is Nothing Then
-                    IPBlock_Thread_Start()
-                Else
-                    If Not IPBlock_Thread.IsAlive Then
+                SyncLock IPBlock_Lock
+                    IPBlock_Timer.Add(TempAddress)
+                    ' The timer thread is started lazily. It is started again if it ended after an
+                    ' exception, so a new block is always counted down.
+                    If IPBlock_Thread Is Nothing Then
                         IPBlock_Thread_Start()
+                    Else
+                        If Not IPBlock_Thread.IsAlive Then
+                            IPBlock_Thread_Start()
+                        End If
                     End If
-                End If
+                End SyncLock
             End If
         End If
 
@@ -132,8 +135,10 @@ Partial Class Web_Server
                     index = -1
                     Do 'Process all timers.....
                         index = index + 1
-                        If index > IPBlock_Timer.Count - 1 Then Exit Do
-                        TrackEntry = IPBlock_Timer.Item(index)
+                        SyncLock IPBlock_Lock
+                            If index > IPBlock_Timer.Count - 1 Then Exit Do
+                            TrackEntry = IPBlock_Timer.Item(index)
+                        End SyncLock
                         If TrackEntry IsNot Nothing Then
                             If TrackEntry.Block_Time Is Nothing Then
                                 TrackEntry.Block_Time = New Stopwatch
@@ -155,17 +160,19 @@ Partial Class Web_Server
                                         TrackEntry.Reset()
 
                                         'Remove the blocked entry from the block temp list ....again, the block time has expired.
-                                        Try
-                                            IPBlock_Temp.Remove(TrackEntry.IPAddress)
-                                        Catch ex As Exception
+                                        SyncLock IPBlock_Lock
+                                            Try
+                                                IPBlock_Temp.Remove(TrackEntry.IPAddress)
+                                            Catch ex As Exception
 
-                                        End Try
+                                            End Try
 
-                                        Try
-                                            IPBlock_Timer.RemoveAt(index)
-                                        Catch ex As Exception
+                                            Try
+                                                IPBlock_Timer.RemoveAt(index)
+                                            Catch ex As Exception
 
-                                        End Try
+                                            End Try
+                                        End SyncLock
 
                                         Application.DoEvents()
                                         TrackEntry = Nothing
@@ -239,11 +246,13 @@ Partial Class Web_Server
             ' Hashtable.Add throws on a duplicate key. If another request adds the same address
             ' first, that exception is swallowed, and this caller keeps its own tracker that is
             ' not stored.
-            Try
-                IPBlock_Temp.Add(IPAddressStr, TempAddress)
-            Catch ex As Exception
+            SyncLock IPBlock_Lock
+                Try
+                    IPBlock_Temp.Add(IPAddressStr, TempAddress)
+                Catch ex As Exception
 
-            End Try
+                End Try
+            End SyncLock
 
         End If
 
@@ -311,8 +320,8 @@ Partial Class Web_Server
                 ' The old UPnP sockets and thread are torn down before a new thread binds port
                 ' 1900 again. udc is recreated because a closed UdpClient cannot be reused.
                 If UPNPThread IsNot Nothing Then
-                    ListenerTCP.Stop()
-                    server.Close()
+                    If ListenerTCP IsNot Nothing Then ListenerTCP.Stop()
+                    If server IsNot Nothing Then server.Close()
                     udc.Close()
                     UPNPThread.Abort()
                     udc = Nothing
@@ -430,6 +439,9 @@ Partial Class Web_Server
                 ' every 30 seconds until it succeeds.
                 WriteMon("Warning", "UPNP Discovery is not running, most likely your PC does not have a valid IP address, will try to enable later: " & ex.Message)
                 WriteMon("Warning", "If this system is not on a network, disable UPNP in Setup. If HS2 is also running, disable UPNP on that system.")
+                If server IsNot Nothing Then server.Close()
+                udc.Close()
+                udc = New UdpClient
                 Thread.Sleep(30000)
             End Try
         Loop
@@ -478,6 +490,7 @@ Partial Class Web_Server
             Return ""
         End If
         For Each adapter In nics
+            sMacAddress = ""
             Dim properties As PhysicalAddress = adapter.GetPhysicalAddress()
             Dim addressBytes() As Byte = properties.GetAddressBytes()
 
@@ -501,7 +514,7 @@ Partial Class Web_Server
         Try
             ' Pending is polled so that AcceptTcpClient never blocks the announcement loop.
             If ListenerTCP.Pending Then
-                Dim client As TcpClient
+                Dim client As TcpClient = Nothing
                 Dim endPoint As IPEndPoint
                 Dim stream As NetworkStream
 
@@ -582,6 +595,8 @@ Partial Class Web_Server
 
                 Catch ex As Exception
                     WriteMon("Warning", "Error handling UPNP request: " & ex.Message)
+                Finally
+                    If client IsNot Nothing Then client.Close()
                 End Try
 
             End If
