@@ -174,8 +174,8 @@ Imports HomeSeerAPI
             If email_attachment Is Nothing Then email_attachment = ""
             If String.IsNullOrEmpty(email_attachment.Trim()) = False Then
                 ' An attachment is optional. Once one is set, its trimmed path must name an
-                ' existing file exactly as stored.
-                If IO.File.Exists(email_attachment.Trim) = False Then Result = False
+                ' existing file, as stored or with gExePath in front, as the sender looks for it.
+                If IO.File.Exists(email_attachment.Trim) = False AndAlso IO.File.Exists(gExePath & email_attachment.Trim) = False Then Result = False
             End If
 
             ' The flag is rewritten on every read, so it follows the latest settings.
