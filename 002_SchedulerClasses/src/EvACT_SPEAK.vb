@@ -34,7 +34,7 @@ Public Class EvACT_SPEAK
     ''' </summary>
     <OptionalField(VersionAdded:=2), DefaultValue(True), JsonProperty(DefaultValueHandling:=DefaultValueHandling.Populate)> Public StripHTML As Boolean = True
     <OptionalField(VersionAdded:=2)> Public SCList As List(Of clsSpeakerClientInfo)
-    <OptionalField(VersionAdded:=2), DefaultValue(True), JsonProperty(DefaultValueHandling:=DefaultValueHandling.Populate)> Public SpeakFile As Boolean = False
+    <OptionalField(VersionAdded:=2), DefaultValue(False), JsonProperty(DefaultValueHandling:=DefaultValueHandling.Populate)> Public SpeakFile As Boolean = False
     <OptionalField(VersionAdded:=2), DefaultValue(""), JsonProperty(DefaultValueHandling:=DefaultValueHandling.Populate)> Public SpeakFileName As String = ""
 
     Private mvarUnlisted As Boolean
@@ -427,6 +427,13 @@ Public Class EvACT_SPEAK
             If Me.audio_wait = True Then
                 stb.Append(HTML_Font("", "", "event_Txt_Option"))
                 stb.Append("Wait for Speaking To Finish")
+                stb.Append("</font>")
+            End If
+
+            If Me.speak_to_phone = False Then
+                If Me.audio_wait = True Then stb.Append(" and ")
+                stb.Append(HTML_Font("", "", "event_Txt_Option"))
+                stb.Append("Do Not Route To Phone")
                 stb.Append("</font>")
             End If
         Catch ex As Exception
