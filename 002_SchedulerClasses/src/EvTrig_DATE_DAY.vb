@@ -338,10 +338,11 @@ Imports System.Web.UI
     ''' <summary>
     ''' Returns True when at least one of the seven day bits is set. Because each group flag is
     ''' made of day bits, the single-day tests already cover every case the group tests catch. A
-    ''' value of 0 returns False. A negative value such as -1 has all bits set, so it returns
-    ''' True.
+    ''' value of 0 returns False. A negative value such as -1 is the unset sentinel, so it
+    ''' returns False.
     ''' </summary>
     Private Function ValidHSDay(ByVal intHSDOW As Integer) As Boolean
+        If intHSDOW < 0 Then Return False
         If (intHSDOW And CInt(HSDAY.All_Days)) = CInt(HSDAY.All_Days) Then Return True
         If (intHSDOW And CInt(HSDAY.Weekends)) = CInt(HSDAY.Weekends) Then Return True
         If (intHSDOW And CInt(HSDAY.Weekdays)) = CInt(HSDAY.Weekdays) Then Return True
@@ -764,8 +765,8 @@ Imports System.Web.UI
                     Next
                 End If
             End If
-        Catch
-
+        Catch ex As Exception
+            stb.Append("The posted values could not be processed.  Exception=" & ex.Message)
         End Try
         Return stb.ToString
     End Function
@@ -911,7 +912,7 @@ Imports System.Web.UI
                     ' appears.
                     If stbd.ToString.Contains(",") Or stbd.ToString.Contains("Weekend") Or stbd.ToString.Contains("Weekdays") Or stbd.ToString.Contains("Everyday") Then
                         stb.Append("The days of the week are: " & stbd.ToString)
-                    Else
+                    ElseIf mvarHSDOW > 0 Then
                         stb.Append("The day of the week is " & stbd.ToString)
                     End If
                 Case Convert.ToInt32(enumDATE_Subtrigger.SPECIFIC_DAY)
@@ -1755,7 +1756,7 @@ Imports System.Web.UI
         If Not Date.TryParse(sMMM, datemonth) Then ' this will try to parse the string in the expected display format
             If IsNumeric(sMMM) Then ' must be m, mm, or mmm, ok, m wasn't handled before...
                 Try
-                    Dim sFmtS() As String = {"m", "mm", "mmm"} ' one month string formats
+                    Dim sFmtS() As String = {"M", "MM", "MMM"} ' one month string formats
                     datemonth = Date.ParseExact(sMMM, sFmtS, CultureInfo.CurrentCulture, DateTimeStyles.NoCurrentDateDefault)
                 Catch ex As Exception
                     If sMMM = "" Then
@@ -1928,9 +1929,8 @@ Imports System.Web.UI
                 ' The weekday group is tested first, so a mask holding both Weekdays and
                 ' Weekends takes this branch. For every nth choice except LAST, the earliest
                 ' weekday of the month is found and then moved forward by the integer value of
-                ' mvarDayType minus one, in days. If that lands on a Saturday or Sunday, it is
-                ' moved two more days. For example, a first weekday on Thursday plus 2 days
-                ' lands on Saturday and then becomes Monday.
+                ' mvarDayType minus one, in weekdays, skipping Saturday and Sunday. For example,
+                ' a first weekday on Friday moved forward 3 weekdays lands on Wednesday.
                 If (mvarHSDOW And CInt(HSDay.Weekdays)) = CInt(HSDay.Weekdays) Then ' weekdays only was selected. This will also catch the select day of all days self select of week-day since daytype was set to LAST or FIRST.
                     ' calculate the weeknumber of the day/daytype/month and adjust for weekend days if falls on weekend.  
                     ' Not 100% certain this is what Homeseer does.
@@ -1952,8 +1952,10 @@ Imports System.Web.UI
                             If TempDate < sdt Then sdt = TempDate
                         Next
                         TempDate = sdt
-                        sdt = DateAdd(DateInterval.Day, CInt(mvarDayType - 1), TempDate)
-                        If (sdt.DayOfWeek = DayOfWeek.Saturday) Or (sdt.DayOfWeek = DayOfWeek.Sunday) Then sdt = DateAdd(DateInterval.Day, 2, sdt)
+                        For n As Integer = 1 To CInt(mvarDayType - 1)
+                            sdt = DateAdd(DateInterval.Day, 1, sdt)
+                            If sdt.DayOfWeek = DayOfWeek.Saturday Then sdt = DateAdd(DateInterval.Day, 2, sdt)
+                        Next
                     End If
                     ' compare the date with out time
                     If TrigDate.Date = sdt.Date Then Return True
@@ -1997,9 +1999,9 @@ Imports System.Web.UI
                             End If
                         Case enumDAY_IS_TYPE.FIFTH
                             If sdt.DayOfWeek = DayOfWeek.Saturday Then
-                                sdt = DateAdd(DateInterval.Day, 15, sdt) ' first saturday + 15 days = sunday two weeks later
+                                sdt = DateAdd(DateInterval.Day, 14, sdt) ' first saturday + 14 days = saturday two weeks later
                             ElseIf sdt.DayOfWeek = DayOfWeek.Sunday Then
-                                sdt = DateAdd(DateInterval.Day, 20, sdt) ' first sunday + 20 days = saturday two weeks later
+                                sdt = DateAdd(DateInterval.Day, 14, sdt) ' first sunday + 14 days = sunday two weeks later
                             End If
                     End Select
                     If TrigDate.Date = sdt.Date Then Return True ' if the same value, day values match
