@@ -455,7 +455,7 @@ Imports Scheduler.Util.Devices
                     End If
                     'ok so at this point, the range values have been set and need to be tested for inequality
                     If ValueStartSet And ValueEndSpecificSet Then
-                        If (ValStart >= 0 And ValStart < ValEnd_Spec) Or (ValStart < 0 And ValEnd_Spec < ValStart) Then
+                        If (ValStart <= ValEnd_Spec) Or (ValStart < 0 And ValEnd_Spec < ValStart) Then
                             bTrigConf = True
                         Else
                             bTrigConf = False
@@ -1687,6 +1687,7 @@ Imports Scheduler.Util.Devices
                     'nothing selected, so not a selection
                     mvarOperationSelected = False
                     ValStart = -9999.9999
+                    ValueStartSet = False
 
                 ElseIf sValue.Trim.StartsWith("R") Then
                     'Handling a range selection
@@ -1913,6 +1914,7 @@ Imports Scheduler.Util.Devices
                                         'nothing selected, so not a selection
                                         mvarOperationSelected = False
                                         ValStart = -9999.9999
+                                        ValueStartSet = False
 
                                     ElseIf value.Trim.StartsWith("R") Then
                                         'Handling a range selection
@@ -2037,8 +2039,8 @@ Imports Scheduler.Util.Devices
                                 End If
 
                             Case "DeviceValueEnd" 'Contained in a range of values coming back (last value)
-                                ' An empty end box leaves ValEnd_Spec as it was.
-                                If StringIsNullOrEmpty(value) Then
+                                ' An empty end box, or the blank list item (NOTHING), leaves ValEnd_Spec as it was.
+                                If StringIsNullOrEmpty(value) OrElse value.Trim.ToUpper = "NOTHING" Then
                                     'Let's hope this was intended as the zero setting...
                                 Else
                                     Dim dTemp As Double
