@@ -575,7 +575,9 @@ Public Class EvTrig_EMAIL
             End If
 
         Catch ex As Exception
-
+            Global_Utils.WriteMon("Error", "Exception processing email trigger settings: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            If (sb.Length > 0) Then sb.Append("<br>" & vbCrLf)
+            sb.Append("Error saving the email trigger settings: " & ex.Message)
         End Try
 
         Return sb.ToString
