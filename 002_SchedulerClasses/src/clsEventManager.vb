@@ -2418,7 +2418,7 @@ rerand:
             ' The index entries, the database record and the change notice go first. Plugin
             ' trigger and action refs are dropped after that, and their failures are only logged.
             colEvents.Remove("K" & evRef.ToString)
-            colEVE_Sorted.Remove(ev.Name.ToLower)
+            colEVE_Sorted.Remove(ev.Name.Trim.ToLower)
             DoDBConfigItem(DBDoWhat.DeleteEvent, Nothing, evRef)
             SetConfigChangeEvent(EConfigChangeTarget.Event, 0, evRef, EConfigChangeAction.Deleted, "Event Deleted")
 
@@ -2557,6 +2557,7 @@ rerand:
             colCounters.Clear()
             If colEVE_Sorted.Count > 0 Then colEVE_Sorted.Clear()
             If colTrigRefs.Count > 0 Then colTrigRefs.Clear()
+            If colActRefs.Count > 0 Then colActRefs.Clear()
         Catch ex As Exception
             WriteMon("Error", "Exception clearing event collections: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
@@ -3399,7 +3400,7 @@ Again2:
 
                 If Not t Is Nothing Then
                     Dim dv As DeviceClass = GetDeviceByRef(dvRef)
-                    If dv.Name.ToLower = t.TimerName.ToLower Then Return True
+                    If dv IsNot Nothing AndAlso dv.Name.ToLower = t.TimerName.ToLower Then Return True
                 End If
 
             Case TRIGGER_TYPE.TYPE_COUNTER
@@ -3413,7 +3414,7 @@ Again2:
 
                 If Not t Is Nothing Then
                     Dim dv As DeviceClass = GetDeviceByRef(dvRef)
-                    If dv.Name.ToLower = t.CounterName.ToLower Then Return True
+                    If dv IsNot Nothing AndAlso dv.Name.ToLower = t.CounterName.ToLower Then Return True
                 End If
 
         End Select
@@ -3481,7 +3482,7 @@ Again2:
 
                 If Not t Is Nothing Then
                     Dim dv As DeviceClass = GetDeviceByRef(dvRef)
-                    If dv.Name.ToLower = t.TimerName.ToLower Then Return True
+                    If dv IsNot Nothing AndAlso dv.Name.ToLower = t.TimerName.ToLower Then Return True
                 End If
 
             Case ACTION_TYPE.ACTION_COUNTER
@@ -3495,7 +3496,7 @@ Again2:
 
                 If Not c Is Nothing Then
                     Dim dv As DeviceClass = GetDeviceByRef(dvRef)
-                    If dv.Name.ToLower = c.CounterName.ToLower Then Return True
+                    If dv IsNot Nothing AndAlso dv.Name.ToLower = c.CounterName.ToLower Then Return True
                 End If
 
         End Select
