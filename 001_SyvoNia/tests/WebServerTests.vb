@@ -237,4 +237,19 @@ Public Class WebServerTests
             SyvoNia.Global_Lists.UserList.Remove("reader")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub APasswordWithAColonLogsIn()
+        SyvoNia.Global_Lists.UserList("colon") = New Scheduler.Users With {.username = "colon", .password = "p:w", .Rights = SyvoNia.UserRights.USER_RIGHTS_ADMIN}
+        SyvoNia.Global_Vars.gCustomPageFile1 = "" ' as the start reads it: no custom start page
+        Try
+            If Scheduler.clsPageBuilder.findRegisteredPage("default") Is Nothing Then Dim p As New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+            Dim r As String = F.Get("/about", "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("colon:p:w")))
+            Assert.StartsWith("HTTP/1.0 200", r)
+            Assert.Contains("<h2>About</h2>", r)
+        Finally
+            SyvoNia.Global_Lists.UserList.Remove("colon")
+            SyvoNia.Global_Vars.gCustomPageFile1 = Nothing
+        End Try
+    End Sub
 End Class
