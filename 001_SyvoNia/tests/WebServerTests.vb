@@ -252,4 +252,21 @@ Public Class WebServerTests
             SyvoNia.Global_Vars.gCustomPageFile1 = Nothing
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AFormPostedToAnAspNetPageWithAQueryGetsEachValueOnce()
+        SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
+        File.WriteAllText(Path.Combine(F.Root, "html", "echo.aspx"), "<%@ Page Language=""C#"" %><%= Request.Params[""a""] %>|<%= Request.Params[""b""] %>")
+        Using c As New TcpClient("127.0.0.1", F.Port)
+            c.ReceiveTimeout = 20000
+            Dim b As Byte() = Encoding.ASCII.GetBytes("POST /echo.aspx?a=1 HTTP/1.1" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & "Content-Length: 3" & vbCrLf & vbCrLf & "b=2")
+            c.GetStream.Write(b, 0, b.Length)
+            Dim got As String = ""
+            Dim buf(4095) As Byte
+            Do
+                got &= Encoding.ASCII.GetString(buf, 0, c.GetStream.Read(buf, 0, buf.Length))
+            Loop Until got.EndsWith("|2")
+            Assert.EndsWith(vbCrLf & "1|2", got)
+        End Using
+    End Sub
 End Class
