@@ -77,7 +77,7 @@ Partial Module VR_Utilities
     ncmd = Len(vcmd0)
     For X = 1 To ncmd
       c2 = Asc(Mid(vcmd0, X, 1))
-      If (c2 And &H80) <> 0 Then
+      If (c2 And &H80) <> 0 AndAlso Not Char.IsLetter(Mid(vcmd0, X, 1), 0) Then
         c2 = c2 And Not &H80S
         Mid(vcmd0, X, 1) = Chr(c2)
       End If
@@ -189,10 +189,10 @@ CntLp:
     'do char conversions
     ncmd = Len(vcmd0)
     For X = 1 To ncmd
-      ' A character whose code has bit 0x80 set has that bit cleared, keeping the text in 7-bit
-      ' codes; code 233 becomes 105.
+      ' A character other than a letter whose code has bit 0x80 set has that bit cleared, keeping
+      ' the text in 7-bit codes; a letter such as code 233 is kept.
       c2 = Asc(Mid(vcmd0, X, 1))
-      If (c2 And &H80) <> 0 Then
+      If (c2 And &H80) <> 0 AndAlso Not Char.IsLetter(Mid(vcmd0, X, 1), 0) Then
         c2 = c2 And Not &H80S
         Mid(vcmd0, X, 1) = Chr(c2)
       End If
