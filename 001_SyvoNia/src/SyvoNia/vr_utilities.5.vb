@@ -136,7 +136,7 @@ Partial Module VR_Utilities
                     If i + 1 <= UBound(s) AndAlso Not (WordToNumber(s(i + 1), True) > 0 OrElse (s(i + 1) = "the" AndAlso i + 2 <= UBound(s) AndAlso WordToNumber(s(i + 2), True) > 0)) Then Continue For
                     ' Stored as "mnth:" plus the enum value; only the two characters after "mnth:"
                     ' are read back later.
-                    s(i) = "mnth:" & CType(System.Enum.Parse(GetType(eMonth), s(i)), eMonth)
+                    s(i) = "mnth:" & CType(System.Enum.Parse(GetType(eMonth), s(i), True), eMonth)
                     ' A month as the last word has no day after it.
                     If i + 1 > UBound(s) Then Continue For
                     If s(i + 1) = "the" Then
