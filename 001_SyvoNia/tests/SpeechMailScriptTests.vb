@@ -243,4 +243,23 @@ Public Class SpeechMailScriptTests
         Assert.Equal("abab", SyvoNia.Trigger.TriggerRunScript("calc.vb(""Twice"",""ab"")", False, 0, "", True))
         Assert.Equal("HI", SyvoNia.Trigger.TriggerRunScript("calc.cs(""Shout"",""hi"")", False, 0, "", True))
     End Sub
+
+    <Fact>
+    Public Sub DateVoiceCommandSchedulesTheEventOnTheSpokenDateAndTime()
+        Dim ev = F.AddEvent("Sprinkler", New EvTrig_MANUAL, New EvACT_SPEAK With {.speak_string = "Watering"})
+        SyvoNia.VR_Utilities.VoiceCommandEventComplex("december 31 at 7:30 p.m. EVREF:" & ev.evRef, 92003, "", "", 0)
+        Assert.Equal(New Date(Now.Year, 12, 31, 19, 30, 0), DelayedAt("Sprinkler (Delayed Event)"))
+    End Sub
+
+    <Fact>
+    Public Sub ReminderTextSayingIAmKeepsTheSpokenEveningTime()
+        SyvoNia.VR_Utilities.VoiceCommandReminder("at 7 p.m. remind me that I am home", 91000, "", "")
+        Assert.Equal(19, DelayedAt("Reminder (Delayed Event)").Hour)
+    End Sub
+
+    ''' <summary>The time of the delayed event that a voice command added.</summary>
+    Private Function DelayedAt(name As String) As Date
+        Dim ev = Scheduler.Global_Vars2.EventManager.GetEvents().Single(Function(e) e.Name = name)
+        Return CType(ev.Triggers.GetAllMains.Single(Function(t) TypeOf t Is EvTrig_TIME), EvTrig_TIME).ev_time
+    End Function
 End Class
