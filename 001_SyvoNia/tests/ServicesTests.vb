@@ -6,7 +6,8 @@ Imports Xunit
 
 ' The system services through the server's own code: energy records and graphs, backups and the
 ' restore at the next start, the plug-in updater from its local override files, zip archives,
-' RSS feeds, the remote-access tunnel, the Linux system files, and the resource texts.
+' RSS feeds, the remote-access tunnel, the Linux system files, the resource texts, mail deletion,
+' categories and the JSON device lists.
 
 ''' <summary>A fresh install root for one test: Config, Data, scripts, html and the updater folders.</summary>
 Public Class ServicesRoot
@@ -265,6 +266,24 @@ Public Class ServicesTests
     Public Sub ResourceTextsAreLookedUpByTag()
         Dim rm As New SyvoNia.HSResCode(New Globalization.CultureInfo("en-US"))
         Assert.Equal("Unauthorized", rm.GS("UnAuthorized"))
+    End Sub
+
+    <Fact>
+    Public Sub MailDeleteRemovesTheListedMessageAfterAnotherLeftTheServer()
+        Dim box As New List(Of (Uid As String, Raw As String)) From {("u2", "Subject: two" & vbCrLf & vbCrLf & "2" & vbCrLf), ("u3", "Subject: three" & vbCrLf & vbCrLf & "3" & vbCrLf)}
+        Using r As New ServicesRoot, pop = LocalServer.Pop3(box)
+            SyvoNia.Global_Vars.gEmailUseGmail = False
+            SyvoNia.Global_Vars.gPOPServer = "127.0.0.1:" & pop.Port
+            SyvoNia.Global_Vars.gPOPUsername = "me"
+            SyvoNia.Global_Vars.gPOPPassword = "pw"
+            ' the list still holds u1, which left the server after the last check
+            Dim pm As New SyvoNia.clsPOPMail
+            For Each u As String In {"u1", "u2", "u3"}
+                pm.gmlist.Add("K" & u, New Scheduler.Classes.eMailEntry With {.UID = u})
+            Next
+            pm.MessageDelete(1)
+            Assert.Equal("u3", box.Single.Uid)
+        End Using
     End Sub
 
 End Class
