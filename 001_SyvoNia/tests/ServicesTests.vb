@@ -286,4 +286,16 @@ Public Class ServicesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RenamingACategoryToANameInUseKeepsBothCategories()
+        Using r As New ServicesRoot
+            Dim cm As New SyvoNia.clsCategoryManager
+            Dim lights As String = cm.AddCategoryByName("Lights")
+            cm.AddCategoryByName("Lamps")
+            Assert.False(cm.RenameCategoryUsingName("Lights", "Lamps"))
+            Assert.False(cm.RenameCategoryUsingGUID("Lamps", lights))
+            Assert.Equal({"Lamps", "Lights"}, cm.GetAllCategories())
+        End Using
+    End Sub
+
 End Class
