@@ -298,4 +298,23 @@ Public Class ServicesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheJsonDeviceListsHoldOnlyTheDevicesTheUserMayUse()
+        Using r As New ServicesRoot
+            Dim hs = SyvoNia.Global_Vars2.hsiface
+            Dim open As Integer = hs.NewDeviceRef("Hall lamp")
+            Dim closed As Integer = hs.NewDeviceRef("Safe lock")
+            For Each d As Integer In {open, closed}
+                hs.DeviceVSP_AddPair(d, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 0, .Status = "Off"})
+            Next
+            Scheduler.Global_Lists.DeviceListSL("K" & closed).HSUserAccess = "admin"
+            Dim controls As String = SyvoNia.clsJSON.JSONGetControl("all", HomeSeerAPI.ePairControlUse.Not_Specified, "guest", "pw", True)
+            Dim status As String = SyvoNia.clsJSON.JSONGetDeviceStatus("all", "", "", False, "guest", "pw", True, False, False, True, "")
+            For Each json As String In {controls, status}
+                Assert.Contains("""ref"":" & open & ",", json)
+                Assert.DoesNotContain("""ref"":" & closed & ",", json)
+            Next
+        End Using
+    End Sub
+
 End Class
