@@ -317,4 +317,29 @@ Public Class ServicesTests
         End Using
     End Sub
 
+    ''' <summary>A stream a zip writer cannot go back in, so it writes each entry's sizes after its data.</summary>
+    Private Class ForwardOnlyStream
+        Inherits MemoryStream
+        Public Overrides ReadOnly Property CanSeek As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
+
+    <Fact>
+    Public Sub AnEntryWithItsSizesAfterTheDataIsUnzippedWhole()
+        Using r As New ServicesRoot
+            Dim body As New String("x"c, 300000)
+            Dim ms As New ForwardOnlyStream
+            Using za As New ZipArchive(ms, ZipArchiveMode.Create, True), w As New StreamWriter(za.CreateEntry("big.txt").Open())
+                w.Write(body)
+            End Using
+            Dim zipName As String = Path.Combine(r.Root, "big.zip")
+            File.WriteAllBytes(zipName, ms.ToArray())
+            Assert.Equal("", SyvoNia.Global_Vars2.hsiface.UnZipEx(zipName, "out", False, True, ""))
+            Assert.Equal(body, File.ReadAllText(Path.Combine(r.Root, "out", "big.txt")))
+        End Using
+    End Sub
+
 End Class
