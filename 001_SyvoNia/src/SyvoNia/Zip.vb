@@ -80,9 +80,9 @@ Namespace SyvoNia
                             DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & Line & (destination.Trim & Line)))
                         End If
                     Else
-                        ' Only a drive form like "C:\" or a leading "/" counts as absolute.
-                        ' Anything else is taken relative to the archive's folder.
-                        If InStr(destination, ":\") = 0 And Not destination.StartsWith("/") Then ' relative path
+                        ' Only a drive form like "C:\", a leading "/" or a network share "\\" counts as
+                        ' absolute. Anything else is taken relative to the archive's folder.
+                        If InStr(destination, ":\") = 0 And Not destination.StartsWith("/") And Not destination.StartsWith("\\") Then ' relative path
                             If Right(destination.Trim, 1) = "\" Then
                                 DDir = Path.GetDirectoryName(Scheduler.Global_Utils.FixPath(FDir & "\" & destination.Trim))
                             Else
