@@ -47,6 +47,7 @@ Namespace SyvoNia
             ' OpenConnection replaces the imap/pop3 fields, so this must hold the same lock as the
             ' polling thread.
             SyncLock (POPLock)
+                Try
                 Dim ret As Boolean = OpenConnection()
                 If ret Then
 
@@ -63,6 +64,10 @@ Namespace SyvoNia
                     WriteMon("Warning", "Unable to delete requested message from server")
                 End If
                 CloseConnection()
+                Catch
+                    CloseConnection()
+                    Throw
+                End Try
             End SyncLock
         Catch ex As Exception
             WriteMon("Error", "Deleting email: " & ex.Message)
@@ -86,6 +91,7 @@ Namespace SyvoNia
 
         Try
             SyncLock (POPLock)
+                Try
                 Dim ret As Boolean = OpenConnection()
                 If ret Then
                     Dim sMsg As String
@@ -113,6 +119,10 @@ Namespace SyvoNia
                 Else
                     TextBody = ""
                 End If
+                Catch
+                    CloseConnection()
+                    Throw
+                End Try
             End SyncLock
 
         Catch ex As Exception
