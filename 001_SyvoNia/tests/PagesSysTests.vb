@@ -101,6 +101,17 @@ Public Class PagesSysTests
     End Sub
 
     <Fact>
+    Public Sub TheEventLogShowsItsRegularExpressionBoxAsItWasApplied()
+        Dim log As New SyvoNia.Web_UI_Log("EventLog" & Guid.NewGuid.ToString("N"))
+        SyvoNia.Web_UI_Log_Globals.Log_Entry_Regex = True
+        Try
+            Assert.Matches("<input type=""checkbox"" id=""cb_regex""[^>]* value=""checked"" checked", PageRequests.Render(log, "EventLog", ""))
+        Finally
+            SyvoNia.Web_UI_Log_Globals.Log_Entry_Regex = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheEnergyPageShowsTheMetersStatsAndItsFormChoosesTheMeters()
         SyvoNia.Global_Vars.gEnableEnergy = True
         SyvoNia.Global_Vars.gEnergySizeMB = 50
