@@ -169,6 +169,32 @@ Public Class PagesSysTests
     End Sub
 
     <Fact>
+    Public Sub AnAdministratorDownloadsABackupFromTheBackupPage()
+        Dim folder As String = SyvoNia.BackupManager.BackupFolder(False)
+        Directory.CreateDirectory(folder)
+        Dim name As String = "b" & Guid.NewGuid.ToString("N") & ".zip"
+        File.WriteAllText(Path.Combine(folder, name), "backup data")
+        ' the file goes out on the request's own connection
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Using client As New Net.Sockets.TcpClient("127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+            Dim state As New Scheduler.StateObject With {.UserName = "admin", .htmlpage = "backup.html", .Link = "/backup.html", .workSocket = listener.AcceptSocket()}
+            listener.Stop()
+            Assert.Equal("", Page.GetPage(state, "action=downloadfile&file=" & name))
+            client.ReceiveTimeout = 5000
+            Dim reply As String = ""
+            Dim buf(4095) As Byte
+            Do Until reply.EndsWith(vbCrLf & "backup data")
+                Dim n As Integer = client.GetStream.Read(buf, 0, buf.Length)
+                If n = 0 Then Exit Do
+                reply &= Text.Encoding.ASCII.GetString(buf, 0, n)
+            Loop
+            Assert.EndsWith(vbCrLf & "backup data", reply)
+        End Using
+        File.Delete(Path.Combine(folder, name))
+    End Sub
+
+    <Fact>
     Public Sub TheSystemPagesHandTheirPostsToTheLinuxToolsPage()
         Dim html As String = Render("system.html", "action=restart_system")
         Assert.Contains("restart system?", html)
