@@ -184,4 +184,19 @@ Public Class PagesEventsTests
         Assert.Contains("<div id=""response"">", html)
         Assert.Equal("3", Div(PostBack(Page, "runscript.html", Form(html, "run_script_command", "scriptcommand", "1+2")), "response"))
     End Sub
+
+    <Fact>
+    Public Sub ACounterDeletedMeanwhileLeavesTheOtherCountersAsTheyWere()
+        Dim gone As String = "c" & Guid.NewGuid.ToString("N")
+        Dim html As String = Render(Page, "timerscounters.html", "")
+        PostBack(Page, "timerscounters.html", Form(html, "new_counter", "countername", gone))
+        PostBack(Page, "timerscounters.html", Form(html, "new_counter", "countername", "c" & Guid.NewGuid.ToString("N")))
+        ' a page shown before the counter was deleted
+        html = Render(Page, "timerscounters.html", "")
+        PostBack(Page, "timerscounters.html", Click(html, "delete_counter", gone))
+        Dim counters = Function() String.Join(",", Em.GetCounters.Where(Function(c) c IsNot Nothing).Select(Function(c) c.CounterName & "=" & CStr(c.Value)))
+        Dim before As String = counters()
+        PostBack(Page, "timerscounters.html", Click(html, "increment_counter", gone))
+        Assert.Equal(before, counters())
+    End Sub
 End Class
