@@ -77,7 +77,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 Case "save_device_config"
                     Dim devP As ModernPluginHolder = gHSPI.GetV2PluginByID(data.plugid)
                     Dim pluginAsIPlugin As IPlugin = DirectCast(devP?.GetInterface(), IPlugin)
-                    If pluginAsIPlugin IsNot Nothing Then
+                    If pluginAsIPlugin IsNot Nothing AndAlso data.changes.Any() Then
                         Dim changesByPageId = data.changes(0).PageId
                         Dim DevicePage As Page = Page.Factory.CreateDeviceConfigPage(changesByPageId, $"{changesByPageId} changes")
                         For Each change As Web_UI_Util.JuiViewChange In data.changes
@@ -136,6 +136,8 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("newpage", "countdown.html?timeout=120&hidesearch=true&targeturl=devices.html")
                         End If
                     Catch ex As Exception
+                        WriteMon(ELogType.Error, "HomeSeer", "There was an error while installing the update: " & ex.Message)
+                        pageCommands.Add("popwarningmessage", "Error installing update: " & ex.Message)
                     End Try
                 Case "install_beta"
                     Try
@@ -146,7 +148,8 @@ Partial Public Class Web_UI_BootstrapDefault
                             pageCommands.Add("newpage", "countdown.html?timeout=120&hidesearch=true&targeturl=devices.html")
                         End If
                     Catch ex As Exception
-
+                        WriteMon(ELogType.Error, "HomeSeer", "There was an error while installing the beta: " & ex.Message)
+                        pageCommands.Add("popwarningmessage", "Error installing beta: " & ex.Message)
                     End Try
                 Case "save_settings"
 
@@ -228,9 +231,9 @@ Partial Public Class Web_UI_BootstrapDefault
                         Dim s As String = ""
                         Dim find As Integer = gLogSystem.KeyPairs.Count + 1
                         Do
-                            If find >= 50 Then
+                            If find > 50 Then
                                 pageCommands.Add("popwarningmessage", "Could not add new keyword/color-style pair - only 50 are allowed.")
-                                Exit Do
+                                Exit Select
                             End If
                             s = "K" & Format(find, "000")
                             If gLogSystem.KeyPairs.ContainsKey(s) Then
@@ -300,6 +303,8 @@ Partial Public Class Web_UI_BootstrapDefault
                     pageCommands.Add("REFRESH", "TRUE")
             End Select
         Catch ex As Exception
+            WriteMon(ELogType.Error, "HomeSeer", "There was an error while saving settings: " & ex.Message)
+            pageCommands.Add("popwarningmessage", "Error saving settings: " & ex.Message)
         End Try
 
     End Sub
