@@ -179,6 +179,21 @@ Public Class PagesSetupTests
     End Sub
 
     <Fact>
+    Public Sub AnEventImportWhoseEventsCannotBeReadKeepsTheEvents()
+        Dim ref As Integer = New Scheduler.hsapplication().NewEventGetRef("ev" & Guid.NewGuid.ToString("N"), "Tests", "")
+        File.WriteAllText(Path.Combine(F.Root, "html", "event_groups.json"), "[]")
+        File.WriteAllText(Path.Combine(F.Root, "html", "events.json"), "[{")
+        Try
+            Dim r = Post(Render("setup.html", "tab=labs"), "setup.html", "<form id=""labs_form""", "import_events")
+            Assert.Contains({"popwarningmessage", "Failed to load events!"}, r("pageCommands"))
+            Assert.NotNull(Scheduler.Global_Vars2.EventManager.GetEvent(ref))
+        Finally
+            File.Delete(Path.Combine(F.Root, "html", "event_groups.json"))
+            File.Delete(Path.Combine(F.Root, "html", "events.json"))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ANewConfigurationIsRefusedTheNameOfOneThatExists()
         Dim inUse As String = SyvoNia.Global_Vars.gConfigFilename
         ' what the start reads: the configuration in use, a folder in the install root's Data
