@@ -129,4 +129,12 @@ Public Class PagesDevicesTests
         Assert.Equal("devices.html", Part(PostBack(Page, "devprop.html", "action=delete&ref=" & ref), "pageCommands", "newpage"))
         Assert.Null(Scheduler.Global_Utils.GetDeviceByRef(ref))
     End Sub
+
+    <Fact>
+    Public Sub ANewRangeGraphicIsSavedByTheFirstSaveOfItsForm()
+        Dim lamp As Integer = NewLamp("Lamp" & Guid.NewGuid.ToString("N"))
+        PostBack(Page, "devprop.html", "action=new_range_graphic&pair_ref=" & lamp)
+        PostBack(Page, "devprop.html", "action=edit_vgpair&ref=" & lamp & "&pair_ref=" & lamp & "&index=0&vsg_range_min=0&vsg_range_max=5&vsg_value=0")
+        Assert.Equal(5.0, Scheduler.Global_Utils.GetDeviceByRef(lamp).VGPairs.GetAllPairs().Single().RangeEnd)
+    End Sub
 End Class
