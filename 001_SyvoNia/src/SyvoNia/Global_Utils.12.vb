@@ -152,7 +152,7 @@ Partial Module Global_Utils
 
         Dim lc As New LinuxCommand
 
-        cmd = "'" & cmd & "'"
+        cmd = "'" & cmd.Replace("'", "'\''") & "'"
 
         Dim rc As Integer = lc.Execute("./run_command_raw.sh", cmd)
 
