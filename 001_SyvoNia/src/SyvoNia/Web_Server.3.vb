@@ -499,7 +499,7 @@ Partial Class Web_Server
                                         If userDashboards IsNot Nothing Then
                                             Dim defaultDash = userDashboards.DefaultDashboard()
                                             If defaultDash IsNot Nothing Then
-                                                head = "/dashboard.html?dashboard=" & defaultDash.Name
+                                                head = "/dashboard.html?dashboard=" & System.Web.HttpUtility.UrlEncode(defaultDash.Name, System.Text.Encoding.UTF8)
                                             End If
                                         End If
                                         If head = "" Then

@@ -143,7 +143,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End Try
                 End If
                 If bNewDashboard Then
-                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" & newname)
+                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" & System.Web.HttpUtility.UrlEncode(newname, System.Text.Encoding.UTF8))
                 End If
             Case "ms_since_change"
                 Try
