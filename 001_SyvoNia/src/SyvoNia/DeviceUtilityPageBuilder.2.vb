@@ -71,8 +71,8 @@ Namespace SyvoNia
                         If parts.Count > 0 Then
                             For idx = 0 To parts.Count - 1
                                 'parse key value pairs
-                                name = HttpUtility.UrlDecode(parts.GetKey(idx))
-                                value = HttpUtility.UrlDecode(parts.Item(name).Trim)
+                                name = parts.GetKey(idx)
+                                value = parts.Item(name).Trim
                                 If value Is Nothing Then value = ""
                                 If StringIsNullOrEmpty(name) Then
                                     Continue For
@@ -124,8 +124,8 @@ Namespace SyvoNia
                             If parts.Count > 0 Then
                                 For idx = 0 To parts.Count - 1
                                     'parse key value pairs
-                                    name = HttpUtility.UrlDecode(parts.GetKey(idx))
-                                    value = HttpUtility.UrlDecode(parts.Item(name).Trim)
+                                    name = parts.GetKey(idx)
+                                    value = parts.Item(name).Trim
 
                                     If value Is Nothing Then value = ""
 
@@ -246,8 +246,8 @@ Namespace SyvoNia
                     If parts("dir") <> "" Then
                         Dim sbTree As New StringBuilder
                         Dim ext As String = "*.*"
-                        Dim folder As String = HttpUtility.UrlDecode(parts("dir"))
-                        ext = HttpUtility.UrlDecode(parts("ext"))
+                        Dim folder As String = parts("dir")
+                        ext = parts("ext")
                         Dim di As DirectoryInfo = Nothing
                         Try
                             di = New DirectoryInfo(FixPath(folder))

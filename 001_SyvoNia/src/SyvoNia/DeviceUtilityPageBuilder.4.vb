@@ -224,11 +224,11 @@ Partial Public Class DeviceUtilityPageBuilder
                                 'shouldn't happen but this will help walk issue if it does
                                 Exit For
                             End If
-                            datanamestr = HttpUtility.UrlDecode(parts.GetKey(index))
+                            datanamestr = parts.GetKey(index)
 
                             ' A key repeated in the collection returns its values joined by
                             ' commas.
-                            datavaluestr = HttpUtility.UrlDecode(parts.Item(datanamestr).Trim)
+                            datavaluestr = parts.Item(datanamestr).Trim
 
                             ' Nameless entries are skipped so they cannot match a filter name.
                             If datanamestr Is Nothing OrElse String.IsNullOrEmpty(datanamestr.Trim) Then

@@ -17,7 +17,7 @@ Class filesPageBuilder
         If parts.Item("dir") <> "" Then
             Dim stb As New StringBuilder
             Dim sFilter As String = "*.*"
-            Dim sPath As String = HttpUtility.UrlDecode(parts.Item("dir"))
+            Dim sPath As String = parts.Item("dir")
             Dim aryFilters() As String
             Dim sFilterItem As String
             Dim objDirs() As DirectoryInfo
@@ -25,7 +25,7 @@ Class filesPageBuilder
             Dim attr As FileAttributes, IsHiddenFile As Integer, IsHiddenDir As Integer
             Dim oDir As DirectoryInfo = Nothing
 
-            sFilter = HttpUtility.UrlDecode(parts.Item("ext"))
+            sFilter = parts.Item("ext")
 
             Try
                 oDir = New DirectoryInfo(Scheduler.Global_Utils.FixPath(sPath))
