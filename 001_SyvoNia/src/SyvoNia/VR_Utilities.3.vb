@@ -178,18 +178,18 @@ Partial Module VR_Utilities
                             ' one "day:" token, and the consumed slots are blanked. A two-word day
                             ' such as "twenty first" is kept as two converted parts joined by a
                             ' space.
-                            stWords(j) = "mnth:" & CInt(CType([Enum].Parse(GetType(eMonth), stWords(j)), eMonth))
-                            If stWords(j + 1) = "the" Then
-                                If IsANumber(stWords(j + 3), True) Then
+                            stWords(j) = "mnth:" & CInt(CType([Enum].Parse(GetType(eMonth), stWords(j), True), eMonth))
+                            If j + 1 < stWords.Count AndAlso stWords(j + 1) = "the" Then
+                                If j + 3 < stWords.Count AndAlso IsANumber(stWords(j + 3), True) Then
                                     stWords(j + 1) = "day:" & WordToNumber(stWords(j + 2), True) & " " & WordToNumber(stWords(j + 3), True)
                                     stWords(j + 2) = ""
                                     stWords(j + 3) = ""
-                                Else
+                                ElseIf j + 2 < stWords.Count Then
                                     stWords(j + 1) = "day:" & WordToNumber(stWords(j + 2), True)
                                     stWords(j + 2) = ""
                                 End If
-                            Else
-                                If IsANumber(stWords(j + 2), True) Then
+                            ElseIf j + 1 < stWords.Count Then
+                                If j + 2 < stWords.Count AndAlso IsANumber(stWords(j + 2), True) Then
                                     stWords(j + 1) = "day:" & WordToNumber(stWords(j + 1), False) & " " & WordToNumber(stWords(j + 2), True)
                                     stWords(j + 2) = ""
                                 Else
