@@ -1062,7 +1062,7 @@ NEXTBLOCK2:
                 ' database and from the event list after their run.
                 If evToRun.MiscCheck(evMISC.AllowOnce) Then
                     process_event = EvLog(evToRun)
-                    ev_name = evToRun.EvGroup.Group & " " & evToRun.Name
+                    ev_name = If(evToRun.EvGroup Is Nothing, "", evToRun.EvGroup.Group & " ") & evToRun.Name
                     Database_Utils.DoDBConfigItem(DBDoWhat.EventDelete, evToRun, evToRun.evRef)
                     EventManager.RemoveEvent(evToRun.evRef)
                     If process_event Then WriteMon("Event", "Deleting event after run: " & Chr(34) & ev_name & Chr(34))
