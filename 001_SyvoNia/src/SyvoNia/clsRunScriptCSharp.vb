@@ -228,7 +228,7 @@ Namespace SyvoNia
         Dim par_start As Integer
         Dim tmp As String = ""
         Dim s_start As Integer
-        s_start = _name.LastIndexOf("/")
+        s_start = If(_name.IndexOf("""") < 0, _name, _name.Substring(0, _name.IndexOf(""""))).LastIndexOf("/")
         If s_start > 0 Then
 
         Else
