@@ -1537,8 +1537,8 @@ rerand:
         Dim ev As EventClass = GetEvent(ref)
         If ev Is Nothing Then Exit Sub
         ev.Name = NewName
-        If colEVE_Sorted.Contains(OldName.ToLower) Then colEVE_Sorted.Remove(OldName.ToLower)
-        colEVE_Sorted.Add(NewName.ToLower, ev)
+        If colEVE_Sorted.Contains(OldName.Trim.ToLower) Then colEVE_Sorted.Remove(OldName.Trim.ToLower)
+        colEVE_Sorted.Add(NewName.Trim.ToLower, ev)
 
     End Sub
 
