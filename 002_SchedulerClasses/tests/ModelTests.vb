@@ -205,6 +205,31 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub DateDay_NthWeekdayOrWeekendDayCountsOnlyThoseDays_UnsetDayNeverHolds()
+        Dim t As New EvTrig_DATE_DAY
+        t.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.SPECIFIC_DAY
+        For m As Integer = 1 To 12
+            t.mvarHSMonth = CType(m - 1, EvTrig_DATE_DAY.enumHSMonth)
+            Dim days As New List(Of Date)
+            For d As Integer = 1 To Date.DaysInMonth(Today.Year, m)
+                days.Add(New Date(Today.Year, m, d))
+            Next
+            Dim weekend = days.Where(Function(x) x.DayOfWeek = DayOfWeek.Saturday Or x.DayOfWeek = DayOfWeek.Sunday).ToList
+            Dim weekdays = days.Except(weekend).ToList
+            t.mvarDayType = enumDAY_IS_TYPE.FOURTH
+            t.mvarHSDOW = EvTrig_DATE_DAY.HSDAY.Weekdays
+            Assert.True(t.TriggerTrue(weekdays(3)), weekdays(3).ToString("D"))
+            t.mvarDayType = enumDAY_IS_TYPE.FIFTH
+            t.mvarHSDOW = EvTrig_DATE_DAY.HSDAY.Weekends
+            Assert.True(t.TriggerTrue(weekend(4)), weekend(4).ToString("D"))
+            ' the (Select Day) entry
+            t.mvarHSDOW = -1
+            Assert.False(t.TriggerConfigured)
+            Assert.False(t.TriggerTrue(weekdays(4)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DateDay_DatesAndEvenOdd()
         Dim t As New EvTrig_DATE_DAY
         t.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.DATE_IS
