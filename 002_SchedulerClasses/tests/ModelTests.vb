@@ -69,6 +69,29 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub EventStore_NameWithSpacesLeavesTheNameIndexOnRenameAndRemove()
+        Dim em As clsEventManager = Global_Vars2.EventManager
+        Dim a As EventClass = NewEvent(" Porch On ", "Lights")
+        Dim b As EventClass = NewEvent("Deck ", "Lights")
+        em.AddEvent(a)
+        em.AddEvent(b)
+        em.RenameName(b.evRef, b.Name, "Patio ")
+        Assert.Null(em.GetEvent("Deck"))
+        Assert.Same(b, em.GetEvent("Patio"))
+        em.RemoveEvent(a.evRef)
+        Assert.Null(em.GetEvent("Porch On"))
+    End Sub
+
+    <Fact>
+    Public Sub EventStore_TimerAndCounterChecksForAMissingDeviceAreFalse()
+        Dim em As clsEventManager = Global_Vars2.EventManager
+        Assert.False(em.CheckTriggerForDevice(New EvTrig_TIMER With {.TimerName = "Laundry"}, 99))
+        Assert.False(em.CheckTriggerForDevice(New EvTrig_COUNTER With {.CounterName = "Visitors"}, 99))
+        Assert.False(em.CheckActionForDevice(New EvACT_TIMER With {.TimerName = "Laundry"}, 99))
+        Assert.False(em.CheckActionForDevice(New EvACT_COUNTER With {.CounterName = "Visitors"}, 99))
+    End Sub
+
+    <Fact>
     Public Sub EventStore_EventWithoutGroupGoesToUngrouped()
         Dim ev As New EventClass With {.Name = "Lonely"}
         Global_Vars2.EventManager.AddEvent(ev)
