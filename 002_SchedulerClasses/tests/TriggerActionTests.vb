@@ -528,6 +528,13 @@ Public Class TriggerActionTests
     End Sub
 
     <Fact>
+    Public Sub Speak_SavedActionWithoutTheFileFlagSpeaksItsText()
+        Dim a As EvACT_SPEAK = JsonConvert.DeserializeObject(Of EvACT_SPEAK)("{""speak_string"":""Good morning""}")
+        Assert.False(a.SpeakFile)
+        Assert.Contains("Good morning", CType(a, EvAct_BASE).FormatUI)
+    End Sub
+
+    <Fact>
     Public Sub AudioNotificationVideoMailActions_FormPostsAndSummary()
         Dim au As New EvACT_CHANGE_AUDIO
         au.ProcessPostUI(Post(Id("AudioAction", "A", 0), "3", Id("AudioClients", "A", 0), ""), 0)
