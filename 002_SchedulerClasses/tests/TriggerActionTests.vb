@@ -528,6 +528,23 @@ Public Class TriggerActionTests
     End Sub
 
     <Fact>
+    Public Sub EmailAction_AttachmentPickedUnderTheRootIsFound()
+        Dim root As String = IO.Path.Combine(IO.Path.GetTempPath(), "sched_mail_" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(root, "html"))
+        IO.File.WriteAllText(IO.Path.Combine(root, "html", "a.txt"), "report")
+        Dim saved As String = Global_Vars2.gExePath
+        Try
+            Global_Vars2.gExePath = root
+            Dim m As New EvACT_SEND_EMAIL With {.email_to = "bob@example.test", .email_subject = "Report"}
+            CType(m, EvAct_BASE).ProcessPostUI(Post(Id("EmailAttach", "A", 0), "html/a.txt"), 0)
+            Assert.True(m.ActionConfigured)
+        Finally
+            Global_Vars2.gExePath = saved
+            IO.Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Speak_SavedActionWithoutTheFileFlagSpeaksItsText()
         Dim a As EvACT_SPEAK = JsonConvert.DeserializeObject(Of EvACT_SPEAK)("{""speak_string"":""Good morning""}")
         Assert.False(a.SpeakFile)
