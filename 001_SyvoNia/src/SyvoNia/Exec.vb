@@ -1105,7 +1105,7 @@ Module Exec
         End If
 
         Try
-            If evnow.EvGroup.Group.ToLower = ev.EvGroup.Group.ToLower And evnow.Name.ToLower = ev.Name.ToLower Then
+            If If(evnow.EvGroup Is Nothing, "", evnow.EvGroup.Group.ToLower) = If(ev.EvGroup Is Nothing, "", ev.EvGroup.Group.ToLower) And evnow.Name.ToLower = ev.Name.ToLower Then
                 WriteMon("Warning", "Event cannot have an action to run itself, action to run event " & ev.Name & " aborted.")
                 Return False
             End If
