@@ -432,11 +432,12 @@ Partial Class Web_Server
                                 Exit Sub
                             End If
 
-                            If (Not head.Trim.ToUpper.EndsWith(".JPG")) AndAlso (Not head.Trim.ToUpper.EndsWith(".CSS")) AndAlso _
-                              (Not head.Trim.ToUpper.EndsWith(".GIF")) AndAlso (Not head.Trim.ToUpper.EndsWith(".JPEG")) AndAlso _
-                              Not head.Trim.ToUpper.EndsWith(".JS") AndAlso (Not head.Trim.ToUpper.EndsWith(".SVG")) AndAlso _
-                              Not head.Trim.ToUpper.EndsWith(".PNG") AndAlso clsRegister.GetRegistrationStatus("hs4") <> HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED AndAlso _
-                              head.Trim.ToLower() <> "/about" AndAlso (Not head.Trim.ToLower.Contains("/register.html")) AndAlso _
+                            Dim headPath As String = Regex.Replace(head, "\?.*", "").Trim
+                            If (Not headPath.ToUpper.EndsWith(".JPG")) AndAlso (Not headPath.ToUpper.EndsWith(".CSS")) AndAlso _
+                              (Not headPath.ToUpper.EndsWith(".GIF")) AndAlso (Not headPath.ToUpper.EndsWith(".JPEG")) AndAlso _
+                              Not headPath.ToUpper.EndsWith(".JS") AndAlso (Not headPath.ToUpper.EndsWith(".SVG")) AndAlso _
+                              Not headPath.ToUpper.EndsWith(".PNG") AndAlso clsRegister.GetRegistrationStatus("hs4") <> HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED AndAlso _
+                              head.Trim.ToLower() <> "/about" AndAlso (Not headPath.ToLower.Contains("/register.html")) AndAlso _
                                (Not head.Trim.ToLower.StartsWith("/json?request=register")) AndAlso clsRegister.GetRegistrationStatus("hs4") = HomeSeerAPI.Enums.REGISTRATION_MODES.NO_REGISTRATION Then
 
                                 state.redirect = "/register.html"
