@@ -104,6 +104,8 @@ Public Class WebServerTests
         Dim r As String = F.Get("/devices.html")
         Assert.StartsWith("HTTP/1.0 200", r)
         Assert.Contains("URL=/register.html""", r)
+        ' a query that ends like an image's name leaves the page behind the gate
+        Assert.Contains("URL=/register.html""", F.Get("/devices.html?x=a.png"))
     End Sub
 
     <Fact>
