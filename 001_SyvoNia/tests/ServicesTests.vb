@@ -6,7 +6,8 @@ Imports Xunit
 
 ' The system services through the server's own code: energy records and graphs, backups and the
 ' restore at the next start, the plug-in updater from its local override files, zip archives,
-' RSS feeds, the remote-access tunnel, the Linux system files, and the resource texts.
+' RSS feeds, the remote-access tunnel, the Linux system files, the resource texts, mail deletion,
+' categories and the JSON device lists.
 
 ''' <summary>A fresh install root for one test: Config, Data, scripts, html and the updater folders.</summary>
 Public Class ServicesRoot
@@ -265,6 +266,80 @@ Public Class ServicesTests
     Public Sub ResourceTextsAreLookedUpByTag()
         Dim rm As New SyvoNia.HSResCode(New Globalization.CultureInfo("en-US"))
         Assert.Equal("Unauthorized", rm.GS("UnAuthorized"))
+    End Sub
+
+    <Fact>
+    Public Sub MailDeleteRemovesTheListedMessageAfterAnotherLeftTheServer()
+        Dim box As New List(Of (Uid As String, Raw As String)) From {("u2", "Subject: two" & vbCrLf & vbCrLf & "2" & vbCrLf), ("u3", "Subject: three" & vbCrLf & vbCrLf & "3" & vbCrLf)}
+        Using r As New ServicesRoot, pop = LocalServer.Pop3(box)
+            SyvoNia.Global_Vars.gEmailUseGmail = False
+            SyvoNia.Global_Vars.gPOPServer = "127.0.0.1:" & pop.Port
+            SyvoNia.Global_Vars.gPOPUsername = "me"
+            SyvoNia.Global_Vars.gPOPPassword = "pw"
+            ' the list still holds u1, which left the server after the last check
+            Dim pm As New SyvoNia.clsPOPMail
+            For Each u As String In {"u1", "u2", "u3"}
+                pm.gmlist.Add("K" & u, New Scheduler.Classes.eMailEntry With {.UID = u})
+            Next
+            pm.MessageDelete(1)
+            Assert.Equal("u3", box.Single.Uid)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RenamingACategoryToANameInUseKeepsBothCategories()
+        Using r As New ServicesRoot
+            Dim cm As New SyvoNia.clsCategoryManager
+            Dim lights As String = cm.AddCategoryByName("Lights")
+            cm.AddCategoryByName("Lamps")
+            Assert.False(cm.RenameCategoryUsingName("Lights", "Lamps"))
+            Assert.False(cm.RenameCategoryUsingGUID("Lamps", lights))
+            Assert.Equal({"Lamps", "Lights"}, cm.GetAllCategories())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheJsonDeviceListsHoldOnlyTheDevicesTheUserMayUse()
+        Using r As New ServicesRoot
+            Dim hs = SyvoNia.Global_Vars2.hsiface
+            Dim open As Integer = hs.NewDeviceRef("Hall lamp")
+            Dim closed As Integer = hs.NewDeviceRef("Safe lock")
+            For Each d As Integer In {open, closed}
+                hs.DeviceVSP_AddPair(d, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, .Value = 0, .Status = "Off"})
+            Next
+            Scheduler.Global_Lists.DeviceListSL("K" & closed).HSUserAccess = "admin"
+            Dim controls As String = SyvoNia.clsJSON.JSONGetControl("all", HomeSeerAPI.ePairControlUse.Not_Specified, "guest", "pw", True)
+            Dim status As String = SyvoNia.clsJSON.JSONGetDeviceStatus("all", "", "", False, "guest", "pw", True, False, False, True, "")
+            For Each json As String In {controls, status}
+                Assert.Contains("""ref"":" & open & ",", json)
+                Assert.DoesNotContain("""ref"":" & closed & ",", json)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A stream a zip writer cannot go back in, so it writes each entry's sizes after its data.</summary>
+    Private Class ForwardOnlyStream
+        Inherits MemoryStream
+        Public Overrides ReadOnly Property CanSeek As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
+
+    <Fact>
+    Public Sub AnEntryWithItsSizesAfterTheDataIsUnzippedWhole()
+        Using r As New ServicesRoot
+            Dim body As New String("x"c, 300000)
+            Dim ms As New ForwardOnlyStream
+            Using za As New ZipArchive(ms, ZipArchiveMode.Create, True), w As New StreamWriter(za.CreateEntry("big.txt").Open())
+                w.Write(body)
+            End Using
+            Dim zipName As String = Path.Combine(r.Root, "big.zip")
+            File.WriteAllBytes(zipName, ms.ToArray())
+            Assert.Equal("", SyvoNia.Global_Vars2.hsiface.UnZipEx(zipName, "out", False, True, ""))
+            Assert.Equal(body, File.ReadAllText(Path.Combine(r.Root, "out", "big.txt")))
+        End Using
     End Sub
 
 End Class

@@ -104,6 +104,8 @@ Public Class WebServerTests
         Dim r As String = F.Get("/devices.html")
         Assert.StartsWith("HTTP/1.0 200", r)
         Assert.Contains("URL=/register.html""", r)
+        ' a query that ends like an image's name leaves the page behind the gate
+        Assert.Contains("URL=/register.html""", F.Get("/devices.html?x=a.png"))
     End Sub
 
     <Fact>
@@ -236,5 +238,37 @@ Public Class WebServerTests
             SyvoNia.Global_Lists.UserList.Remove("viewer")
             SyvoNia.Global_Lists.UserList.Remove("reader")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub APasswordWithAColonLogsIn()
+        SyvoNia.Global_Lists.UserList("colon") = New Scheduler.Users With {.username = "colon", .password = "p:w", .Rights = SyvoNia.UserRights.USER_RIGHTS_ADMIN}
+        SyvoNia.Global_Vars.gCustomPageFile1 = "" ' as the start reads it: no custom start page
+        Try
+            If Scheduler.clsPageBuilder.findRegisteredPage("default") Is Nothing Then Dim p As New SyvoNia.Web_UI_BootstrapDefault(SyvoNia.Web_UI_BootstrapDefault.PAGE_NAME)
+            Dim r As String = F.Get("/about", "Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes("colon:p:w")))
+            Assert.StartsWith("HTTP/1.0 200", r)
+            Assert.Contains("<h2>About</h2>", r)
+        Finally
+            SyvoNia.Global_Lists.UserList.Remove("colon")
+            SyvoNia.Global_Vars.gCustomPageFile1 = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFormPostedToAnAspNetPageWithAQueryGetsEachValueOnce()
+        SyvoNia.Global_Vars2.hsiface = New Scheduler.hsapplication
+        File.WriteAllText(Path.Combine(F.Root, "html", "echo.aspx"), "<%@ Page Language=""C#"" %><%= Request.Params[""a""] %>|<%= Request.Params[""b""] %>")
+        Using c As New TcpClient("127.0.0.1", F.Port)
+            c.ReceiveTimeout = 20000
+            Dim b As Byte() = Encoding.ASCII.GetBytes("POST /echo.aspx?a=1 HTTP/1.1" & vbCrLf & "Host: 127.0.0.1" & vbCrLf & "Content-Type: application/x-www-form-urlencoded" & vbCrLf & "Content-Length: 3" & vbCrLf & vbCrLf & "b=2")
+            c.GetStream.Write(b, 0, b.Length)
+            Dim got As String = ""
+            Dim buf(4095) As Byte
+            Do
+                got &= Encoding.ASCII.GetString(buf, 0, c.GetStream.Read(buf, 0, buf.Length))
+            Loop Until got.EndsWith("|2")
+            Assert.EndsWith(vbCrLf & "1|2", got)
+        End Using
     End Sub
 End Class

@@ -69,6 +69,29 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub EventStore_NameWithSpacesLeavesTheNameIndexOnRenameAndRemove()
+        Dim em As clsEventManager = Global_Vars2.EventManager
+        Dim a As EventClass = NewEvent(" Porch On ", "Lights")
+        Dim b As EventClass = NewEvent("Deck ", "Lights")
+        em.AddEvent(a)
+        em.AddEvent(b)
+        em.RenameName(b.evRef, b.Name, "Patio ")
+        Assert.Null(em.GetEvent("Deck"))
+        Assert.Same(b, em.GetEvent("Patio"))
+        em.RemoveEvent(a.evRef)
+        Assert.Null(em.GetEvent("Porch On"))
+    End Sub
+
+    <Fact>
+    Public Sub EventStore_TimerAndCounterChecksForAMissingDeviceAreFalse()
+        Dim em As clsEventManager = Global_Vars2.EventManager
+        Assert.False(em.CheckTriggerForDevice(New EvTrig_TIMER With {.TimerName = "Laundry"}, 99))
+        Assert.False(em.CheckTriggerForDevice(New EvTrig_COUNTER With {.CounterName = "Visitors"}, 99))
+        Assert.False(em.CheckActionForDevice(New EvACT_TIMER With {.TimerName = "Laundry"}, 99))
+        Assert.False(em.CheckActionForDevice(New EvACT_COUNTER With {.CounterName = "Visitors"}, 99))
+    End Sub
+
+    <Fact>
     Public Sub EventStore_EventWithoutGroupGoesToUngrouped()
         Dim ev As New EventClass With {.Name = "Lonely"}
         Global_Vars2.EventManager.AddEvent(ev)
@@ -202,6 +225,31 @@ Public Class ModelTests
         Dim lastTue As Date = first.AddMonths(1).AddDays(-1)
         Do While lastTue.DayOfWeek <> DayOfWeek.Tuesday : lastTue = lastTue.AddDays(-1) : Loop
         Assert.True(t.TriggerTrue(lastTue))
+    End Sub
+
+    <Fact>
+    Public Sub DateDay_NthWeekdayOrWeekendDayCountsOnlyThoseDays_UnsetDayNeverHolds()
+        Dim t As New EvTrig_DATE_DAY
+        t.TriggerSubType = EvTrig_DATE_DAY.enumDATE_Subtrigger.SPECIFIC_DAY
+        For m As Integer = 1 To 12
+            t.mvarHSMonth = CType(m - 1, EvTrig_DATE_DAY.enumHSMonth)
+            Dim days As New List(Of Date)
+            For d As Integer = 1 To Date.DaysInMonth(Today.Year, m)
+                days.Add(New Date(Today.Year, m, d))
+            Next
+            Dim weekend = days.Where(Function(x) x.DayOfWeek = DayOfWeek.Saturday Or x.DayOfWeek = DayOfWeek.Sunday).ToList
+            Dim weekdays = days.Except(weekend).ToList
+            t.mvarDayType = enumDAY_IS_TYPE.FOURTH
+            t.mvarHSDOW = EvTrig_DATE_DAY.HSDAY.Weekdays
+            Assert.True(t.TriggerTrue(weekdays(3)), weekdays(3).ToString("D"))
+            t.mvarDayType = enumDAY_IS_TYPE.FIFTH
+            t.mvarHSDOW = EvTrig_DATE_DAY.HSDAY.Weekends
+            Assert.True(t.TriggerTrue(weekend(4)), weekend(4).ToString("D"))
+            ' the (Select Day) entry
+            t.mvarHSDOW = -1
+            Assert.False(t.TriggerConfigured)
+            Assert.False(t.TriggerTrue(weekdays(4)))
+        Next
     End Sub
 
     <Fact>

@@ -197,22 +197,23 @@ Partial Class Web_Server
             If (gDebug And 512) = 512 Then fDEBUG_SERVER("Authorized by WML")
             authorized = True
         ElseIf gate.Contains(" HTTP") Then
-            If gate.Contains(".ZIP HTTP") Or _
-             gate.Contains(".JPG HTTP") Or _
-             gate.Contains(".WAV HTTP") Or _
-             gate.Contains(".JPEG HTTP") Or _
-             gate.Contains(".MOV HTTP") Or _
-             gate.Contains(".WMA HTTP") Or _
-             gate.Contains(".GIF HTTP") Or _
-             gate.Contains(".CSS HTTP") Or _
-             gate.Contains(".MP3 HTTP") Or _
-             gate.Contains(".MPG HTTP") Or _
-             gate.Contains(".MPEG HTTP") Or _
-             gate.Contains(".PNG HTTP") Or _
-             gate.Contains(".SVG HTTP") Or _
-             gate.Contains(".WMV HTTP") Or _
-             gate.Contains(".ICO HTTP") Or _
-             gate.Contains(".AVI HTTP") Then
+            Dim gatePath As String = Regex.Replace(gate, "\?\S*", "")
+            If gatePath.Contains(".ZIP HTTP") Or _
+             gatePath.Contains(".JPG HTTP") Or _
+             gatePath.Contains(".WAV HTTP") Or _
+             gatePath.Contains(".JPEG HTTP") Or _
+             gatePath.Contains(".MOV HTTP") Or _
+             gatePath.Contains(".WMA HTTP") Or _
+             gatePath.Contains(".GIF HTTP") Or _
+             gatePath.Contains(".CSS HTTP") Or _
+             gatePath.Contains(".MP3 HTTP") Or _
+             gatePath.Contains(".MPG HTTP") Or _
+             gatePath.Contains(".MPEG HTTP") Or _
+             gatePath.Contains(".PNG HTTP") Or _
+             gatePath.Contains(".SVG HTTP") Or _
+             gatePath.Contains(".WMV HTTP") Or _
+             gatePath.Contains(".ICO HTTP") Or _
+             gatePath.Contains(".AVI HTTP") Then
                 fDEBUG_SERVER("Authorized by MEDIA")
                 authorized = True
             End If
@@ -431,11 +432,12 @@ Partial Class Web_Server
                                 Exit Sub
                             End If
 
-                            If (Not head.Trim.ToUpper.EndsWith(".JPG")) AndAlso (Not head.Trim.ToUpper.EndsWith(".CSS")) AndAlso _
-                              (Not head.Trim.ToUpper.EndsWith(".GIF")) AndAlso (Not head.Trim.ToUpper.EndsWith(".JPEG")) AndAlso _
-                              Not head.Trim.ToUpper.EndsWith(".JS") AndAlso (Not head.Trim.ToUpper.EndsWith(".SVG")) AndAlso _
-                              Not head.Trim.ToUpper.EndsWith(".PNG") AndAlso clsRegister.GetRegistrationStatus("hs4") <> HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED AndAlso _
-                              head.Trim.ToLower() <> "/about" AndAlso (Not head.Trim.ToLower.Contains("/register.html")) AndAlso _
+                            Dim headPath As String = Regex.Replace(head, "\?.*", "").Trim
+                            If (Not headPath.ToUpper.EndsWith(".JPG")) AndAlso (Not headPath.ToUpper.EndsWith(".CSS")) AndAlso _
+                              (Not headPath.ToUpper.EndsWith(".GIF")) AndAlso (Not headPath.ToUpper.EndsWith(".JPEG")) AndAlso _
+                              Not headPath.ToUpper.EndsWith(".JS") AndAlso (Not headPath.ToUpper.EndsWith(".SVG")) AndAlso _
+                              Not headPath.ToUpper.EndsWith(".PNG") AndAlso clsRegister.GetRegistrationStatus("hs4") <> HomeSeerAPI.Enums.REGISTRATION_MODES.REGISTERED AndAlso _
+                              head.Trim.ToLower() <> "/about" AndAlso (Not headPath.ToLower.Contains("/register.html")) AndAlso _
                                (Not head.Trim.ToLower.StartsWith("/json?request=register")) AndAlso clsRegister.GetRegistrationStatus("hs4") = HomeSeerAPI.Enums.REGISTRATION_MODES.NO_REGISTRATION Then
 
                                 state.redirect = "/register.html"
@@ -498,7 +500,7 @@ Partial Class Web_Server
                                         If userDashboards IsNot Nothing Then
                                             Dim defaultDash = userDashboards.DefaultDashboard()
                                             If defaultDash IsNot Nothing Then
-                                                head = "/dashboard.html?dashboard=" & defaultDash.Name
+                                                head = "/dashboard.html?dashboard=" & System.Web.HttpUtility.UrlEncode(defaultDash.Name, System.Text.Encoding.UTF8)
                                             End If
                                         End If
                                         If head = "" Then
