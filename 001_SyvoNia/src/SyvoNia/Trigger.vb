@@ -1238,19 +1238,19 @@ NEXTBLOCK2:
             ' When the expression wasn't in the table, scr still holds the "&" text, which is not
             ' an existing file, so a new file is written. An expression found in the table whose
             ' file has been removed or no longer holds that expression is also written again.
-            If System.IO.File.Exists(scr) AndAlso System.IO.File.ReadAllText(scr) = "Function Main(parm as object)" & vbCrLf & "dim result as object" & vbCrLf & "result=" & r & vbCrLf & "return(result)" & vbCrLf & "End Function" Then
+            ' For the expression 1+2 the file holds these lines: Function Main(parm as
+            ' object), dim result as object, result=1+2, return(result), End Function.
+            Dim s As New System.Text.StringBuilder
+            s.Append("Function Main(parm as object)" & vbCrLf)
+            s.Append("dim result as object" & vbCrLf)
+            s.Append("result=" & r & vbCrLf)
+            s.Append("return(result)" & vbCrLf)
+            s.Append("End Function")
+            If System.IO.File.Exists(scr) AndAlso System.IO.File.ReadAllText(scr) = s.ToString Then
             Else
                 SyncLock (immediate_script_table.SyncRoot)
                 scr = "/tmp/K" & immediate_script_index.ToString & ".vb"
 
-                ' For the expression 1+2 the file holds these lines: Function Main(parm as
-                ' object), dim result as object, result=1+2, return(result), End Function.
-                Dim s As New System.Text.StringBuilder
-                s.Append("Function Main(parm as object)" & vbCrLf)
-                s.Append("dim result as object" & vbCrLf)
-                s.Append("result=" & r & vbCrLf)
-                s.Append("return(result)" & vbCrLf)
-                s.Append("End Function")
                 System.IO.File.WriteAllText(scr, s.ToString)
                 SyncLock (immediate_script_table.SyncRoot)
                     immediate_script_table.Add("K" & immediate_script_index.ToString, r)
