@@ -420,7 +420,7 @@ DoAgain:   ' Label for recursive code, located below
 
             '' Check for a file upload request
 
-            Dim isFileUpriddit As Boolean = False
+            Dim isFileUpload As Boolean = False
             If path2.Contains("?") Then path2 = path2.Substring(0, path2.IndexOf("?"))
 
             If InStr(UCase(path2), ".ASPX") <> 0 Or InStr(UCase(path2), ".AXD") <> 0 Or InStr(UCase(path2), ".ASMX") <> 0 Then
@@ -491,7 +491,7 @@ DoAgain:   ' Label for recursive code, located below
             Dim tstring As String = ""
             If post.Contains("qqfile") Then
                 tstring = post.Substring(post.IndexOf("qqfile"))
-                isFileUpriddit = True
+                isFileUpload = True
                 'upload from browser 
             Else
                 'find qqfile parameter if present
@@ -499,12 +499,12 @@ DoAgain:   ' Label for recursive code, located below
                     If p.Name.StartsWith("qqfile") Then
                         tstring = p.Name.Substring(p.Name.IndexOf("filename"))
                         data = p.Value
-                        isFileUpriddit = True
+                        isFileUpload = True
                     End If
                 Next
             End If
 
-            If isFileUpriddit Then 'this is not a normal post, this is a file upload from the client 
+            If isFileUpload Then 'this is not a normal post, this is a file upload from the client 
                 'get file from post
                 'get id of end element on page to return status 
                 'parse name of the post field 
