@@ -50,7 +50,7 @@ Namespace SyvoNia
         Sub InitObjects()
 
 
-            Dim habc As Integer
+            Dim pairIndex As Integer
             Dim old_val As String = ""
 
             Query = New dummy_Query()
@@ -63,35 +63,35 @@ Namespace SyvoNia
             On Error Resume Next
             If IsNothing(Cookies.state) Then Cookies.state = state
 
-            For habc = 0 To state.lPairs - 1
+            For pairIndex = 0 To state.lPairs - 1
 
                 'get any existing values
                 Form.LastError = 0
-                old_val = CStr(Form.Item(state.tPair(habc).Name))
+                old_val = CStr(Form.Item(state.tPair(pairIndex).Name))
                 ' A nonzero LastError after the lookup marks the name as new. An empty collection
                 ' also counts as new.
                 If Form.LastError <> 0 Or Form.count() = 0 Then
-                    Form.Add((state.tPair(habc).Value), state.tPair(habc).Name)
+                    Form.Add((state.tPair(pairIndex).Value), state.tPair(pairIndex).Name)
                 Else
                     ' The old entry is removed and re-added so the joined value replaces it under
                     ' the same key.
-                    Form.remove((state.tPair(habc).Name))
-                    Form.Add((old_val & "," & state.tPair(habc).Value), state.tPair(habc).Name)
+                    Form.remove((state.tPair(pairIndex).Name))
+                    Form.Add((old_val & "," & state.tPair(pairIndex).Value), state.tPair(pairIndex).Name)
                 End If
-            Next habc
+            Next pairIndex
 
-            For habc = 0 To state.lPairs - 1
+            For pairIndex = 0 To state.lPairs - 1
 
                 'get any existing values
                 QueryString.LastError = 0
-                old_val = CStr(QueryString.Item(state.tPair(habc).Name))
+                old_val = CStr(QueryString.Item(state.tPair(pairIndex).Name))
                 If QueryString.LastError <> 0 Or QueryString.count() = 0 Then
-                    QueryString.Add((state.tPair(habc).Value), state.tPair(habc).Name)
+                    QueryString.Add((state.tPair(pairIndex).Value), state.tPair(pairIndex).Name)
                 Else
-                    QueryString.remove((state.tPair(habc).Name))
-                    QueryString.Add((old_val & "," & state.tPair(habc).Value), state.tPair(habc).Name)
+                    QueryString.remove((state.tPair(pairIndex).Name))
+                    QueryString.Add((old_val & "," & state.tPair(pairIndex).Value), state.tPair(pairIndex).Name)
                 End If
-            Next habc
+            Next pairIndex
 
         End Sub
         Sub InitServerVariables()
