@@ -1084,7 +1084,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Else
                         tmp.TriggerSubType = newtrigtype
 
-                        If tmp.TriggerType = 22 Then
+                        If tmp.TriggerType = Classes.TRIGGER_TYPE.TYPE_PLUGIN Then
                             Try
                                 Dim tmp22 As Classes.EvTrig_PLUGIN = CType(tmp, Classes.EvTrig_PLUGIN)
                                 tmp22.mvarTI.DataIn = Nothing
@@ -1589,7 +1589,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             End If
                             tmp.Misc_Set(Classes.evActMISC.Unconfigured)
 
-                            If tmp.Action_Type = 99 Then
+                            If tmp.Action_Type = Classes.ACTION_TYPE.ACTION_PLUGIN Then
                                 dataStuff = CType(tmp, Classes.EvACT_PLUGIN)
                                 dataStuff.mvarAI.TANumber = useTANumber
                                 dataStuff.mvarPlugName = tmpPlugName
@@ -1611,7 +1611,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             'this is an existing action, but is it the existing one selected in the pull down?
                             actionTypeChanged = True
                         End If
-                        If tmp.Action_Type = 99 Then
+                        If tmp.Action_Type = Classes.ACTION_TYPE.ACTION_PLUGIN Then
                             dataStuff = CType(tmp, Classes.EvACT_PLUGIN)
                             If Not dataStuff.mvarAI.TANumber = useTANumber Then
                                 actionTypeChanged = True
@@ -1644,7 +1644,7 @@ Partial Public Class Web_UI_BootstrapDefault
                                     tmp2.Misc_Set(Classes.evActMISC.IsComment)
                                 End If
 
-                                If tmp2.Action_Type = 99 Then
+                                If tmp2.Action_Type = Classes.ACTION_TYPE.ACTION_PLUGIN Then
                                     dataStuff = CType(tmp2, Classes.EvACT_PLUGIN)
                                     dataStuff.mvarAI.TANumber = useTANumber
                                     dataStuff.mvarPlugName = tmpPlugName
@@ -2363,7 +2363,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     tmp = Scheduler.Global_Vars2.EventManager.CreateTrigger(newValueType)
 
-                    If tmp.TriggerType = 8 AndAlso eventC IsNot Nothing Then eventC.Misc_Set(Classes.evMISC.NoLog)
+                    If tmp.TriggerType = Classes.TRIGGER_TYPE.RECURRING AndAlso eventC IsNot Nothing Then eventC.Misc_Set(Classes.evMISC.NoLog)
 
                     tmp.Misc_Set(Classes.evTrigMISC.Unconfigured)
                     tmp.Misc_Clear(Classes.evTrigMISC.Disabled)
