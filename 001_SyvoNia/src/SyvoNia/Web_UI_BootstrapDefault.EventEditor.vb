@@ -18,7 +18,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
         Dim name As String
         Dim result2 As Boolean = False
-        Dim tmpCtrl4 As Scheduler.eventsPageBuilder.EventWebControlInfo
+        Dim controlInfo As Scheduler.eventsPageBuilder.EventWebControlInfo
 
         'check for variables sent via hs3/post AND jui.js type input here, fix up an action value accordingly.
         Dim hs3post As Boolean = False
@@ -40,12 +40,12 @@ Partial Public Class Web_UI_BootstrapDefault
                         If valString = "true" Then hs3post = True
                     End If
                     If name.Trim = "id" Then Continue For
-                    tmpCtrl4 = Scheduler.eventsPageBuilder.Util_Get_Control_Info(name.Trim)
-                    If tmpCtrl4.Decoded Then
-                        If tmpCtrl4.Name_or_ID = "Trig" Then
+                    controlInfo = Scheduler.eventsPageBuilder.Util_Get_Control_Info(name.Trim)
+                    If controlInfo.Decoded Then
+                        If controlInfo.Name_or_ID = "Trig" Then
                             action = "select_plugin_trigger"
                             Exit For
-                        ElseIf tmpCtrl4.Name_or_ID = "Act" Then
+                        ElseIf controlInfo.Name_or_ID = "Act" Then
                             action = "select_plugin_action"
                             Exit For
                         End If
@@ -1086,8 +1086,8 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         If tmp.TriggerType = Classes.TRIGGER_TYPE.TYPE_PLUGIN Then
                             Try
-                                Dim tmp22 As Classes.EvTrig_PLUGIN = CType(tmp, Classes.EvTrig_PLUGIN)
-                                tmp22.mvarTI.DataIn = Nothing
+                                Dim pluginTrig As Classes.EvTrig_PLUGIN = CType(tmp, Classes.EvTrig_PLUGIN)
+                                pluginTrig.mvarTI.DataIn = Nothing
                             Catch ex As Exception
 
                             End Try
@@ -1233,36 +1233,36 @@ Partial Public Class Web_UI_BootstrapDefault
                     'we need to see if this call is actually from from jui.js, which posts the form directly via hs3/post instead of using our usual querystring="" processing.
                     ' the trigger from jui.js is named Trig_xxx_5_2, where xxx is the plugin, and ,5,2 is the subtrigger question, currently set to 5.
                     If hs3post Then
-                        If tmpCtrl4.Decoded Then
+                        If controlInfo.Decoded Then
 
                             tmpString = ""
                             tmpTrig = Nothing
                             useGlobal = False
                             useActionCond = False
 
-                            tmpEvent = Scheduler.Global_Vars2.EventManager.GetEvent(tmpCtrl4.EvRef)
+                            tmpEvent = Scheduler.Global_Vars2.EventManager.GetEvent(controlInfo.EvRef)
 
                             If Not tmpEvent Is Nothing Then
-                                If tmpCtrl4.TrigActGroup = Scheduler.eventsPageBuilder.enumTAG.ActionCondition Then 'this is an action condition...
-                                    tmpTrig = tmpEvent.ConditionalActions(tmpCtrl4.EventTriggerGroupID).GetOneCondition(tmpCtrl4.TriggerORActionID)
+                                If controlInfo.TrigActGroup = Scheduler.eventsPageBuilder.enumTAG.ActionCondition Then 'this is an action condition...
+                                    tmpTrig = tmpEvent.ConditionalActions(controlInfo.EventTriggerGroupID).GetOneCondition(controlInfo.TriggerORActionID)
                                     useActionCond = True
                                 Else
-                                    tmpTrig = tmpEvent.Triggers.GetOne(tmpCtrl4.TriggerORActionID, tmpCtrl4.EventTriggerGroupID)
+                                    tmpTrig = tmpEvent.Triggers.GetOne(controlInfo.TriggerORActionID, controlInfo.EventTriggerGroupID)
                                 End If
                             Else
-                                Dim tmpEvtGrp As Classes.EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(tmpCtrl4.EvRef)
+                                Dim tmpEvtGrp As Classes.EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(controlInfo.EvRef)
                                 If Not tmpEvtGrp Is Nothing Then
-                                    tmpTrig = tmpEvtGrp.GlobalConditions.GetOne(tmpCtrl4.TriggerORActionID, tmpCtrl4.EventTriggerGroupID)
+                                    tmpTrig = tmpEvtGrp.GlobalConditions.GetOne(controlInfo.TriggerORActionID, controlInfo.EventTriggerGroupID)
                                     useGlobal = True
                                 End If
                             End If
 
-                            If Not tmpTrig Is Nothing Then tmpString = tmpTrig.ProcessPostUI(querystring, tmpCtrl4.TriggerORActionID)
+                            If Not tmpTrig Is Nothing Then tmpString = tmpTrig.ProcessPostUI(querystring, controlInfo.TriggerORActionID)
 
                             If useActionCond Then
-                                UpdateActionDIV(state, tmpCtrl4.EvRef, useGlobal)
+                                UpdateActionDIV(state, controlInfo.EvRef, useGlobal)
                             Else
-                                UpdateTriggerDIV(state, tmpCtrl4.EvRef, useGlobal)
+                                UpdateTriggerDIV(state, controlInfo.EvRef, useGlobal)
                             End If
 
                         Else
@@ -1693,25 +1693,25 @@ Partial Public Class Web_UI_BootstrapDefault
 
                 If hs3post Then
                     Try
-                        If tmpCtrl4.Decoded Then
+                        If controlInfo.Decoded Then
                             Dim valstring1 As String = ""
-                            tmpEvent = Scheduler.Global_Vars2.EventManager.GetEvent(tmpCtrl4.EvRef)
+                            tmpEvent = Scheduler.Global_Vars2.EventManager.GetEvent(controlInfo.EvRef)
                             Dim tmpAction As Classes.EvACT_PLUGIN
                             If tmpEvent Is Nothing Then
-                                Dim tmpEvtGrp As Classes.EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(tmpCtrl4.EvRef)
+                                Dim tmpEvtGrp As Classes.EventGroup = Scheduler.Global_Vars2.EventManager.GetEvGroup(controlInfo.EvRef)
                                 If Not tmpEvtGrp Is Nothing Then
-                                    tmpAction = tmpEvtGrp.GlobalActions.GetOne(tmpCtrl4.TriggerORActionID)
+                                    tmpAction = tmpEvtGrp.GlobalActions.GetOne(controlInfo.TriggerORActionID)
                                     If Not tmpAction Is Nothing Then
                                         grpact = True
-                                        valstring1 = tmpAction.ProcessPostUI(querystring, tmpCtrl4.TriggerORActionID)
+                                        valstring1 = tmpAction.ProcessPostUI(querystring, controlInfo.TriggerORActionID)
                                     End If
                                 End If
                             Else
-                                tmpAction = tmpEvent.ConditionalActions(tmpCtrl4.EventTriggerGroupID).GetOne(tmpCtrl4.TriggerORActionID)
-                                If Not tmpAction Is Nothing Then valstring1 = tmpAction.ProcessPostUI(querystring, tmpCtrl4.TriggerORActionID)
+                                tmpAction = tmpEvent.ConditionalActions(controlInfo.EventTriggerGroupID).GetOne(controlInfo.TriggerORActionID)
+                                If Not tmpAction Is Nothing Then valstring1 = tmpAction.ProcessPostUI(querystring, controlInfo.TriggerORActionID)
                             End If
 
-                            UpdateActionDIV(state, tmpCtrl4.EvRef, grpact)
+                            UpdateActionDIV(state, controlInfo.EvRef, grpact)
                         End If
                     Catch ex As Exception
                         pageCommands.Add("REFRESH", "TRUE")
