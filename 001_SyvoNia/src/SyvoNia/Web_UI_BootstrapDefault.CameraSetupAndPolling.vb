@@ -209,10 +209,10 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim dv As DeviceClass
                     dv = GetDeviceByRef(rootref)
                     Select Case (HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType)).Type
-                        Case 8 'thermostat
+                        Case HomeSeer.PluginSdk.Devices.Identification.EDeviceType.Thermostat
                             htm = gWebServer.TemplateFile(state, IO.File.ReadAllText(FixPath(gExePath & "\html\includes\devices_grid_thermostat.html")), "ref=" & rootref.ToString, "")
                             divToUpdate.Add("card_update_" & rootref.ToString, htm)
-                        Case 10 'media
+                        Case HomeSeer.PluginSdk.Devices.Identification.EDeviceType.AVControl 'media
                             htm = gWebServer.TemplateFile(state, IO.File.ReadAllText(FixPath(gExePath & "\html\includes\devices_grid_media.html")), "ref=" & rootref.ToString, "")
                             divToUpdate.Add("card_update_" & rootref.ToString, htm)
                         Case Else

@@ -23,9 +23,9 @@ Partial Public Class Web_UI_BootstrapDefault
             Dim type_info As HomeSeer.PluginSdk.Devices.Identification.TypeInfo = HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType)
 
             Select Case True
-                Case type_info.Type = 8 And (type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.Device Or type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.NotSpecified)
+                Case type_info.Type = HomeSeer.PluginSdk.Devices.Identification.EDeviceType.Thermostat And (type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.Device Or type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.NotSpecified)
                     s = gDashboardManager.GetUserDashboards(GetUserID(functions.user)).AddThermostatToDashboard(sref, dashboard_name, dv.HSAssociatedDevices)
-                Case type_info.Type = 10 And (type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.Device Or type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.NotSpecified)
+                Case type_info.Type = HomeSeer.PluginSdk.Devices.Identification.EDeviceType.AVControl And (type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.Device Or type_info.ApiType = HomeSeer.PluginSdk.Devices.Identification.EApiType.NotSpecified)
                     s = gDashboardManager.GetUserDashboards(GetUserID(functions.user)).AddMediaToDashboard(sref, dashboard_name, dv.HSAssociatedDevices)
                 Case Else
                     s = gDashboardManager.GetUserDashboards(GetUserID(functions.user)).AddDeviceToDashboard(sref, dashboard_name, dv.HSAssociatedDevices)
