@@ -1550,7 +1550,7 @@ Partial Public Class Web_UI_BootstrapDefault
                             tmpPlugName = bits1.Trim
                         End If
                         useTANumber = Convert.ToInt32(valString.Substring(newIndex + 1))
-                        newaction = Convert.ToInt32(99)
+                        newaction = Classes.ACTION_TYPE.ACTION_PLUGIN
 
                     Else
                         newaction = Convert.ToInt32(valString)
@@ -2295,7 +2295,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     End If
                     'get the trigger number off the end 1 to ???
                     newTrig = Convert.ToInt32(valString.Substring(indexpos + 1))
-                    newValueType = Convert.ToInt32(22)
+                    newValueType = Classes.TRIGGER_TYPE.TYPE_PLUGIN
                 Else
                     newValueType = Convert.ToInt32(parts("value"))
                 End If
@@ -2336,7 +2336,7 @@ Partial Public Class Web_UI_BootstrapDefault
                 If tmp IsNot Nothing Then
 
 
-                    If newValueType = 22 Or Not tmp.TriggerType = newValueType Or Not newTrig = tmp.TriggerSubType Then
+                    If newValueType = Classes.TRIGGER_TYPE.TYPE_PLUGIN Or Not tmp.TriggerType = newValueType Or Not newTrig = tmp.TriggerSubType Then
                         changeTriggerType = True
                     End If
                 Else
@@ -2375,7 +2375,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     'make sure we tell the event it belongs to the trigger...
                     If grpcond = False Then tmp.evRef = eventC.evRef
 
-                    If newValueType = 22 Then
+                    If newValueType = Classes.TRIGGER_TYPE.TYPE_PLUGIN Then
                         Dim newTrigg As Classes.EvTrig_PLUGIN = Nothing
                         newTrigg = CType(tmp, Classes.EvTrig_PLUGIN)
                         If Not grpcond Then newTrigg.mvarTI.evRef = eventC.evRef
