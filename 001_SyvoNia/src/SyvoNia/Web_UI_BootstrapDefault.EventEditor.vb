@@ -1542,12 +1542,12 @@ Partial Public Class Web_UI_BootstrapDefault
                     If valString.Contains("_") Then
                         'find the first"_" from the end, all remaining will be trigger number
                         Dim newIndex As Integer = valString.LastIndexOf("_")
-                        Dim bits1 As String = valString.Substring(0, newIndex)
-                        If bits1.Contains(":") Then
-                            tmpPlugName = MidString(bits1, 1, ":").Trim
-                            tmpInstance = MidString(bits1, 2, ":").Trim
+                        Dim plugAndInstance As String = valString.Substring(0, newIndex)
+                        If plugAndInstance.Contains(":") Then
+                            tmpPlugName = MidString(plugAndInstance, 1, ":").Trim
+                            tmpInstance = MidString(plugAndInstance, 2, ":").Trim
                         Else
-                            tmpPlugName = bits1.Trim
+                            tmpPlugName = plugAndInstance.Trim
                         End If
                         useTANumber = Convert.ToInt32(valString.Substring(newIndex + 1))
                         newaction = Classes.ACTION_TYPE.ACTION_PLUGIN
@@ -2286,12 +2286,12 @@ Partial Public Class Web_UI_BootstrapDefault
                 If valString.Contains("_") Then
                     'find the first"_" from the end, all remaining will be trigger number
                     Dim indexpos = valString.LastIndexOf("_")
-                    Dim bit5 As String = valString.Substring(0, indexpos)
-                    If bit5.Contains(":") Then
-                        newPlugName = MidString(bit5, 1, ":").Trim
-                        newInstance = MidString(bit5, 2, ":").Trim
+                    Dim plugAndInstance As String = valString.Substring(0, indexpos)
+                    If plugAndInstance.Contains(":") Then
+                        newPlugName = MidString(plugAndInstance, 1, ":").Trim
+                        newInstance = MidString(plugAndInstance, 2, ":").Trim
                     Else
-                        newPlugName = bit5.Trim
+                        newPlugName = plugAndInstance.Trim
                     End If
                     'get the trigger number off the end 1 to ???
                     newTrig = Convert.ToInt32(valString.Substring(indexpos + 1))
