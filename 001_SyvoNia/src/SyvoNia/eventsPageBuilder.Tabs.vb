@@ -272,7 +272,7 @@ Namespace SyvoNia
             ' For a missing group, no content is queued. Instead the page is told to close and
             ' then reopen the events tab, in that order.
             If evg Is Nothing Then
-                'bad data here RE: q: 414
+                'bad data here
                 pageCommands.Add("slidingtabclose", "EventsFor_" & GroupRef.ToString)
                 pageCommands.Add("slidingtabopen", "EventsFor_" & GroupRef.ToString)
             Else
