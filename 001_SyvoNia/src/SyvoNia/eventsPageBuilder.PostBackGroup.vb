@@ -224,12 +224,12 @@ Namespace SyvoNia
               If tEVWCD.TriggerORActionID <> tEVWCD2.TriggerORActionID Then
                 ' move it
                 Dim tG As EvAct_BASE = Nothing
-                tG = DoUpdateGroup.GlobalActions.GetOne(CType(tEVWCD.TriggerORActionID, Int32))
+                tG = DoUpdateGroup.GlobalActions.GetOne(tEVWCD.TriggerORActionID)
 
                 If tG IsNot Nothing Then
                   ' The action is re-added with its order set to the drop target's id. Dragging
                   ' action 3 onto action 1 gives it Action_Order 1.
-                  DoUpdateGroup.GlobalActions.Remove(CType(tEVWCD.TriggerORActionID, Int32))
+                  DoUpdateGroup.GlobalActions.Remove(tEVWCD.TriggerORActionID)
                   tG.Action_Order = tEVWCD2.TriggerORActionID
                   DoUpdateGroup.GlobalActions.Add(tG)
 

@@ -60,7 +60,7 @@ Partial Public Class eventsPageBuilder
                     Try
                         ' A failed lookup counts as no trigger, so only that row is skipped and
                         ' the other rows still render.
-                        trig = ev.Triggers.GetOne(CType(iTrig, Integer), CType(iGroup, Short))
+                        trig = ev.Triggers.GetOne(iTrig, CType(iGroup, Short))
                     Catch ex As Exception
                         trig = Nothing
                     End Try
@@ -153,8 +153,8 @@ Partial Public Class eventsPageBuilder
 
         Dim result As StringBuilder = New StringBuilder
         Dim EditMode As Boolean = False
-        Dim Advanced As Boolean = CType(False, [Boolean])
-        Dim bTriggerPrintIF As Boolean = CType(False, [Boolean])
+        Dim Advanced As Boolean = False
+        Dim bTriggerPrintIF As Boolean = False
         ' Row ids alternate by index within the group: index 0 and 2 give event_Triggers_0, index
         ' 1 gives event_Triggers_1. The pattern restarts in each group.
         Dim idrow As String = CType(IIf(iTrig Mod 2 = 0, "event_Triggers_0", "event_Triggers_1"), String)
@@ -334,7 +334,7 @@ Partial Public Class eventsPageBuilder
                     ' Rendering writes Condition back to the trigger: true only on AND rows.
                     Trig.Condition = True
                 Else
-                    Trig.Condition = CType(False, [Boolean])
+                    Trig.Condition = False
                 End If
 
                 'does this trigger have subtriggers, no...nothing is possible but to show this one..
