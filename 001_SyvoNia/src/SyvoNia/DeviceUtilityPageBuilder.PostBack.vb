@@ -259,16 +259,14 @@ Namespace SyvoNia
                             PostBusy = False
                             Return ""
                         End Try
-                        Dim exts As String() = Split(ext, ",")
-                        For Each filter As String In exts
+                        For Each filter As String In Split(ext, ",")
                             For Each fi As FileInfo In di.GetFiles(filter)
                                 Dim fileExt As String = ""
                                 If fi.Extension.Length > 1 Then
                                     fileExt = fi.Extension.Substring(1).ToLower
                                     If Not fileExt.StartsWith("*") Then fileExt = "*" & fileExt
                                 End If
-                                Dim filePath As String = folder
-                                If Not fi.Name.Contains("_64_64") Then sbTree.Append(vbTab & "<li class=""file ext_" & fileExt & """><a href=""#"" rel=""" & filePath & fi.Name & """>" & fi.Name & "</a></li>" & vbLf)
+                                If Not fi.Name.Contains("_64_64") Then sbTree.Append(vbTab & "<li class=""file ext_" & fileExt & """><a href=""#"" rel=""" & folder & fi.Name & """>" & fi.Name & "</a></li>" & vbLf)
                             Next
                         Next
                         sbTree.Append("</ul>" & vbCrLf)
@@ -996,8 +994,7 @@ Namespace SyvoNia
 
                         Case "edit_device"
                             If parts("categoryselect") IsNot Nothing AndAlso parts("categoryselect.close") IsNot Nothing Then
-                                Dim prot As String = parts("categoryselect")
-                                Dim s As String() = prot.Split("|"c)
+                                Dim s As String() = parts("categoryselect").Split("|"c)
                                 gCategories.RemoveAllCategoriesFromDevice(dv.HSRef)
                                 For Each item As String In s
                                     gCategories.AddCategoryToDevice(dv.HSRef, item)
@@ -1358,8 +1355,7 @@ Namespace SyvoNia
 
                             Case "devactions"
                                 Dim sb3 As New StringBuilder
-                                Dim option3 As String = parts("devactions")
-                                Select Case option3
+                                Select Case parts("devactions")
                                     Case "CATEGORY"
 
                                         sb3.Append(FormStart("devactionsdialog", "controlform", "post", ""))

@@ -290,8 +290,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                             ' This form's list comes from BuildControlUseDropList. Only the form,
                             ' its hidden fields and idindex are handled here.
-                            Dim hc As clsJQuery.jqDropList = BuildControlUseDropList(vsp, i)
-                            stb.Append(hc.Build)
+                            stb.Append(BuildControlUseDropList(vsp, i).Build)
                             stb.Append(clsPageBuilder.FormEnd())
                             idindex += 1
                             stb.Append("</td>")

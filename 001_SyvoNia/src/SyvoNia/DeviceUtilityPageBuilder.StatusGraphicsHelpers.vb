@@ -46,8 +46,7 @@ Partial Class DeviceUtilityPageBuilder
         If vsp IsNot Nothing Then
             stb.Append("<br>")
             stb.Append("Control Use:")
-            Dim cuddl As clsJQuery.jqDropList = BuildControlUseDropList(vsp, index)
-            stb.Append(cuddl.Build)
+            stb.Append(BuildControlUseDropList(vsp, index).Build)
         End If
         stb.Append(PageBuilderAndMenu.clsPageBuilder.FormEnd)
 

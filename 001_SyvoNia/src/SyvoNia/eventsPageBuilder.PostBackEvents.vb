@@ -116,8 +116,7 @@ Partial Public Class eventsPageBuilder
 
 										If EWCI.Name_or_ID = "action" Then
 											If value.Trim.ToLower = "editnote" Then
-												Dim NewNoteText As String = Parts("notetext")
-												E.UserNote = NewNoteText
+												E.UserNote = Parts("notetext")
 												Database_Utils.DoDBConfigItem(DBDoWhat.Write, E, E.evRef)
 												divToUpdate.Add("noteimage_" & E.evRef.ToString, Util_BuildUserNoteSpan(E))
 

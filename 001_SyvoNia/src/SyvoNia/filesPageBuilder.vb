@@ -63,8 +63,7 @@ Class filesPageBuilder
                             sildeExt = f.Extension.Substring(1).ToLower
                             If Not sildeExt.StartsWith("*") Then sildeExt = "*" & sildeExt
                         End If
-                        Dim rel As String = sPath
-                        stb.Append("	<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(sildeExt) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(rel & f.Name) & """>" & HttpUtility.HtmlEncode(f.Name) & "</a></li>" & vbLf)
+                        stb.Append("	<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(sildeExt) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(sPath & f.Name) & """>" & HttpUtility.HtmlEncode(f.Name) & "</a></li>" & vbLf)
                     End If
                 Next
             Next
