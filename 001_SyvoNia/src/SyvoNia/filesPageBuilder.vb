@@ -47,7 +47,7 @@ Class filesPageBuilder
 
             End Try
 
-            Dim sildeExt As String
+            Dim fileExt As String
             aryFilters = Split(sFilter, ",")
             For Each sFilterItem In aryFilters
                 objFiles = oDir.GetFiles(sFilterItem)
@@ -58,12 +58,12 @@ Class filesPageBuilder
                     If IsHiddenDir = FileAttributes.Hidden Or IsHiddenFile = FileAttributes.System Then
                         ' Don't show the file
                     Else
-                        sildeExt = ""
+                        fileExt = ""
                         If f.Extension.Length > 1 Then
-                            sildeExt = f.Extension.Substring(1).ToLower
-                            If Not sildeExt.StartsWith("*") Then sildeExt = "*" & sildeExt
+                            fileExt = f.Extension.Substring(1).ToLower
+                            If Not fileExt.StartsWith("*") Then fileExt = "*" & fileExt
                         End If
-                        stb.Append("	<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(sildeExt) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(sPath & f.Name) & """>" & HttpUtility.HtmlEncode(f.Name) & "</a></li>" & vbLf)
+                        stb.Append("	<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(fileExt) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(sPath & f.Name) & """>" & HttpUtility.HtmlEncode(f.Name) & "</a></li>" & vbLf)
                     End If
                 Next
             Next
