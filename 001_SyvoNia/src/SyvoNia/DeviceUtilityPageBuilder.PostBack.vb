@@ -1397,7 +1397,7 @@ Namespace SyvoNia
                                             Dim de As DictionaryEntry = CType(i.Current, DictionaryEntry)
                                             Dim user As Scheduler.Users = CType(de.Value, Scheduler.Users)
 
-                                            If (user.Rights And 2) = 2 Then Continue While
+                                            If (user.Rights And USER_RIGHTS_ADMIN) = USER_RIGHTS_ADMIN Then Continue While
                                             jdl.AddItem(user.username, user.username, False)
                                         End While
 

@@ -47,7 +47,7 @@ Partial Public Class DeviceUtilityPageBuilder
                         If eventId.StartsWith("deletevsg_") Then
 
                             'delete clicked
-                            If dv.VGPairs.GetAllPairs()(index).PairType = 1 Then
+                            If dv.VGPairs.GetAllPairs()(index).PairType = VSVGPairs.VSVGPairType.SingleValue Then
                                 ' Single-value pairs are cleared by Value and range pairs by
                                 ' RangeStart, which is the key the collection uses for ranges.
                                 dv.VGPairs.ClearValue(dv.VGPairs.GetAllPairs()(index).Value)
@@ -80,7 +80,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
                         If eventId.StartsWith("delvsp") Then
                             'delete requested
-                            If dv.VSPairs.GetAllPairs()(index).PairType = 1 Then
+                            If dv.VSPairs.GetAllPairs()(index).PairType = VSVGPairs.VSVGPairType.SingleValue Then
                                 Select Case dv.VSPairs.GetAllPairs()(index).ControlStatus
                                     Case HomeSeerAPI.ePairStatusControl.Both
                                         dv.VSPairs.ClearBothOnlyValue(dv.VSPairs.GetAllPairs()(index).Value)
