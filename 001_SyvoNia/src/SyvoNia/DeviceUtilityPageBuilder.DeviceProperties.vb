@@ -28,7 +28,7 @@ Partial Public Class DeviceUtilityPageBuilder
         Select Case devref
             Case 0
                 'new device
-                If CheckUserAccess(1) Or CheckUserAccess(8) Then
+                If CheckUserAccess(USER_RIGHTS_GUEST) Or CheckUserAccess(USER_RIGHTS_NORMAL) Then
                     stb.Append(PageTitle("", "Add Device", user, "", "", False, False, False, False, False, "logotable", Me))
                     stb.Append(AddMenuBar)
                     stb.Append("<b>You do not have access to this page</b>")
@@ -96,7 +96,7 @@ Partial Public Class DeviceUtilityPageBuilder
 
         stb.Append(AddMenuBar)
 
-        If CheckUserAccess(1) Or CheckUserAccess(8) Then
+        If CheckUserAccess(USER_RIGHTS_GUEST) Or CheckUserAccess(USER_RIGHTS_NORMAL) Then
             stb.Append("<b>You do not have access to this page</b>")
             Return stb.ToString
         End If

@@ -410,7 +410,7 @@ Partial Public Class DeviceUtilityPageBuilder
             'set up the web page now
             '----------------------------------------------
 
-            If CheckUserAccess(1) Then
+            If CheckUserAccess(USER_RIGHTS_GUEST) Then
                 stb.Append(Me.AddTitleBar(gWebPageTitle & " (Guest Mode)", state.UserName))
             Else
                 stb.Append(Me.AddTitleBar(gWebPageTitle, state.UserName))
@@ -617,9 +617,9 @@ Partial Public Class DeviceUtilityPageBuilder
 
         stb.Append(HTML_StartCell("tablecell", VD.NumCols - 3, HTML_Align.al_RIGHT) & vbCrLf)
 
-        ' The add, width and hide buttons appear only when CheckUserAccess(2) is true; polling and
+        ' The add, width and hide buttons appear only when CheckUserAccess(USER_RIGHTS_ADMIN) is true; polling and
         ' grouping are always shown.
-        If CheckUserAccess(2) Then
+        If CheckUserAccess(USER_RIGHTS_ADMIN) Then
             Dim Add_VD_btn As New clsJQuery.jqButton("add_virtual_device", "", PAGE_NAME, False)
             Add_VD_btn.imagePathNormal = "\images\HomeSeer\ui\Add_Below.png"
             Add_VD_btn.imagePathPressed = "\images\HomeSeer\ui\Add_Below.png"

@@ -327,7 +327,7 @@ Partial Public Class DeviceUtilityPageBuilder
         Dim OutStr As StringBuilder
         Dim colCC As List(Of CAPI.CAPIControl)
 
-        If CheckUserAccess(1) Then
+        If CheckUserAccess(USER_RIGHTS_GUEST) Then
             Return ""
         End If
 
