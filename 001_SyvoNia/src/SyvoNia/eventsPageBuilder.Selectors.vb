@@ -20,7 +20,6 @@ Partial Public Class eventsPageBuilder
 
         Dim sPart As String
         Dim sValue As String
-        Dim sious As clsSelector.clsSelectorData = Nothing
         Dim skvs As clsSelector.clsSelectorData = Nothing
         Dim bFilterReset As Boolean = False
         Dim bDoUpdateFilter As Boolean = False
