@@ -20,7 +20,7 @@ Partial Public Class eventsPageBuilder
 
         Dim sPart As String
         Dim sValue As String
-        Dim skvs As clsSelector.clsSelectorData = Nothing
+        Dim selectorData As clsSelector.clsSelectorData = Nothing
         Dim bFilterReset As Boolean = False
         Dim bDoUpdateFilter As Boolean = False
 
@@ -35,16 +35,16 @@ Partial Public Class eventsPageBuilder
         Try
             ' A failed lookup is treated like a missing selector. A new one is created and saved
             ' for this user.
-            skvs = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
+            selectorData = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
 
         Catch ex As Exception
-            skvs = Nothing
+            selectorData = Nothing
         End Try
 
-        If skvs Is Nothing Then
-            skvs = New clsSelector.clsSelectorData(PageUserName)
-            If skvs Is Nothing Then Exit Sub
-            gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+        If selectorData Is Nothing Then
+            selectorData = New clsSelector.clsSelectorData(PageUserName)
+            If selectorData Is Nothing Then Exit Sub
+            gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
         End If
 
         'find event filter reset request
@@ -90,13 +90,13 @@ Partial Public Class eventsPageBuilder
         If bFilterReset Then
 
             'RESET request
-            If Not skvs Is Nothing Then
+            If Not selectorData Is Nothing Then
                 Dim asAll As String() = New String() {"All"}
-                skvs.Select1 = asAll
-                skvs.Select2 = asAll
-                skvs.Select4 = asAll
+                selectorData.Select1 = asAll
+                selectorData.Select2 = asAll
+                selectorData.Select4 = asAll
 
-                gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+                gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
                 bDoUpdateFilter = True
             End If
 
@@ -111,43 +111,43 @@ Partial Public Class eventsPageBuilder
 
                 If sPart.Trim.ToLower = "set_group.close" Then
                     'group selection close
-                    If Not skvs Is Nothing Then
+                    If Not selectorData Is Nothing Then
                         ' A single value is trimmed and stored as a one-element array. Multiple
                         ' values are split on "|" without trimming, so "Lights|Security" gives
                         ' {"Lights", "Security"}. An empty value gives {""}.
                         If Not sValue.Contains("|") Then
-                            skvs.Select1 = New String() {sValue.Trim}
+                            selectorData.Select1 = New String() {sValue.Trim}
                         Else
-                            skvs.Select1 = Split(sValue, "|")
+                            selectorData.Select1 = Split(sValue, "|")
                         End If
 
-                        gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+                        gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
                         bDoUpdateFilter = True
                     End If
 
                 ElseIf sPart.Trim.ToLower = "set_type.close" Then
 
                     'event type selection close
-                    If Not skvs Is Nothing Then
+                    If Not selectorData Is Nothing Then
                         ' Same rule as the group selection: one trimmed value, or an untrimmed
                         ' split on "|".
                         If Not sValue.Contains("|") Then
-                            skvs.Select2 = New String() {sValue.Trim}
+                            selectorData.Select2 = New String() {sValue.Trim}
                         Else
-                            skvs.Select2 = Split(sValue, "|")
+                            selectorData.Select2 = Split(sValue, "|")
                         End If
 
-                        gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+                        gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
                         bDoUpdateFilter = True
                     End If
 
                 ElseIf sPart.Trim.ToLower = "device_filter_0.close" Then
                     'device, type and feature selection close
-                    If Not skvs Is Nothing Then
+                    If Not selectorData Is Nothing Then
                         ' A single value, including "All", is stored as given and skips the All
                         ' reordering below.
                         If Not sValue.Contains("|") Then
-                            skvs.Select4 = New String() {sValue.Trim}
+                            selectorData.Select4 = New String() {sValue.Trim}
                         Else
                             'create selection array
                             Dim asDevFilter As String() = Split(sValue, "|")
@@ -180,10 +180,10 @@ Partial Public Class eventsPageBuilder
                                 asDevFilter = lDevs.ToArray
                             End If
 
-                            skvs.Select4 = asDevFilter
+                            selectorData.Select4 = asDevFilter
                         End If
 
-                        gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+                        gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
                         bDoUpdateFilter = True
                     End If
                 End If
@@ -625,30 +625,30 @@ Partial Public Class eventsPageBuilder
 
         sGroup = sGroup.Trim
 
-        Dim ion As clsSelector.clsSelectorData = Nothing
+        Dim selectorData As clsSelector.clsSelectorData = Nothing
 
         Try
-            ion = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
+            selectorData = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
 
         Catch ex As Exception
-            ion = Nothing
+            selectorData = Nothing
         End Try
 
 
-        If ion Is Nothing Then
-            ion = New clsSelector.clsSelectorData(PageUserName)
-            If ion Is Nothing Then Exit Sub
+        If selectorData Is Nothing Then
+            selectorData = New clsSelector.clsSelectorData(PageUserName)
+            If selectorData Is Nothing Then Exit Sub
         End If
 
         ' The list must exist before Select1AddIfMissing is called.
-        If ion.colSelect1 Is Nothing Then ion.colSelect1 = New List(Of String)
+        If selectorData.colSelect1 Is Nothing Then selectorData.colSelect1 = New List(Of String)
 
         If sGroup.Trim = "" Then
-            ion.Select1AddIfMissing("Null")
-            gSelectors.Save(ion, clsSelector.D_or_E.Events)
+            selectorData.Select1AddIfMissing("Null")
+            gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
         Else
-            ion.Select1AddIfMissing(sGroup)
-            gSelectors.Save(ion, clsSelector.D_or_E.Events)
+            selectorData.Select1AddIfMissing(sGroup)
+            gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
         End If
 
     End Sub
@@ -662,28 +662,28 @@ Partial Public Class eventsPageBuilder
 
         sType = sType.Trim
 
-        Dim skvs As clsSelector.clsSelectorData = Nothing
+        Dim selectorData As clsSelector.clsSelectorData = Nothing
 
         Try
-            skvs = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
+            selectorData = gSelectors.GetSelector(PageUserName, clsSelector.D_or_E.Events)
         Catch ex As Exception
-            skvs = Nothing
+            selectorData = Nothing
         End Try
 
-        If skvs Is Nothing Then
-            skvs = New clsSelector.clsSelectorData(PageUserName)
-            If skvs Is Nothing Then Exit Sub
+        If selectorData Is Nothing Then
+            selectorData = New clsSelector.clsSelectorData(PageUserName)
+            If selectorData Is Nothing Then Exit Sub
         End If
 
         ' The list must exist before Select2AddIfMissing is called.
-        If skvs.colSelect2 Is Nothing Then skvs.colSelect2 = New List(Of String)
+        If selectorData.colSelect2 Is Nothing Then selectorData.colSelect2 = New List(Of String)
 
         If sType.Trim = "" Then
-            skvs.Select2AddIfMissing("Null")
-            gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+            selectorData.Select2AddIfMissing("Null")
+            gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
         Else
-            skvs.Select2AddIfMissing(sType)
-            gSelectors.Save(skvs, clsSelector.D_or_E.Events)
+            selectorData.Select2AddIfMissing(sType)
+            gSelectors.Save(selectorData, clsSelector.D_or_E.Events)
         End If
 
     End Sub
