@@ -28,7 +28,7 @@ Partial Public Class eventsPageBuilder
         Dim iRef As Integer
         Dim oEvent As EventClass = Nothing
         Dim oGroup As EventGroup = Nothing
-        Dim collenFunc As Integer = -1
+        Dim iGroupRef As Integer = -1
         Dim iViewKey As Integer = -1
         Dim bActionModeAdvanced As Boolean
         Try
@@ -98,50 +98,50 @@ Partial Public Class eventsPageBuilder
                                 ' digits, so "EventTabGroup_12x" gives 12 and a non-numeric suffix
                                 ' gives 0. A value too large for ToInt32 throws and becomes -1.
                                 ' Anything below 1 is refused on the next line.
-                                collenFunc = System.Convert.ToInt32(Val(sKey.Trim.Substring(14)))
+                                iGroupRef = System.Convert.ToInt32(Val(sKey.Trim.Substring(14)))
                             Catch
-                                collenFunc = -1
+                                iGroupRef = -1
                             End Try
-                            If collenFunc < 1 Then Return ""
+                            If iGroupRef < 1 Then Return ""
                             ' Any value ending in "tab_open" opens the group. Every other value is
                             ' treated as a close and gets an empty reply.
-                            If oPostData(sKey).EndsWith("tab_open") Then Return Content_Group(collenFunc, state.UserName)
+                            If oPostData(sKey).EndsWith("tab_open") Then Return Content_Group(iGroupRef, state.UserName)
                             Return "" 'we are closing the box
                         ElseIf sKey.StartsWith("EventsFor_") Then
                             Try
                                 ' 10 is the length of "EventsFor_".
-                                collenFunc = System.Convert.ToInt32(Val(sKey.Trim.Substring(10)))
+                                iGroupRef = System.Convert.ToInt32(Val(sKey.Trim.Substring(10)))
                             Catch
-                                collenFunc = -1
+                                iGroupRef = -1
                             End Try
-                            If collenFunc < 1 Then Return ""
+                            If iGroupRef < 1 Then Return ""
                             If oPostData(sKey).EndsWith("tab_open") Then
-                                Return Content_Group_All_Events(collenFunc, bActionModeAdvanced, state.UserName)
+                                Return Content_Group_All_Events(iGroupRef, bActionModeAdvanced, state.UserName)
                             End If
                             Return "" 'we are closing the box
                         ElseIf sKey.StartsWith("ConditionsFor_") Then
                             Try
                                 ' 14 is the length of "ConditionsFor_".
-                                collenFunc = System.Convert.ToInt32(Val(sKey.Trim.Substring(14)))
+                                iGroupRef = System.Convert.ToInt32(Val(sKey.Trim.Substring(14)))
                             Catch
-                                collenFunc = -1
+                                iGroupRef = -1
                             End Try
-                            If collenFunc < 1 Then Return ""
+                            If iGroupRef < 1 Then Return ""
                             If oPostData(sKey).EndsWith("tab_open") Then
-                                Return Content_Global_Conditions(collenFunc)
+                                Return Content_Global_Conditions(iGroupRef)
                             Else
                                 Return "" 'we are closing the box
                             End If
                         ElseIf sKey.StartsWith("ActionsFor_") Then
                             Try
                                 ' 11 is the length of "ActionsFor_".
-                                collenFunc = System.Convert.ToInt32(Val(sKey.Trim.Substring(11)))
+                                iGroupRef = System.Convert.ToInt32(Val(sKey.Trim.Substring(11)))
                             Catch
-                                collenFunc = -1
+                                iGroupRef = -1
                             End Try
-                            If collenFunc < 1 Then Return ""
+                            If iGroupRef < 1 Then Return ""
                             If oPostData(sKey).EndsWith("tab_open") Then
-                                Return Content_Global_Actions(collenFunc, bActionModeAdvanced)
+                                Return Content_Global_Actions(iGroupRef, bActionModeAdvanced)
                             Else
                                 Return "" 'we are closing the box
                             End If
