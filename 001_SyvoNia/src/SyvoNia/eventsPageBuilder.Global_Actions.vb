@@ -216,11 +216,11 @@ Partial Public Class eventsPageBuilder
 
 			stb.Append(HTML_StartCell("event_CondThen_Width", 1, Scheduler.Classes.HTML_Align.Left, True, 0, "", Scheduler.Classes.HTML_VertAlign.Top, 0, "") & vbCrLf)
 
-			Dim ddlatehn As New clsJQuery.jqDropList("GlobalActTHENNEVER" & sUnique, "Events", True)
+			Dim ddlThenNever As New clsJQuery.jqDropList("GlobalActTHENNEVER" & sUnique, "Events", True)
 			If AllowEdit = True Then
-				ddlatehn.AddItem("THEN", "then", (Not TestOnly))
-				ddlatehn.AddItem("NEVER", "never", TestOnly)
-				stb.Append(ddlatehn.Build)
+				ddlThenNever.AddItem("THEN", "then", (Not TestOnly))
+				ddlThenNever.AddItem("NEVER", "never", TestOnly)
+				stb.Append(ddlThenNever.Build)
 			Else
 				stb.Append(IIf(TestOnly, "Never", "Then") & vbCrLf)
 			End If

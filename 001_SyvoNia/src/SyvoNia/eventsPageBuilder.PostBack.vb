@@ -58,7 +58,7 @@ Partial Public Class eventsPageBuilder
         Dim key As String = ""
         Dim thisData As String = ""
 
-        Dim DeleteACtTao As Integer
+        Dim DeleteActEvRef As Integer
         Dim Trig As Scheduler.Classes.EventClass = Nothing
 
         Dim evTrig As Scheduler.Classes.EventClass = Nothing
@@ -124,7 +124,7 @@ Partial Public Class eventsPageBuilder
                     Case "AddAction" '  EventActionAdd
                         IA = True
                     Case "DeleteAct" ' EventActionDelete
-                        DeleteACtTao = CInfo.EvRef
+                        DeleteActEvRef = CInfo.EvRef
                         IU = True
                     Case "DivEvActDrag"
                         ' Drag and drop arrive as two separate fields in either order. The pair is

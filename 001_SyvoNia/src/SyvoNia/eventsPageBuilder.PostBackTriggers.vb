@@ -421,17 +421,17 @@ Partial Public Class eventsPageBuilder
 																	' as the trigger's UI message.
 																	If strReturn.Trim = "REFRESHACTIONS" Then
 																		strReturn = ""
-																		Dim tuyn As Boolean
+																		Dim bActionModeAdvanced As Boolean
 																		' With no user information, or a failed lookup, the
 																		' action panel is built in non-advanced mode.
 																		If Not Global_Vars2.WebUserInformation Is Nothing Then
 																			Try
-																				tuyn = Global_Vars2.WebUserInformation.Data(PageUserName).ActionModeAdvanced
+																				bActionModeAdvanced = Global_Vars2.WebUserInformation.Data(PageUserName).ActionModeAdvanced
 																			Catch ex As Exception
-																				tuyn = False
+																				bActionModeAdvanced = False
 																			End Try
 																		End If
-																		divToUpdate.Add("EventActions_" & ev.evRef.ToString, Content_SingleEvent_Actions(ev, tuyn))
+																		divToUpdate.Add("EventActions_" & ev.evRef.ToString, Content_SingleEvent_Actions(ev, bActionModeAdvanced))
 																	End If
 																	EventChange = True
 																	tTrig.UIMessage = strReturn
@@ -481,15 +481,15 @@ Partial Public Class eventsPageBuilder
 																If StringIsNullOrEmpty(strReturn) Then strReturn = ""
 																If strReturn.Trim = "REFRESHACTIONS" Then
 																	strReturn = ""
-																	Dim tuyn As Boolean
+																	Dim bActionModeAdvanced As Boolean
 																	If Not Global_Vars2.WebUserInformation Is Nothing Then
 																		Try
-																			tuyn = Global_Vars2.WebUserInformation.Data(PageUserName).ActionModeAdvanced
+																			bActionModeAdvanced = Global_Vars2.WebUserInformation.Data(PageUserName).ActionModeAdvanced
 																		Catch ex As Exception
-																			tuyn = False
+																			bActionModeAdvanced = False
 																		End Try
 																	End If
-																	divToUpdate.Add("EventActions_" & ev.evRef.ToString, Content_SingleEvent_Actions(ev, tuyn))
+																	divToUpdate.Add("EventActions_" & ev.evRef.ToString, Content_SingleEvent_Actions(ev, bActionModeAdvanced))
 
 																End If
 																EventChange = True
