@@ -113,7 +113,7 @@ Module EnergyMod
             ' A Nothing reading counts as success and nothing is queued.
             If Data Is Nothing Then Return True
 
-            'Issue #65 - Make sure there is a start date and an end date
+            'Make sure there is a start date and an end date
             'It would be difficult to process Energy if a start time was requested, but none was given
             'or the allowed ranges were exceeded due to a missing end time (most often when the Type is Incremental)
             'Even if a duration was provided
@@ -170,7 +170,7 @@ Module EnergyMod
 
                     If objData Is Nothing Then Continue For
 
-                    'Issue #65 - Make sure there is a start date and an end date
+                    'Make sure there is a start date and an end date
                     'It would be difficult to process Energy if a start time was requested, but none was given
                     'or the allowed ranges were exceeded due to a missing end time (most often when the Type is Incremental)
                     'Even if a duration was provided

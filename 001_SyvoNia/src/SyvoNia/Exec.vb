@@ -1196,7 +1196,7 @@ Module Exec
             End If
 
             If ref_time = Nothing Then ref_time = Now
-            If ref_time = Date.MaxValue Then ref_time = Now ' #492 added
+            If ref_time = Date.MaxValue Then ref_time = Now
 
             ' do not run self (endless loop possibility)
             If Not evnow.evRef = ev.evRef Then

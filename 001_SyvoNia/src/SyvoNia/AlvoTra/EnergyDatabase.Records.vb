@@ -157,7 +157,6 @@ Namespace SyvoNia.AlvoTra
                     cmd.CommandText = sSQL
                     cmd.ExecuteNonQuery()
 
-                    'issue#388
                     If parentRef > 0 Then
                         sSQLa = "INSERT OR IGNORE INTO [" & "Energy" & "] ("
                         sSQLa &= "[" & "dvRef" & "],"
