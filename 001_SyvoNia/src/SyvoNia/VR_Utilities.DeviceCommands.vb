@@ -70,10 +70,10 @@ Partial Module VR_Utilities
                                     deviceCommandfound = True
                                     ' The same misc flag 8 result decides whether the ASR log line
                                     ' is written and is also passed on to ControlDevice.
-                                    If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                    If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                         WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                     End If
-                                    ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                    ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
                                     commandSuccess = True
                                     deviceCommandSuccess = True
                                     Exit For
@@ -87,10 +87,10 @@ Partial Module VR_Utilities
                                 End Try
                                 If foundControl IsNot Nothing Then
                                     deviceCommandfound = True
-                                    If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                    If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                         WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                     End If
-                                    ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                    ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
                                     commandSuccess = True
                                     deviceCommandSuccess = True
                                     Exit For
@@ -112,10 +112,10 @@ Partial Module VR_Utilities
                                 End Try
                                 If foundControl IsNot Nothing Then
                                     deviceCommandfound = True
-                                    If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                    If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                         WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                     End If
-                                    ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                    ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
 
                                     deviceCommandSuccess = True
                                     commandSuccess = True
@@ -516,11 +516,11 @@ Partial Module VR_Utilities
 
                                 If foundControl IsNot Nothing And Not deviceCommandSuccess Then
                                     deviceCommandfound = True
-                                    If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                    If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                         WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                     End If
                                     deviceCommandSuccess = True
-                                    ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                    ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
                                     commandSuccess = True
                                     Exit For
                                 End If
@@ -777,18 +777,18 @@ Partial Module VR_Utilities
                         If startTime = Nothing And endTime = Nothing Then
                             If foundControl IsNot Nothing And Not deviceCommandSuccess Then
                                 'just does the one command
-                                If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                     WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                 End If
                                 commandSuccess = True
-                                ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
 
                             End If
 
                         ElseIf startTime > Nothing And endTime > Nothing Then
                             'first fire the starting phase
                             schEvActionStr = CreateDelayedVoiceDeviceAction(dev, startTime, dimLabel)
-                            If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                            If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                 WriteMon("ASR", "Device voice command scheduled: " & phrase & " [" & schEvActionStr & "]", "", 0, "HomeSeer", 0, True, 0, 0)
                             End If
                             'Set up the string for the second event fired
@@ -810,7 +810,7 @@ Partial Module VR_Utilities
                             foundControl = GetDeviceCAPIControlDimMatch(dev, i)
                             If foundControl IsNot Nothing Then
                                 schEvActionStr = CreateDelayedVoiceDeviceAction(dev, endTime, foundControl.Label)
-                                If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                     WriteMon("ASR", "Device voice command" & descriptionPhrase & "scheduled: " & phrase & " [" & schEvActionStr & "]", "", 0, "HomeSeer", 0, True, 0, 0)
                                 End If
                                 commandSuccess = True
@@ -819,7 +819,7 @@ Partial Module VR_Utilities
                             'just fire the first scheduled object
                             schEvActionStr = CreateDelayedVoiceDeviceAction(dev, startTime, dimLabel)
 
-                            If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                            If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                 WriteMon("ASR", "Device voice command scheduled: " & phrase & " [" & schEvActionStr & "]", "", 0, "HomeSeer", 0, True, 0, 0)
                             End If
                             commandSuccess = True
@@ -831,11 +831,11 @@ Partial Module VR_Utilities
                             ' captured level.
                             foundControl = GetDeviceCAPIControlDimMatch(dev, i)
                             If foundControl IsNot Nothing Then
-                                If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                     WriteMon("ASR", "Device voice command: " & phrase, "", 0, "HomeSeer", 0, True, 0, 0)
                                 End If
 
-                                ControlDevice(foundControl, dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)))
+                                ControlDevice(foundControl, dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG))
 
                                 commandSuccess = True
                             End If
@@ -843,7 +843,7 @@ Partial Module VR_Utilities
                             If foundControl IsNot Nothing Then
                                 schEvActionStr = CreateDelayedVoiceDeviceAction(dev, endTime, foundControl.Label)
 
-                                If dev.dvMISC_Check(CType(8, HomeSeerAPI.Enums.dvMISC)) = False Then
+                                If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_LOG) = False Then
                                     WriteMon("ASR", "Device voice command" & descriptionPhrase & "scheduled: " & phrase & " [" & schEvActionStr & "]", "", 0, "HomeSeer", 0, True, 0, 0)
                                 End If
                                 commandSuccess = True
@@ -999,8 +999,8 @@ Partial Module VR_Utilities
                         Do Until labels.Finished
                             dev = labels.GetNext
                             If dev Is Nothing Then Continue Do
-                            If dev.dvMISC_Check(CType(16, HomeSeerAPI.Enums.dvMISC)) Then Continue Do
-                            If Not dev.dvMISC_Check(CType(512, HomeSeerAPI.Enums.dvMISC)) Then Continue Do
+                            If dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.STATUS_ONLY) Then Continue Do
+                            If Not dev.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.SHOW_GENERATE_VOICE_COMMAND) Then Continue Do
                             ' Lock and unlock reach only devices whose names contain "door" or
                             ' "lock". Every other command reaches only names containing "light" or
                             ' "lamp".

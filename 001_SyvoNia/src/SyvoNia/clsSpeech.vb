@@ -298,7 +298,7 @@ Namespace SyvoNia
         Public Function SendMessage(ByVal message As String, ByVal host As String, ByVal showballoon As Boolean) As speak_error_values
 
             ' Wait is False, so this returns without waiting for speech to finish.
-            REMSpeech.Speak(message, False, host, CType(2, speak_type_values), showballoon, 0)
+            REMSpeech.Speak(message, False, host, speak_type_values.SPEAK_TYPE, showballoon, 0)
 
         End Function
 

@@ -36,7 +36,7 @@ Namespace SyvoNia.AlvoTra
                 Try
                     ' New records start with direction value 1. Every field, including Direction,
                     ' is then overwritten from the row.
-                    rec = New EnergyAPIModule.EnergyData(CType(1, EnergyAPIModule.enumEnergyDirection))
+                    rec = New EnergyAPIModule.EnergyData(EnergyAPIModule.enumEnergyDirection.Consumed)
 
                     comm = conn.CreateCommand
                     comm.CommandText = sq1
@@ -61,7 +61,7 @@ Namespace SyvoNia.AlvoTra
 
                             ' The record is recreated after each add, so the next row starts from
                             ' a freshly constructed value and not the one just stored.
-                            rec = New EnergyAPIModule.EnergyData(CType(1, EnergyAPIModule.enumEnergyDirection))
+                            rec = New EnergyAPIModule.EnergyData(EnergyAPIModule.enumEnergyDirection.Consumed)
                         End While
                         rs.Close()
                         Return rcdem
