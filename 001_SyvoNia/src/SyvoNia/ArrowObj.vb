@@ -230,7 +230,7 @@ Class ArrowObj
                         g.FillPolygon(brush, pts)
                     End Using
                 Else
-                    g.DrawLine(pen, 0.0F, 0F, CType(len, Single), 0F)
+                    g.DrawLine(pen, 0.0F, 0F, len, 0F)
                 End If
             End Using
             g.Transform = tmatrix

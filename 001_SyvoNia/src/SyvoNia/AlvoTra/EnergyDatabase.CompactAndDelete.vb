@@ -308,8 +308,8 @@ Partial Class EnergyDatabase
             ' 31-day month ends on the 31st at 23:59:59.999.
             If Interval.Days = 30 Then
                 ' special handling in case of a month...set o the last day of the month for the compaction interval
-                d = CType(NewRec.Amount_Start.AddMonths(1), Date)
-                NewRec.Amount_End = CType(New Date(d.Year, d.Month, 1), Date).Subtract(
+                d = NewRec.Amount_Start.AddMonths(1)
+                NewRec.Amount_End = New Date(d.Year, d.Month, 1).Subtract(
                     New TimeSpan(0, 0, 0, 0, 1))
             Else
                 ' Every other interval ends exactly one interval after the first record's start,
