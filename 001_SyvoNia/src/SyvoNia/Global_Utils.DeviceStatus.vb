@@ -560,8 +560,7 @@ Partial Module Global_Utils
     ''' <param name="unregister">if set to <c>true</c> [unregister].</param>
     ''' <returns>Always <c>false</c>.</returns>
     Public Function RegisterActiveX(ByVal fname As String, Optional ByVal unregister As [Boolean] = False) As Boolean
-        Dim result As Boolean = False
-        Return result
+        Return False
     End Function
 
 #End Region

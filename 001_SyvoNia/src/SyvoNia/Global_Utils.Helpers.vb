@@ -184,8 +184,7 @@ Partial Module Global_Utils
     End Function
 
     Public Function ToProper(ByVal aString As String) As String
-        Dim result As String = StrConv(aString, VbStrConv.ProperCase)
-        Return result
+        Return StrConv(aString, VbStrConv.ProperCase)
     End Function
 
     Public Function GetAssemblyFileVersion() As String

@@ -464,8 +464,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function deviceclass_by_ref(ByVal ref As String) As Scheduler.Classes.DeviceClass
             Try
                 Dim d_ref As Integer = Convert.ToInt32(ref)
-                Dim DevValue As Scheduler.Classes.DeviceClass = GetDeviceByRef(d_ref)
-                Return DevValue
+                Return GetDeviceByRef(d_ref)
 
             Catch
             End Try

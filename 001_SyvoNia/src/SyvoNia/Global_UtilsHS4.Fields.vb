@@ -32,8 +32,7 @@ Partial Module Global_UtilsHS4
             Try
                 ' Any error is logged and swallowed, so callers get Nothing both on failure and
                 ' when the script returns nothing.
-                Dim results As Object = Trigger.TriggerRunScript(script, SingleInstance, 1, "", wait, "", "", -1, proc, params, 0, True)
-                Return results
+                Return Trigger.TriggerRunScript(script, SingleInstance, 1, "", wait, "", "", -1, proc, params, 0, True)
             Catch ex As Exception
                 WriteMon(HomeSeer.PluginSdk.Logging.ELogType.Error, "HomeSeer", "Error with HTML tag run_script_function: " & ex.Message)
             End Try

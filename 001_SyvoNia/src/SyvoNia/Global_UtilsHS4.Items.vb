@@ -81,8 +81,7 @@ Partial Module Global_UtilsHS4
             Try
                 Dim uds As HomeSeerUtil.DashboardManager.UserDashboards = gDashboardManager.GetUserDashboards(GetUserID(user))
                 Dim widget As HomeSeerMobile.Model.Dashboards.Widgets.Widget = uds.WidgetById(widget_id)
-                Dim saved_vals = widget.GetSavedValues()
-                Return saved_vals
+                Return widget.GetSavedValues()
             Catch ex As Exception
             End Try
             Return New Dictionary(Of String, String)
@@ -183,8 +182,7 @@ Partial Module Global_UtilsHS4
 
         Public Shared Function run_script(script As String) As Object
             Try
-                Dim retv = hsiface.RunScript(script, True, False)
-                Return retv
+                Return hsiface.RunScript(script, True, False)
             Catch ex As Exception
                 WriteMon(Logging.ELogType.Error, "HomeSeer", "Error running script from web page: " & ex.Message & " Script: " & script)
             End Try
@@ -288,15 +286,13 @@ Partial Module Global_UtilsHS4
 
             Public ReadOnly Property vspairs_sorted As List(Of HomeSeerAPI.VSVGPairs.VSPair)
                 Get
-                    Dim ls = sort_vspairs(Me.ref)
-                    Return ls
+                    Return sort_vspairs(Me.ref)
                 End Get
             End Property
 
             Public ReadOnly Property vgpairs_sorted As List(Of clsSort)
                 Get
-                    Dim ls = sort_vgpairs(Me.ref)
-                    Return ls
+                    Return sort_vgpairs(Me.ref)
                 End Get
             End Property
 

@@ -105,8 +105,7 @@ Partial Module Global_UtilsHS4
 
         Public Shared Function therm_current_temp(ByVal ref As String) As String
             Try
-                Dim temp As String = HST_Server.GetTempString(GetDeviceByRef(CInt(ref)))
-                Return temp
+                Return HST_Server.GetTempString(GetDeviceByRef(CInt(ref)))
             Catch ex As Exception
                 ' "?" is shown for any failure, including a ref that is not a number.
                 Return "?"

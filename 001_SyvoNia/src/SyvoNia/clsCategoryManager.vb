@@ -102,8 +102,7 @@ Class clsCategoryManager
         Try
             ' A missing key throws and is swallowed, so an unknown or Nothing name returns
             ' Nothing.
-            Dim item As category = AllCategories.Item(name.Trim.ToUpper)
-            Return item
+            Return AllCategories.Item(name.Trim.ToUpper)
         Catch
         End Try
         Return Nothing

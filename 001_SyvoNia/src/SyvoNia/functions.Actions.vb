@@ -225,8 +225,7 @@ Partial Module Global_UtilsHS4
             Try
                 Dim evI As Classes.EventClass = Scheduler.Global_Vars2.EventManager.GetEvent(ref)
                 If evI IsNot Nothing Then
-                    Dim EvActs As Classes.EvAct_BASE = evI.ConditionalActions(groupIndex).GetOne(index)
-                    Return EvActs
+                    Return evI.ConditionalActions(groupIndex).GetOne(index)
                 End If
             Catch ex As Exception
             End Try

@@ -400,8 +400,7 @@ Partial Module Global_UtilsHS4
 
         Public Shared Function group_actions(ref As Integer) As EvAct_BASE()
             Try
-                Dim eas As EvAct_BASE() = EventManager.GetEvGroup(ref).GlobalActions.GetAll()
-                Return eas
+                Return EventManager.GetEvGroup(ref).GlobalActions.GetAll()
             Catch ex As Exception
             End Try
             Return Nothing
@@ -411,8 +410,7 @@ Partial Module Global_UtilsHS4
             Try
                 Dim eg = EventManager.GetEvGroup(ref)
                 If eg IsNot Nothing Then
-                    Dim ets As EvTrig_BASE() = eg.GlobalConditions.GetAll()
-                    Return ets
+                    Return eg.GlobalConditions.GetAll()
                 End If
             Catch ex As Exception
 
@@ -425,8 +423,7 @@ Partial Module Global_UtilsHS4
                 Dim ev As EventClass = Nothing
                 ev = EventManager.GetEvent(ref)
                 If ev IsNot Nothing Then
-                    Dim ets As EvTrig_BASE() = ev.Triggers.GetAll()
-                    Return ets
+                    Return ev.Triggers.GetAll()
                 End If
             Catch ex As Exception
 

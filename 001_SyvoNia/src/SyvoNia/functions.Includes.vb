@@ -424,8 +424,7 @@ Partial Module Global_UtilsHS4
             End Try
         End Function
         Public Shared Function page_logo() As String
-            Dim path As String = "/images/HomeSeer/ui/logo.png"
-            Return path
+            Return "/images/HomeSeer/ui/logo.png"
         End Function
         ''' <summary>
         ''' Uses server local time in the current culture's format.

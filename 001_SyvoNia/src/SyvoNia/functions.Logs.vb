@@ -199,8 +199,7 @@ Partial Module Global_UtilsHS4
 
                 ' This uses the current culture of the calling thread, so the output differs per
                 ' request culture. It returns "" only if formatting throws.
-                Dim s As String = dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)
-                Return s
+                Return dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern)
             Catch ex As Exception
             End Try
             Return ""
@@ -209,8 +208,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function time_short_format(dt As DateTime) As String
             Try
 
-                Dim s As String = dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern)
-                Return s
+                Return dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern)
             Catch ex As Exception
             End Try
             Return ""
@@ -219,8 +217,7 @@ Partial Module Global_UtilsHS4
         Public Shared Function time_long_format(dt As DateTime) As String
             Try
 
-                Dim s As String = dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.LongTimePattern)
-                Return s
+                Return dt.ToString(CultureInfo.CurrentCulture.DateTimeFormat.LongTimePattern)
             Catch ex As Exception
             End Try
             Return ""
