@@ -285,11 +285,11 @@ Partial Module Global_Utils
 		' list of  event properties as pairs(they are easier to handle)
 
 		Dim temp() As HomeSeerAPI.Pair
-		Dim x As Boolean
+		Dim inserted As Boolean
 		Dim i As Integer
 		Dim j As Integer
-		Dim z1 As String
-		Dim z2 As String
+		Dim insertValue As String
+		Dim insertName As String
 		Dim t1, t2 As Double
 
 		' Only indexes 0 to UBound-1 are copied and sorted. The last element of ValueList stays
@@ -310,8 +310,8 @@ Partial Module Global_Utils
 
 		For i = 1 To UBound(temp) '  ////////////////////////////////////////////////BEGIN FOR I sort loop
 
-			z1 = temp(i).Value
-			z2 = temp(i).Name
+			insertValue = temp(i).Value
+			insertName = temp(i).Name
 
 			If i = 1 Then  ' special case, This is the first element
 
@@ -324,10 +324,10 @@ Partial Module Global_Utils
 			End If
 
 			'--------------------------------------------------------
-			Do Until (x = True)
+			Do Until (inserted = True)
 
 				' Names are compared lower-cased, so case does not affect the order.
-				If temp(t2 - 1).Name.ToLower < z2.ToLower Then    'is the following element less
+				If temp(t2 - 1).Name.ToLower < insertName.ToLower Then    'is the following element less
 					' name than the other
 					'yes
 					For j = i To t2 Step -1 ' then slide everything up a notch
@@ -341,9 +341,9 @@ Partial Module Global_Utils
 
 					' and put this one in
 
-					temp(t2).Name = z2
-					temp(t2).Value = z1
-					x = True
+					temp(t2).Name = insertName
+					temp(t2).Value = insertValue
+					inserted = True
 
 				Else ' above else goes with if
 
@@ -358,10 +358,10 @@ Partial Module Global_Utils
 							temp(j).Value = temp(j - 1).Value
 
 						Next
-						temp(t2).Value = z1
-						temp(t2).Name = z2
+						temp(t2).Value = insertValue
+						temp(t2).Name = insertName
 
-						x = True
+						inserted = True
 					End If
 
 				End If
@@ -369,7 +369,7 @@ Partial Module Global_Utils
 			Loop
 			'-----------------------------------------------------
 
-			x = False
+			inserted = False
 
 		Next ' ////////////////////////////////////////////END FOR I LOOP
 
