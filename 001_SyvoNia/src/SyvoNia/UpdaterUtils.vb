@@ -1172,7 +1172,7 @@ next_entry:
 			For idCtr = 1 To instruction_collection.Count
 				current_line = CStr(instruction_collection(idCtr))
 				arr_ln = Split(CStr(instruction_collection(idCtr)), ",")
-				If Left(CStr(arr_ln(0)), 1) = ":" Then
+				If Left(arr_ln(0), 1) = ":" Then
 					If iBlock = True Then
 						If block_dir.Trim.ToUpper = Mid(arr_ln(0).Trim, 2).ToUpper Then iBlock = False
 					End If
@@ -1241,13 +1241,13 @@ next_entry:
 								Return cfg_line
 							End If
 							curr_VIparts = Split(curr_VI, ".")
-							If InStr(CStr(arr_ln(2)), ".") = 0 Then
+							If InStr(arr_ln(2), ".") = 0 Then
 								cfg_line = "Invalid comparison version provided for CHECKVERSION (" & arr_ln(2) & ") Cannot continue."
 								WriteMon(ELogType.Error, "HomeSeer Updater", cfg_line)
 								AddStatusText(cfg_line, "#FF0000")
 								Return cfg_line
 							End If
-							min_VIparts = Split(CStr(arr_ln(2)), ".")
+							min_VIparts = Split(arr_ln(2), ".")
 							idx1 = UBound(curr_VIparts)
 							If idx1 < 3 Then
 								cfg_line = "Invalid HomeSeer file version information. (Less than 3 decimals)  Cannot continue."
@@ -1262,7 +1262,7 @@ next_entry:
 								AddStatusText(cfg_line, "#FF0000")
 								Return cfg_line
 							End If
-							If CompareFileVersion(CStr(arr_ln(2)), curr_VI) > 0 Then
+							If CompareFileVersion(arr_ln(2), curr_VI) > 0 Then
 								cfg_line = "This package requires version " & arr_ln(2) & " of HomeSeer, and you have version " & curr_VI & " so the installation will not continue. Please update your system through Setup, General tab."
 								WriteMon(ELogType.Error, "HomeSeer Updater", cfg_line)
 								AddStatusText(cfg_line, "#D58000")
@@ -1270,7 +1270,7 @@ next_entry:
 							End If
 
 						Case "[ASK]", "[ASKN]", "[ASKY]"
-							If CStr(arr_ln(2)).Trim.Length = 0 Then
+							If arr_ln(2).Trim.Length = 0 Then
 								WriteMon(ELogType.Error, "HomeSeer Updater", "Invalid ASK statement in install.txt.")
 								AddStatusText("ERROR: Invalid ASK statement in install.txt.", "#FF0000")
 							Else
@@ -1278,7 +1278,7 @@ next_entry:
 							End If
 
 						Case "[IS64BIT]", "[ISNOT64BIT]"
-							If CStr(arr_ln(2)).Trim.Length = 0 Then
+							If arr_ln(2).Trim.Length = 0 Then
 								WriteMon(ELogType.Error, "HomeSeer Updater", "Invalid 64BIT statement in install.txt.")
 								AddStatusText("ERROR: Invalid 64BIT statement in install.txt.", "#FF0000")
 							Else
