@@ -310,7 +310,7 @@ Public Class ConnectionInfo
                                         Dim newuser As New Scheduler.Users
                                         newuser.username = luser.Trim
                                         newuser.password = lpassword.Trim
-                                        newuser.Rights = 8
+                                        newuser.Rights = USER_RIGHTS_NORMAL
                                         Global_Utils.WriteMon("Info", "The user " & luser & ", was added to the system due to a login from HSTouch through MyHS. " &
                                                               "This feature may be disabled in setup.")
                                         Global_Utils.AddUser(newuser)

@@ -324,7 +324,7 @@ Partial Module Global_Utils
 		For Each de In UserList
 			u = de.Value
 
-			If ((u.Rights And 4) = 4) Then
+			If ((u.Rights And USER_RIGHTS_LOCAL) = USER_RIGHTS_LOCAL) Then
 				Return u.username
 			End If
 
@@ -523,7 +523,7 @@ Partial Module Global_Utils
 		Next
 
 		gGuestUser = New Scheduler.Users
-		gGuestUser.Rights = 1
+		gGuestUser.Rights = USER_RIGHTS_GUEST
 		gGuestUser.username = "Guest"
 		gCurrentUserObj = gGuestUser
 

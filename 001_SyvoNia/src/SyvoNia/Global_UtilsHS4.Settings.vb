@@ -307,19 +307,19 @@ Partial Module Global_UtilsHS4
 
                     ' A user can carry several rights bits at once, so more than one of these
                     ' flags may be set.
-                    If (user.Rights And 1) > 0 Then u.isguest = True
-                    If (user.Rights And 8) > 0 Then u.isnormal = True
-                    If (user.Rights And 2) > 0 Then u.isadmin = True
-                    If (user.Rights And 4) <> 0 Then u.use_local = True
+                    If (user.Rights And USER_RIGHTS_GUEST) > 0 Then u.isguest = True
+                    If (user.Rights And USER_RIGHTS_NORMAL) > 0 Then u.isnormal = True
+                    If (user.Rights And USER_RIGHTS_ADMIN) > 0 Then u.isadmin = True
+                    If (user.Rights And USER_RIGHTS_LOCAL) <> 0 Then u.use_local = True
                     u.name = user.username
                     ' Each page_access bit enables one page: 1 events, 2 counters, 4 log, 8
                     ' cameras, 16 device control, 32 plug-in management.
-                    If (user.page_access And 1) <> 0 Then u.event_access = True
-                    If (user.page_access And 2) <> 0 Then u.counters_access = True
-                    If (user.page_access And 4) <> 0 Then u.log_access = True
-                    If (user.page_access And 8) <> 0 Then u.camera_access = True
-                    If (user.page_access And 16) <> 0 Then u.device_control = True
-                    If (user.page_access And 32) <> 0 Then u.plugin_management = True
+                    If (user.page_access And VIEW_EVENTS_PAGE) <> 0 Then u.event_access = True
+                    If (user.page_access And VIEW_COUNTERS_PAGE) <> 0 Then u.counters_access = True
+                    If (user.page_access And VIEW_LOG_PAGE) <> 0 Then u.log_access = True
+                    If (user.page_access And VIEW_CAMERAS_PAGE) <> 0 Then u.camera_access = True
+                    If (user.page_access And VIEW_DEVICE_PAGE_CONTROL) <> 0 Then u.device_control = True
+                    If (user.page_access And VIEW_PLUGINMANAGEMENT_PAGE) <> 0 Then u.plugin_management = True
                     ' i starts at zero and only advances for users that are added, so index is the
                     ' position in the returned list.
                     u.index = i

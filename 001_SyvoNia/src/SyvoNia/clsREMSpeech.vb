@@ -274,7 +274,7 @@ Public Class clsREMSpeech
                 While enumer.MoveNext
                     l = enumer.Current
                     u = l.Value
-                    If u.username = user And u.password = pw And ((u.Rights And 8) = 8 Or (u.Rights And 2) = 2) Then valid_user = True : Exit While
+                    If u.username = user And u.password = pw And ((u.Rights And USER_RIGHTS_NORMAL) = USER_RIGHTS_NORMAL Or (u.Rights And USER_RIGHTS_ADMIN) = USER_RIGHTS_ADMIN) Then valid_user = True : Exit While
                 End While
 
                 If gNoPW192 Then
@@ -398,7 +398,7 @@ Public Class clsREMSpeech
                 While enumer.MoveNext
                     l = enumer.Current
                     u = l.Value
-                    If u.username = user And u.password = pw And ((u.Rights And 8) = 8 Or (u.Rights And 2) = 2) Then valid_user = True : Exit While
+                    If u.username = user And u.password = pw And ((u.Rights And USER_RIGHTS_NORMAL) = USER_RIGHTS_NORMAL Or (u.Rights And USER_RIGHTS_ADMIN) = USER_RIGHTS_ADMIN) Then valid_user = True : Exit While
                 End While
 
                 Dim realaddr As String = CurrentClient.ipaddress
