@@ -485,9 +485,7 @@ Partial Friend Module Global_UtilsHS4
 				' out of the scripts folder fails this ordinal prefix test and returns "".
 				If Not file.StartsWith(baseDir, StringComparison.Ordinal) Then Return ""
 				If System.IO.File.Exists(file) = True Then
-					Dim f_text As String
-					f_text = System.IO.File.ReadAllText(file)
-					Return f_text
+					Return System.IO.File.ReadAllText(file)
 				End If
 
 			Catch ex As Exception

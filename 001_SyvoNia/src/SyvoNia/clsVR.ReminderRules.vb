@@ -117,9 +117,7 @@ Partial Public Class clsVR
     End Function
 
     Function BASE_TimeInRule() As String
-        Dim s As String = ""
-        s = "in <OPT MAX=" + Chr(34) + "4" + Chr(34) + "> " & VR_Utilities.RuleRef("Num190List") & "</OPT> " & VR_Utilities.RuleRef("TimePeriodList")
-        Return s
+        Return "in <OPT MAX=" + Chr(34) + "4" + Chr(34) + "> " & VR_Utilities.RuleRef("Num190List") & "</OPT> " & VR_Utilities.RuleRef("TimePeriodList")
     End Function
     Function BASE_TimeForRule(ForOption As Boolean) As String
         Dim s As String = ""

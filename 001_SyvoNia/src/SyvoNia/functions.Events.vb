@@ -465,9 +465,7 @@ Partial Module Global_UtilsHS4
                         ' Matches on Action_Order rather than array position; the first matching
                         ' action wins, and no match gives "".
                         If ea.Action_Order = order Then
-                            Dim s As String = ""
-                            s = ea.FormatUIBS()
-                            Return s
+                            Return ea.FormatUIBS()
                         End If
                     Next
                 End If
