@@ -226,16 +226,16 @@ Class clsCategoryManager
             If dv IsNot Nothing Then
                 For Each element As KeyValuePair(Of String, category) In AllCategories
                     Dim FoundIt As Boolean = False
-                    Dim thing As category = element.Value
-                    If thing Is Nothing Then Continue For
-                    If thing.Name = "" Then Continue For 'skip blank cats.
+                    Dim cat As category = element.Value
+                    If cat Is Nothing Then Continue For
+                    If cat.Name = "" Then Continue For 'skip blank cats.
 
                     'check for explicit includes
-                    For Each DeviceRef As Integer In thing.ExplicitIncludeList
+                    For Each DeviceRef As Integer In cat.ExplicitIncludeList
                         Try
                             If DeviceRef = ref Then
                                 Try
-                                    If Not sortedList.ContainsKey(thing.Name) Then sortedList.Add(thing.Name, thing.Name)
+                                    If Not sortedList.ContainsKey(cat.Name) Then sortedList.Add(cat.Name, cat.Name)
                                 Catch
                                 End Try
                                 FoundIt = True
@@ -407,8 +407,8 @@ Class clsCategoryManager
         Dim didWork As Boolean = False
         Try
             For Each element As KeyValuePair(Of String, category) In AllCategories
-                Dim thing As category = element.Value
-                If thing.ExplicitIncludeList.Remove(ref) Then didWork = True
+                Dim cat As category = element.Value
+                If cat.ExplicitIncludeList.Remove(ref) Then didWork = True
             Next
         Catch
         End Try
