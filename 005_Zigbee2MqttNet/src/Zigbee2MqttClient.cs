@@ -411,19 +411,19 @@ namespace Zigbee2MqttNet
                 // The friendly name is everything between the first "/" and "/availability", so a
                 // base topic containing "/" yields a wrong name.
                 int start = msg.Topic.IndexOf("/") + 1;
-                DeviceAvailabilityEventArgs event1 = new DeviceAvailabilityEventArgs();
-                event1.DeviceFriendlyName = msg.Topic.Substring(start, msg.Topic.IndexOf("/availability", start) - start);
+                DeviceAvailabilityEventArgs availabilityArgs = new DeviceAvailabilityEventArgs();
+                availabilityArgs.DeviceFriendlyName = msg.Topic.Substring(start, msg.Topic.IndexOf("/availability", start) - start);
                 if (payload == "online" || payload == "offline")
                 {
-                    event1.State = payload;
+                    availabilityArgs.State = payload;
                 }
                 else
                 {
                     Dictionary<string, string> values = JsonConvert.DeserializeObject<Dictionary<string,string>>(payload);
                     // Throws when the JSON has no "state" key; the outer handler logs it.
-                    event1.State = values["state"];
+                    availabilityArgs.State = values["state"];
                 }
-                DeviceAvailabilityEvent?.Invoke(this, event1);
+                DeviceAvailabilityEvent?.Invoke(this, availabilityArgs);
             }
 
             // Device command
@@ -441,13 +441,13 @@ namespace Zigbee2MqttNet
                     Dictionary<string, object> obj = JsonConvert.DeserializeObject<Dictionary<string, object>>(payload);
                     if (obj != null && obj.ContainsKey("scene_recall"))
                     {
-                        SceneRecallEventArgs event2 = new SceneRecallEventArgs();
+                        SceneRecallEventArgs sceneRecallArgs = new SceneRecallEventArgs();
                         int start = msg.Topic.IndexOf("/") + 1;
-                        event2.FriendlyName = msg.Topic.Substring(start, msg.Topic.IndexOf("/set", start) - start);
+                        sceneRecallArgs.FriendlyName = msg.Topic.Substring(start, msg.Topic.IndexOf("/set", start) - start);
                         // A non-numeric scene_recall value throws and is logged by the outer
                         // handler.
-                        event2.SceneId = Convert.ToInt32(obj["scene_recall"]);
-                        SceneRecallEvent?.Invoke(this, event2);
+                        sceneRecallArgs.SceneId = Convert.ToInt32(obj["scene_recall"]);
+                        SceneRecallEvent?.Invoke(this, sceneRecallArgs);
                     }
                 }
             }
@@ -459,10 +459,10 @@ namespace Zigbee2MqttNet
                 // everything after the first "/", e.g. "zigbee2mqtt/lamp" gives "lamp".
                 if (!String.IsNullOrEmpty(payload))
                 {
-                    DeviceUpdateEventArgs event1 = new DeviceUpdateEventArgs();
-                    event1.DeviceFriendlyName = msg.Topic.Substring(msg.Topic.IndexOf("/") + 1);
-                    event1.Values = JsonConvert.DeserializeObject<Dictionary<string, object>>(payload);
-                    DeviceUpdateEvent?.Invoke(this, event1);
+                    DeviceUpdateEventArgs updateArgs = new DeviceUpdateEventArgs();
+                    updateArgs.DeviceFriendlyName = msg.Topic.Substring(msg.Topic.IndexOf("/") + 1);
+                    updateArgs.Values = JsonConvert.DeserializeObject<Dictionary<string, object>>(payload);
+                    DeviceUpdateEvent?.Invoke(this, updateArgs);
                 }
             }
         }
