@@ -34,9 +34,9 @@ namespace Zigbee2MqttNet
 
         #region Methods
 
-        public bool WaitForResponse(int timeouMs)
+        public bool WaitForResponse(int timeoutMs)
         {
-            return _responseReceivedEvent.Wait(timeouMs);
+            return _responseReceivedEvent.Wait(timeoutMs);
         }
 
         public void SetResponseReceived(RequestResponse response)
