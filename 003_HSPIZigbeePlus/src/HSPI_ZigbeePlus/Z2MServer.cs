@@ -823,7 +823,7 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private bool CheckNodeJsInstallation()
         {
-            bool removed = false;
+            bool installAttempted = false;
 
             try
             {
@@ -848,20 +848,20 @@ namespace HSPI_ZigbeePlus
                 bool installNodeJs = true;
 
                 // Check node version
-                var nodeVersionStr = GetNodeJsInstalledVersion();
-                if (nodeVersionStr == null)
+                var nodeVersion = GetNodeJsInstalledVersion();
+                if (nodeVersion == null)
                 {
                     Logger.LogInfo("Node.js is not installed.");
                 }
                 else
                 {
-                    Logger.LogInfo($"Node.js version {nodeVersionStr} is installed.");
+                    Logger.LogInfo($"Node.js version {nodeVersion} is installed.");
 
                     // Version is installed, is it high enough?
                     var minVersion = GetMinimumNodeJsVersion();
                     // The returned version is null when node is missing or its output cannot be
                     // parsed; null compared with >= gives false, so installing is the default.
-                    if (nodeVersionStr >= minVersion)
+                    if (nodeVersion >= minVersion)
                     {
                         installNodeJs = false;
                     }
@@ -870,7 +870,7 @@ namespace HSPI_ZigbeePlus
                 if (installNodeJs)
                 {
                     DownloadAndInstallNodeJs();
-                    removed = true;
+                    installAttempted = true;
                 }
             }
             catch (Exception ex)
@@ -879,7 +879,7 @@ namespace HSPI_ZigbeePlus
                 Logger.LogTrace(ex.ToString());
             }
 
-            return removed;
+            return installAttempted;
         }
 
         /// <summary>
@@ -1510,7 +1510,7 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private string RunDockerCommand(string command, bool logErrorAsDebug = false)
         {
-            string containerId = "";
+            string commandOutput = "";
             try
             {
                 var psi = new ProcessStartInfo
@@ -1543,7 +1543,7 @@ namespace HSPI_ZigbeePlus
                     if (!string.IsNullOrEmpty(output))
                     {
                         Logger.LogDebug("Command Output: " + output);
-                        containerId = output;
+                        commandOutput = output;
                     }
 
                     if (!string.IsNullOrEmpty(error))
@@ -1561,7 +1561,7 @@ namespace HSPI_ZigbeePlus
                 Logger.LogTrace(ex.ToString());
             }
 
-            return containerId;
+            return commandOutput;
         }
 
 
