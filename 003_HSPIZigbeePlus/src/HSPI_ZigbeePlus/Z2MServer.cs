@@ -1358,13 +1358,13 @@ namespace HSPI_ZigbeePlus
 
                 // Zigbee2MQTT config is in ./Data/ZigbeePlus/zigbee2mqtt/data
                 // We override this so that we can keep the plugin's files where the plugin is located
-                string z2mConfivDir = Path.GetFullPath(Z2M_DATA_DIR);
+                string z2mDataDir = Path.GetFullPath(Z2M_DATA_DIR);
 
                 start.FileName = "cmd.exe";
                 start.Arguments = "/C node index.js";
                 // ZIGBEE2MQTT_DATA makes Zigbee2MQTT use the data directory under ./Data, while
                 // the program itself runs from ./bin.
-                start.EnvironmentVariables["ZIGBEE2MQTT_DATA"] = z2mConfivDir;
+                start.EnvironmentVariables["ZIGBEE2MQTT_DATA"] = z2mDataDir;
                 start.UseShellExecute = false;
                 start.WorkingDirectory = Z2M_INSTALL_DIR;
                 Process cmdProc = Process.Start(start);
@@ -1416,7 +1416,7 @@ namespace HSPI_ZigbeePlus
                 // Zigbee2MQTT config is in ./Data/ZigbeePlus/zigbee2mqtt/data
                 // We need to mount this directory where the plugin is runnin on the host
                 // to the Zigbee2MQTT container so that it reads this directory
-                string z2mConfivDir = Path.GetFullPath(Z2M_DATA_DIR);
+                string z2mDataDir = Path.GetFullPath(Z2M_DATA_DIR);
 
                 // Base docker run comand
                 string cmd = $"run -d --rm --security-opt=seccomp=unconfined --name {Z2M_DOCKER_CONTAINER_NAME} -p {frontEndPort}:{frontEndPort} ";
@@ -1430,7 +1430,7 @@ namespace HSPI_ZigbeePlus
                 }
 
                 // COnfiguration directory mapping
-                cmd += "-v " + z2mConfivDir + ":/app/data -v /run/udev:/run/udev:ro ghcr.io/koenkk/zigbee2mqtt:" + Z2M_VERSION;
+                cmd += "-v " + z2mDataDir + ":/app/data -v /run/udev:/run/udev:ro ghcr.io/koenkk/zigbee2mqtt:" + Z2M_VERSION;
 
                 string containerId = RunDockerCommand(cmd);
                 if (!string.IsNullOrEmpty(containerId))
