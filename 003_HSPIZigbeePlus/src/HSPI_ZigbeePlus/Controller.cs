@@ -912,10 +912,9 @@ namespace HSPI_ZigbeePlus
 							}
 							_deviceMappings.Remove(ieeeAddress);
 
-							var eventArgs = new DeviceRemovedEventArgs { IeeeAddress = ieeeAddress };
 							// Subscribers are notified after the mapping is gone, so handlers must
 							// not look the address up in DeviceMappings.
-							DeviceRemovedEvent?.Invoke(this, eventArgs);
+							DeviceRemovedEvent?.Invoke(this, new DeviceRemovedEventArgs { IeeeAddress = ieeeAddress });
 						}
 					}
 				}
@@ -1179,7 +1178,7 @@ namespace HSPI_ZigbeePlus
 			string sRet = "";
 			try
 			{
-				var device = HS.GetDeviceByRef(deviceRef);
+				HS.GetDeviceByRef(deviceRef);
 			}
 			catch (Exception ex)
 			{

@@ -502,8 +502,7 @@ namespace HSPI_ZigbeePlus
 
             public override void Emit(ScalarEventInfo eventInfo, IEmitter emitter)
             {
-                var type = eventInfo.Source.Type;
-                if (type == typeof(string))
+                if (eventInfo.Source.Type == typeof(string))
                 {
                     eventInfo.Style = YamlDotNet.Core.ScalarStyle.SingleQuoted;
                 }
@@ -524,8 +523,7 @@ namespace HSPI_ZigbeePlus
                 // Save modified config
                 Logger.LogDebug("Saving Z2M config to " + Z2M_CONFIG_FILE);
                 var serializer = new SerializerBuilder().WithEventEmitter(nextEmitter => new SingleQuoteStringEventEmitter(nextEmitter)).Build();
-                var txt = serializer.Serialize(_config);
-                File.WriteAllText(Z2M_CONFIG_FILE, txt);
+                File.WriteAllText(Z2M_CONFIG_FILE, serializer.Serialize(_config));
 
                 // Reload the config
                 LoadConfig(true);
@@ -811,9 +809,7 @@ namespace HSPI_ZigbeePlus
         {
             // Node.js is installed in %SystemDrive%\Program Files\nodejs
             string root = Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System));
-            var path = $"{root}Program Files\\nodejs";
-
-            return path;
+            return $"{root}Program Files\\nodejs";
         }
 
         /// <summary>

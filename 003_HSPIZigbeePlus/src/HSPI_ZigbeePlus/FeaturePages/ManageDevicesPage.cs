@@ -329,7 +329,6 @@ namespace HSPI_ZigbeePlus.FeaturePages
             try
             {
                 HSPI_ZigbeePlus.DeviceMappings.GroupMapping mapping = null;
-                string friendlyName = group.FriendlyName;
 
                 if (_controller.GroupMappings.ContainsKey(group.Id))
                 {
