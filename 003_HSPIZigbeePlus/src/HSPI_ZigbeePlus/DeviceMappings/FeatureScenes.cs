@@ -109,7 +109,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                             .WithLocation2(dev.Location2)
                             .WithExtraData(extraData)
                             .WithMiscFlags(EMiscFlag.NoLog)
-                            .WithDefaultValue((double)-1)
+                            .WithDefaultValue(-1)
                             .PrepareForHs();
                     _featRef = _hs.CreateFeatureForDevice(data);
                     Logger.LogInfo("Created " + name + " HS Feature for " + dev.Name);
