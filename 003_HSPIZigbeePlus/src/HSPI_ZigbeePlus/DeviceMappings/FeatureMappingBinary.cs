@@ -45,7 +45,7 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                 // deleted from the controller.
                 if (_featRef <= 0 || !_hs.DoesRefExist(_featRef))
                 {
-                    _featRef = CreateHsFeature(dev, 0);
+                    _featRef = CreateHsFeature(dev, VALUE_OFF);
                 }
 
                 var deviceVersion = Utils.GetDeviceVersion(_featRef);
