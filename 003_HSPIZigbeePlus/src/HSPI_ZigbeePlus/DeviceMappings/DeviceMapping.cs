@@ -278,23 +278,23 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                 // sent.
                 try
                 {
-                    Dictionary<string, object> d = null;
+                    Dictionary<string, object> commands = null;
                     if (kv.Key == "##scenes##" && _featureScenes != null)
                     {
-                        d = _featureScenes.GetCommands(kv.Value);
+                        commands = _featureScenes.GetCommands(kv.Value);
                     }
                     else if (_features.ContainsKey(kv.Key) && _features[kv.Key] != null)
                     {
-                        d = _features[kv.Key].GetCommands(kv.Value);
+                        commands = _features[kv.Key].GetCommands(kv.Value);
                     }
                     else
                     {
                         Logger.LogTrace(Name + ": Cannot find feature mapping for property=" + kv.Key + ".");
                     }
-                    if (d != null)
+                    if (commands != null)
                     {
                         // When two mappings produce the same key, the one handled later wins.
-                        foreach (KeyValuePair<string, object> kvProp in d)
+                        foreach (KeyValuePair<string, object> kvProp in commands)
                         {
                             props[kvProp.Key] = kvProp.Value;
                         }

@@ -152,13 +152,13 @@ namespace HSPI_ZigbeePlus.DeviceMappings
             {
                 try
                 {
-                    Dictionary<string, object> dataTmp = null;
+                    Dictionary<string, object> commands = null;
 
                     // Only the scenes feature is mapped, and other properties are only traced. A
                     // failure in one property is logged and the rest are still processed.
                     if (item.Key == "##scenes##" && _featureScenes != null)
                     {
-                        dataTmp = _featureScenes.GetCommands(item.Value);
+                        commands = _featureScenes.GetCommands(item.Value);
 
                     }
                     else
@@ -166,9 +166,9 @@ namespace HSPI_ZigbeePlus.DeviceMappings
                         Logger.LogTrace($"{FriendlyName}: Cannot find feature mapping for property={item.Key}.");
                     }
 
-                    if (dataTmp != null)
+                    if (commands != null)
                     {
-                        foreach (var entry in dataTmp)
+                        foreach (var entry in commands)
                         {
                             // When several properties produce the same key, the last one wins.
                             data[entry.Key] = entry.Value;
