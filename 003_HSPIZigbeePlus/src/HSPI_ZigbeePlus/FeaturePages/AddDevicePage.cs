@@ -308,10 +308,10 @@ namespace HSPI_ZigbeePlus.FeaturePages
                     _controller.DeviceMappings[data.DeviceIeeeAddress].CreateUpdateHsDevice(true, data.DeviceName, data.DeviceLocation1, data.DeviceLocation2);
                     // The bridge name is location2, location1 and name joined by spaces, e.g.
                     // "Floor1 Kitchen Lamp".
-                    var highlightNodeName = data.DeviceLocation2 + " " + data.DeviceLocation1 + " " + data.DeviceName;
+                    var fullName = data.DeviceLocation2 + " " + data.DeviceLocation1 + " " + data.DeviceName;
                     // FriendlyName is read before the rename so the current bridge name is the one
                     // passed in.
-                    _controller.RenameDevice(_controller.DeviceMappings[data.DeviceIeeeAddress].FriendlyName, highlightNodeName);
+                    _controller.RenameDevice(_controller.DeviceMappings[data.DeviceIeeeAddress].FriendlyName, fullName);
                     _controller.PollDevice(data.DeviceIeeeAddress);
                     pageActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Add process SUCCEEDED, " + _controller.DeviceMappings[data.DeviceIeeeAddress].Name + $" ({_controller.DeviceMappings[data.DeviceIeeeAddress].HsDeviceRef}) has been created."));
                     pageActions.Add(new FeaturePageAction("next_step", "#process-stepper", null));

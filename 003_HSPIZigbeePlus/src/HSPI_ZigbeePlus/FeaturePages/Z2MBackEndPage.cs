@@ -380,9 +380,9 @@ namespace HSPI_ZigbeePlus.FeaturePages
       }
       finally
       {
-        var jsonReturn = new JsonRequest { Request = RefreshPageKey };
+        var callbackRequest = new JsonRequest { Request = RefreshPageKey };
         // Always re-arms the 500 ms poll, even with no changes, so status keeps updating.
-        pageActions.Add(new FeaturePageAction("callback", "500", jsonReturn.ToJson()));
+        pageActions.Add(new FeaturePageAction("callback", "500", callbackRequest.ToJson()));
 
         // Stored in finally so the next refresh compares against the current state even after an
         // error.
