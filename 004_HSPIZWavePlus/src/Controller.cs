@@ -151,7 +151,6 @@ namespace HSPI_ZWavePlus
       {
         Logger.Init();
         Logger.LogInfo("{0} version {1}", PLUGIN_ID, Assembly.GetEntryAssembly().GetName().Version);
-        //Bug fix https://community.home-seer.com/forums/topic/8lxuab/#p229363
         ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
         ServicePointManager.ServerCertificateValidationCallback += (sender, certificate, chain, sslPolicyErrors) => sslPolicyErrors == SslPolicyErrors.None;
         // Reads the server's own settings.ini, not the plugin INI. A value that is not "True" or
