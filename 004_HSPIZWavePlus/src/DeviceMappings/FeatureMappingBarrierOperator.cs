@@ -158,9 +158,8 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     _hs.AddStatusControlToFeature(_stateFeatRef, sc);
                     sc = new StatusControl(EControlType.Button);
                     sc.Label = "Open";
-                    // Same value as VALUE_OPEN; GetCommandValue turns any value above 0 into open
-                    // anyway.
-                    sc.TargetValue = 255;
+                    // GetCommandValue turns any value above 0 into open anyway.
+                    sc.TargetValue = VALUE_OPEN;
                     sc.ControlUse  = EControlUse.On;
                     _hs.AddStatusControlToFeature(_stateFeatRef, sc);
 

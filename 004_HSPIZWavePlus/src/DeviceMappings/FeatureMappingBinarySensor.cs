@@ -114,7 +114,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                         string trueLabel = GetStatusLabel(property, sensorType, false);
                         // Graphics exist only for 0 and 255, matching the only values
                         // HandleValueUpdate writes.
-                        StatusGraphic sg = new StatusGraphic(GetImage(property, sensorType, false), 0, trueLabel);
+                        StatusGraphic sg = new StatusGraphic(GetImage(property, sensorType, false), VALUE_FALSE, trueLabel);
                         _hs.AddStatusGraphicToFeature(_featRefs[property], sg);
                         trueLabel = GetStatusLabel(property, sensorType, true);
                         sg = new StatusGraphic(GetImage(property, sensorType, true), VALUE_TRUE, trueLabel);

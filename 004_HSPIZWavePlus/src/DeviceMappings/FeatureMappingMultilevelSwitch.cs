@@ -363,7 +363,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 		private bool IsFan()
 		{
 			// Specific class key 8 counts as a fan alongside this node model.
-			return _node.IsHSFC200() || _node.deviceClass?.specific?.key == 8;
+			return _node.IsHSFC200() || _node.deviceClass?.specific?.key == (int)EMultiLevelSwitchSpecificDeviceClass.FanSwitch;
 		}
 
 		private bool IsWindowCovering()

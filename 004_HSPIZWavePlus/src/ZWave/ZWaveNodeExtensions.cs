@@ -202,9 +202,9 @@ namespace HSPI_ZWavePlus.ZWave {
         public static bool IsThermostat(this ZWaveNode node) {
 	        if (node == null)
 		        return false;
-	        // 0x08 is compared against the generic device class key; a node without a device class
+	        // Thermostat (0x08) is compared against the generic device class key; a node without a device class
 	        // returns false.
-	        return node.deviceClass?.generic?.key == 0x08;
+	        return node.deviceClass?.generic?.key == (int)EGenericDeviceClass.Thermostat;
         }
 
         public static bool SupportsCC(this ZWaveNode node, ECommandClass commandClass) {
