@@ -214,13 +214,13 @@ namespace HSPI_ZWavePlus.Events
                         return false;
                     switch (GetSelectedHswx200Action())
                         {
-                        case 0:
+                        case (int)Constants.eAction_HSWX200.SetHvacIndicatorColor:
                             if (GetSelectedHswx200Color() < 0)
                                 return false;
                             break;
                         // For action 1, an LED number of -2, meaning the model has no LED list, is
                         // allowed. Only -1, meaning a list with nothing chosen, blocks the action.
-                        case 1:
+                        case (int)Constants.eAction_HSWX200.LedStatusModeConfig:
                             if (GetSelectedHswx200LedNumber() == -1)
                                 return false;
                             if (GetSelectedHswx200Color() < 0)
@@ -228,7 +228,7 @@ namespace HSPI_ZWavePlus.Events
                             if (GetSelectedHswx200BlinkState() == -1)
                                 return false;
                             break;
-                        case 2:
+                        case (int)Constants.eAction_HSWX200.HvacStatusModeConfig:
                             if (GetSelectedHswx200Mode() < 0)
                                 return false;
                             break;
@@ -1199,7 +1199,7 @@ namespace HSPI_ZWavePlus.Events
             int action = GetSelectedHswx200Action();
             switch (action)
                 {
-                case 0:
+                case (int)Constants.eAction_HSWX200.SetHvacIndicatorColor:
                     int normalColorIdx = GetSelectedHswx200Color();
                     if (normalColorIdx < 0)
                         return PrettyStringNotConfigured;
@@ -1207,7 +1207,7 @@ namespace HSPI_ZWavePlus.Events
                     // "Red".
                     return ret + " Set Normal Mode Color to " + Hswx200NormalColorOptions[normalColorIdx];
 
-                case 1:
+                case (int)Constants.eAction_HSWX200.LedStatusModeConfig:
                     int ledNum = GetSelectedHswx200LedNumber();
                     int statusColorIdx = GetSelectedHswx200Color();
                     int blinkState = GetSelectedHswx200BlinkState();
@@ -1245,7 +1245,7 @@ namespace HSPI_ZWavePlus.Events
                         }
                     return ret.ToString();
 
-                case 2:
+                case (int)Constants.eAction_HSWX200.HvacStatusModeConfig:
                     int deviceMode = GetSelectedHswx200Mode();
                     if (deviceMode < 0)
                         return PrettyStringNotConfigured;
@@ -1268,11 +1268,11 @@ namespace HSPI_ZWavePlus.Events
                 int actionType = GetSelectedHswx200Action();
                 switch (actionType)
                     {
-                    case 0:
+                    case (int)Constants.eAction_HSWX200.SetHvacIndicatorColor:
                         ConfigPage.AddView(GetHswx200ColorSelectList(actionType, viewIdValuePairs));
                         break;
 
-                    case 1:
+                    case (int)Constants.eAction_HSWX200.LedStatusModeConfig:
                         // A null return means the model has no per-LED choice. In that case the
                         // colour list is shown straight away, and the LED number then reads as -2.
                         AbstractView v = GetHswx200LedNumberSelectList(viewIdValuePairs);
@@ -1301,7 +1301,7 @@ namespace HSPI_ZWavePlus.Events
                             }
                         break;
 
-                    case 2:
+                    case (int)Constants.eAction_HSWX200.HvacStatusModeConfig:
                         ConfigPage.AddView(GetHswx200ModeSelectList(actionType, viewIdValuePairs));
                         break;
                     }
@@ -1429,21 +1429,21 @@ namespace HSPI_ZWavePlus.Events
             {
             switch (selectedAction)
                 {
-                case 0:
+                case (int)Constants.eAction_HSWX200.SetHvacIndicatorColor:
                     SelectListView normalListView = new SelectListView(Hswx200LedColorSelectListId,
                         Hswx200LedColorSelectListName,
                         Hswx200NormalColorOptions);
                     SetViewValueFromValuePairs(normalListView, viewIdValuePairs);
                     return normalListView;
 
-                case 1:
+                case (int)Constants.eAction_HSWX200.LedStatusModeConfig:
                     SelectListView statusListView = new SelectListView(Hswx200LedColorSelectListId,
                         Hswx200LedColorSelectListName,
                         Hswx200StatusColorOptions);
                     SetViewValueFromValuePairs(statusListView, viewIdValuePairs);
                     return statusListView;
 
-                case 2:
+                case (int)Constants.eAction_HSWX200.HvacStatusModeConfig:
                     return null;
 
                 default:
@@ -1558,7 +1558,7 @@ namespace HSPI_ZWavePlus.Events
             int actionRef = GetSelectedHswx200Action();
             if (actionRef < 0)
                 return GetNewErrorLabel("You must select an action before you can continue.");
-            if (actionRef != 1)
+            if (actionRef != (int)Constants.eAction_HSWX200.LedStatusModeConfig)
                 return null;
 
             // No LED blink for the 'Off' color, so don't show the toggle if it's selected.
