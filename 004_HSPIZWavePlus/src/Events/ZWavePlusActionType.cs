@@ -1555,10 +1555,10 @@ namespace HSPI_ZWavePlus.Events
         /// </summary>
         private AbstractView GetHswx200LedBlinkToggle(int selectedColorIndex, Dictionary<string, string> viewIdValuePairs)
             {
-            int actionRef = GetSelectedHswx200Action();
-            if (actionRef < 0)
+            int selectedAction = GetSelectedHswx200Action();
+            if (selectedAction < 0)
                 return GetNewErrorLabel("You must select an action before you can continue.");
-            if (actionRef != (int)Constants.eAction_HSWX200.LedStatusModeConfig)
+            if (selectedAction != (int)Constants.eAction_HSWX200.LedStatusModeConfig)
                 return null;
 
             // No LED blink for the 'Off' color, so don't show the toggle if it's selected.
