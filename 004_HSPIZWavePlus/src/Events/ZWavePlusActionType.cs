@@ -1607,7 +1607,7 @@ namespace HSPI_ZWavePlus.Events
             if (selectedAction < 0)
                 return GetNewErrorLabel("You must select an action before you can continue.");
 
-            if (selectedAction != 2)
+            if (selectedAction != (int)Constants.eAction_HSWX200.HvacStatusModeConfig)
                 return null;
 
             SelectListView selectListView =
