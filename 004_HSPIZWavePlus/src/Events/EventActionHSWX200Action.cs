@@ -177,7 +177,6 @@ namespace HSPI_ZWavePlus.Events
 			{
 				if (device.ZWaveNode.IsHSWX200())
 				{
-					var statusMode = StatusLedBaseParam;
 					if (color > 0)
 					{
 						var turnOnStatusMode = false;
@@ -217,14 +216,14 @@ namespace HSPI_ZWavePlus.Events
 						// parameters 21 through 27.
 						for (var i = 1; i <= numLeds; i++)
 						{
-							await device.SetConfigParameterValue(statusMode + i, color, 1);
+							await device.SetConfigParameterValue(StatusLedBaseParam + i, color, 1);
 						}
 					}
 					else
 					{
 						if (!device.ZWaveNode.IsHSWS200() || ledNumber == 1)
 						{
-							await device.SetConfigParameterValue(statusMode + ledNumber, color, 1);
+							await device.SetConfigParameterValue(StatusLedBaseParam + ledNumber, color, 1);
 						}
 					}
 
