@@ -129,7 +129,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                         _hs.ClearStatusControlsByRef(_featRefs[key]);
                         _hs.ClearStatusGraphicsByRef(_featRefs[key]);
 
-                        var range = new ValueRange((double)min, (double)max);
+                        var range = new ValueRange(min, max);
                         range.Suffix = unit;
                         range.DecimalPlaces = 0;
 

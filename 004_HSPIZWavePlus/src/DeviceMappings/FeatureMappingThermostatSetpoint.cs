@@ -335,7 +335,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                 val = Utils.ConvertFtoC(val, 1);
             }
             
-            return Tuple.Create((ValueID) new ZWaveJS.NET.ValueID
+            return Tuple.Create(new ZWaveJS.NET.ValueID
             {
                 property = property,
                 propertyKey = propertyKey,

@@ -279,7 +279,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     vid = _valueIdsByPropertyKeys[propertyKey][cc.ControlValue == CTRL_VALUE_DOWN ? PROPERTY_LEVEL_CHANGE_DOWN : PROPERTY_LEVEL_CHANGE_UP];
 
                     bool isStart = !(cc.ControlValue == CTRL_VALUE_STOP);
-                    val = isStart as object;
+                    val = isStart;
 
                     return Tuple.Create(vid, val);
                 }

@@ -50,7 +50,7 @@ namespace HSPI_ZWavePlus.Events
                     if (result)
                     {
                         // Ask for the value so we don't have to wait for node to notify us
-                        await device.PollConfigParameterValue((int)Parameter);
+                        await device.PollConfigParameterValue(Parameter);
                     }
                     return result;
                 }
