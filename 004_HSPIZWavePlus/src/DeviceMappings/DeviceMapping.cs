@@ -483,8 +483,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 				{
 					// Added and updated events are wrapped in the same ValueAddedOrUpdated type,
 					// so mappings handle both through HandleValueUpdate.
-					var _vu = new ValueAddedOrUpdated(vu);
-					_features[vu.endpoint][vu.commandClass].HandleValueUpdate(_vu);
+					_features[vu.endpoint][vu.commandClass].HandleValueUpdate(new ValueAddedOrUpdated(vu));
 				}
 			}
 			catch (Exception ex)
@@ -526,8 +525,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 				if (_features.ContainsKey(va.endpoint) && _features[va.endpoint].ContainsKey(va.commandClass))
 				{
-					var _va = new ValueAddedOrUpdated(va);
-					_features[va.endpoint][va.commandClass].HandleValueUpdate(_va);
+					_features[va.endpoint][va.commandClass].HandleValueUpdate(new ValueAddedOrUpdated(va));
 				}
 			}
 			catch (Exception ex)
@@ -1019,8 +1017,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 			};
 
 			// This reads the driver's cache only, with no radio request.
-			var cachedValue = _zwaveNode.GetValueFromCache<int>(valueToUpdate);
-			return cachedValue;
+			return _zwaveNode.GetValueFromCache<int>(valueToUpdate);
 		}
 
 		public bool SetWakeUpIntervalValue(int seconds)
