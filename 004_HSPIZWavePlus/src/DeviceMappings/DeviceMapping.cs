@@ -1009,7 +1009,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 		public int? GetWakeUpIntervalValue()
 		{
-			var valueToUpdate = new ValueID
+			var vid = new ValueID
 			{
 				commandClass = (int)ECommandClass.WAKE_UP,
 				endpoint = 0,
@@ -1017,7 +1017,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 			};
 
 			// This reads the driver's cache only, with no radio request.
-			return _zwaveNode.GetValueFromCache<int>(valueToUpdate);
+			return _zwaveNode.GetValueFromCache<int>(vid);
 		}
 
 		public bool SetWakeUpIntervalValue(int seconds)
