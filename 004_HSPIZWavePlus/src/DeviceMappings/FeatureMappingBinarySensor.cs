@@ -111,13 +111,13 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     {
                         _hs.ClearStatusControlsByRef(_featRefs[property]);
                         _hs.ClearStatusGraphicsByRef(_featRefs[property]);
-                        string trueLabel = GetStatusLabel(property, sensorType, false);
+                        string statusLabel = GetStatusLabel(property, sensorType, false);
                         // Graphics exist only for 0 and 255, matching the only values
                         // HandleValueUpdate writes.
-                        StatusGraphic sg = new StatusGraphic(GetImage(property, sensorType, false), VALUE_FALSE, trueLabel);
+                        StatusGraphic sg = new StatusGraphic(GetImage(property, sensorType, false), VALUE_FALSE, statusLabel);
                         _hs.AddStatusGraphicToFeature(_featRefs[property], sg);
-                        trueLabel = GetStatusLabel(property, sensorType, true);
-                        sg = new StatusGraphic(GetImage(property, sensorType, true), VALUE_TRUE, trueLabel);
+                        statusLabel = GetStatusLabel(property, sensorType, true);
+                        sg = new StatusGraphic(GetImage(property, sensorType, true), VALUE_TRUE, statusLabel);
                         _hs.AddStatusGraphicToFeature(_featRefs[property], sg);
                         int offReportType = 0;
                         int onReportType = 3;
