@@ -816,19 +816,19 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					_hs.ClearStatusControlsByRef(_hsFeatureRefNodeStatus);
 					_hs.ClearStatusGraphicsByRef(_hsFeatureRefNodeStatus);
 
-					var statusGraphics = new StatusGraphic("images/HomeSeer/status/unknown.png", 0, "Unknown");
+					var statusGraphics = new StatusGraphic("images/HomeSeer/status/unknown.png", (double)NodeStatus.Unknown, "Unknown");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 1, "Asleep");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Asleep, "Asleep");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 2, "Awake");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Awake, "Awake");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/alarm.png", 3, "Dead");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/alarm.png", (double)NodeStatus.Dead, "Dead");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 4, "Alive");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Alive, "Alive");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
 					int subType = 0;
@@ -1287,7 +1287,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 				// Calls the User Code CC "set" API directly. The argument 1 is passed as the
 				// status, and the alias store is not touched.
-				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.InvokeCCAPI((int)ECommandClass.USER_CODE, "set", userId, 1, userCode), DefaultTimeoutForNodeCmd);
+				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.InvokeCCAPI((int)ECommandClass.USER_CODE, "set", userId, (int)LockUserCode.EUserCodeStatus.Enabled, userCode), DefaultTimeoutForNodeCmd);
 				if (!cmdRes.Success)
 				{
 					Logger.LogError($"{FullName}: Failed invoking UserCodeCC.set method with userId={userId}; {cmdRes.Message}");
@@ -1399,7 +1399,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					propertyKey = userId
 				};
 
-				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.SetValue(vid, 0), DefaultTimeoutForNodeCmd);
+				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.SetValue(vid, (int)LockUserCode.EUserCodeStatus.Available), DefaultTimeoutForNodeCmd);
 				if (!cmdRes.Success)
 				{
 					Logger.LogError($"{FullName}: Failed to set userIdStatus {userId} property to 0; {cmdRes.Message}");
