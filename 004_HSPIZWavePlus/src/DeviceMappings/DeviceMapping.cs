@@ -271,7 +271,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					var fakeCC = (CommandClass)type.GetConstructor(BindingFlags.NonPublic | BindingFlags.Instance, null, [], null).Invoke(null);
 					type.GetProperty("id").SetValue(fakeCC, (int)ECommandClass.BASIC);
 					type.GetProperty("name").SetValue(fakeCC, "Basic");
-					type.GetProperty("version").SetValue(fakeCC, (int)1);
+					type.GetProperty("version").SetValue(fakeCC, 1);
 
 					var featMapping = new FeatureMappingBasicAeonMinimote(_hsDeviceAndFeatures, _network, _zwaveNode, _zwaveNode.GetEndpoint(0), fakeCC, []);
 					if (featMapping != null)
