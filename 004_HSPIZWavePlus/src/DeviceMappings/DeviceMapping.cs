@@ -337,8 +337,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					if (wakeUpIntervalValue == 0)
 					{
 						// The replacement is 12 hours, which is 12 × 3600 = 43200 seconds.
-						TimeSpan tspan = TimeSpan.FromHours(12);
-						SetWakeUpIntervalValue(Convert.ToInt32(tspan.TotalSeconds));
+						SetWakeUpIntervalValue(Convert.ToInt32(TimeSpan.FromHours(12).TotalSeconds));
 					}
 				}
 			}
