@@ -544,7 +544,7 @@ namespace HSPI_ZWavePlus.FeaturePages
 
             foreach (var zNet in zNetSystems)
             {
-                string option = $"tcp://{zNet.LocalIp}:{2001}";
+                string option = $"tcp://{zNet.LocalIp}:{Controller.ZNetZWavePort}";
                 htmlSelect.AppendLine($"<option value ='{option}'> {zNet.Machine} </option>");
             }
             

@@ -271,12 +271,12 @@ namespace HSPI_ZWavePlus.FeaturePages
             }
             else
             {
-                bool zNetFound = znetSystems.FirstOrDefault(m => string.Format("tcp://{0}:{1}", m.LocalIp, 2001) == selectedPort) != null;
+                bool zNetFound = znetSystems.FirstOrDefault(m => string.Format("tcp://{0}:{1}", m.LocalIp, Controller.ZNetZWavePort) == selectedPort) != null;
                 htmlBuilder.AppendLine("<select class='mdb-select md-form znet' id='znet-" + network.Id + "' data-network-id=\"" + network.Id + "\">");
                 htmlBuilder.AppendLine("<option value='' disabled " + (zNetFound ? "" : "selected") + "> Select the Z-NET </option>");
                 foreach (HsSystem znetSystem in znetSystems)
                 {
-                    string port = string.Format("tcp://{0}:{1}", znetSystem.LocalIp, 2001);
+                    string port = string.Format("tcp://{0}:{1}", znetSystem.LocalIp, Controller.ZNetZWavePort);
                     htmlBuilder.AppendLine("<option value ='" + WebUtility.HtmlEncode(port) + "' " + ((selectedPort == port) ? "selected" : "") + "> " + WebUtility.HtmlEncode(znetSystem.Machine) + " </option>");
                 }
                 htmlBuilder.AppendLine("</select>");
