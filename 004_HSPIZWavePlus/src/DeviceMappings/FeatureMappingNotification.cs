@@ -253,7 +253,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                             }
                             // Value 0 is always the idle state, and the Idle button control sets
                             // this same value.
-                            StatusGraphic toAdd = new StatusGraphic(image, 0, stateName);
+                            StatusGraphic toAdd = new StatusGraphic(image, CONTROL_IDLE, stateName);
                             _hs.AddStatusGraphicToFeature(_featRefs[property], toAdd);
                             foreach (var eventId in notification.Value)
                             {
@@ -479,7 +479,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     }
                 }
                 Logger.LogDebug("Reset notification feature value to 0");
-                _hs.UpdateFeatureValueByRef(cc.TargetRef, 0);
+                _hs.UpdateFeatureValueByRef(cc.TargetRef, CONTROL_IDLE);
             }
             catch (Exception ex)
             {
