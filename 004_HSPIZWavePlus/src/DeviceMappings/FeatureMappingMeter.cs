@@ -212,7 +212,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                             case EMeterType.Heating:
                             case EMeterType.Cooling:
-                                if (scale == 0)
+                                if (scale == (int)EMeterHeatingCoolingScale.kWh)
                                 {
                                     type = 256;
                                     typeSub = 4;
