@@ -515,7 +515,7 @@ namespace HSPI_ZWavePlus
                 scale[       "unit"                    ] = isFahrenheit ? "°F" : "°C";
                 scale[       "label"                   ] = isFahrenheit ? "Fahrenheit" : "Celsius";
                 scales.Add(  scale);
-                _settings[   "zwave"]["scales"] = scales as JToken;
+                _settings[   "zwave"]["scales"] = scales;
 
                 if (!_settings.ContainsKey("mqtt"))
                 {
