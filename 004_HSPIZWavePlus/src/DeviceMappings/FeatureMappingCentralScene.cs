@@ -60,13 +60,13 @@ namespace HSPI_ZWavePlus.DeviceMappings
                         {
                             foreach (var state in meta.states)
                             {
-                                double val = Convert.ToDouble(v.propertyKey);
+                                double scene = Convert.ToDouble(v.propertyKey);
                                 // Encodes scene and action as 1000 * scene + action, e.g. scene 2,
                                 // action 3 -> 2003; this holds only while action codes stay below
                                 // 1000.
-                                double button2 = (1000 * val) + Convert.ToDouble(state.Key);
+                                double buttonValue = (1000 * scene) + Convert.ToDouble(state.Key);
                                 string label = meta.label + " " + GetLabel(state.Value);
-                                StatusGraphic sg = new StatusGraphic(GetImage(state.Value), button2, label);
+                                StatusGraphic sg = new StatusGraphic(GetImage(state.Value), buttonValue, label);
                                 _hs.AddStatusGraphicToFeature(_featRef, sg);
                             }
                         }
@@ -110,11 +110,11 @@ namespace HSPI_ZWavePlus.DeviceMappings
         {
             if (_featRef > 0 && Convert.ToString(vn.property) == PROPERTY_SCENE)
             {
-                double val = Convert.ToDouble(vn.propertyKey);
+                double scene = Convert.ToDouble(vn.propertyKey);
                 // Must use the same 1000 * scene + action encoding as the graphics, or presses
                 // show no matching status.
-                double button2 = (1000 * val) + Convert.ToDouble(vn.value);
-                _hs.UpdateFeatureValueByRef(_featRef, button2);
+                double buttonValue = (1000 * scene) + Convert.ToDouble(vn.value);
+                _hs.UpdateFeatureValueByRef(_featRef, buttonValue);
             }
         }
 
