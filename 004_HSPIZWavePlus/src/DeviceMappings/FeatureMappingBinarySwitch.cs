@@ -57,16 +57,16 @@ namespace HSPI_ZWavePlus.DeviceMappings
                     string offLabel = "Off";
                     // Off and On buttons send 0 and 255, the same two values the graphics and
                     // HandleValueUpdate use.
-                    var sc2 = new StatusControl(EControlType.Button);
-                    sc2.Label = offLabel;
-                    sc2.TargetValue = VALUE_OFF;
-                    sc2.ControlUse = EControlUse.Off;
-                    _hs.AddStatusControlToFeature(_featRef, sc2);
-                    sc2 = new StatusControl(EControlType.Button);
-                    sc2.Label = onLabel;
-                    sc2.TargetValue = VALUE_ON;
-                    sc2.ControlUse = EControlUse.On;
-                    _hs.AddStatusControlToFeature(_featRef, sc2);
+                    var sc = new StatusControl(EControlType.Button);
+                    sc.Label = offLabel;
+                    sc.TargetValue = VALUE_OFF;
+                    sc.ControlUse = EControlUse.Off;
+                    _hs.AddStatusControlToFeature(_featRef, sc);
+                    sc = new StatusControl(EControlType.Button);
+                    sc.Label = onLabel;
+                    sc.TargetValue = VALUE_ON;
+                    sc.ControlUse = EControlUse.On;
+                    _hs.AddStatusControlToFeature(_featRef, sc);
                     StatusGraphic sg = new StatusGraphic("images/HomeSeer/status/off.gif", VALUE_OFF, offLabel);
                     _hs.AddStatusGraphicToFeature(_featRef, sg);
                     sg = new StatusGraphic("images/HomeSeer/status/on.gif", VALUE_ON, onLabel);
