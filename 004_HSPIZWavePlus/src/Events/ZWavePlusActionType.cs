@@ -392,8 +392,8 @@ namespace HSPI_ZWavePlus.Events
                             {
                             HomeId = GetSelectedNetworkHomeId(),
                             DevOrFeatRef = GetSelectedConfigDeviceRef(),
-                            Parameter = Convert.ToInt32(GetSelectedConfigParameterNum()),
-                            Size = Convert.ToInt32(GetSelectedConfigParameterSize()),
+                            Parameter = GetSelectedConfigParameterNum(),
+                            Size = GetSelectedConfigParameterSize(),
                             Value = configValue > int.MaxValue ? unchecked((int)Convert.ToUInt32(configValue)) : Convert.ToInt32(configValue)
                             };
                         break;
