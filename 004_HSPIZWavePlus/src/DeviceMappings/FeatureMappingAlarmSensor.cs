@@ -98,10 +98,9 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
                     if (updateLegacyDev)
                     {
-                        var alarmIdx = (int) sensorType;
                         // A positive ref means a legacy feature was adopted, and it replaces any
                         // ref found in the constructor.
-                        int refInUse = UpdateLegacyHsFeature(dev, name, property, propertyKey, alarmIdx, -1, -1);
+                        int refInUse = UpdateLegacyHsFeature(dev, name, property, propertyKey, (int) sensorType, -1, -1);
                         if (refInUse > 0)
                             _featRefs[propertyKey] = refInUse;
                     }
