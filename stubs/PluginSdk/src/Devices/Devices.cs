@@ -114,9 +114,9 @@ namespace HomeSeer.PluginSdk.Devices
         {
         }
 
-        public HsDevice(int featureRef)
+        public HsDevice(int deviceRef)
         {
-            Ref = featureRef;
+            Ref = deviceRef;
         }
 
         public HsFeature GetFeatureByRef(int featRef) => Features.FirstOrDefault(f => f.Ref == featRef);
