@@ -23,7 +23,7 @@ namespace HomeSeerUtil
             if (info == null) return new TypeInfo();
             return new TypeInfo
             {
-                ApiType = (EApiType)(int)info.Device_API,
+                ApiType = (EApiType)info.Device_API,
                 Type = info.Device_Type,
                 SubType = info.Device_SubType,
                 SubTypeDescription = info.Device_SubType_Description ?? ""
