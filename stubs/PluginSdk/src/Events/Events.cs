@@ -183,8 +183,7 @@ namespace HomeSeer.PluginSdk.Events
         public string GetName(int actionNumber)
         {
             var t = TypeOf(actionNumber);
-            var a = (AbstractActionType2)Activator.CreateInstance(t, true);
-            return a.Name;
+            return ((AbstractActionType2)Activator.CreateInstance(t, true)).Name;
         }
 
         public AbstractActionType2 GetObjectFromActInfo(TrigActInfo info)
