@@ -596,7 +596,7 @@ Partial Public Class hsapplication
 
     Public Function GetAllDevices(withFeatures As Boolean) As List(Of HomeSeer.PluginSdk.Devices.HsDevice) Implements HomeSeer.PluginSdk.IHsController.GetAllDevices
 
-        ' reduce the amount of unwanted logging caused by #21557
+        ' reduce the amount of unwanted logging
         ' UPDATE: logging this message at the info level. It is extremely doubtful that any plugin is
         ' calling this 30x/sec in a loop lke 3.x appeared to
 
