@@ -65,8 +65,8 @@ Namespace Scheduler.VELBEVAN
 			Try
 				' control only via values
 				Dim ccobj As CAPI.CAPIControl = Nothing
-				Dim meh As CAPI.CAPIControl
-				Dim didacc As Boolean = False
+				Dim ctrl As CAPI.CAPIControl
+				Dim handled As Boolean = False
 				Dim pairDone As Boolean = False
 				Dim arrCC() As CAPI.CAPIControl
 
@@ -83,15 +83,15 @@ Namespace Scheduler.VELBEVAN
 						' try to find the "on" concomitant for this value, or better yet the one on the current page of the browser if present,
 						' and if not the one ending with "_on"
 						' first look for unambiguous i.e. "_OFF" which is the pair
-						For Each meh In arrCC
-							If meh Is Nothing Then Continue For
+						For Each ctrl In arrCC
+							If ctrl Is Nothing Then Continue For
 							' Only the first control matching the current value is considered,
 							' because of the Exit For below. Its opposite is sent, which makes
 							' 9000 act as a toggle. Pairing by ControlUse is tried first; label
 							' text is used only when that sends nothing.
-							If meh.ControlValue = currval Then
+							If ctrl.ControlValue = currval Then
 								' see if these are two pair or disjoint items, we'ver already got the "current" one, so if it's Control or Dispaly do the pair
-								If meh.ControlUse = ePairControlUse._On Or meh.ControlUse = ePairControlUse._Dim Then
+								If ctrl.ControlUse = ePairControlUse._On Or ctrl.ControlUse = ePairControlUse._Dim Then
 									For Each xx As CAPI.CAPIControl In arrCC
 										If xx IsNot Nothing AndAlso xx.ControlUse = ePairControlUse._Off Then
 											If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
@@ -102,7 +102,7 @@ Namespace Scheduler.VELBEVAN
 											Exit For
 										End If
 									Next
-								ElseIf meh.ControlUse = ePairControlUse._Off Then
+								ElseIf ctrl.ControlUse = ePairControlUse._Off Then
 									For Each xx As CAPI.CAPIControl In arrCC
 										If xx IsNot Nothing AndAlso xx.ControlUse = ePairControlUse._On Then
 											If hsiface.CAPIControlHandler(xx) = CAPI.CAPIControlResponse.ACCEPTED Then
@@ -118,7 +118,7 @@ Namespace Scheduler.VELBEVAN
 								If pairDone = False Then
 									' Label matching is case-insensitive but must be exactly "on"
 									' or "off"; other labels send nothing.
-									If meh.Label.ToLower = "on" Then
+									If ctrl.Label.ToLower = "on" Then
 										' look for the verbose off
 										For Each xx As CAPI.CAPIControl In arrCC
 											If xx IsNot Nothing AndAlso xx.Label.ToLower = "off" Then
@@ -129,7 +129,7 @@ Namespace Scheduler.VELBEVAN
 												Exit For
 											End If
 										Next
-									ElseIf meh.Label.ToLower = "off" Then
+									ElseIf ctrl.Label.ToLower = "off" Then
 										' look for the verbose on
 										For Each xx As CAPI.CAPIControl In arrCC
 											If xx IsNot Nothing AndAlso xx.Label.ToLower = "on" Then
@@ -161,7 +161,7 @@ Namespace Scheduler.VELBEVAN
 							Else
 								WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 							End If
-							didacc = True
+							handled = True
 						Else
 							' found a DIM, but check for limits
 							If ccobj.ControlValue <= minval Then
@@ -173,7 +173,7 @@ Namespace Scheduler.VELBEVAN
 							Else
 								WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 							End If
-							didacc = True
+							handled = True
 						End If
 					Case "on"
 						If Not arrCC Is Nothing Then
@@ -181,7 +181,7 @@ Namespace Scheduler.VELBEVAN
 							For Each ccobj In arrCC
 								If ccobj Is Nothing Then Continue For
 								If ccobj.ControlUse = ePairControlUse._On Then
-									didacc = True
+									handled = True
 									If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -189,12 +189,12 @@ Namespace Scheduler.VELBEVAN
 									Exit For
 								End If
 							Next
-							If Not didacc Then             ' didn't find a Control_On, but maybe it does dimming
+							If Not handled Then             ' didn't find a Control_On, but maybe it does dimming
 								' just turn it on
 								Dim maxDimvalue As Integer = GetMaxDimValue(dvref)
 								ccobj = GetTheOneIWant(dvref, maxDimvalue)
 								If ccobj IsNot Nothing Then
-									didacc = True
+									handled = True
 									If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -207,7 +207,7 @@ Namespace Scheduler.VELBEVAN
 							For Each ccobj In arrCC
 								If ccobj Is Nothing Then Continue For
 								If ccobj.ControlUse = ePairControlUse._Off Then
-									didacc = True
+									handled = True
 									If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -216,11 +216,11 @@ Namespace Scheduler.VELBEVAN
 								End If
 							Next
 						End If
-						If Not didacc Then             ' need to find the dimval
+						If Not handled Then             ' need to find the dimval
 							Dim minDimvalue As Integer = GetMinDimValue(dvref)
 							ccobj = GetTheOneIWant(dvref, minDimvalue)
 							If ccobj IsNot Nothing Then
-								didacc = True
+								handled = True
 								If hsiface.CAPIControlHandler(ccobj) = CAPI.CAPIControlResponse.ACCEPTED Then
 								Else
 									WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
@@ -255,32 +255,32 @@ Namespace Scheduler.VELBEVAN
 						End If
 						' Always marked handled, even when no control matched, so a toggle never
 						' reaches the numeric fallback below.
-						didacc = True
+						handled = True
 
 				End Select
-				If Not didacc Then
+				If Not handled Then
 					If Not arrCC Is Nothing Then
-						For Each meh In arrCC
-							If meh Is Nothing Then Continue For
+						For Each ctrl In arrCC
+							If ctrl Is Nothing Then Continue For
 							' Fallback when no case above marked the command handled: the command
 							' itself is read as a control value. The first control whose inclusive
 							' range contains it, or whose ControlValue equals it, is sent. A
 							' non-integer command throws here on the first non-empty control and
 							' comes back as reply (5).
 							Dim ival As Integer = Convert.ToInt32(Command_Args.cmd)
-							If Not meh.Range Is Nothing Then
-								If ival >= meh.Range.RangeStart And ival <= meh.Range.RangeEnd Then
-									didacc = True
-									If hsiface.CAPIControlHandler(meh) = CAPI.CAPIControlResponse.ACCEPTED Then
+							If Not ctrl.Range Is Nothing Then
+								If ival >= ctrl.Range.RangeStart And ival <= ctrl.Range.RangeEnd Then
+									handled = True
+									If hsiface.CAPIControlHandler(ctrl) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 									End If
 									Exit For
 								End If
 							Else
-								If meh.ControlValue = ival Then
-									didacc = True
-									If hsiface.CAPIControlHandler(meh) = CAPI.CAPIControlResponse.ACCEPTED Then
+								If ctrl.ControlValue = ival Then
+									handled = True
+									If hsiface.CAPIControlHandler(ctrl) = CAPI.CAPIControlResponse.ACCEPTED Then
 									Else
 										WriteMon("HSTouch Server", "Error, could not control device with ref number " & dvref.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
 									End If
@@ -322,16 +322,16 @@ Namespace Scheduler.VELBEVAN
 
 			' The first control in array order wins. Ranges are inclusive at both ends, so 1..99
 			' matches both 1 and 99. Unranged controls need an exact value match.
-			For Each meh As CAPI.CAPIControl In arrCC
-				If meh Is Nothing Then Continue For
-				If meh.Range IsNot Nothing Then
-					If Value >= meh.Range.RangeStart And Value <= meh.Range.RangeEnd Then
-						meh.ControlValue = Value
-						Return meh
+			For Each ctrl As CAPI.CAPIControl In arrCC
+				If ctrl Is Nothing Then Continue For
+				If ctrl.Range IsNot Nothing Then
+					If Value >= ctrl.Range.RangeStart And Value <= ctrl.Range.RangeEnd Then
+						ctrl.ControlValue = Value
+						Return ctrl
 					End If
 				Else
-					If meh.ControlValue = Value Then
-						Return meh
+					If ctrl.ControlValue = Value Then
+						Return ctrl
 					End If
 				End If
 			Next
@@ -352,15 +352,15 @@ Namespace Scheduler.VELBEVAN
 			arrCC = hsiface.CAPIGetControl(dvref)
 
 			' first look for the disjoints
-			For Each meh As CAPI.CAPIControl In arrCC
-				If meh Is Nothing Then Continue For
-				If meh.ControlUse = Which Then
+			For Each ctrl As CAPI.CAPIControl In arrCC
+				If ctrl Is Nothing Then Continue For
+				If ctrl.ControlUse = Which Then
 					If Which = ePairControlUse._Dim Then
 						' this is a dimmer with possibly ranged values and we just want to give em whatever.
-						meh.ControlValue = DimValue
-						Return meh
+						ctrl.ControlValue = DimValue
+						Return ctrl
 					End If
-					Return meh
+					Return ctrl
 				End If
 			Next
 
@@ -376,19 +376,19 @@ Namespace Scheduler.VELBEVAN
 			Dim isDimmer As Boolean
 
 			' first look for the disjoints
-			For Each meh As CAPI.CAPIControl In arrCC
-				If meh Is Nothing Then Continue For
+			For Each ctrl As CAPI.CAPIControl In arrCC
+				If ctrl Is Nothing Then Continue For
 				' Dim controls take precedence: when any exist, binary values are ignored. With no
 				' controls at all, the sentinel 999999999 is returned. Only ControlValue is
 				' examined, never ranges.
-				If meh.ControlUse = ePairControlUse._Dim Then
+				If ctrl.ControlUse = ePairControlUse._Dim Then
 					isDimmer = True
-					If meh.ControlValue < minval_dimmer Then
-						minval_dimmer = meh.ControlValue
+					If ctrl.ControlValue < minval_dimmer Then
+						minval_dimmer = ctrl.ControlValue
 					End If
 				Else
-					If meh.ControlValue < minval_binary Then
-						minval_binary = meh.ControlValue
+					If ctrl.ControlValue < minval_binary Then
+						minval_binary = ctrl.ControlValue
 					End If
 				End If
 			Next
@@ -406,22 +406,22 @@ Namespace Scheduler.VELBEVAN
 			Dim isDimmer As Boolean
 
 			' first look for the disjoints
-			For Each meh As CAPI.CAPIControl In arrCC
-				If meh Is Nothing Then Continue For
-				If meh.ControlUse = ePairControlUse._Dim Then
+			For Each ctrl As CAPI.CAPIControl In arrCC
+				If ctrl Is Nothing Then Continue For
+				If ctrl.ControlUse = ePairControlUse._Dim Then
 					isDimmer = True
 					' A ranged dim control sets the maximum to its RangeEnd; a range of 1..99
 					' gives 99. With no controls the result is 0.
-					If Not meh.Range Is Nothing Then
-						maxval_dimmer = Convert.ToInt32(meh.Range.RangeEnd)
+					If Not ctrl.Range Is Nothing Then
+						maxval_dimmer = Convert.ToInt32(ctrl.Range.RangeEnd)
 					Else
-						If meh.ControlValue > maxval_dimmer Then
-							maxval_dimmer = meh.ControlValue
+						If ctrl.ControlValue > maxval_dimmer Then
+							maxval_dimmer = ctrl.ControlValue
 						End If
 					End If
 				Else
-					If meh.ControlValue > maxval_binary Then
-						maxval_binary = meh.ControlValue
+					If ctrl.ControlValue > maxval_binary Then
+						maxval_binary = ctrl.ControlValue
 					End If
 				End If
 			Next
