@@ -82,78 +82,78 @@ Public Module eventsPageBuilder
         ' Name_or_ID and later ones are read by their leading letter. Example:
         ' "txt.box_G9000_T9002_201" gives Name_or_ID "txt.box", EventTriggerGroupID 9000,
         ' TriggerORActionID 9002, EvRef 201 and TrigActGroup Trigger.
-        Dim sDummy	= sIN.Split("_"c)
-        If sDummy Is Nothing Then
+        Dim sParts	= sIN.Split("_"c)
+        If sParts Is Nothing Then
             Return Info
-        ElseIf sDummy.Length < 1 Then
+        ElseIf sParts.Length < 1 Then
             Return Info
-        ElseIf sDummy.Length=1 Then     'It's probably a function done direct to an event without a suffix path.
-            Info.Name_or_ID	= sDummy(0).Trim
+        ElseIf sParts.Length=1 Then     'It's probably a function done direct to an event without a suffix path.
+            Info.Name_or_ID	= sParts(0).Trim
             Info.Decoded	= True
             Return Info
         End If
 
 
-        Dim sDummy2 As String
-        For i As Integer = 0 To sDummy.Length - 1
-            If StringIsNullOrEmpty(sDummy(i)) Then Continue For
+        Dim sNum As String
+        For i As Integer = 0 To sParts.Length - 1
+            If StringIsNullOrEmpty(sParts(i)) Then Continue For
             If i=0 Then
-                Info.Name_or_ID	= sDummy(0).Trim
+                Info.Name_or_ID	= sParts(0).Trim
             Else 'created to pass a filter by dev ref syntax in make passive function, etc.
                 'Get the Trigger/Action group ID.
-                If sDummy(i).Trim="ID" Then
+                If sParts(i).Trim="ID" Then
 
-                ElseIf sDummy(i).Trim.StartsWith("G") Then      'Standard trigger
+                ElseIf sParts(i).Trim.StartsWith("G") Then      'Standard trigger
                     ' Prefix tests run in this order and are case-sensitive. A segment starting
                     ' with capital G, L, T, C, A, Z or P never reaches the numeric or Additional
                     ' branch, and is dropped if the rest is not numeric.
-                    sDummy2	= sDummy(i).Substring(1).Trim
-                    If IsNumeric(sDummy2) Then
-                        Info.EventTriggerGroupID	= CInt(Val(sDummy2))
+                    sNum	= sParts(i).Substring(1).Trim
+                    If IsNumeric(sNum) Then
+                        Info.EventTriggerGroupID	= CInt(Val(sNum))
                         Info.TrigActGroup	= enumTAG.Trigger
                     End If
-                ElseIf sDummy(i).Trim.StartsWith("L") Then      'GroupID to edit group events
-                    sDummy2	= sDummy(i).Substring(1).Trim
-                    If IsNumeric(sDummy2) Then
-                        Info.GroupID	= CInt(Val(sDummy2))
+                ElseIf sParts(i).Trim.StartsWith("L") Then      'GroupID to edit group events
+                    sNum	= sParts(i).Substring(1).Trim
+                    If IsNumeric(sNum) Then
+                        Info.GroupID	= CInt(Val(sNum))
                         Info.TrigActGroup	= enumTAG.Group
                     End If
-                ElseIf sDummy(i).Trim.StartsWith("T") Then      'SubTrigger
-                    sDummy2	= sDummy(i).Substring(1).Trim
-                    If IsNumeric(sDummy2) Then
+                ElseIf sParts(i).Trim.StartsWith("T") Then      'SubTrigger
+                    sNum	= sParts(i).Substring(1).Trim
+                    If IsNumeric(sNum) Then
                         ' T, C and A all write TriggerORActionID, so the last one present wins.
                         ' TrigActGroup likewise follows the last recognised prefix.
-                        Info.TriggerORActionID	= CInt(Val(sDummy2))
+                        Info.TriggerORActionID	= CInt(Val(sNum))
                         Info.TrigActGroup	= enumTAG.Trigger
                     End If
-                ElseIf sDummy(i).Trim.StartsWith("C") Then      'SubAction (condition)
-                    sDummy2	= sDummy(i).Substring(1).Trim
-                    If IsNumeric(sDummy2) Then
-                        Info.TriggerORActionID	= CInt(Val(sDummy2))
+                ElseIf sParts(i).Trim.StartsWith("C") Then      'SubAction (condition)
+                    sNum	= sParts(i).Substring(1).Trim
+                    If IsNumeric(sNum) Then
+                        Info.TriggerORActionID	= CInt(Val(sNum))
                         Info.TrigActGroup	= enumTAG.ActionCondition
                     End If
-                ElseIf sDummy(i).Trim.StartsWith("A") Then      'SubAction (action)
-                    sDummy2	= sDummy(i).Substring(1).Trim
-                    If IsNumeric(sDummy2) Then
-                        Info.TriggerORActionID	= CInt(Val(sDummy2))
+                ElseIf sParts(i).Trim.StartsWith("A") Then      'SubAction (action)
+                    sNum	= sParts(i).Substring(1).Trim
+                    If IsNumeric(sNum) Then
+                        Info.TriggerORActionID	= CInt(Val(sNum))
                         Info.TrigActGroup	= enumTAG.Action
                     End If
-                ElseIf sDummy(i).Trim.StartsWith("Z") Then      'Unused
+                ElseIf sParts(i).Trim.StartsWith("Z") Then      'Unused
 
-                ElseIf sDummy(i).Trim.StartsWith("P") Then      'Removed from actions
+                ElseIf sParts(i).Trim.StartsWith("P") Then      'Removed from actions
 
                 Else
-                    If IsNumeric(sDummy(i).Trim) Then
+                    If IsNumeric(sParts(i).Trim) Then
                         ' A bare number becomes EvRef, and later numbers overwrite earlier ones.
                         ' Other text is rejoined with "_" into Additional, e.g. "x_10_my_text"
                         ' gives EvRef 10 and Additional "my_text".
-                        Info.EvRef	= CInt(Val(sDummy(i).Trim))
+                        Info.EvRef	= CInt(Val(sParts(i).Trim))
                     Else
                         'Might be additional text that is being saved for a control.
                         If String.IsNullOrEmpty(Info.Additional) Then
-                            Info.Additional	= sDummy(i).Trim
+                            Info.Additional	= sParts(i).Trim
                         Else
-                            Info.Additional &= "_"& sDummy(i).Trim
+                            Info.Additional &= "_"& sParts(i).Trim
                         End If
                     End If
                 End If
