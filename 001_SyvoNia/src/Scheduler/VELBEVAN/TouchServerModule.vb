@@ -1073,7 +1073,6 @@ Public Module Module1
 
                     Dim MMAPI As MusicAPI = Nothing
                     Dim api_count As Integer = 0
-                    Dim junk As String = ""
                     Dim Loops As Integer
 
                     Try
