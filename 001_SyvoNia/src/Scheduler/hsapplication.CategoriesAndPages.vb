@@ -459,8 +459,7 @@ Partial Public Class hsapplication
             ' CurrentClient is the remote caller of this service call. Its proxy is kept so the
             ' host can call back into that plugin.
             Dim svc As HSCF.Communication.ScsServices.Service.IScsServiceClient = Me.CurrentClient
-            Dim pla = svc.GetClientProxy(Of IAllRemoteAPI)()
-            gHSPI.AddExePlugin(PluginName, InstanceName, pla, svc, svc.ipaddress)
+            gHSPI.AddExePlugin(PluginName, InstanceName, svc.GetClientProxy(Of IAllRemoteAPI)(), svc, svc.ipaddress)
 
             If InstanceName <> "" Then
                 WriteMon("Info", "Plugin " + PluginName + " with instance " + InstanceName + " has connected. IP:" + Me.CurrentClient.ipaddress.ToString, "", 0, "HomeSeer", 0, True, 0, 0)
