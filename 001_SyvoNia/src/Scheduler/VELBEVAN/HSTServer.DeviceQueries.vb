@@ -55,7 +55,7 @@ Namespace Scheduler.VELBEVAN
 						End Try
 						data.Append(DV_VAL.ToString & Chr(3))
 						If Command_Args.dv.Relationship(Nothing) = Enums.eRelationship.Parent_Root And
-						  Command_Args.dv.DeviceType_Get(Nothing).Device_API = CType(16, DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI) Then ' Z-Wave control panel devices get a more user-friendly indication that they are part of the Z-Wave thermostat.
+						  Command_Args.dv.DeviceType_Get(Nothing).Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Thermostat Then ' Z-Wave control panel devices get a more user-friendly indication that they are part of the Z-Wave thermostat.
 							data.Append("Z-Wave Thermostat" & Chr(3))
 						Else
 							data.Append(Command_Args.dv.Device_Type_String(Nothing) & Chr(3))
@@ -267,8 +267,8 @@ Namespace Scheduler.VELBEVAN
 						ccstr &= "Toggle On/Off" & Chr(3)
 						ccstr &= CInt(1).ToString & Chr(3)
 						ccstr &= "9000" & Chr(3)
-						ccstr &= CInt(5).ToString & Chr(3)
-						ccstr &= CInt(0).ToString & Chr(3)
+						ccstr &= CInt(Enums.CAPIControlType.Button).ToString & Chr(3)
+						ccstr &= CInt(ePairControlUse.Not_Specified).ToString & Chr(3)
 
 					End If
 					Command_Args.sRet &= ccstr
@@ -433,8 +433,8 @@ Namespace Scheduler.VELBEVAN
 							dstr = dstr & "Toggle On/Off" & Chr(3)
 							dstr = dstr & CInt(1).ToString & Chr(3)
 							dstr = dstr & "9000" & Chr(3)
-							dstr = dstr & CInt(5).ToString & Chr(3)
-							dstr = dstr & CInt(0).ToString & Chr(3)
+							dstr = dstr & CInt(Enums.CAPIControlType.Button).ToString & Chr(3)
+							dstr = dstr & CInt(ePairControlUse.Not_Specified).ToString & Chr(3)
 						End If
 						' A device whose loop throws never reaches this append, so it contributes
 						' no block and the other devices are still sent.
