@@ -242,9 +242,9 @@ Namespace Scheduler.VELBEVAN
 								ccstr &= " " & Chr(3)
 							End If
 							If CC.Range Is Nothing Then
-								ccstr &= CInt(1).ToString & Chr(3)
+								ccstr &= "1" & Chr(3)
 							Else
-								ccstr &= CInt(2).ToString & Chr(3)
+								ccstr &= "2" & Chr(3)
 							End If
 							ccstr &= CC.ControlValue.ToString & Chr(3)
 							ccstr &= CInt(CC.ControlType).ToString() & Chr(3)
@@ -265,7 +265,7 @@ Namespace Scheduler.VELBEVAN
 					If ret_val_count >= 2 Then
 						ccstr &= Chr(6)
 						ccstr &= "Toggle On/Off" & Chr(3)
-						ccstr &= CInt(1).ToString & Chr(3)
+						ccstr &= "1" & Chr(3)
 						ccstr &= "9000" & Chr(3)
 						ccstr &= CInt(Enums.CAPIControlType.Button).ToString & Chr(3)
 						ccstr &= CInt(ePairControlUse.Not_Specified).ToString & Chr(3)
@@ -327,7 +327,7 @@ Namespace Scheduler.VELBEVAN
 								Else
 									data.Append(" " & Chr(3))
 								End If
-								data.Append(CInt(2).ToString & Chr(3)) 'they are all button controls right now
+								data.Append("2" & Chr(3)) 'they are all button controls right now
 								data.Append(CC.ControlValue.ToString & Chr(3))
 								data.Append(Chr(3))
 								data.Append(CInt(CC.ControlUse).ToString)
@@ -339,7 +339,7 @@ Namespace Scheduler.VELBEVAN
 						If num_cont >= 2 Then
 							data.Append(Chr(6)) 'separate pairs from discrete
 							data.Append("Toggle On/Off" & Chr(3))
-							data.Append(CInt(2).ToString & Chr(3))
+							data.Append("2" & Chr(3))
 							data.Append("9000" & Chr(3))
 							data.Append(Chr(3))
 						End If
@@ -411,9 +411,9 @@ Namespace Scheduler.VELBEVAN
 									dstr = dstr & " " & Chr(3)
 								End If
 								If CC.Range Is Nothing Then
-									dstr = dstr & CInt(1).ToString & Chr(3)
+									dstr = dstr & "1" & Chr(3)
 								Else
-									dstr = dstr & CInt(2).ToString & Chr(3)
+									dstr = dstr & "2" & Chr(3)
 								End If
 								dstr = dstr & CC.ControlValue.ToString & Chr(3)
 								dstr = dstr & CInt(CC.ControlType).ToString & Chr(3)
@@ -431,7 +431,7 @@ Namespace Scheduler.VELBEVAN
 						If num_cont >= 2 Then
 							dstr = dstr & Chr(6)
 							dstr = dstr & "Toggle On/Off" & Chr(3)
-							dstr = dstr & CInt(1).ToString & Chr(3)
+							dstr = dstr & "1" & Chr(3)
 							dstr = dstr & "9000" & Chr(3)
 							dstr = dstr & CInt(Enums.CAPIControlType.Button).ToString & Chr(3)
 							dstr = dstr & CInt(ePairControlUse.Not_Specified).ToString & Chr(3)
