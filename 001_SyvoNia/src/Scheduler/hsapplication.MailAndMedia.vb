@@ -249,8 +249,7 @@ Namespace Scheduler
             ' The Ex variant needs a filename, because it saves to disk and returns only error
             ' text.
             If String.IsNullOrEmpty(filename) Then Return "Error, you must provide a filename."
-            Dim r As String = GetURLImageReal(host_str, page, port, False, filename)
-            Return r
+            Return GetURLImageReal(host_str, page, port, False, filename)
         End Function
 
 
@@ -282,9 +281,7 @@ Namespace Scheduler
         End Function
 
         Public Function GetVolume(Optional ByVal host As String = "") As Integer Implements HomeSeerAPI.IHSApplication.GetVolume
-            Dim iVolume As Integer
-            iVolume = gSpeech.GetVolume(host)
-            Return iVolume
+            Return gSpeech.GetVolume(host)
         End Function
 
         Public Function InstallScript(ByVal scr_name As String, ByVal param As Object) As String Implements HomeSeerAPI.IHSApplication.InstallScript
