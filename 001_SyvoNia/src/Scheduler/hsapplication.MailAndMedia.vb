@@ -45,8 +45,7 @@ Namespace Scheduler
 
         Public Function GetOSVersion() As String Implements HomeSeerAPI.IHSApplication.GetOSVersion
 
-            Dim os As OperatingSystem = Environment.OSVersion
-            Return os.Version.ToString()
+            Return Environment.OSVersion.Version.ToString()
 
         End Function
 

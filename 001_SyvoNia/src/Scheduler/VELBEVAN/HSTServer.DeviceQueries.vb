@@ -184,8 +184,7 @@ Namespace Scheduler.VELBEVAN
 							retImage = "/images/HomeSeer/status/custom.gif"
 						End If
 
-						Dim lstr = ref.ToString() & Chr(3) & HttpUtility.HtmlDecode(statusP.Status) & Chr(3) & retImage
-						data_string.Append(lstr)
+						data_string.Append(ref.ToString() & Chr(3) & HttpUtility.HtmlDecode(statusP.Status) & Chr(3) & retImage)
 						data_string.Append(Chr(4))
 
 

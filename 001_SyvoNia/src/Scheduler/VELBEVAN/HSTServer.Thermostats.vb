@@ -374,8 +374,7 @@ Namespace Scheduler.VELBEVAN
                     Case 16
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
                             Case 0
-                                Dim status As HomeSeerAPI.CAPI.CAPIStatus = CAPIGetStatus(dv2.HSRef)
-                                Return status.Status
+                                Return CAPIGetStatus(dv2.HSRef).Status
                         End Select
                 End Select
 
@@ -469,8 +468,7 @@ Namespace Scheduler.VELBEVAN
                     Case 17
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
                             Case 1
-                                Dim status As HomeSeerAPI.CAPI.CAPIStatus = CAPIGetStatus(d)
-                                Return status.Status
+                                Return CAPIGetStatus(d).Status
                         End Select
                 End Select
 
@@ -566,8 +564,7 @@ Namespace Scheduler.VELBEVAN
                         Select Case HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv2.HSDeviceType).SubType
                             Case 2
                                 'cooling
-                                Dim status As HomeSeerAPI.CAPI.CAPIStatus = CAPIGetStatus(d)
-                                Return status.Status
+                                Return CAPIGetStatus(d).Status
                         End Select
                 End Select
 

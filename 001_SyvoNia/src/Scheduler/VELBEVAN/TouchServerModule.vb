@@ -997,8 +997,7 @@ Public Module Module1
 
 			If sReturn.Count = 0 Then Return ""
 
-			Dim asReturn As String() = sReturn.ToArray
-			Return Join(asReturn, Chr(3))
+			Return Join(sReturn.ToArray, Chr(3))
 		Catch ex As Exception
 			Console.WriteLine("Error getting HS scripts: " & ex.Message)
 			Return ""
