@@ -105,8 +105,7 @@ Partial Public Class HSTServer
         Dim item As DictionaryEntry
         Dim client As ClientConnection
 
-        Dim strAction As Actions = ActionNum
-        Dim sActionName As String = [Enum].GetName(GetType(Actions), strAction)
+        Dim sActionName As String = [Enum].GetName(GetType(Actions), ActionNum)
 
         If strDestination.Contains("|") Then
             strArray = strDestination.Split("|")
