@@ -530,7 +530,7 @@ TryAgain:
                 If evo Is Nothing Then Return -1
                 Return evo.evRef
             Else
-                Return CType(evo, Classes.EventClass).evRef
+                Return evo.evRef
             End If
         Catch ex As Exception
             ' Lookup errors are logged and reported to the caller as -1, the same value as "not
@@ -563,7 +563,7 @@ TryAgain:
                     Return -1
                 End If
             Else
-                Return CType(evo, Classes.EventClass).evRef
+                Return evo.evRef
             End If
         Catch ex As Exception
             SyvoNia.Global_Utils.WriteMon("Error", "GetEventRefByName error " & ex.Message, "", 0, "HomeSeer", 0, True, 0, 0)

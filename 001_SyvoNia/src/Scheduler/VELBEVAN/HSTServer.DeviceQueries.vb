@@ -210,9 +210,9 @@ Namespace Scheduler.VELBEVAN
 
 			Try
 				If Command_Args.sender.IsVer3_1 = True Then
-					[cobj] = CType(hsiface.CAPIGetControlEx(Convert.ToInt32(Command_Args.parms.Trim), True), CAPI.CAPIControl())
+					[cobj] = hsiface.CAPIGetControlEx(Convert.ToInt32(Command_Args.parms.Trim), True)
 				Else
-					[cobj] = CType(hsiface.CAPIGetControl(Convert.ToInt32(Command_Args.parms.Trim)), CAPI.CAPIControl())
+					[cobj] = hsiface.CAPIGetControl(Convert.ToInt32(Command_Args.parms.Trim))
 				End If
 			Catch ex As Exception
 				[cobj] = Nothing
@@ -306,7 +306,7 @@ Namespace Scheduler.VELBEVAN
 				If dv IsNot Nothing Then ref = dv.Ref(Nothing)
 				Dim CobjAll() As CAPI.CAPIControl
 				Try
-					CobjAll = CType(hsiface.CAPIGetControl(ref), CAPI.CAPIControl())
+					CobjAll = hsiface.CAPIGetControl(ref)
 				Catch ex As Exception
 					CobjAll = Nothing
 				End Try
@@ -381,9 +381,9 @@ Namespace Scheduler.VELBEVAN
 				Dim CobjAll() As CAPI.CAPIControl
 				Try
 					If Command_Args.sender.IsVer3_1 = True Then
-						CobjAll = CType(hsiface.CAPIGetControlEx(ref, True), CAPI.CAPIControl())
+						CobjAll = hsiface.CAPIGetControlEx(ref, True)
 					Else
-						CobjAll = CType(hsiface.CAPIGetControl(ref), CAPI.CAPIControl())
+						CobjAll = hsiface.CAPIGetControl(ref)
 					End If
 
 				Catch ex As Exception

@@ -35,7 +35,7 @@ Namespace Scheduler.VELBEVAN
                     Else
                         For Each dvroot As DeviceClass In e.LocalCopy
 
-                            dv = DirectCast(dvroot, DeviceClass)
+                            dv = dvroot
                             ' First pass only decides whether any thermostat root already has a
                             ' stored thermNumber1. That choice fixes how every unnumbered
                             ' thermostat is numbered in the second pass.
@@ -68,7 +68,7 @@ Namespace Scheduler.VELBEVAN
                         Dim savereq = False
                         For Each dvroot2 As DeviceClass In e.LocalCopy
 
-                            dv = DirectCast(dvroot2, DeviceClass)
+                            dv = dvroot2
                             If dv.Relationship(Nothing) = HomeSeerAPI.Enums.eRelationship.Parent_Root Then
                                 ' The second pass lists every root whose modern Type is 8,
                                 ' whatever its API type. So it can list roots the first pass never
