@@ -1,5 +1,5 @@
 ' The seam from the model (002) up to the server (001): the model calls the shared methods, the
-' server holds one instance WithEvents (SC_Main.2.vb) and handles the events it raises.
+' server holds one instance WithEvents (SC_Main.EventHandlers.vb) and handles the events it raises.
 Imports HomeSeer.PluginSdk.Systems
 Imports Scheduler.Classes
 
