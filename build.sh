@@ -1,6 +1,5 @@
 #!/usr/bin/env bash
-# Builds every project that compiles today, in dependency order, then lays out the install root run/.
-# A project joins the lists below when it compiles; the README says what is not in the build yet and why.
+# Builds every project, in dependency order, then lays out the install root run/.
 set -euo pipefail
 cd "$(dirname "$0")"
 
