@@ -502,8 +502,7 @@ namespace HSPI_ZigbeePlus
 
             public override void Emit(ScalarEventInfo eventInfo, IEmitter emitter)
             {
-                var type = eventInfo.Source.Type;
-                if (type == typeof(string))
+                if (eventInfo.Source.Type == typeof(string))
                 {
                     eventInfo.Style = YamlDotNet.Core.ScalarStyle.SingleQuoted;
                 }
@@ -524,8 +523,7 @@ namespace HSPI_ZigbeePlus
                 // Save modified config
                 Logger.LogDebug("Saving Z2M config to " + Z2M_CONFIG_FILE);
                 var serializer = new SerializerBuilder().WithEventEmitter(nextEmitter => new SingleQuoteStringEventEmitter(nextEmitter)).Build();
-                var txt = serializer.Serialize(_config);
-                File.WriteAllText(Z2M_CONFIG_FILE, txt);
+                File.WriteAllText(Z2M_CONFIG_FILE, serializer.Serialize(_config));
 
                 // Reload the config
                 LoadConfig(true);
@@ -811,9 +809,7 @@ namespace HSPI_ZigbeePlus
         {
             // Node.js is installed in %SystemDrive%\Program Files\nodejs
             string root = Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System));
-            var path = $"{root}Program Files\\nodejs";
-
-            return path;
+            return $"{root}Program Files\\nodejs";
         }
 
         /// <summary>
@@ -823,7 +819,7 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private bool CheckNodeJsInstallation()
         {
-            bool removed = false;
+            bool installAttempted = false;
 
             try
             {
@@ -848,20 +844,20 @@ namespace HSPI_ZigbeePlus
                 bool installNodeJs = true;
 
                 // Check node version
-                var nodeVersionStr = GetNodeJsInstalledVersion();
-                if (nodeVersionStr == null)
+                var nodeVersion = GetNodeJsInstalledVersion();
+                if (nodeVersion == null)
                 {
                     Logger.LogInfo("Node.js is not installed.");
                 }
                 else
                 {
-                    Logger.LogInfo($"Node.js version {nodeVersionStr} is installed.");
+                    Logger.LogInfo($"Node.js version {nodeVersion} is installed.");
 
                     // Version is installed, is it high enough?
                     var minVersion = GetMinimumNodeJsVersion();
                     // The returned version is null when node is missing or its output cannot be
                     // parsed; null compared with >= gives false, so installing is the default.
-                    if (nodeVersionStr >= minVersion)
+                    if (nodeVersion >= minVersion)
                     {
                         installNodeJs = false;
                     }
@@ -870,7 +866,7 @@ namespace HSPI_ZigbeePlus
                 if (installNodeJs)
                 {
                     DownloadAndInstallNodeJs();
-                    removed = true;
+                    installAttempted = true;
                 }
             }
             catch (Exception ex)
@@ -879,7 +875,7 @@ namespace HSPI_ZigbeePlus
                 Logger.LogTrace(ex.ToString());
             }
 
-            return removed;
+            return installAttempted;
         }
 
         /// <summary>
@@ -1358,13 +1354,13 @@ namespace HSPI_ZigbeePlus
 
                 // Zigbee2MQTT config is in ./Data/ZigbeePlus/zigbee2mqtt/data
                 // We override this so that we can keep the plugin's files where the plugin is located
-                string z2mConfivDir = Path.GetFullPath(Z2M_DATA_DIR);
+                string z2mDataDir = Path.GetFullPath(Z2M_DATA_DIR);
 
                 start.FileName = "cmd.exe";
                 start.Arguments = "/C node index.js";
                 // ZIGBEE2MQTT_DATA makes Zigbee2MQTT use the data directory under ./Data, while
                 // the program itself runs from ./bin.
-                start.EnvironmentVariables["ZIGBEE2MQTT_DATA"] = z2mConfivDir;
+                start.EnvironmentVariables["ZIGBEE2MQTT_DATA"] = z2mDataDir;
                 start.UseShellExecute = false;
                 start.WorkingDirectory = Z2M_INSTALL_DIR;
                 Process cmdProc = Process.Start(start);
@@ -1416,7 +1412,7 @@ namespace HSPI_ZigbeePlus
                 // Zigbee2MQTT config is in ./Data/ZigbeePlus/zigbee2mqtt/data
                 // We need to mount this directory where the plugin is runnin on the host
                 // to the Zigbee2MQTT container so that it reads this directory
-                string z2mConfivDir = Path.GetFullPath(Z2M_DATA_DIR);
+                string z2mDataDir = Path.GetFullPath(Z2M_DATA_DIR);
 
                 // Base docker run comand
                 string cmd = $"run -d --rm --security-opt=seccomp=unconfined --name {Z2M_DOCKER_CONTAINER_NAME} -p {frontEndPort}:{frontEndPort} ";
@@ -1430,7 +1426,7 @@ namespace HSPI_ZigbeePlus
                 }
 
                 // COnfiguration directory mapping
-                cmd += "-v " + z2mConfivDir + ":/app/data -v /run/udev:/run/udev:ro ghcr.io/koenkk/zigbee2mqtt:" + Z2M_VERSION;
+                cmd += "-v " + z2mDataDir + ":/app/data -v /run/udev:/run/udev:ro ghcr.io/koenkk/zigbee2mqtt:" + Z2M_VERSION;
 
                 string containerId = RunDockerCommand(cmd);
                 if (!string.IsNullOrEmpty(containerId))
@@ -1510,7 +1506,7 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private string RunDockerCommand(string command, bool logErrorAsDebug = false)
         {
-            string containerId = "";
+            string commandOutput = "";
             try
             {
                 var psi = new ProcessStartInfo
@@ -1543,7 +1539,7 @@ namespace HSPI_ZigbeePlus
                     if (!string.IsNullOrEmpty(output))
                     {
                         Logger.LogDebug("Command Output: " + output);
-                        containerId = output;
+                        commandOutput = output;
                     }
 
                     if (!string.IsNullOrEmpty(error))
@@ -1561,7 +1557,7 @@ namespace HSPI_ZigbeePlus
                 Logger.LogTrace(ex.ToString());
             }
 
-            return containerId;
+            return commandOutput;
         }
 
 

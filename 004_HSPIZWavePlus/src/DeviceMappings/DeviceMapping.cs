@@ -271,7 +271,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					var fakeCC = (CommandClass)type.GetConstructor(BindingFlags.NonPublic | BindingFlags.Instance, null, [], null).Invoke(null);
 					type.GetProperty("id").SetValue(fakeCC, (int)ECommandClass.BASIC);
 					type.GetProperty("name").SetValue(fakeCC, "Basic");
-					type.GetProperty("version").SetValue(fakeCC, (int)1);
+					type.GetProperty("version").SetValue(fakeCC, 1);
 
 					var featMapping = new FeatureMappingBasicAeonMinimote(_hsDeviceAndFeatures, _network, _zwaveNode, _zwaveNode.GetEndpoint(0), fakeCC, []);
 					if (featMapping != null)
@@ -337,8 +337,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					if (wakeUpIntervalValue == 0)
 					{
 						// The replacement is 12 hours, which is 12 × 3600 = 43200 seconds.
-						TimeSpan tspan = TimeSpan.FromHours(12);
-						SetWakeUpIntervalValue(Convert.ToInt32(tspan.TotalSeconds));
+						SetWakeUpIntervalValue(Convert.ToInt32(TimeSpan.FromHours(12).TotalSeconds));
 					}
 				}
 			}
@@ -483,8 +482,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 				{
 					// Added and updated events are wrapped in the same ValueAddedOrUpdated type,
 					// so mappings handle both through HandleValueUpdate.
-					var _vu = new ValueAddedOrUpdated(vu);
-					_features[vu.endpoint][vu.commandClass].HandleValueUpdate(_vu);
+					_features[vu.endpoint][vu.commandClass].HandleValueUpdate(new ValueAddedOrUpdated(vu));
 				}
 			}
 			catch (Exception ex)
@@ -526,8 +524,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 				if (_features.ContainsKey(va.endpoint) && _features[va.endpoint].ContainsKey(va.commandClass))
 				{
-					var _va = new ValueAddedOrUpdated(va);
-					_features[va.endpoint][va.commandClass].HandleValueUpdate(_va);
+					_features[va.endpoint][va.commandClass].HandleValueUpdate(new ValueAddedOrUpdated(va));
 				}
 			}
 			catch (Exception ex)
@@ -818,19 +815,19 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					_hs.ClearStatusControlsByRef(_hsFeatureRefNodeStatus);
 					_hs.ClearStatusGraphicsByRef(_hsFeatureRefNodeStatus);
 
-					var statusGraphics = new StatusGraphic("images/HomeSeer/status/unknown.png", 0, "Unknown");
+					var statusGraphics = new StatusGraphic("images/HomeSeer/status/unknown.png", (double)NodeStatus.Unknown, "Unknown");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 1, "Asleep");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Asleep, "Asleep");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 2, "Awake");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Awake, "Awake");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/alarm.png", 3, "Dead");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/alarm.png", (double)NodeStatus.Dead, "Dead");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
-					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", 4, "Alive");
+					statusGraphics = new StatusGraphic("images/HomeSeer/status/ok.png", (double)NodeStatus.Alive, "Alive");
 					_hs.AddStatusGraphicToFeature(_hsFeatureRefNodeStatus, statusGraphics);
 
 					int subType = 0;
@@ -1011,7 +1008,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 		public int? GetWakeUpIntervalValue()
 		{
-			var valueToUpdate = new ValueID
+			var vid = new ValueID
 			{
 				commandClass = (int)ECommandClass.WAKE_UP,
 				endpoint = 0,
@@ -1019,8 +1016,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 			};
 
 			// This reads the driver's cache only, with no radio request.
-			var cachedValue = _zwaveNode.GetValueFromCache<int>(valueToUpdate);
-			return cachedValue;
+			return _zwaveNode.GetValueFromCache<int>(vid);
 		}
 
 		public bool SetWakeUpIntervalValue(int seconds)
@@ -1290,7 +1286,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 
 				// Calls the User Code CC "set" API directly. The argument 1 is passed as the
 				// status, and the alias store is not touched.
-				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.InvokeCCAPI((int)ECommandClass.USER_CODE, "set", userId, 1, userCode), DefaultTimeoutForNodeCmd);
+				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.InvokeCCAPI((int)ECommandClass.USER_CODE, "set", userId, (int)LockUserCode.EUserCodeStatus.Enabled, userCode), DefaultTimeoutForNodeCmd);
 				if (!cmdRes.Success)
 				{
 					Logger.LogError($"{FullName}: Failed invoking UserCodeCC.set method with userId={userId}; {cmdRes.Message}");
@@ -1402,7 +1398,7 @@ namespace HSPI_ZWavePlus.DeviceMappings
 					propertyKey = userId
 				};
 
-				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.SetValue(vid, 0), DefaultTimeoutForNodeCmd);
+				ZWaveJsCmdResult cmdRes = await TaskUtils.WaitCmdAsync(_zwaveNode.SetValue(vid, (int)LockUserCode.EUserCodeStatus.Available), DefaultTimeoutForNodeCmd);
 				if (!cmdRes.Success)
 				{
 					Logger.LogError($"{FullName}: Failed to set userIdStatus {userId} property to 0; {cmdRes.Message}");
