@@ -106,6 +106,18 @@ Public Class PagesEventsTests
         PostBack(Page, "event.html", Click(html, "run_event"))
         ServicesRoot.WaitFor(Function() CDbl(counter.Value) <> 0, 5)
         Assert.Equal(1.0, CDbl(counter.Value))
+
+        ' a sound file uploaded for a play action goes from the upload folder into Media; another file stays where it is
+        Dim play As New EvACT_PLAYAUDIOFILE
+        ev.ConditionalActions(0).Add(play)
+        Dim upload = Function(file As String, name As String) PostBack(Page, "event.html", "action=action_playaudio_set_file&ref=" & ev.evRef & "&groupindex=0&index=" & play.Action_Order & "&qqfile=" & name & "&PlayFileUpload_Temp_File=" & HttpUtility.UrlEncode(file))
+        IO.Directory.CreateDirectory(IO.Path.Combine(F.Root, "temp"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(F.Root, "Media"))
+        IO.File.WriteAllText(IO.Path.Combine(F.Root, "temp", "post1"), "RIFF")
+        upload(IO.Path.Combine(F.Root, "temp", "post1"), "bell.wav")
+        Assert.Equal("RIFF", IO.File.ReadAllText(IO.Path.Combine(F.Root, "Media", "bell.wav")))
+        upload(IO.Path.Combine(F.Root, "Config", "settings.ini"), "settings.wav")
+        Assert.False(IO.File.Exists(IO.Path.Combine(F.Root, "Media", "settings.wav")))
     End Sub
 
     <Fact>

@@ -428,7 +428,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     Dim tfile = request_args("_Temp_File")
                     Try
                         Dim newfile = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\" & card)
-                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), newfile) Then
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\Dashboards\Cards\Custom\"), newfile) OrElse Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\temp"), tfile) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         If File.Exists(newfile) Then
@@ -461,7 +461,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                     Try
                         Dim imagePath = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\" & card)
-                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\"), imagePath) Then
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\html\images\Dashboards\Uploaded\"), imagePath) OrElse Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\temp"), tfile) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         File.Copy(tfile, imagePath, True)
@@ -480,7 +480,7 @@ Partial Public Class Web_UI_BootstrapDefault
                     If tfile Is Nothing Then tfile = request_args("FormatImageFileUpload_Temp_File")
                     Try
                         Dim imagePath = Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\" + card)
-                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\"), imagePath) Then
+                        If Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath + "\html\images\Dashboards\Uploaded\"), imagePath) OrElse Not IsPathInsideFolder(Scheduler.Global_Utils.FixPath(v5GlobalVars.gExePath & "\temp"), tfile) Then
                             Throw New ArgumentException("Invalid file name")
                         End If
                         File.Copy(tfile, imagePath)

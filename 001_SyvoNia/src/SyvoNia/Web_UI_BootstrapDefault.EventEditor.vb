@@ -205,7 +205,7 @@ Partial Public Class Web_UI_BootstrapDefault
                         Try
                             Dim filename As String = temp_file
                             Dim destPath As String = FixPath(Scheduler.Global_Vars2.gExePath & "\Media\" & mediafile)
-                            If Not IsPathInsideFolder(FixPath(Scheduler.Global_Vars2.gExePath & "\Media"), destPath) Then
+                            If Not IsPathInsideFolder(FixPath(Scheduler.Global_Vars2.gExePath & "\Media"), destPath) OrElse Not IsPathInsideFolder(FixPath(Scheduler.Global_Vars2.gExePath & "\temp"), filename) Then
                                 Throw New ArgumentException("Invalid file name.")
                             End If
                             System.IO.File.Copy(filename, destPath)
