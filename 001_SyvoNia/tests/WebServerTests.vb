@@ -142,6 +142,13 @@ Public Class WebServerTests
         Assert.StartsWith("HTTP/1.1 304", notChanged)
         Assert.DoesNotContain("color", notChanged)
         Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
+
+        ' a file that is not there, in an install without an error page: its name comes back as text
+        Dim errorPage As String = Path.Combine(F.Root, "html", "error.html")
+        File.Move(errorPage, errorPage & ".x")
+        Dim missing As String = F.Get("/css/a&b.css")
+        File.Move(errorPage & ".x", errorPage)
+        Assert.Contains("404 Bad Request: /css/a&amp;b.css<", missing)
     End Sub
 
     <Fact>

@@ -190,7 +190,7 @@ BADREQUEST: 'send HTMl bad request, 404
             End If
             hdrbuilder.Append("HTTP/1.0 404 OK" & vbCrLf)
             hdrbuilder.Append("Server: HomeSeer" & vbCrLf & vbCrLf)
-            hdrbuilder.Append("<HTML><h2>404 Bad Request: " & fname & "</h2></HTML>" & vbCrLf)
+            hdrbuilder.Append("<HTML><h2>404 Bad Request: " & System.Net.WebUtility.HtmlEncode(fname) & "</h2></HTML>" & vbCrLf)
             hdrbuilder.Append(TextFileToString(sOEM & "tail.htm", False, index, False))
             Call tcp_start_send(state, hdrbuilder.ToString, True)
             fDEBUG_TRACE("Exit TCPSendFile->BAD REQUEST " & fname)
