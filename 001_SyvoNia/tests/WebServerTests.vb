@@ -28,7 +28,8 @@ Public Class WebServerFixture
             File.Copy(f, dest)
         Next
         File.WriteAllText(Path.Combine(Root, "html", "css", "t.css"), Css)
-        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gWebSvrPort=" & Port & vbLf & "gServerAddressBind=127.0.0.1" & vbLf & "gUpdateServerURL=http://127.0.0.1:" & Port & "/updates4/" & vbLf)
+        ' no port entry: the server listens on gWebSvrPort and writes it there
+        File.WriteAllText(Path.Combine(Root, "Config", "settings.ini"), "[Settings]" & vbLf & "gServerAddressBind=127.0.0.1" & vbLf & "gUpdateServerURL=http://127.0.0.1:" & Port & "/updates4/" & vbLf)
         Scheduler.Global_Vars2.gExePath = Root
         SyvoNia.Global_Vars.gSettingsINI = New SyvoNia.CiniFile With {.INIFile = Path.Combine(Root, "Config", "settings.ini")}
         SyvoNia.Global_Vars.gWebSvrPort = Port
@@ -142,6 +143,7 @@ Public Class WebServerTests
         Assert.StartsWith("HTTP/1.1 304", notChanged)
         Assert.DoesNotContain("color", notChanged)
         Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
+        Assert.Contains("gWebSvrPort=" & F.Port, File.ReadAllText(Path.Combine(F.Root, "Config", "settings.ini")))
 
         ' a file that is not there, in an install without an error page: its name comes back as text
         Dim errorPage As String = Path.Combine(F.Root, "html", "error.html")

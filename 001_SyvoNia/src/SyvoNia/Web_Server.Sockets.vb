@@ -67,7 +67,7 @@ Partial Friend Class Web_Server
             ' save the port in the config file in case it changed
             Dim cf = SyvoNia.Global_Utils.GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "")
             ' The setting is written only when the stored value differs from the port in use.
-            If CDbl(cf) <> gWebSvrPort Then SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", gWebSvrPort)
+            If cf <> gWebSvrPort.ToString Then SyvoNia.Global_Utils.SaveConfigSetting("HomeSeer", "Settings", "gWebSvrPort", gWebSvrPort)
             ' allDone is reset before BeginAccept. If the reset came after it, a callback that
             ' finished at once could have its Set cleared, and WaitOne would block with no accept
             ' pending. Only one accept is outstanding at a time.
