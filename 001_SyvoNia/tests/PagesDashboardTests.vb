@@ -63,6 +63,10 @@ Public Class PagesDashboardTests
             Assert.Equal(0, Dashboards.WidgetById(card).Width)
             ' the default dashboard is the one the page shows without a name
             Assert.Contains("<h2>Dashboard " & renamed & "</h2>", Render(Page, "dashboard.html", ""))
+
+            ' a user left out of the device's user list may not control it by its control use either
+            Scheduler.Global_Utils.GetDeviceByRef(lamp).HSUserAccess = "guest"
+            Assert.Contains({"popwarningmessage", "Error, controlling device, user does not have access to device"}, PostBack(Page, "dashboard.html", "action=control_device_by_controluse&ref=" & lamp & "&controluse=_Off&value=0")("pageCommands"))
         Finally
             If Dashboards.EditMode Then PostBack(Page, "dashboard.html", "action=toggle_dashboard_edit")
             PostBack(Page, "dashboard.html", "action=delete_dashboard&dashboard_id=" & dash.Id)

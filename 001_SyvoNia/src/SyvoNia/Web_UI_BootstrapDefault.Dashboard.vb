@@ -241,6 +241,10 @@ Partial Public Class Web_UI_BootstrapDefault
                 Try
                     'refid is the dv.Ref of the device
                     Dim dv As Scheduler.Classes.DeviceClass = CType(Scheduler.Global_Lists.DeviceListSync.Item("K" & refid.ToString), Scheduler.Classes.DeviceClass)
+                    If dv IsNot Nothing AndAlso Not SyvoNia.Global_Utils.CheckUserHasAccess(Global_UtilsHS4.functions.user, dv.HSUserAccess) Then
+                        pageCommands.Add("popwarningmessage", "Error, controlling device, user does not have access to device")
+                        Exit Sub
+                    End If
                     Dim ctls = CAPICode.CAPIGetAllControls(dv, True)
 
                     For Each cCtrlStatus In ctls
