@@ -100,6 +100,12 @@ Public Class PagesPluginsTests
             PostBack(Page, "plugins.html", "action=sync_packages")
             Assert.Contains("jqPost('plugins.html','action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0')"">Update to 2.0.0.0<", Render(Page, "plugins.html", ""))
 
+            ' the running plugin is stopped for the update; the update fails (its package file is not there) and the plugin starts again
+            Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h IsNot Nothing AndAlso h.PluginId = id)
+            Scheduler.PluginUtil.IOobjs("Plug " & id & ":") = New Scheduler.ModernPluginHolder With {.PluginInterface = New WrapperTestPlugin, .PluginName = "Plug " & id, .PluginId = id}
+            Assert.Equal("popmessage", PostBack(Page, "plugins.html", "action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0")("pageCommands")(0)(0))
+            Assert.Contains(Scheduler.PluginUtil.IOobjsPending, Function(h) h IsNot Nothing AndAlso h.PluginId = id)
+
             PostBack(Page, "plugins.html", switch)
             Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
         Finally

@@ -82,8 +82,8 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 				Dim re_init As Boolean
 				Dim alert As String
 				If plug_id <> "" Then
-					' pi may be Nothing; re_init is then never set, so the re-initialise below
-					' only runs with a found plugin.
+					' pi may be Nothing; re_init is then never set, so the re-initialises below
+					' only run with a found plugin.
 					Dim pi As Classes.clsPlugInfo = gHSPI.GetCLSPlugin(plug_id)
 
 					' stop running plug-in if it is running
@@ -94,6 +94,11 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 					End If
 					alert = UpdaterV2.DownloadAndInstall(plug_id, required_version)
 					If alert <> "" Then
+						If re_init Then
+							' the plugin stopped for the failed update starts again; the shutdown dropped it from the plugins found
+							gHSPI.FindInterfaces(True)
+							gHSPI.InitSingleIOPlugin(pi.PluginName, pi.InstanceName)
+						End If
 						Me.pageCommands.Add("popmessage", alert)
 						Me.pageCommands.Add("REFRESH", "TRUE")
 					Else
