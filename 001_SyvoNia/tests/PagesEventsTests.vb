@@ -75,6 +75,16 @@ Public Class PagesEventsTests
         Dim copied = PostBack(Page, "events.html", Click(html, "copy_event", name))
         Assert.Equal("newpage", copied("pageCommands").Single()(0))
         Assert.NotNull(Em.GetEvent(name & " - Copy"))
+
+        ' the groups' delete buttons remove a group with its events, and a group without events
+        Dim empty As New EventGroup With {.Group = "Empty" & Guid.NewGuid.ToString("N")}
+        Em.AddGroup(empty)
+        html = Render(Page, "events.html", "")
+        PostBack(Page, "events.html", Click(html, "delete_group", "<h3>" & group))
+        PostBack(Page, "events.html", Click(html, "delete_group", "<h3>" & empty.Group))
+        Assert.Null(Em.GetEvent(name))
+        Assert.Null(Em.GetEvGroup(group))
+        Assert.Null(Em.GetEvGroup(empty.Group))
     End Sub
 
     <Fact>
