@@ -212,6 +212,17 @@ Public Class PagesSysTests
         reply = Post("linuxtools.html", html, "command_form", Nothing, "commandtext=ls")
         Assert.Equal({"newpage", "LinuxTools?show_tools=yes"}, Assert.Single(reply("pageCommands")))
         Assert.Empty(reply("divToUpdate"))
+
+        ' with a password check that passes, one client's login lets no other client run a command
+        File.WriteAllText("check_passwd", "#!/bin/sh" & vbLf & "exit 0" & vbLf)
+        Process.Start("chmod", "+x check_passwd").WaitForExit()
+        Try
+            Dim tools = SyvoNia.Global_Vars.Web_UI_LinuxToolsPage
+            tools.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .remoteip = "10.0.0.2"}, "id=toolslogin&toolspassword=pw")
+            Assert.Contains("[""newpage"",""LinuxTools?show_tools=yes""]", tools.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .remoteip = "10.0.0.3"}, "id=command&commandtext=ls"))
+        Finally
+            File.Delete("check_passwd")
+        End Try
     End Sub
 
     <Fact>

@@ -10,7 +10,8 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
     Public Const PAGE_NAME As String = "LinuxTools"
 
-    Dim last_authorized As Date
+    ' when each client (web user at its address) last logged in to the tools
+    Dim last_authorized As New Concurrent.ConcurrentDictionary(Of String, Date)
     Dim toolspassword As String = ""
     Dim toolsuser As String = "homeseer"
 
@@ -36,7 +37,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
             toolspassword = ""
 
             If Status = 0 Then
-                last_authorized = Now
+                last_authorized(ToolsClient(state)) = Now
                 pageCommands.Add("newpage", "LinuxTools?show_tools=yes")
             Else
                 pageCommands.Add("popmessage", "Password incorrect.")
@@ -135,7 +136,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
         End If
 
         If parts("id") = "command" Then
-            If last_authorized.AddMinutes(10) > Date.Now Then
+            If last_authorized.GetOrAdd(ToolsClient(state), Date.MinValue).AddMinutes(10) > Date.Now Then
                 Dim linuxcommand As String = parts("commandtext")
                 linuxcommand = ShellQuote(linuxcommand)
 
@@ -148,6 +149,10 @@ Public Class Web_UI_LinuxToolsPageBuilder
         End If
 
         Return MyBase.postBackProc(state, Data)
+    End Function
+
+    Private Shared Function ToolsClient(state As StateObject) As String
+        Return state.UserName & "@" & state.remoteip & "#" & state.MYHSClientID
     End Function
 
     Private Shared Function ShellQuote(value As String) As String
@@ -296,7 +301,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
                 strBuild.Append("<br>")
             ElseIf parts("show_tools") = "yes" Then
 
-                If last_authorized.AddMinutes(10) > Date.Now Then
+                If last_authorized.GetOrAdd(ToolsClient(state), Date.MinValue).AddMinutes(10) > Date.Now Then
                     strBuild.Append("Linux version: " & RunLinuxCommand("uname -a"))
                     strBuild.Append("<br><br>")
 
