@@ -137,4 +137,20 @@ Public Class PagesDevicesTests
         PostBack(Page, "devprop.html", "action=edit_vgpair&ref=" & lamp & "&pair_ref=" & lamp & "&index=0&vsg_range_min=0&vsg_range_max=5&vsg_value=0")
         Assert.Equal(5.0, Scheduler.Global_Utils.GetDeviceByRef(lamp).VGPairs.GetAllPairs().Single().RangeEnd)
     End Sub
+
+    <Fact>
+    Public Sub TheDeviceUtilityPageListsItsImagesAndShowsEveryGraphic()
+        Dim page As New SyvoNia.DeviceUtilityPageBuilder("deviceutility" & Guid.NewGuid.ToString("N"))
+        Dim admin As New Scheduler.StateObject With {.UserName = "admin"}
+        ' the image picker's tree: html/images/ and what is below it, names shown as text
+        Dim folder As String = IO.Path.Combine("html", "images", "Tom & Jerry " & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            Assert.Contains(">" & IO.Path.GetFileName(folder).Replace("&", "&amp;") & "</a>", page.postBackProc(admin, "dir=html/images/&ext=*.png"))
+            Assert.Equal("", page.postBackProc(admin, "dir=html/images/../&ext=*.png"))
+            Assert.DoesNotContain(".html", page.postBackProc(admin, "dir=html/images/&ext=../*.html"))
+        Finally
+            IO.Directory.Delete(folder)
+        End Try
+    End Sub
 End Class

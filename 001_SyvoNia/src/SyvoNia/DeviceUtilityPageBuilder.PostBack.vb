@@ -251,22 +251,24 @@ Namespace SyvoNia
                         Dim di As DirectoryInfo = Nothing
                         Try
                             di = New DirectoryInfo(FixPath(folder))
+                            ' only html/images/ (the tree's root) and the folders below it are listed, their files by name patterns
+                            If Not (di.FullName & Path.DirectorySeparatorChar).StartsWith(Path.GetFullPath(FixPath("html/images/")), StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("Invalid folder")
                             sbTree.Append("<ul class=""jqueryFileTree"" style=""display: none;"">" & vbLf)
                             For Each subDir As DirectoryInfo In di.GetDirectories
-                                sbTree.Append(vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & folder & subDir.Name & "/"">" & subDir.Name & "</a></li>" & vbLf)
+                                sbTree.Append(vbTab & "<li class=""directory collapsed""><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(folder & subDir.Name & "/") & """>" & HttpUtility.HtmlEncode(subDir.Name) & "</a></li>" & vbLf)
                             Next
                         Catch ae
                             PostBusy = False
                             Return ""
                         End Try
                         For Each filter As String In Split(ext, ",")
-                            For Each fi As FileInfo In di.GetFiles(filter)
+                            For Each fi As FileInfo In di.GetFiles(Path.GetFileName(filter))
                                 Dim fileExt As String = ""
                                 If fi.Extension.Length > 1 Then
                                     fileExt = fi.Extension.Substring(1).ToLower
                                     If Not fileExt.StartsWith("*") Then fileExt = "*" & fileExt
                                 End If
-                                If Not fi.Name.Contains("_64_64") Then sbTree.Append(vbTab & "<li class=""file ext_" & fileExt & """><a href=""#"" rel=""" & folder & fi.Name & """>" & fi.Name & "</a></li>" & vbLf)
+                                If Not fi.Name.Contains("_64_64") Then sbTree.Append(vbTab & "<li class=""file ext_" & HttpUtility.HtmlAttributeEncode(fileExt) & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(folder & fi.Name) & """>" & HttpUtility.HtmlEncode(fi.Name) & "</a></li>" & vbLf)
                             Next
                         Next
                         sbTree.Append("</ul>" & vbCrLf)
