@@ -152,5 +152,14 @@ Public Class PagesDevicesTests
         Finally
             IO.Directory.Delete(folder)
         End Try
+
+        ' a single graphic at 0 and a range that starts there: the status graphics tab shows both
+        Dim lamp As Integer = NewLamp("Lamp" & Guid.NewGuid.ToString("N"))
+        For Each kind In {HomeSeerAPI.VSVGPairs.VSVGPairType.SingleValue, HomeSeerAPI.VSVGPairs.VSVGPairType.Range}
+            Scheduler.Global_Utils.GetDeviceByRef(lamp).VGPairs.SetValue(New HomeSeerAPI.VSVGPairs.VGPair With {.PairType = kind, .RangeEnd = 100, .Graphic = "/images/x.png"})
+        Next
+        Dim html As String = page.GetPage(admin, "edit=1&ref=" & lamp)
+        Assert.Contains("setsinglevaluevg", html)
+        Assert.Contains("setrangestartvg", html)
     End Sub
 End Class

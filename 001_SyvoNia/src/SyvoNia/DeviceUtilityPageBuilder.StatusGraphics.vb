@@ -442,19 +442,17 @@ Partial Public Class DeviceUtilityPageBuilder
             ' Only Nothing is tested here. An empty array writes no rows and still reaches the Add
             ' New Graphic buttons.
             If vgparray IsNot Nothing Then
-                ' The non-generic SortedList orders graphic pairs by RangeStart or Value. Each
-                ' graphic pair needs a distinct start or value: SortedList.Add throws on a
-                ' repeated key, the Catch below then runs, and the page returns the error text
-                ' instead.
+                ' The non-generic SortedList orders graphic pairs by RangeStart or Value, then by
+                ' their stored position, so two pairs of the same start or value both get a row.
                 Dim sortedList As New SortedList
                 For Each vgp In vgparray
                     Dim clss = New clsSort()
                     clss.index = i2
                     clss.vgp = vgp
                     If vgp.PairType = VSVGPairs.VSVGPairType.Range Then
-                        sortedList.Add(vgp.RangeStart, clss)
+                        sortedList.Add(Tuple.Create(vgp.RangeStart, i2), clss)
                     Else
-                        sortedList.Add(vgp.Value, clss)
+                        sortedList.Add(Tuple.Create(vgp.Value, i2), clss)
                     End If
 
                     i2 += 1
