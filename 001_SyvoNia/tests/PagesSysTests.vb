@@ -139,6 +139,11 @@ Public Class PagesSysTests
         html = Render("energy.html")
         Assert.Matches("value=""" & meter & """>\[ \]</button> \S*" & name, html)
         Assert.Matches("value=""" & other & """>\[x\]</button> ", html)
+
+        ' the Energy page's device list: a device checked while a list is set joins that list
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=" & meter)
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=checked")
+        Assert.Equal(meter & "," & other, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
     End Sub
 
     <Fact>

@@ -427,7 +427,7 @@ Class WebUIEnergyPageBuilder
                                 BuildDisplayGraphicsArea(True, True)
                             End If
                         Else
-                            DisplaydvRefs &= "|" & DisplaydvRefs.Replace(",", "|")
+                            DisplaydvRefs = DisplaydvRefs.Replace(",", "|") & "|"
                             For Each part In parts
                                 If InStr(Data, "DisplaydvRefs") Then
                                     strids = part.ToString.Split("_")
