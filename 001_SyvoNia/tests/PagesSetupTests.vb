@@ -257,6 +257,23 @@ Public Class PagesSetupTests
     End Sub
 
     <Fact>
+    Public Sub TheNetworkTabWritesTheWiFiNameAsTheSupplicantReadsIt()
+        Dim ini As String = Path.Combine(F.Root, "Config", "settings.ini"), before As String = File.ReadAllText(ini)
+        Dim ssid As String = SyvoNia.Global_Vars.gWIFISSID, sys As String = Path.Combine(F.Root, "sys")
+        Directory.CreateDirectory(Path.Combine(sys, "etc", "wpa_supplicant"))
+        File.WriteAllText(ini, before.Replace("[Settings]", "[Settings]" & vbLf & "gLinuxSystemRoot=" & sys))
+        Try
+            Assert.Equal(sys, SyvoNia.LinuxNetwork.SysRoot) ' checked first: nothing may reach this machine's /etc
+            ' a name on two lines stays one value (hex) in the supplicant's file
+            Post(Render("setup.html", "tab=network"), "setup.html", "<form id=""setup_form""", "save_settings", "gWIFISSID", "Home" & vbLf & "Net")
+            Assert.Contains(vbLf & "ssid=486F6D650A4E6574" & vbLf, File.ReadAllText(Path.Combine(sys, "etc", "wpa_supplicant", "wpa_supplicant.conf")))
+        Finally
+            File.WriteAllText(ini, before)
+            SyvoNia.Global_Vars.gWIFISSID = ssid
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AMissingPageShowsTheErrorPageAndTheAboutPageTheVersion()
         Assert.Contains("<div id=""error"">Error 404 Not Found</div>", Render("nosuch" & Guid.NewGuid.ToString("N") & ".html", ""))
         Assert.Matches("<tr><td>Version</td><td>[^<]*" & Regex.Escape(SyvoNia.Global_UtilsHS4.functions.hs_version) & "[^<]*</td></tr>", Render("about.html", ""))
