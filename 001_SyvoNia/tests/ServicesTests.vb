@@ -89,6 +89,10 @@ Public Class ServicesTests
             Dim back = db.GetGraphData(id)
             Assert.Equal(New Date(2026, 3, 4, 5, 6, 7), back.StartDate.Value)
             Assert.Equal(New Date(2026, 3, 11, 5, 6, 7), back.EndDate.Value)
+            ' the start's check of a good file leaves no connection open
+            Dim open As Long = Data.SQLite.SQLiteConnection.OpenCount - Data.SQLite.SQLiteConnection.CloseCount
+            Assert.False(db.DB_Is_Malformed())
+            Assert.Equal(open, Data.SQLite.SQLiteConnection.OpenCount - Data.SQLite.SQLiteConnection.CloseCount)
         End Using
     End Sub
 

@@ -288,6 +288,8 @@ Partial Friend Class EnergyDatabase
             If SQLconnect Is Nothing Then
                 Return True
             Else
+                SQLconnect.Close()
+                SQLconnect.Dispose()
                 Return False
             End If
         End SyncLock
