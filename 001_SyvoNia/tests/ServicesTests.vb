@@ -41,6 +41,15 @@ Public Class ServicesRoot
     End Sub
 End Class
 
+<Serializable>
+Public Class NotATunnelMessage
+    Public Shared Built As Boolean
+    <Runtime.Serialization.OnDeserialized>
+    Private Sub Done(c As Runtime.Serialization.StreamingContext)
+        Built = True
+    End Sub
+End Class
+
 Public Class ServicesTests
 
     <Fact>
@@ -242,6 +251,12 @@ Public Class ServicesTests
             ci.SubscriptionRequest(True)
             Assert.Equal("Stand-in plan", ci.SubscriptionReturn.Name)
             Assert.Equal("127.0.0.1", ci.SubscriptionReturn.TunnelServer)
+            ' a frame that holds another type is not built
+            Dim frame As New MemoryStream
+            Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            bf.Serialize(frame, New NotATunnelMessage)
+            ci.ProcessTunnelData(frame.ToArray, ci)
+            Assert.False(NotATunnelMessage.Built)
             ci.Close()
 
             ' the client of the service refuses to connect without a licence ID

@@ -222,6 +222,15 @@ Public Class ConnectionInfo
         Public Status As file_status
         Public Data As Byte()
     End Class
+    ' The tunnel's frames hold a TunnelMessage and its TunnelCommand only; no other type is built from them.
+    Private Class TunnelMessageBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            If typeName = GetType(HomeSeerAPI.TunnelMessage).FullName Then Return GetType(HomeSeerAPI.TunnelMessage)
+            If typeName = GetType(HomeSeerAPI.TunnelCommand).FullName Then Return GetType(HomeSeerAPI.TunnelCommand)
+            Throw New System.Runtime.Serialization.SerializationException("Not a tunnel message type: " & typeName)
+        End Function
+    End Class
     Public Enum file_status
         NO_STATUS = 0
         OK = 1
@@ -234,6 +243,7 @@ Public Class ConnectionInfo
             Dim mstr As New MemoryStream(bytes)
             mstr.Position = 0
             Dim binform As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            binform.Binder = New TunnelMessageBinder
             message = binform.Deserialize(mstr)
             If message.version <> 1 Then
                 Global_Utils.WriteMon("Error", "This version of HomeSeer is not compatible with the current version of MyHS, cannot connect. " &
