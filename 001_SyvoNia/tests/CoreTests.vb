@@ -276,6 +276,15 @@ Public Class CoreTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ACommandWithALongOutputGivesAllOfIt()
+        Dim lc As New SyvoNia.Global_Utils.LinuxCommand
+        Dim run = Tasks.Task.Run(Function() lc.Execute("seq", "100000"))
+        Assert.True(run.Wait(30000))
+        Assert.Equal(0, run.Result)
+        Assert.EndsWith(vbLf & "100000", lc.StandardOutput.TrimEnd)
+    End Sub
+
     Friend Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient
         Dim until As Date = Now.AddSeconds(seconds)
         Do

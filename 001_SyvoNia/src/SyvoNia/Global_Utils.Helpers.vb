@@ -131,11 +131,12 @@ Partial Module Global_Utils
                 Dim proc As Process = Process.Start(sti)
                 Dim exitcode As Integer
                 If wait_for_exit Then
-                    proc.WaitForExit()
                     strmOut = proc.StandardOutput
-                    StandardOutput = strmOut.ReadToEnd()
                     strmErr = proc.StandardError
-                    StandardError = strmErr.ReadToEnd()
+                    Dim errRead As Task(Of String) = strmErr.ReadToEndAsync()
+                    StandardOutput = strmOut.ReadToEnd()
+                    StandardError = errRead.Result
+                    proc.WaitForExit()
                     exitcode = proc.ExitCode
                     proc.Close()
                 End If
