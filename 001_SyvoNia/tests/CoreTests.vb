@@ -238,6 +238,12 @@ Public Class CoreTests
             Assert.Equal("Hall", back.HSLocation)
             Dim evBack As EventClass = Global_Vars2.EventManager.GetEvent("Night", "Lights")
             Assert.NotNull(evBack)
+            ' the plugins' event summary: one that cannot be read comes back empty
+            Assert.Equal("Night", SyvoNia.Global_Utils.Event_Info_Real(evBack.evRef).Event_Name)
+            evBack.Triggers.Items.Add(Nothing)
+            Dim unreadable = SyvoNia.Global_Utils.Event_Info_Real(evBack.evRef)
+            evBack.Triggers.Items.Remove(Nothing)
+            Assert.Null(unreadable)
         End Using
     End Sub
 

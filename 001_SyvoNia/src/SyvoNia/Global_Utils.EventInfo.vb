@@ -410,9 +410,9 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
             'done
             Return rData
         Catch ex As Exception
-            rData = Nothing
             Dim tmpData() As HomeSeer.PluginSdk.Events.EventTriggerGroupData = Nothing
             rData.Trigger_Groups = tmpData
+            rData = Nothing
             Return rData
         End Try
 
