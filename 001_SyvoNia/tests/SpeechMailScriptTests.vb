@@ -249,6 +249,15 @@ Public Class SpeechMailScriptTests
         Dim ev = F.AddEvent("Sprinkler", New EvTrig_MANUAL, New EvACT_SPEAK With {.speak_string = "Watering"})
         SyvoNia.VR_Utilities.VoiceCommandEventComplex("december 31 at 7:30 p.m. EVREF:" & ev.evRef, 92003, "", "", 0)
         Assert.Equal(New Date(Now.Year, 12, 31, 19, 30, 0), DelayedAt("Sprinkler (Delayed Event)"))
+        ' a delay spoken before a device command counts from now
+        Dim lamp As DeviceClass = Scheduler.Global_Lists.DeviceListSL("K" & SyvoNia.Global_Vars2.hsiface.NewDeviceRef("Porch Light"))
+        lamp.HSLocation = "porch"
+        lamp.dvMISC_Set(Enums.dvMISC.SHOW_GENERATE_VOICE_COMMAND)
+        For Each v In {0, 100}
+            SyvoNia.Global_Vars2.hsiface.DeviceVSP_AddPair(lamp.HSRef, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = v, .Status = If(v = 0, "Off", "On")})
+        Next
+        SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw("in ten minutes turn on all the porch lights", "json", "", "speaker", "", "")
+        Assert.InRange(DelayedAt("porch Porch Light (Delayed Action)"), Now.AddMinutes(9), Now.AddMinutes(11))
     End Sub
 
     <Fact>

@@ -311,8 +311,8 @@ Partial Module VR_Utilities
     End Function
 
     ''' <summary>
-    ''' Applies each unit word found to StartDate in turn. Returns StartDate unchanged when no unit
-    ''' word is found.
+    ''' Applies each unit word found to StartDate in turn, or to Now when StartDate is Nothing.
+    ''' Returns StartDate unchanged when no unit word is found.
     ''' </summary>
     Private Function ProcessTime(ByVal parts() As String, ByVal StartDate As Date, ByVal StartIndex As Integer, ByVal EndIndex As Integer) As DateTime
 
@@ -390,6 +390,7 @@ Partial Module VR_Utilities
 
             If TimeDuration >= DateInterval.Year Then
 
+                If NewDate = Nothing Then NewDate = Now()
                 If ProcessHour Then
 
                     ' The word before the marker must be digits such as "7" or "7:30", and "7"
