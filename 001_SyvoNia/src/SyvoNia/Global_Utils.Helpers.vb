@@ -600,8 +600,7 @@ Partial Module Global_Utils
                     user = MidString(hostpart, 1, ":")
                     pass = MidString(hostpart, 2, ":")
                     pos = InStr(fullurl, "@")
-                    fullurl = Mid(fullurl, pos + 1)
-                    fullurl = "HTTP://" & fullurl
+                    fullurl = Left(fullurl, InStr(fullurl, "//") + 1) & Mid(fullurl, pos + 1)
                 End If
                 If has_credentials Then wc.Credentials = New System.Net.NetworkCredential(user, pass, "")
                 target = New Uri(fullurl)
