@@ -210,6 +210,34 @@ Public Class TouchClient
     End Sub
 End Class
 
+''' <summary>
+''' A music player of a plugin in the host's process: it counts the Play calls it gets.
+''' </summary>
+Public Class PlayCounter
+    Inherits System.Reflection.DispatchProxy
+
+    Public Plays As Integer
+
+    Protected Overrides Function Invoke(targetMethod As Reflection.MethodInfo, args As Object()) As Object
+        If targetMethod.Name = "Play" Then Plays += 1
+        Return Nothing
+    End Function
+End Class
+
+''' <summary>A plugin with the music capability whose player is a PlayCounter.</summary>
+Public Class MusicTestHolder
+    Inherits Scheduler.PluginHolder
+
+    Public ReadOnly Player As HomeSeerAPI.IMediaAPI_HS = System.Reflection.DispatchProxy.Create(Of HomeSeerAPI.IMediaAPI_HS, PlayCounter)()
+
+    Public Overrides Function LoadCapabilities() As Integer
+        Return HomeSeerAPI.Enums.eCapabilities.CA_Music
+    End Function
+    Public Overrides Function GetInterface() As Object
+        Return Player
+    End Function
+End Class
+
 Public Class TouchServerTests
     Implements IClassFixture(Of TouchServerFixture)
 
@@ -345,6 +373,26 @@ Public Class TouchServerTests
             Assert.Contains("pan_right_stop", F.Camera.PanCommands)
         End Using
     End Sub
+    <Fact>
+    Public Sub APlayerCommand_ReachesTheNamedMusicPlugin()
+        Dim radios = {New MusicTestHolder With {.PluginName = "Radio0"}, New MusicTestHolder With {.PluginName = "Radio1"}}
+        For Each r In radios
+            Scheduler.PluginUtil.IOobjs(r.PluginName & ":") = r
+        Next
+        Try
+            Using c = F.LoggedIn()
+                Assert.StartsWith("60|2|2|", c.Ask("COMMAND|60|musiccount"))
+                ' plugin 2, player 1, command 1 (play)
+                Assert.Equal("61|OK", c.Ask("COMMAND|61|playercommand|2|1|1"))
+                Assert.Equal({0, 1}, radios.Select(Function(r) DirectCast(r.Player, PlayCounter).Plays))
+            End Using
+        Finally
+            Scheduler.PluginUtil.IOobjs.Remove("Radio0:")
+            Scheduler.PluginUtil.IOobjs.Remove("Radio1:")
+            Scheduler.VELBEVAN.Get_Music_Plugs()
+        End Try
+    End Sub
+
 End Class
 
 Public Class TouchServerShutdownTests

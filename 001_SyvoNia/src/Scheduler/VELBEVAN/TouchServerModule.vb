@@ -1067,6 +1067,7 @@ Public Module Module1
 
                     local_holder.Name = PIName
                     local_holder.PINum = fnd
+                    local_holder.PI = PIobject
 
                     MusicPlugs.Add("K" & fnd.ToString, local_holder)
 
