@@ -267,5 +267,9 @@ Public Class PluginHostTests
         Assert.Equal(42, app.DeviceValue(ref))
         Assert.Equal("forty-two", app.DeviceString(ref))
         Assert.Equal(0, app.TriggerEvent("No such event"))
+        Global_Vars2.EventManager.GetEvent("Legacy event").Last_Trigger_Time = Now
+        Dim previousEvent As String = "", previousTime As Date
+        app.GetPreviousEventRan(previousEvent, previousTime)
+        Assert.NotEqual("", previousEvent)
     End Sub
 End Class

@@ -169,7 +169,7 @@ namespace HomeSeerAPI
         string GetPluginVersionById(string plugId);
         string GetPluginVersionByName(string plugName);
         string GetPlugLinks();
-        void GetPreviousEventRan(string sEvent, DateTime dtEvent);
+        void GetPreviousEventRan(ref string sEvent, ref DateTime dtEvent);
         System.Collections.Generic.List<int> GetRefsByCategoryId(string id);
         string GetScriptPath();
         System.Collections.Generic.List<string> GetSecondLocationList();

@@ -831,7 +831,7 @@ Namespace Scheduler
 
         End Sub
 
-        Public Sub GetPreviousEventRan(sEvent As String, dtEvent As Date) Implements HomeSeerAPI.IHSApplication.GetPreviousEventRan
+        Public Sub GetPreviousEventRan(ByRef sEvent As String, ByRef dtEvent As Date) Implements HomeSeerAPI.IHSApplication.GetPreviousEventRan
             sEvent = "" 'just in case
             Try
                 sEvent = gPRELastEventTriggered
