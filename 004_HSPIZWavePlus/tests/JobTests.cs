@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using HomeSeer.PluginSdk.Devices;
@@ -221,6 +222,17 @@ namespace HSPI_ZWavePlus.Tests
             };
             Assert.True(_f.Network.QueueEventAction(action));
             Assert.True(ZWaveFixture.WaitFor(() => _f.Plugin.GetConfigParameterValue(homeId, 2, 1) == 1, 20));
+        }
+
+        [Fact]
+        public void A_firmware_upload_is_taken_from_the_temp_folder()
+        {
+            Directory.CreateDirectory("temp");
+            File.WriteAllText("temp/post1", "fw");
+            File.WriteAllText("post1", "kept");
+            _f.Plugin.PostBackProc("update-device-firmware.html", "qqfile=fw.bin&FirmwareFileUpload_Temp_File=" + Path.GetFullPath("post1"), "admin", 1);
+            Assert.Equal("kept", File.ReadAllText("post1"));
+            Assert.Equal("fw", File.ReadAllText("temp/fw.bin"));
         }
     }
 }

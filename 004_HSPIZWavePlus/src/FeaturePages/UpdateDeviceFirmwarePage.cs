@@ -64,7 +64,8 @@ namespace HSPI_ZWavePlus.FeaturePages
                 {
                     var qs = HttpUtility.ParseQueryString(data);
                     var fileName = qs["qqfile"];
-                    var tempFile = qs["FirmwareFileUpload_Temp_File"];
+                    // The server stores uploads in the temp folder of its root, the plugin's working folder.
+                    var tempFile = Path.Combine(Path.GetFullPath("temp"), Path.GetFileName(qs["FirmwareFileUpload_Temp_File"]));
                     _firmwareFile = "";
                     if ( !String.IsNullOrEmpty(fileName) )
                     {
