@@ -1319,7 +1319,7 @@ namespace HSPI_ZigbeePlus
             {
                 // Docker's name filter matches substrings, so the result is checked again below
                 // for the container name.
-                string cmd = "ps --format '{{.Names}}' --filter 'name=zigbee2mqtt'";
+                string cmd = "ps --format {{.Names}} --filter name=zigbee2mqtt";
 
                 bool isZ2MContainerRunning = false;
 
@@ -1431,9 +1431,9 @@ namespace HSPI_ZigbeePlus
                 string containerId = RunDockerCommand(cmd);
                 if (!string.IsNullOrEmpty(containerId))
                 {
-                    // The container id is used as returned, newline included; inside the argument
-                    // string that newline acts as whitespace for docker.
-                    string pidCmd = "inspect -f '{{.State.Pid}}' " + containerId;
+                    // The arguments reach docker without a shell, so the format is not quoted and
+                    // the trailing newline of the container id is trimmed.
+                    string pidCmd = "inspect -f {{.State.Pid}} " + containerId.Trim();
 
                     string pidStr = RunDockerCommand(pidCmd);
                     // Int32.TryParse accepts surrounding whitespace, so the trailing newline in
