@@ -144,6 +144,10 @@ Public Class PagesSysTests
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=" & meter)
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=checked")
         Assert.Equal(meter & "," & other, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
+        ' unchecking a device leaves a listed ref that ends in the same digits
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=1" & other & "," & meter)
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=unchecked")
+        Assert.Equal("1" & other & "," & meter, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
     End Sub
 
     <Fact>

@@ -427,19 +427,19 @@ Class WebUIEnergyPageBuilder
                                 BuildDisplayGraphicsArea(True, True)
                             End If
                         Else
-                            DisplaydvRefs = DisplaydvRefs.Replace(",", "|") & "|"
+                            DisplaydvRefs = "|" & DisplaydvRefs.Replace(",", "|") & "|"
                             For Each part In parts
                                 If InStr(Data, "DisplaydvRefs") Then
                                     strids = part.ToString.Split("_")
                                     Select Case parts(part)
                                         Case "checked"
-                                            If InStr(DisplaydvRefs, strids(1) & "|") = 0 Then
+                                            If InStr(DisplaydvRefs, "|" & strids(1) & "|") = 0 Then
                                                 DisplaydvRefs &= strids(1) & "|"
                                             End If
                                         Case "unchecked"
-                                            If InStr(DisplaydvRefs, strids(1) & "|") <> 0 Then
+                                            If InStr(DisplaydvRefs, "|" & strids(1) & "|") <> 0 Then
 
-                                                DisplaydvRefs = DisplaydvRefs.Replace(strids(1) & "|", "")
+                                                DisplaydvRefs = DisplaydvRefs.Replace("|" & strids(1) & "|", "|")
 
                                             End If
                                     End Select
@@ -449,7 +449,7 @@ Class WebUIEnergyPageBuilder
                             If Right(DisplaydvRefs, 1) = "|" Then
                                 DisplaydvRefs = Left(DisplaydvRefs, DisplaydvRefs.Length - 1)
                             End If
-                            DisplaydvRefs = Replace(DisplaydvRefs, "|", ",")
+                            DisplaydvRefs = Replace(DisplaydvRefs.Trim("|"c), "|", ",")
 
                         End If
                         SaveConfigSetting(PAGE_NAME, "Settings", "PagedvRefs", DisplaydvRefs)
@@ -459,23 +459,24 @@ Class WebUIEnergyPageBuilder
                         If parts("dlGraphdvRefs.close") <> "" Then
                             GraphdvRefs = parts("dlGraphdvRefs.close")
                         Else
-                            ' A trailing "|" lets each ref be found or removed as "ref|". It is
+                            ' A "|" on each side lets each ref be found or removed as "|ref|". Both are
                             ' stripped again after the loop.
                             If Right(GraphdvRefs, 1) <> "|" Then
                                 GraphdvRefs &= "|"
                             End If
+                            GraphdvRefs = "|" & GraphdvRefs
 
                             For Each part In parts
                                 If InStr(part, "GraphdvRefs") Then
                                     strids = part.ToString.Split("_")
                                     Select Case parts(part.ToString)
                                         Case "checked"
-                                            If InStr(GraphdvRefs, strids(1) & "|") = 0 Then
+                                            If InStr(GraphdvRefs, "|" & strids(1) & "|") = 0 Then
                                                 GraphdvRefs &= strids(1) & "|"
                                             End If
                                         Case "unchecked"
-                                            If InStr(GraphdvRefs, strids(1) & "|") <> 0 Then
-                                                GraphdvRefs = GraphdvRefs.Replace(strids(1) & "|", "")
+                                            If InStr(GraphdvRefs, "|" & strids(1) & "|") <> 0 Then
+                                                GraphdvRefs = GraphdvRefs.Replace("|" & strids(1) & "|", "|")
                                             End If
                                     End Select
                                 End If
@@ -484,6 +485,7 @@ Class WebUIEnergyPageBuilder
                             If Right(GraphdvRefs, 1) = "|" Then
                                 GraphdvRefs = Left(GraphdvRefs, GraphdvRefs.Length - 1)
                             End If
+                            GraphdvRefs = GraphdvRefs.TrimStart("|"c)
                         End If
                         ' An unsaved graph keeps GraphdvRefs in memory until PopulateGraph uses it
                         ' on Save.
