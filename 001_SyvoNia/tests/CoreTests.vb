@@ -238,6 +238,12 @@ Public Class CoreTests
             Assert.Equal("Hall", back.HSLocation)
             Dim evBack As EventClass = Global_Vars2.EventManager.GetEvent("Night", "Lights")
             Assert.NotNull(evBack)
+            ' the plugins' event summary: one that cannot be read comes back empty
+            Assert.Equal("Night", SyvoNia.Global_Utils.Event_Info_Real(evBack.evRef).Event_Name)
+            evBack.Triggers.Items.Add(Nothing)
+            Dim unreadable = SyvoNia.Global_Utils.Event_Info_Real(evBack.evRef)
+            evBack.Triggers.Items.Remove(Nothing)
+            Assert.Null(unreadable)
         End Using
     End Sub
 
@@ -274,6 +280,15 @@ Public Class CoreTests
         Finally
             SyvoNia.Global_Vars.gPauseSystem = False
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ACommandWithALongOutputGivesAllOfIt()
+        Dim lc As New SyvoNia.Global_Utils.LinuxCommand
+        Dim run = Tasks.Task.Run(Function() lc.Execute("seq", "100000"))
+        Assert.True(run.Wait(30000))
+        Assert.Equal(0, run.Result)
+        Assert.EndsWith(vbLf & "100000", lc.StandardOutput.TrimEnd)
     End Sub
 
     Friend Shared Function Connect(port As Integer, Optional seconds As Integer = 10) As TcpClient

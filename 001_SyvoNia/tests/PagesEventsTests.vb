@@ -75,6 +75,16 @@ Public Class PagesEventsTests
         Dim copied = PostBack(Page, "events.html", Click(html, "copy_event", name))
         Assert.Equal("newpage", copied("pageCommands").Single()(0))
         Assert.NotNull(Em.GetEvent(name & " - Copy"))
+
+        ' the groups' delete buttons remove a group with its events, and a group without events
+        Dim empty As New EventGroup With {.Group = "Empty" & Guid.NewGuid.ToString("N")}
+        Em.AddGroup(empty)
+        html = Render(Page, "events.html", "")
+        PostBack(Page, "events.html", Click(html, "delete_group", "<h3>" & group))
+        PostBack(Page, "events.html", Click(html, "delete_group", "<h3>" & empty.Group))
+        Assert.Null(Em.GetEvent(name))
+        Assert.Null(Em.GetEvGroup(group))
+        Assert.Null(Em.GetEvGroup(empty.Group))
     End Sub
 
     <Fact>
@@ -106,6 +116,18 @@ Public Class PagesEventsTests
         PostBack(Page, "event.html", Click(html, "run_event"))
         ServicesRoot.WaitFor(Function() CDbl(counter.Value) <> 0, 5)
         Assert.Equal(1.0, CDbl(counter.Value))
+
+        ' a sound file uploaded for a play action goes from the upload folder into Media; another file stays where it is
+        Dim play As New EvACT_PLAYAUDIOFILE
+        ev.ConditionalActions(0).Add(play)
+        Dim upload = Function(file As String, name As String) PostBack(Page, "event.html", "action=action_playaudio_set_file&ref=" & ev.evRef & "&groupindex=0&index=" & play.Action_Order & "&qqfile=" & name & "&PlayFileUpload_Temp_File=" & HttpUtility.UrlEncode(file))
+        IO.Directory.CreateDirectory(IO.Path.Combine(F.Root, "temp"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(F.Root, "Media"))
+        IO.File.WriteAllText(IO.Path.Combine(F.Root, "temp", "post1"), "RIFF")
+        upload(IO.Path.Combine(F.Root, "temp", "post1"), "bell.wav")
+        Assert.Equal("RIFF", IO.File.ReadAllText(IO.Path.Combine(F.Root, "Media", "bell.wav")))
+        upload(IO.Path.Combine(F.Root, "Config", "settings.ini"), "settings.wav")
+        Assert.False(IO.File.Exists(IO.Path.Combine(F.Root, "Media", "settings.wav")))
     End Sub
 
     <Fact>

@@ -139,6 +139,15 @@ Public Class PagesSysTests
         html = Render("energy.html")
         Assert.Matches("value=""" & meter & """>\[ \]</button> \S*" & name, html)
         Assert.Matches("value=""" & other & """>\[x\]</button> ", html)
+
+        ' the Energy page's device list: a device checked while a list is set joins that list
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=" & meter)
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=checked")
+        Assert.Equal(meter & "," & other, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
+        ' unchecking a device leaves a listed ref that ends in the same digits
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=1" & other & "," & meter)
+        PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=unchecked")
+        Assert.Equal("1" & other & "," & meter, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
     End Sub
 
     <Fact>
@@ -212,6 +221,17 @@ Public Class PagesSysTests
         reply = Post("linuxtools.html", html, "command_form", Nothing, "commandtext=ls")
         Assert.Equal({"newpage", "LinuxTools?show_tools=yes"}, Assert.Single(reply("pageCommands")))
         Assert.Empty(reply("divToUpdate"))
+
+        ' with a password check that passes, one client's login lets no other client run a command
+        File.WriteAllText("check_passwd", "#!/bin/sh" & vbLf & "exit 0" & vbLf)
+        Process.Start("chmod", "+x check_passwd").WaitForExit()
+        Try
+            Dim tools = SyvoNia.Global_Vars.Web_UI_LinuxToolsPage
+            tools.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .remoteip = "10.0.0.2"}, "id=toolslogin&toolspassword=pw")
+            Assert.Contains("[""newpage"",""LinuxTools?show_tools=yes""]", tools.postBackProc(New Scheduler.StateObject With {.UserName = "admin", .remoteip = "10.0.0.3"}, "id=command&commandtext=ls"))
+        Finally
+            File.Delete("check_passwd")
+        End Try
     End Sub
 
     <Fact>

@@ -131,11 +131,12 @@ Partial Module Global_Utils
                 Dim proc As Process = Process.Start(sti)
                 Dim exitcode As Integer
                 If wait_for_exit Then
-                    proc.WaitForExit()
                     strmOut = proc.StandardOutput
-                    StandardOutput = strmOut.ReadToEnd()
                     strmErr = proc.StandardError
-                    StandardError = strmErr.ReadToEnd()
+                    Dim errRead As Task(Of String) = strmErr.ReadToEndAsync()
+                    StandardOutput = strmOut.ReadToEnd()
+                    StandardError = errRead.Result
+                    proc.WaitForExit()
                     exitcode = proc.ExitCode
                     proc.Close()
                 End If
@@ -599,8 +600,7 @@ Partial Module Global_Utils
                     user = MidString(hostpart, 1, ":")
                     pass = MidString(hostpart, 2, ":")
                     pos = InStr(fullurl, "@")
-                    fullurl = Mid(fullurl, pos + 1)
-                    fullurl = "HTTP://" & fullurl
+                    fullurl = Left(fullurl, InStr(fullurl, "//") + 1) & Mid(fullurl, pos + 1)
                 End If
                 If has_credentials Then wc.Credentials = New System.Net.NetworkCredential(user, pass, "")
                 target = New Uri(fullurl)
