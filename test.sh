@@ -19,11 +19,11 @@ for p in "${TESTS_NET48[@]}"; do
   dll=$(find "$(dirname "$p")/bin/Release" -name "$(basename "${p%.*}").dll" | head -1)
   echo "== test $dll"
   # Mono 6.8 now and then aborts while unloading the tests' AppDomain, after the last test, with no
-  # results written and at times exit code 0: such a run (no results file) is run again, up to three runs in all; failed tests are never run again.
-  for try in 1 2 3; do
+  # results written and at times exit code 0: such a run (no results file) is run again, up to five runs in all; failed tests are never run again.
+  for try in 1 2 3 4 5; do
     (cd "$(dirname "$dll")" && mono "$XUNIT" "$(basename "$dll")" -nologo -noshadow -xml "$results/$i.xml"); r=$?
     [ -f "$results/$i.xml" ] && { [ $r = 0 ] || rc=1; break; }
-    [ $try = 3 ] && rc=1 || echo "== no results (the runtime aborted): again"
+    [ $try = 5 ] && rc=1 || echo "== no results (the runtime aborted): again"
   done
 done
 python3 - "$results" <<'PY'
