@@ -216,7 +216,8 @@ Partial Public Class Web_UI_BootstrapDefault
                             End If
                         End If
                         Dim delGroup As EventGroup = EventManager.GetEvGroup(ref)
-                        ' RemoveEvent drops a group with its last event; a group still here without events (one that never had any) goes with the other groups without events
+                        ' RemoveEvent drops a group with its last event. A group that never had events
+                        ' is still here: it goes with the other groups that have none.
                         If delGroup IsNot Nothing Then EventManager.RemoveOrphanGroups()
                         pageCommands.Add("REFRESH", "TRUE")
                     End If

@@ -10,7 +10,7 @@ Public Class Web_UI_LinuxToolsPageBuilder
 
     Public Const PAGE_NAME As String = "LinuxTools"
 
-    ' when each client (web user at its address) last logged in to the tools
+    ' when each client (web user, its address and remote-access client) last logged in to the tools
     Dim last_authorized As New Concurrent.ConcurrentDictionary(Of String, Date)
     Dim toolspassword As String = ""
     Dim toolsuser As String = "homeseer"
