@@ -280,4 +280,23 @@ Public Class WebServerTests
             Assert.EndsWith(vbCrLf & "1|2", got)
         End Using
     End Sub
+
+    ''' <summary>A form posted as multipart/form-data, its headers and body as the server reads them off the socket.</summary>
+    <Theory>
+    <InlineData("Content-Type: multipart/form-data; boundary=----WebKitFormBoundaryAbC", "----WebKitFormBoundaryAbC")>
+    Public Sub AMultipartFormPostGivesEachFieldWhole(ByVal contentType As String, ByVal headerBoundary As String)
+        ' a browser's boundary with capitals, and a value with a line that starts with two dashes
+        Dim body As String = "------WebKitFormBoundaryAbC" & vbCrLf & "Content-Disposition: form-data; name=""note""" & vbCrLf & vbCrLf & "line1" & vbCrLf & "--line2" & vbCrLf &
+            "------WebKitFormBoundaryAbC" & vbCrLf & "Content-Disposition: form-data; name=""ref_page""" & vbCrLf & vbCrLf & "blan" & vbCrLf & "------WebKitFormBoundaryAbC--" & vbCrLf
+        ' the boundary as the header reading takes it (it takes none from a header with no space after the colon)
+        Dim state As New Scheduler.StateObject With {.boundary = headerBoundary}
+        For Each h In {"POST /xyz HTTP/1.1", "Host: 127.0.0.1", contentType, "Content-Length: " & body.Length, ""}
+            state.hdrs.Add(h)
+        Next
+        state.post_data.Append(body)
+        SyvoNia.Global_Vars.gWebServer.GetFormData(body, state)
+        Dim fields = state.tPair.Take(state.lPairs)
+        Assert.Equal("line1" & vbCrLf & "--line2", fields.First(Function(p) p.Name = "note").Value)
+        Assert.Equal("blan", fields.First(Function(p) p.Name = "ref_page").Value)
+    End Sub
 End Class

@@ -632,7 +632,7 @@ NOSEND:
 
                 'boundary is \r\n--BOUNDARY-GUID-HERE
                 hdr_data = Mid(parts(index2), index3 + 4)
-                hdr_data = hdr_data.Replace(vbCrLf & "--", "")
+                If hdr_data.EndsWith(vbCrLf & "--") Then hdr_data = hdr_data.Substring(0, hdr_data.Length - 4)
 
                 If String.IsNullOrEmpty(hdr_data) Then hdr_data = ""
 
