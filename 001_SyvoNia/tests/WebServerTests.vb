@@ -284,6 +284,7 @@ Public Class WebServerTests
     ''' <summary>A form posted as multipart/form-data, its headers and body as the server reads them off the socket.</summary>
     <Theory>
     <InlineData("Content-Type: multipart/form-data; boundary=----WebKitFormBoundaryAbC", "----WebKitFormBoundaryAbC")>
+    <InlineData("Content-Type:multipart/form-data; boundary=----WebKitFormBoundaryAbC", "")>
     Public Sub AMultipartFormPostGivesEachFieldWhole(ByVal contentType As String, ByVal headerBoundary As String)
         ' a browser's boundary with capitals, and a value with a line that starts with two dashes
         Dim body As String = "------WebKitFormBoundaryAbC" & vbCrLf & "Content-Disposition: form-data; name=""note""" & vbCrLf & vbCrLf & "line1" & vbCrLf & "--line2" & vbCrLf &

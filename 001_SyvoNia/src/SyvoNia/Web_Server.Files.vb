@@ -561,9 +561,7 @@ NOSEND:
                 'GetFormData: Content-Type: multipart/form-data; boundary=---------------------------232191731019225863391483953695
 
 
-                hdr_data = hdr_data.ToLower
-
-                If InStr(hdr_data, "multipart/form-data") Then
+                If InStr(hdr_data.ToLower, "multipart/form-data") Then
                     index = InStr(hdr_data, "=")
                     If Not index = 0 Then
                         boundary = Mid(hdr_data, index + 1)
