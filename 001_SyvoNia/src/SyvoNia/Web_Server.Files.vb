@@ -585,7 +585,7 @@ NOSEND:
 
 
             If withouttrailer = 0 Then
-                parts = sFormData.Split(boundary)
+                parts = sFormData.Split(New String() {boundary}, StringSplitOptions.None)
             Else
                 asText = Mid(asText, withouttrailer)
                 parts = asText.Split(New String() {boundary}, StringSplitOptions.None)
