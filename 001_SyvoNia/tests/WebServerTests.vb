@@ -144,6 +144,10 @@ Public Class WebServerTests
         Assert.DoesNotContain("color", notChanged)
         Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
         Assert.Contains("gWebSvrPort=" & F.Port, File.ReadAllText(Path.Combine(F.Root, "Config", "settings.ini")))
+        ' a file read as text for the pages (their includes), with the code of its reading
+        Dim code As Integer
+        Assert.Equal(F.Css & vbLf, SyvoNia.Global_Utils.TextFileToString(Path.Combine(F.Root, "html", "css", "t.css"), True, code))
+        Assert.Equal(200, code)
 
         ' a file that is not there, in an install without an error page: its name comes back as text
         Dim errorPage As String = Path.Combine(F.Root, "html", "error.html")

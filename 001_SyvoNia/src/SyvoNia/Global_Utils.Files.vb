@@ -76,7 +76,7 @@ Partial Module Global_Utils
             Return 0
         End Try
     End Function
-    Function TextFileToString(ByVal fname As String, ByVal absolute As Boolean, ByVal ErrorCode As Integer, Optional ByVal UseCrLf As Boolean = False) As String
+    Function TextFileToString(ByVal fname As String, ByVal absolute As Boolean, ByRef ErrorCode As Integer, Optional ByVal UseCrLf As Boolean = False) As String
         Dim s As String
         Dim f As String = ""
         Dim tmpA() As String
