@@ -148,6 +148,10 @@ Public Class PagesSysTests
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=1" & other & "," & meter)
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=unchecked")
         Assert.Equal("1" & other & "," & meter, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
+        ' the device list chosen is read back when the page is drawn again
+        Dim page = SyvoNia.Global_Vars.WebUIEnergyPage
+        Assert.DoesNotContain("error - ", PageRequests.Render(page, "Energy", "realpage=yes"))
+        Assert.Equal("1" & other & "," & meter, page.DisplaydvRefs)
     End Sub
 
     <Fact>

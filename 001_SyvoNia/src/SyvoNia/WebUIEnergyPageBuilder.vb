@@ -898,7 +898,7 @@ Class WebUIEnergyPageBuilder
             GraphData = New EnergyGraphData
         End If
 
-        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs")
+        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "PagedvRefs")
         DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis")
 
         sb.Append(BuildBlockUI(False, False))
