@@ -152,6 +152,17 @@ Public Class PagesSysTests
         Dim page = SyvoNia.Global_Vars.WebUIEnergyPage
         Assert.DoesNotContain("error - ", PageRequests.Render(page, "Energy", "realpage=yes"))
         Assert.Equal("1" & other & "," & meter, page.DisplaydvRefs)
+
+        ' new graphs saved from the Edit Graphs tab keep only the layers chosen for them (none when
+        ' the layer list is left alone or emptied)
+        Dim db = SyvoNia.Global_Vars2.HSDBEnergy
+        Dim layer As Integer = db.SaveGraphData(New EnergyGraphData With {.Name = "Layer" & name})
+        For Each layers As String In {Nothing, layer.ToString, Nothing, ""}
+            PostBack(page, "Energy", "id=oAddGraph")
+            If layers IsNot Nothing Then PostBack(page, "Energy", "id=oLayers&oLayers=" & layers)
+            PostBack(page, "Energy", "id=oSaveGraph&GraphID=0&GraphName=Graph" & name)
+            Assert.Equal(If(layers = "", 0, 1), db.GetGraphDataIDs(page.Graph.ID).Count)
+        Next
     End Sub
 
     <Fact>

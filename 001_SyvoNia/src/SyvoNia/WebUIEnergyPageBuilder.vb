@@ -606,6 +606,7 @@ Class WebUIEnergyPageBuilder
     Public Sub ClearGraph()
         Graph = New EnergyGraph
         GraphdvRefs = ""
+        LayerList = Nothing
     End Sub
     Public Sub ClearGraphData()
         GraphData = New EnergyGraphData
@@ -1745,8 +1746,9 @@ Class WebUIEnergyPageBuilder
         ' LayerList.
         If Graph.ID > 0 Then
             Dim ints As New List(Of Integer)
-            Dim strings As String() = Layers.Split(",")
-            ' Every entry must parse as an integer. An empty string raises a FormatException here.
+            ' A list never set or emptied gives no links.
+            Dim strings As String() = If(Layers, "").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+            ' Every entry must parse as an integer.
             ints.AddRange(Array.ConvertAll(Of String, Integer)(strings, Function(str) Integer.Parse(str)))
             HSDBEnergy.SaveGraphLinks(Graph.ID, ints)
         Else
