@@ -153,14 +153,16 @@ Public Class PagesSysTests
         Assert.DoesNotContain("error - ", PageRequests.Render(page, "Energy", "realpage=yes"))
         Assert.Equal("1" & other & "," & meter, page.DisplaydvRefs)
 
-        ' new graphs saved from the Edit Graphs tab keep only the layers chosen for them (none when
-        ' the layer list is left alone or emptied)
+        ' new graphs saved from the Edit Graphs tab, drawn twice: each keeps every meter whole, and
+        ' only the layers chosen for it (none when the layer list is left alone or emptied)
         Dim db = SyvoNia.Global_Vars2.HSDBEnergy
         Dim layer As Integer = db.SaveGraphData(New EnergyGraphData With {.Name = "Layer" & name})
         For Each layers As String In {Nothing, layer.ToString, Nothing, ""}
             PostBack(page, "Energy", "id=oAddGraph")
+            PostBack(page, "Energy", "id=oTabL")
             If layers IsNot Nothing Then PostBack(page, "Energy", "id=oLayers&oLayers=" & layers)
             PostBack(page, "Energy", "id=oSaveGraph&GraphID=0&GraphName=Graph" & name)
+            Assert.Equal(String.Join(",", db.GetEnergyRefs(False).Keys), db.GetGraph(page.Graph.ID).dvRefs)
             Assert.Equal(If(layers = "", 0, 1), db.GetGraphDataIDs(page.Graph.ID).Count)
         Next
     End Sub

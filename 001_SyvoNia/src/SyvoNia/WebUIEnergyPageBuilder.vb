@@ -1392,6 +1392,9 @@ Class WebUIEnergyPageBuilder
         vals = "|" & vals.Replace(",", "|") & "|"
 
         If Not dvRefs Is Nothing Then
+            ' Each build seeds GraphdvRefs afresh, so drawing the tab again does not append the
+            ' refs to the last list.
+            If Name = "GraphdvRefs" And Graph.ID = 0 Then GraphdvRefs = ""
             For Each kvp As KeyValuePair(Of Integer, String) In dvRefs
                 ' A graph that has never been saved shows every device as selected.
                 If vals.Contains("|" & kvp.Key & "|") Or Graph.ID = 0 Then
