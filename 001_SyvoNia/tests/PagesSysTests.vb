@@ -165,6 +165,17 @@ Public Class PagesSysTests
             Assert.Equal(String.Join(",", db.GetEnergyRefs(False).Keys), db.GetGraph(page.Graph.ID).dvRefs)
             Assert.Equal(If(layers = "", 0, 1), db.GetGraphDataIDs(page.Graph.ID).Count)
         Next
+
+        ' a rolling layer that goes back no month, quarter or year starts at the first of this one
+        Dim starts() As Date = {New Date(Date.Today.Year, Date.Today.Month, 1), New Date(Date.Today.Year, ((Date.Today.Month - 1) \ 3) * 3 + 1, 1), New Date(Date.Today.Year, 1, 1)}
+        For i = 0 To 2
+            Dim fields As String = "&GraphDataID=0&GraphDataName=Rolling" & i & name & "&oType=0&oInterval=2&rDynamic=1&GoBack=0&gbInterval=" & (4 + i) &
+                                   "&Timespan=1&tsInterval=2&dvRefs=" & meter & "&Width=320&Height=200&rYAxis=0"
+            PostBack(page, "Energy", "id=oMakeGraphLayer&Blocked=yes" & fields)
+            PostBack(page, "Energy", "id=oSaveGraphLayer" & fields)
+            Dim id As Integer = db.GetGraphDataIDs(True).First(Function(kv) kv.Value = "Rolling" & i & name).Key
+            Assert.Equal(starts(i), db.GetGraphData(id).StartDate.Value)
+        Next
     End Sub
 
     <Fact>

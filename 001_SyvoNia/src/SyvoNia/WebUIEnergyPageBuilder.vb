@@ -1806,9 +1806,10 @@ Class WebUIEnergyPageBuilder
                 CurrentDate = CurrentDate.AddDays(CurrentDate.DayOfWeek * (-1))
                 CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Month
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
+                CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Quarter
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
                 Select Case CurrentDate.Month
                     Case 2, 5, 8, 11
                         CurrentDate = CurrentDate.AddMonths(-1)
@@ -1818,8 +1819,9 @@ Class WebUIEnergyPageBuilder
                 End Select
                 CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Year
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
-                CurrentDate = CurrentDate.AddMonths(CurrentDate.Month * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
+                CurrentDate = CurrentDate.AddMonths((CurrentDate.Month - 1) * (-1))
+                CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
         End Select
 
         Return CurrentDate
