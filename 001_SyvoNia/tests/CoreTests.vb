@@ -244,6 +244,13 @@ Public Class CoreTests
             Dim unreadable = SyvoNia.Global_Utils.Event_Info_Real(evBack.evRef)
             evBack.Triggers.Items.Remove(Nothing)
             Assert.Null(unreadable)
+            ' a plugin removes the lamp's delayed actions while one of them cannot be read: the call returns
+            Dim delayed As New EventClass With {.Name = "Lamp (Delayed Action)"}
+            delayed.ConditionalActions(0).Actions.Add(Nothing)
+            Global_Vars2.EventManager.AddEvent(delayed, False)
+            Dim remover As New Thread(Sub() SyvoNia.Global_Vars2.hsiface.RemoveDelayedEvent(dv.HSRef, "")) With {.IsBackground = True}
+            remover.Start()
+            Assert.True(remover.Join(20000), "RemoveDelayedEvent did not return")
         End Using
     End Sub
 

@@ -567,9 +567,8 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
         If dvRef > 0 Then
             found = False
 
-            ' This loop normally runs once and leaves by Exit Do. An exception throws away any
-            ' matches and rescans from the start, so the loop only ends after a scan finishes
-            ' without throwing.
+            ' This loop runs once and leaves by Exit Do. An exception throws away any matches, so
+            ' this pass then removes nothing (a rescan would throw again).
             Do
                 Try
                     Dim allEvents As List(Of EventClass) = EventManager.GetEvents("All Groups", "All Types")
@@ -603,7 +602,7 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
                 Catch ex As Exception
                     evtGroup = New Collection()
                     ' If there are errors obtaining the events, move on.
-                    Continue Do
+                    Exit Do
                 End Try
                 Exit Do
             Loop
