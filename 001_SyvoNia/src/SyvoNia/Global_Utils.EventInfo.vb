@@ -267,6 +267,7 @@ Partial Module Global_Utils 'MODULE holding needed utility functions
             If tmpImage Is Nothing Then Return tmpImgDIm
             tmpImgDIm.Width = tmpImage.Width
             tmpImgDIm.Height = tmpImage.Height
+            tmpImage.Dispose()
             Return tmpImgDIm
         Catch ex As Exception
             Return tmpImgDIm
