@@ -114,6 +114,7 @@ Public Class CoreTests
 
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "anna", .password = "Secret7", .Rights = SyvoNia.USER_RIGHTS_NORMAL, .page_access = SyvoNia.VIEW_LOG_PAGE})
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "off", .password = "x", .Rights = 0})
+            SyvoNia.Global_Utils.AddUser(New Users With {.username = ChrW(&H141) & "ucja", .password = "p", .Rights = SyvoNia.USER_RIGHTS_NORMAL})
             Dim saved As String = r.FileText("Config", "users.cfg")
             Assert.DoesNotContain("Secret7", saved)
             Assert.DoesNotContain(SyvoNia.Global_Utils.EncodeHex("Secret7"), saved)
@@ -121,8 +122,9 @@ Public Class CoreTests
             ' read back as at the next start
             SyvoNia.Global_Lists.UserList.Clear()
             SyvoNia.Global_Utils.LoadUsers()
-            Assert.Equal(3, SyvoNia.Global_Lists.UserList.Count)
+            Assert.Equal(4, SyvoNia.Global_Lists.UserList.Count)
             Assert.True(SyvoNia.Global_Utils.CheckUser("ANNA", "Secret7"))
+            Assert.True(SyvoNia.Global_Utils.CheckUser(ChrW(&H141) & "ucja", "p"))
             Assert.False(SyvoNia.Global_Utils.CheckUser("anna", "secret7"))
             Assert.False(SyvoNia.Global_Utils.CheckUser("off", "x"))
             Assert.True(SyvoNia.Global_Utils.CheckUserAccess(SyvoNia.USER_RIGHTS_NORMAL, "anna"))
@@ -141,8 +143,8 @@ Public Class CoreTests
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "anna", .password = "a", .Rights = SyvoNia.USER_RIGHTS_NORMAL})
             SyvoNia.Global_Utils.AddUser(New Users With {.username = "bob", .password = "b", .Rights = SyvoNia.USER_RIGHTS_NORMAL})
             Dim lines = r.FileText("Config", "users.cfg").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-            Dim anna = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHex("anna") & ","))
-            Dim bob = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHex("bob") & ","))
+            Dim anna = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHexUTF8("anna") & ","))
+            Dim bob = lines.First(Function(l) l.StartsWith(SyvoNia.Global_Utils.EncodeHexUTF8("bob") & ","))
             ' anna's line twice: the second one cannot be added
             Dim text As String = "3" & vbCrLf & anna & vbCrLf & anna & vbCrLf & bob & vbCrLf
             File.WriteAllText(Path.Combine(r.Root, "Config", "users.cfg"), text)

@@ -659,13 +659,13 @@ Partial Module Global_Utils
             Try
 
                 ' File layout: the first line is the user count, then one line per user: hex
-                ' username, hex encrypted password, hex rights, hex page access, and the plain id.
-                ' Characters above code 255 are written as FF by EncodeHex.
+                ' username (UTF-8, after the preamble bytes that DecodeHex looks for), hex encrypted
+                ' password, hex rights, hex page access, and the plain id.
                 sW.WriteLine(UserList.Count.ToString)
 
                 For Each ue In UserList
                     Users = CType(ue.Value, Users)
-                    outStr = EncodeHex(Users.username) & "," & _
+                    outStr = EncodeHexUTF8(Users.username) & "," & _
                              EncodeHex(CryptoAPI.EncryptData(Users.password, "", "", "")) & "," & _
                              EncodeHex(Users.Rights.ToString) & "," & _
                              EncodeHex(Users.page_access.ToString) & "," & _
