@@ -260,6 +260,7 @@ Public Class PagesSetupTests
     Public Sub TheNetworkTabWritesTheWiFiNameAsTheSupplicantReadsIt()
         Dim ini As String = Path.Combine(F.Root, "Config", "settings.ini"), before As String = File.ReadAllText(ini)
         Dim ssid As String = SyvoNia.Global_Vars.gWIFISSID, sys As String = Path.Combine(F.Root, "sys")
+        Dim security As String = SyvoNia.Global_Vars.gWIFISecurity
         Directory.CreateDirectory(Path.Combine(sys, "etc", "wpa_supplicant"))
         File.WriteAllText(ini, before.Replace("[Settings]", "[Settings]" & vbLf & "gLinuxSystemRoot=" & sys))
         Try
@@ -267,9 +268,16 @@ Public Class PagesSetupTests
             ' a name on two lines stays one value (hex) in the supplicant's file
             Post(Render("setup.html", "tab=network"), "setup.html", "<form id=""setup_form""", "save_settings", "gWIFISSID", "Home" & vbLf & "Net")
             Assert.Contains(vbLf & "ssid=486F6D650A4E6574" & vbLf, File.ReadAllText(Path.Combine(sys, "etc", "wpa_supplicant", "wpa_supplicant.conf")))
+            ' an open network (security None, as read from its file) gets no pass phrase line
+            SyvoNia.Global_Vars.gWIFISecurity = "None"
+            Post(Render("setup.html", "tab=network"), "setup.html", "<form id=""setup_form""", "save_settings", "gWIFISSID", "Cafe")
+            Dim conf As String = File.ReadAllText(Path.Combine(sys, "etc", "wpa_supplicant", "wpa_supplicant.conf"))
+            Assert.Contains(vbLf & "key_mgmt=NONE" & vbLf, conf)
+            Assert.DoesNotContain("psk=", conf)
         Finally
             File.WriteAllText(ini, before)
             SyvoNia.Global_Vars.gWIFISSID = ssid
+            SyvoNia.Global_Vars.gWIFISecurity = security
         End Try
     End Sub
 

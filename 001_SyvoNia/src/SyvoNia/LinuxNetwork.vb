@@ -157,7 +157,8 @@ Public Class LinuxNetwork
             ' The supplicant takes a quoted value as it stands, up to the line's end: a name with a quote
             ' or a line break goes in hex, and a pass phrase (printable characters only) loses line breaks.
             str.Append("ssid=" & If(gWIFISSID.IndexOfAny({""""c, ControlChars.Cr, ControlChars.Lf}) < 0, Chr(34) & gWIFISSID & Chr(34), BitConverter.ToString(Text.Encoding.UTF8.GetBytes(gWIFISSID)).Replace("-", "")) & vbLf)
-            str.Append("psk=" & Chr(34) & gWIFIPhrase.Replace(vbCr, "").Replace(vbLf, "") & Chr(34) & vbLf)
+            ' An open network (security None) takes no pass phrase line.
+            If gWIFISecurity <> "None" Then str.Append("psk=" & Chr(34) & gWIFIPhrase.Replace(vbCr, "").Replace(vbLf, "") & Chr(34) & vbLf)
             If gWIFISecurity = "WPA-PSK" Or gWIFISecurity = "WPA2-PSK" Then
             ElseIf gWIFISecurity = "None" Then
                 str.Append("key_mgmt=NONE" & vbLf)
