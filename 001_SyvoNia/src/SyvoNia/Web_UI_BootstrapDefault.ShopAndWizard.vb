@@ -269,6 +269,9 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 						End If
 
 						AddUser(o)
+						SaveUsers()
+
+						Return UserAddError.USER_ADD_OK
 					Else
 						Return UserAddError.USER_EXISTS
 					End If
