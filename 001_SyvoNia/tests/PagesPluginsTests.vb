@@ -106,9 +106,33 @@ Public Class PagesPluginsTests
             Assert.Equal("popmessage", PostBack(Page, "plugins.html", "action=plug_install&plugid=" & id & "&hs3ulinekey=&version=2.0.0.0")("pageCommands")(0)(0))
             Assert.Contains(Scheduler.PluginUtil.IOobjsPending, Function(h) h IsNot Nothing AndAlso h.PluginId = id)
 
+            ' the same by its line of the legacy updater file: the download fails (nothing listens there) and the plugin starts again
+            File.WriteAllText(Path.Combine(F.Root, "updater_override.txt"), "Updates,1" & vbCrLf & "" & vbCrLf & "%Plugins" & vbCrLf & "%<HS type=subcat>Plug-ins" & vbCrLf &
+                "Plug " & id & ",HSPI_" & id & ".exe,,2.0.0.0,63,,http://127.0.0.1:1/,,HSPI_" & id & ".zip,1,free,me,Plug " & id & ",,,," & vbCrLf)
+            PostBack(Page, "shop.html", "action=sync_packages")
+            Dim key As String = Text.RegularExpressions.Regex.Match(Render(Page, "shop.html", ""), "hs3ulinekey=(U\d+)").Groups(1).Value
+            Assert.NotEqual("", key)
+            Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h IsNot Nothing AndAlso h.PluginId = id)
+            Scheduler.PluginUtil.IOobjs("Plug " & id & ":") = New Scheduler.ModernPluginHolder With {.PluginInterface = New WrapperTestPlugin, .PluginName = "Plug " & id, .PluginId = id}
+            ' the plugin's program runs (a stand-in under its name)
+            Dim program As String = Path.Combine(F.Root, "bin" & id, "HSPI_" & id)
+            Directory.CreateDirectory(Path.GetDirectoryName(program))
+            Process.Start("ln", "-s /bin/sleep " & program).WaitForExit()
+            Using running = Process.Start(New ProcessStartInfo(program, "60") With {.UseShellExecute = False})
+                Try
+                    ServicesRoot.WaitFor(Function() File.ReadAllText("/proc/" & running.Id & "/cmdline").StartsWith(program), 5)
+                    Assert.Equal("popwarningmessage", PostBack(Page, "plugins.html", "action=plug_install&plugid=&hs3ulinekey=" & key & "&version=2.0.0.0")("pageCommands")(0)(0))
+                    Assert.Contains(Scheduler.PluginUtil.IOobjsPending, Function(h) h IsNot Nothing AndAlso h.PluginId = id)
+                Finally
+                    If Not running.HasExited Then running.Kill()
+                    Directory.Delete(Path.GetDirectoryName(program), True)
+                End Try
+            End Using
+
             PostBack(Page, "plugins.html", switch)
             Assert.False(Scheduler.PluginUtil.pluginSetting.PluginSetToLoad("Plug " & id, ""))
         Finally
+            File.WriteAllText(Path.Combine(F.Root, "updater_override.txt"), "")
             Scheduler.PluginUtil.pluginSetting.RemovePlugin("Plug " & id, "")
             Scheduler.PluginUtil.IOobjsPending.RemoveAll(Function(h) h IsNot Nothing AndAlso h.PluginId = id)
             RemovePlugin(id, "Plug " & id)

@@ -111,6 +111,8 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 					End If
 				ElseIf hs3_id <> "" Then
 
+					Dim plugin_running_name As String
+					Dim re_run As Boolean
 					Try
 						' This flag is reset on every exit from this Try: the early Exit Sub, the
 						' normal end and the Catch.
@@ -119,8 +121,6 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 						hs3updateline = WebUIInterfaces.colUpdaterLines(hs3_id)
 						If hs3updateline IsNot Nothing Then
 
-							Dim plugin_running_name As String
-							Dim re_run As Boolean
 							If SyvoNia.Global_Utils.IsEXERunning(hs3updateline.filename) Then
 
 								WriteMon(ELogType.Info, "HomeSeer Updater", "Plugin is loaded, unloading before updating.")
@@ -143,6 +143,8 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 								If UpdaterUtils.UpdateSingleComponent(hs3updateline.RawLine) = False Then
 									Me.pageCommands.Add("popwarningmessage", "Error installing plugin, check log for messages")
 									Me.pageCommands.Add("REFRESH", "TRUE")
+									' the shutdown dropped the stopped plugin from the plugins found
+									gHSPI.FindInterfaces(True)
 								Else
 									gHSPI.FindInterfaces(True)
 									Me.pageCommands.Add("popsuccessmessage", "Plugin installed successfully")
@@ -179,6 +181,11 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 									gHSPI.InitSingleIOPlugin(plugin_running_name, "")
 								End If
 							Else
+								If re_run Then
+									' the plugin stopped for the failed update starts again; the shutdown dropped it from the plugins found
+									gHSPI.FindInterfaces(True)
+									gHSPI.InitSingleIOPlugin(plugin_running_name, "")
+								End If
 								Me.pageCommands.Add("popwarningmessage", "Error downloading, plugin check log for messages")
 								Me.pageCommands.Add("REFRESH", "TRUE")
 							End If
@@ -186,6 +193,10 @@ Partial Public Class Web_UI_BootstrapDefault : Inherits PageBuilderAndMenu.clsPa
 
 						gHSPI.InitializingPlugins = False
 					Catch ex As Exception
+						If re_run Then
+							gHSPI.FindInterfaces(True)
+							gHSPI.InitSingleIOPlugin(plugin_running_name, "")
+						End If
 						Me.pageCommands.Add("popwarningmessage", "Error installing plugin: " & ex.Message)
 						gHSPI.InitializingPlugins = False
 					End Try
