@@ -64,6 +64,12 @@ Public Class PagesDashboardTests
             ' the default dashboard is the one the page shows without a name
             Assert.Contains("<h2>Dashboard " & renamed & "</h2>", Render(Page, "dashboard.html", ""))
 
+            ' its dimmer by its control use: the slider's percent is scaled to the control's range
+            Hs.DeviceVSP_AddPair(lamp, New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Both) With {.PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range, .RangeStart = 1, .RangeEnd = 99, .ControlUse = HomeSeerAPI.ePairControlUse._Dim})
+            PostBack(Page, "dashboard.html", "action=control_device_by_controluse&ref=" & lamp & "&controluse=_Dim&value=50")
+            ServicesRoot.WaitFor(Function() Hs.DeviceValueEx(lamp) = 50, 5)
+            Assert.Equal(50.0, Hs.DeviceValueEx(lamp))
+
             ' a user left out of the device's user list may not control it by its control use either
             Scheduler.Global_Utils.GetDeviceByRef(lamp).HSUserAccess = "guest"
             Assert.Contains({"popwarningmessage", "Error, controlling device, user does not have access to device"}, PostBack(Page, "dashboard.html", "action=control_device_by_controluse&ref=" & lamp & "&controluse=_Off&value=0")("pageCommands"))

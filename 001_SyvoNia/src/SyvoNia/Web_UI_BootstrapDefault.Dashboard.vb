@@ -251,8 +251,8 @@ Partial Public Class Web_UI_BootstrapDefault
                         If cCtrlStatus.ControlUse.ToString() = controluse And Not (controluse = ePairControlUse.Not_Specified.ToString()) Then
                             bDivUse = True
                             Dim devValue As Double = dv.HSdevValue
-                            Select Case controluse
-                                Case (3), (33), (23) 'a drop list, slider or general midrange slider
+                            Select Case cCtrlStatus.ControlUse
+                                Case ePairControlUse._Dim, ePairControlUse._Volume, ePairControlUse._DimFan 'a drop list, slider or general midrange slider
                                     If Not cCtrlStatus.Range.RangeStart < 0 Then
                                         Try
                                             cCtrlStatus.ControlValue = (value / 100 * (cCtrlStatus.Range.RangeEnd - cCtrlStatus.Range.RangeStart)) + cCtrlStatus.Range.RangeStart
@@ -260,13 +260,13 @@ Partial Public Class Web_UI_BootstrapDefault
                                             'not the control we wanted then ??
                                         End Try
                                     End If
-                                Case (13), (12)
+                                Case ePairControlUse._CoolSetPoint, ePairControlUse._HeatSetPoint
                                     If Global_Vars.gGlobalTempScaleF Then
                                         cCtrlStatus.ControlValue = Math.Round(Global_Utils.Convert_C_to_F(value, ""))
                                     Else
                                         cCtrlStatus.ControlValue = value
                                     End If
-                                Case (22)
+                                Case ePairControlUse._ColorControl
                                     cCtrlStatus.ControlString = control_string
                             End Select
 
