@@ -393,6 +393,14 @@ Public Class TouchServerTests
         End Try
     End Sub
 
+
+    <Fact>
+    Public Sub APlaylistOfOneTrack_IsListed()
+        Dim hold As New Scheduler.VELBEVAN.clsMusicAPIHold
+        hold.Set_CurrentPlaylist = {New Scheduler.VELBEVAN.track_desc With {.name = "Song", .artist = "Him", .album = "Side", .length = "3:00"}}
+        Assert.Equal({"Song" & Chr(5) & "Him" & Chr(5) & "Side" & Chr(5) & "3:00" & Chr(5) & "0"}, hold.Get_CurrentPlaylist(1))
+    End Sub
+
 End Class
 
 Public Class TouchServerShutdownTests

@@ -217,7 +217,7 @@ Public Module Module1
         Public Function Get_CurrentPlaylist(ByVal Direction As Integer, Optional ByVal index As Integer = -1) As String()
             Dim cnt As Integer = mvarList_CurrentPlaylist.Length - 1
             Dim d As String() = Nothing
-            If cnt < 1 Then
+            If cnt < 0 Then
                 Get_CurrentPlaylist = d
                 Exit Function
             End If
@@ -240,7 +240,7 @@ Public Module Module1
                 cnt = b
             End If
             Dim r As Integer = Math.Abs(index - b) + 1
-            ReDim d(r)
+            ReDim d(r - 1)
             Dim runNum As Integer
             Dim count As Integer = 0
             Dim myTrack_desc As track_desc
