@@ -211,15 +211,20 @@ Public Class TouchClient
 End Class
 
 ''' <summary>
-''' A music player of a plugin in the host's process: it counts the Play calls it gets.
+''' A music player of a plugin in the host's process: it counts the Play calls it gets and
+''' plays the track it is given.
 ''' </summary>
 Public Class PlayCounter
     Inherits System.Reflection.DispatchProxy
 
     Public Plays As Integer
+    Public Playing As HomeSeerAPI.Lib_Entry_Key
+    Public Entry As HomeSeerAPI.Lib_Entry
 
     Protected Overrides Function Invoke(targetMethod As Reflection.MethodInfo, args As Object()) As Object
         If targetMethod.Name = "Play" Then Plays += 1
+        If targetMethod.Name = "CurrentlyPlaying" Then Return Playing
+        If targetMethod.Name = "LibGetEntry" Then Return Entry
         Return Nothing
     End Function
 End Class
@@ -385,6 +390,14 @@ Public Class TouchServerTests
                 ' plugin 2, player 1, command 1 (play)
                 Assert.Equal("61|OK", c.Ask("COMMAND|61|playercommand|2|1|1"))
                 Assert.Equal({0, 1}, radios.Select(Function(r) DirectCast(r.Player, PlayCounter).Plays))
+
+                ' a "|" in the title, album or artist is sent as "/", so the status keeps its 19 fields
+                Dim player = DirectCast(radios(1).Player, PlayCounter)
+                player.Playing = New HomeSeerAPI.Lib_Entry_Key With {.Title = "Live | Unplugged"}
+                player.Entry = New HomeSeerAPI.Lib_Entry With {.Album = "Side A|B", .Artist = "Him|Her"}
+                Dim status = c.Ask("COMMAND|62|playerstatus|2|1").Split("|"c)
+                Assert.Equal(20, status.Length)
+                Assert.Equal({"Live / Unplugged", "Side A/B", "Him/Her"}, status.Skip(4).Take(3))
             End Using
         Finally
             Scheduler.PluginUtil.IOobjs.Remove("Radio0:")

@@ -66,6 +66,7 @@ Partial Public Class HSTServer
                 End Try
                 If (strTemp Is Nothing) Then strTemp = ""
             End If
+            If Not strTemp.Trim = "" Then strTemp = Replace(strTemp, "|", "/")
 
             Command_Args.sRet &= strTemp
             Command_Args.sRet &= "|"
@@ -76,6 +77,7 @@ Partial Public Class HSTServer
                 strTemp = ""
             End Try
             If (strTemp Is Nothing) Then strTemp = ""
+            If Not strTemp.Trim = "" Then strTemp = Replace(strTemp, "|", "/")
             Command_Args.sRet &= strTemp
             Command_Args.sRet &= "|"
             strTemp = ""
@@ -85,6 +87,7 @@ Partial Public Class HSTServer
                 strTemp = ""
             End Try
             If (strTemp Is Nothing) Then strTemp = ""
+            If Not strTemp.Trim = "" Then strTemp = Replace(strTemp, "|", "/")
             Command_Args.sRet &= strTemp
             Command_Args.sRet &= "|"
             strTemp = ""
