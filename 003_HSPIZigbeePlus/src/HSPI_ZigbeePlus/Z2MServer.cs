@@ -1340,8 +1340,8 @@ namespace HSPI_ZigbeePlus
 
         /// <summary>
         /// Starts "node index.js" through cmd.exe and returns the node child process rather than
-        /// cmd, because node is the process that must be signalled and watched. Returns null if no
-        /// node child is found yet or the start fails.
+        /// cmd, because node is the process that must be signalled and watched. Returns null if cmd
+        /// exits without a node child or the start fails.
         /// </summary>
         private Process? StartZ2MWindows()
         {
@@ -1370,26 +1370,30 @@ namespace HSPI_ZigbeePlus
 
                 Logger.LogDebug("Looking for Node child process.");
                 IEnumerable<Process> childProcesses;
-                if (Utils.IsRunningOnWindows())
+                do
                 {
-                    // The child list is read once, right after cmd starts. If node has not spawned
-                    // yet, null is returned and Start treats it as a failed start and schedules a
-                    // retry.
-                    childProcesses = GetChildWindowsProcesses(cmdProc);
-                }
-                else
-                {
-                    childProcesses = GetChildLinuxProcesses(cmdProc);
-                }
-
-                foreach (Process subProc in childProcesses)
-                {
-                    if (subProc.ProcessName == "node")
+                    if (Utils.IsRunningOnWindows())
                     {
-                        childProc = subProc;
-                        break;
+                        // The child list is read again every 200 ms until node has spawned or
+                        // cmd has exited, so a node that is still starting is not left running
+                        // untracked beside the instance a retry would start.
+                        childProcesses = GetChildWindowsProcesses(cmdProc);
+                    }
+                    else
+                    {
+                        childProcesses = GetChildLinuxProcesses(cmdProc);
+                    }
+
+                    foreach (Process subProc in childProcesses)
+                    {
+                        if (subProc.ProcessName == "node")
+                        {
+                            childProc = subProc;
+                            break;
+                        }
                     }
                 }
+                while (childProc == null && !cmdProc.WaitForExit(200));
             }
             catch (Exception ex)
             {
