@@ -1432,6 +1432,13 @@ namespace HSPI_ZigbeePlus
                 // COnfiguration directory mapping
                 cmd += "-v " + z2mDataDir + ":/app/data -v /run/udev:/run/udev:ro ghcr.io/koenkk/zigbee2mqtt:" + Z2M_VERSION;
 
+                // A container still running under the fixed name, as after a start that failed
+                // once docker run had succeeded, is stopped first, else the run fails on the name.
+                if (IsZ2MDockerContainerRunning())
+                {
+                    StopZ2MDockerContainer();
+                }
+
                 string containerId = RunDockerCommand(cmd);
                 if (!string.IsNullOrEmpty(containerId))
                 {
