@@ -258,6 +258,17 @@ Public Class SpeechMailScriptTests
         Next
         SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw("in ten minutes turn on all the porch lights", "json", "", "speaker", "", "")
         Assert.InRange(DelayedAt("porch Porch Light (Delayed Action)"), Now.AddMinutes(9), Now.AddMinutes(11))
+        ' a day or time spoken before the command, or after "until", is the day and time scheduled
+        Dim nextMonday As Date = Now.Date.AddDays((DayOfWeek.Monday - Now.DayOfWeek + 6) Mod 7 + 1)
+        For Each c In {("next monday at 7 p.m. turn on all the porch lights", nextMonday.AddHours(19)),
+                       ("at 7 p.m. this evening turn on all the porch lights", If(Now.Date.AddHours(19) < Now, Now.Date.AddDays(1), Now.Date).AddHours(19))}
+            For Each old In Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).ToList
+                SyvoNia.Global_Vars2.hsiface.DeleteEventByRef(old.evRef)
+            Next
+            SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw(c.Item1, "json", "", "speaker", "", "")
+            Assert.Contains(c.Item2, Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).
+                Select(Function(e) CType(e.Triggers.GetAllMains.Single(Function(t) TypeOf t Is EvTrig_TIME), EvTrig_TIME).ev_time))
+        Next
     End Sub
 
     <Fact>

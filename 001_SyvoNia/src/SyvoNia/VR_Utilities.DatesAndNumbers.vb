@@ -248,9 +248,12 @@ Partial Module VR_Utilities
 
                 Case "next", "this"
 
+                    ' Only a weekday after the word is read, as in "next monday"; "this evening" or
+                    ' a last "next" leaves the date unchanged.
+                    If X + 1 > EndIndex OrElse Not [Enum].IsDefined(GetType(DayOfWeek), ToProper(parts(X + 1))) Then Exit Select
                     'Need to find the next day of the week requested of schedule it
                     TodayDayOfWeek = Now().DayOfWeek
-                    RequestedDayOfWeek = [Enum].Parse(GetType(DayOfWeek), parts(X + 1))
+                    RequestedDayOfWeek = [Enum].Parse(GetType(DayOfWeek), ToProper(parts(X + 1)))
 
                     If RequestedDayOfWeek > TodayDayOfWeek Then
                         DayDiff = RequestedDayOfWeek - TodayDayOfWeek
@@ -261,6 +264,8 @@ Partial Module VR_Utilities
 
                     If DateVariable = Nothing Then DateVariable = Now()
                     DateVariable = DateAdd(DateInterval.Day, DayDiff, DateVariable)
+                    ' The weekday is skipped so its own case does not add the days again.
+                    X = X + 1
 
                 Case "today"
 
