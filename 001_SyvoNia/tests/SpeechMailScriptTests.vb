@@ -261,7 +261,8 @@ Public Class SpeechMailScriptTests
         ' a day or time spoken before the command, or after "until", is the day and time scheduled
         Dim nextMonday As Date = Now.Date.AddDays((DayOfWeek.Monday - Now.DayOfWeek + 6) Mod 7 + 1)
         For Each c In {("next monday at 7 p.m. turn on all the porch lights", nextMonday.AddHours(19)),
-                       ("at 7 p.m. this evening turn on all the porch lights", If(Now.Date.AddHours(19) < Now, Now.Date.AddDays(1), Now.Date).AddHours(19))}
+                       ("at 7 p.m. this evening turn on all the porch lights", If(Now.Date.AddHours(19) < Now, Now.Date.AddDays(1), Now.Date).AddHours(19)),
+                       ("tomorrow turn on all the porch lights", Now.Date.AddDays(1))}
             For Each old In Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).ToList
                 SyvoNia.Global_Vars2.hsiface.DeleteEventByRef(old.evRef)
             Next

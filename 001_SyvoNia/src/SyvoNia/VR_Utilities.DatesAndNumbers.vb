@@ -54,8 +54,8 @@ Partial Module VR_Utilities
             End Select
         Next
 
-        ' The start date is read only when at least two words precede the command word.
-        If FirstCommand > 0 Then
+        ' The start date is read when at least one word precedes the command word.
+        If FirstCommand >= 0 Then
             ' We hit a commmand. So we know we may have to process either a time or a date
             StartingDate = ProcessDate(AllParts, StartingDate, 0, FirstCommand, IsRecurring)
         End If
