@@ -580,9 +580,9 @@ Partial Module VR_Utilities
             Case "ninth"
                 sNumber = "nine"
             Case Else
-                ' Every other word has each "th" removed, so "sixth" becomes "six", and words
-                ' without "th" pass unchanged.
-                sNumber = sNumber.Replace("th", "")
+                ' Every other word has a final "th" removed, so "sixth" becomes "six" and
+                ' "twelfth" becomes "twelf", and words not ending in "th" pass unchanged.
+                If sNumber.EndsWith("th") Then sNumber = sNumber.Substring(0, sNumber.Length - 2)
         End Select
 
 
