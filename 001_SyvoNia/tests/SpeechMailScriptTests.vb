@@ -263,7 +263,9 @@ Public Class SpeechMailScriptTests
         For Each c In {("next monday at 7 p.m. turn on all the porch lights", nextMonday.AddHours(19)),
                        ("at 7 p.m. this evening turn on all the porch lights", If(Now.Date.AddHours(19) < Now, Now.Date.AddDays(1), Now.Date).AddHours(19)),
                        ("tomorrow turn on all the porch lights", Now.Date.AddDays(1)),
-                       ("on december thirtieth at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0))}
+                       ("on december thirtieth at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
+                       ("on the thirtieth of december at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
+                       ("in 24 hours turn on all the porch lights until tomorrow at 11 p.m.", Now.Date.AddDays(1).AddHours(23))}
             For Each old In Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).ToList
                 SyvoNia.Global_Vars2.hsiface.DeleteEventByRef(old.evRef)
             Next

@@ -180,7 +180,9 @@ Partial Module VR_Utilities
 
                 Case "at"   ' Time
 
-                    DateVariable = ProcessTime(parts, DateVariable, 1, EndIndex)
+                    ' The time is read from this phrase's words only, not from words earlier in
+                    ' the sentence.
+                    DateVariable = ProcessTime(parts, DateVariable, StartIndex + 1, EndIndex)
 
                 Case "on", "day"
 
@@ -189,7 +191,7 @@ Partial Module VR_Utilities
 
                     ' Set the time
 
-                    DateVariable = ProcessTime(parts, DateVariable, 1, EndIndex)
+                    DateVariable = ProcessTime(parts, DateVariable, StartIndex + 1, EndIndex)
 
                     ' "in" ends the scan, and the remaining words are read only as time.
                     Exit For
@@ -290,6 +292,8 @@ Partial Module VR_Utilities
                             DayDiff = WordToNumber(parts(X), True)
                         End If
 
+                        ' With no earlier date the day falls in the current year and month.
+                        If DateVariable = Nothing Then DateVariable = Now()
                         If X + 1 <= EndIndex Then
                             If parts(X + 1) = "of" Then
                                 ' Before "of" the day is placed in January, so a following month
