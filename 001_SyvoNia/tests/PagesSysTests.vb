@@ -148,6 +148,34 @@ Public Class PagesSysTests
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=PagedvRefs&PagedvRefs=1" & other & "," & meter)
         PostBack(SyvoNia.Global_Vars.WebUIEnergyPage, "Energy", "id=DisplaydvRefs&DisplaydvRefs_" & other & "=unchecked")
         Assert.Equal("1" & other & "," & meter, SyvoNia.Global_Vars.WebUIEnergyPage.DisplaydvRefs)
+        ' the device list chosen is read back when the page is drawn again
+        Dim page = SyvoNia.Global_Vars.WebUIEnergyPage
+        Assert.DoesNotContain("error - ", PageRequests.Render(page, "Energy", "realpage=yes"))
+        Assert.Equal("1" & other & "," & meter, page.DisplaydvRefs)
+
+        ' new graphs saved from the Edit Graphs tab, drawn twice: each keeps every meter whole, and
+        ' only the layers chosen for it (none when the layer list is left alone or emptied)
+        Dim db = SyvoNia.Global_Vars2.HSDBEnergy
+        Dim layer As Integer = db.SaveGraphData(New EnergyGraphData With {.Name = "Layer" & name})
+        For Each layers As String In {Nothing, layer.ToString, Nothing, ""}
+            PostBack(page, "Energy", "id=oAddGraph")
+            PostBack(page, "Energy", "id=oTabL")
+            If layers IsNot Nothing Then PostBack(page, "Energy", "id=oLayers&oLayers=" & layers)
+            PostBack(page, "Energy", "id=oSaveGraph&GraphID=0&GraphName=Graph" & name)
+            Assert.Equal(String.Join(",", db.GetEnergyRefs(False).Keys), db.GetGraph(page.Graph.ID).dvRefs)
+            Assert.Equal(If(layers = "", 0, 1), db.GetGraphDataIDs(page.Graph.ID).Count)
+        Next
+
+        ' a rolling layer that goes back no month, quarter or year starts at the first of this one
+        Dim starts() As Date = {New Date(Date.Today.Year, Date.Today.Month, 1), New Date(Date.Today.Year, ((Date.Today.Month - 1) \ 3) * 3 + 1, 1), New Date(Date.Today.Year, 1, 1)}
+        For i = 0 To 2
+            Dim fields As String = "&GraphDataID=0&GraphDataName=Rolling" & i & name & "&oType=0&oInterval=2&rDynamic=1&GoBack=0&gbInterval=" & (4 + i) &
+                                   "&Timespan=1&tsInterval=2&dvRefs=" & meter & "&Width=320&Height=200&rYAxis=0"
+            PostBack(page, "Energy", "id=oMakeGraphLayer&Blocked=yes" & fields)
+            PostBack(page, "Energy", "id=oSaveGraphLayer" & fields)
+            Dim id As Integer = db.GetGraphDataIDs(True).First(Function(kv) kv.Value = "Rolling" & i & name).Key
+            Assert.Equal(starts(i), db.GetGraphData(id).StartDate.Value)
+        Next
     End Sub
 
     <Fact>

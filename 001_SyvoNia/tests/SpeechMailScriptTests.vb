@@ -258,6 +258,21 @@ Public Class SpeechMailScriptTests
         Next
         SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw("in ten minutes turn on all the porch lights", "json", "", "speaker", "", "")
         Assert.InRange(DelayedAt("porch Porch Light (Delayed Action)"), Now.AddMinutes(9), Now.AddMinutes(11))
+        ' a day or time spoken before the command, or after "until", is the day and time scheduled
+        Dim nextMonday As Date = Now.Date.AddDays((DayOfWeek.Monday - Now.DayOfWeek + 6) Mod 7 + 1)
+        For Each c In {("next monday at 7 p.m. turn on all the porch lights", nextMonday.AddHours(19)),
+                       ("at 7 p.m. this evening turn on all the porch lights", If(Now.Date.AddHours(19) < Now, Now.Date.AddDays(1), Now.Date).AddHours(19)),
+                       ("tomorrow turn on all the porch lights", Now.Date.AddDays(1)),
+                       ("on december thirtieth at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
+                       ("on the thirtieth of december at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
+                       ("in 24 hours turn on all the porch lights until tomorrow at 11 p.m.", Now.Date.AddDays(1).AddHours(23))}
+            For Each old In Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).ToList
+                SyvoNia.Global_Vars2.hsiface.DeleteEventByRef(old.evRef)
+            Next
+            SyvoNia.Global_Vars2.gLegacyVR.RecognizeRaw(c.Item1, "json", "", "speaker", "", "")
+            Assert.Contains(c.Item2, Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).
+                Select(Function(e) CType(e.Triggers.GetAllMains.Single(Function(t) TypeOf t Is EvTrig_TIME), EvTrig_TIME).ev_time))
+        Next
     End Sub
 
     <Fact>

@@ -144,6 +144,10 @@ Public Class WebServerTests
         Assert.DoesNotContain("color", notChanged)
         Assert.StartsWith("HTTP/1.1 200", F.Get("/css/t.css", "If-Modified-Since: " & Date.Now.AddYears(-5).ToString("r")))
         Assert.Contains("gWebSvrPort=" & F.Port, File.ReadAllText(Path.Combine(F.Root, "Config", "settings.ini")))
+        ' a file read as text for the pages (their includes), with the code of its reading
+        Dim code As Integer
+        Assert.Equal(F.Css & vbLf, SyvoNia.Global_Utils.TextFileToString(Path.Combine(F.Root, "html", "css", "t.css"), True, code))
+        Assert.Equal(200, code)
 
         ' a file that is not there, in an install without an error page: its name comes back as text
         Dim errorPage As String = Path.Combine(F.Root, "html", "error.html")
@@ -279,5 +283,25 @@ Public Class WebServerTests
             Loop Until got.EndsWith("|2")
             Assert.EndsWith(vbCrLf & "1|2", got)
         End Using
+    End Sub
+
+    ''' <summary>A form posted as multipart/form-data, its headers and body as the server reads them off the socket.</summary>
+    <Theory>
+    <InlineData("Content-Type: multipart/form-data; boundary=----WebKitFormBoundaryAbC", "----WebKitFormBoundaryAbC")>
+    <InlineData("Content-Type:multipart/form-data; boundary=----WebKitFormBoundaryAbC", "")>
+    Public Sub AMultipartFormPostGivesEachFieldWhole(ByVal contentType As String, ByVal headerBoundary As String)
+        ' a browser's boundary with capitals, and a value with a line that starts with two dashes
+        Dim body As String = "------WebKitFormBoundaryAbC" & vbCrLf & "Content-Disposition: form-data; name=""note""" & vbCrLf & vbCrLf & "line1" & vbCrLf & "--line2" & vbCrLf &
+            "------WebKitFormBoundaryAbC" & vbCrLf & "Content-Disposition: form-data; name=""ref_page""" & vbCrLf & vbCrLf & "blan" & vbCrLf & "------WebKitFormBoundaryAbC--" & vbCrLf
+        ' the boundary as the header reading takes it (it takes none from a header with no space after the colon)
+        Dim state As New Scheduler.StateObject With {.boundary = headerBoundary}
+        For Each h In {"POST /xyz HTTP/1.1", "Host: 127.0.0.1", contentType, "Content-Length: " & body.Length, ""}
+            state.hdrs.Add(h)
+        Next
+        state.post_data.Append(body)
+        SyvoNia.Global_Vars.gWebServer.GetFormData(body, state)
+        Dim fields = state.tPair.Take(state.lPairs)
+        Assert.Equal("line1" & vbCrLf & "--line2", fields.First(Function(p) p.Name = "note").Value)
+        Assert.Equal("blan", fields.First(Function(p) p.Name = "ref_page").Value)
     End Sub
 End Class

@@ -54,8 +54,8 @@ Partial Module VR_Utilities
             End Select
         Next
 
-        ' The start date is read only when at least two words precede the command word.
-        If FirstCommand > 0 Then
+        ' The start date is read when at least one word precedes the command word.
+        If FirstCommand >= 0 Then
             ' We hit a commmand. So we know we may have to process either a time or a date
             StartingDate = ProcessDate(AllParts, StartingDate, 0, FirstCommand, IsRecurring)
         End If
@@ -180,7 +180,9 @@ Partial Module VR_Utilities
 
                 Case "at"   ' Time
 
-                    DateVariable = ProcessTime(parts, DateVariable, 1, EndIndex)
+                    ' The time is read from this phrase's words only, not from words earlier in
+                    ' the sentence.
+                    DateVariable = ProcessTime(parts, DateVariable, StartIndex + 1, EndIndex)
 
                 Case "on", "day"
 
@@ -189,7 +191,7 @@ Partial Module VR_Utilities
 
                     ' Set the time
 
-                    DateVariable = ProcessTime(parts, DateVariable, 1, EndIndex)
+                    DateVariable = ProcessTime(parts, DateVariable, StartIndex + 1, EndIndex)
 
                     ' "in" ends the scan, and the remaining words are read only as time.
                     Exit For
@@ -248,9 +250,12 @@ Partial Module VR_Utilities
 
                 Case "next", "this"
 
+                    ' Only a weekday after the word is read, as in "next monday"; "this evening" or
+                    ' a last "next" leaves the date unchanged.
+                    If X + 1 > EndIndex OrElse Not [Enum].IsDefined(GetType(DayOfWeek), ToProper(parts(X + 1))) Then Exit Select
                     'Need to find the next day of the week requested of schedule it
                     TodayDayOfWeek = Now().DayOfWeek
-                    RequestedDayOfWeek = [Enum].Parse(GetType(DayOfWeek), parts(X + 1))
+                    RequestedDayOfWeek = [Enum].Parse(GetType(DayOfWeek), ToProper(parts(X + 1)))
 
                     If RequestedDayOfWeek > TodayDayOfWeek Then
                         DayDiff = RequestedDayOfWeek - TodayDayOfWeek
@@ -261,6 +266,8 @@ Partial Module VR_Utilities
 
                     If DateVariable = Nothing Then DateVariable = Now()
                     DateVariable = DateAdd(DateInterval.Day, DayDiff, DateVariable)
+                    ' The weekday is skipped so its own case does not add the days again.
+                    X = X + 1
 
                 Case "today"
 
@@ -285,6 +292,8 @@ Partial Module VR_Utilities
                             DayDiff = WordToNumber(parts(X), True)
                         End If
 
+                        ' With no earlier date the day falls in the current year and month.
+                        If DateVariable = Nothing Then DateVariable = Now()
                         If X + 1 <= EndIndex Then
                             If parts(X + 1) = "of" Then
                                 ' Before "of" the day is placed in January, so a following month
@@ -575,9 +584,9 @@ Partial Module VR_Utilities
             Case "ninth"
                 sNumber = "nine"
             Case Else
-                ' Every other word has each "th" removed, so "sixth" becomes "six", and words
-                ' without "th" pass unchanged.
-                sNumber = sNumber.Replace("th", "")
+                ' Every other word has a final "th" removed, so "sixth" becomes "six" and
+                ' "twelfth" becomes "twelf", and words not ending in "th" pass unchanged.
+                If sNumber.EndsWith("th") Then sNumber = sNumber.Substring(0, sNumber.Length - 2)
         End Select
 
 

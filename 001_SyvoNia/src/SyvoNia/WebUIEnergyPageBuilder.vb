@@ -606,6 +606,7 @@ Class WebUIEnergyPageBuilder
     Public Sub ClearGraph()
         Graph = New EnergyGraph
         GraphdvRefs = ""
+        LayerList = Nothing
     End Sub
     Public Sub ClearGraphData()
         GraphData = New EnergyGraphData
@@ -898,7 +899,7 @@ Class WebUIEnergyPageBuilder
             GraphData = New EnergyGraphData
         End If
 
-        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "DisplaydvRefs")
+        DisplaydvRefs = GetConfigSetting(PAGE_NAME, "Settings", "PagedvRefs")
         DisplayYAxis = GetConfigSetting(PAGE_NAME, "Settings", "DisplayYAxis")
 
         sb.Append(BuildBlockUI(False, False))
@@ -1391,6 +1392,9 @@ Class WebUIEnergyPageBuilder
         vals = "|" & vals.Replace(",", "|") & "|"
 
         If Not dvRefs Is Nothing Then
+            ' Each build seeds GraphdvRefs afresh, so drawing the tab again does not append the
+            ' refs to the last list.
+            If Name = "GraphdvRefs" And Graph.ID = 0 Then GraphdvRefs = ""
             For Each kvp As KeyValuePair(Of Integer, String) In dvRefs
                 ' A graph that has never been saved shows every device as selected.
                 If vals.Contains("|" & kvp.Key & "|") Or Graph.ID = 0 Then
@@ -1745,8 +1749,9 @@ Class WebUIEnergyPageBuilder
         ' LayerList.
         If Graph.ID > 0 Then
             Dim ints As New List(Of Integer)
-            Dim strings As String() = Layers.Split(",")
-            ' Every entry must parse as an integer. An empty string raises a FormatException here.
+            ' A list never set or emptied gives no links.
+            Dim strings As String() = If(Layers, "").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+            ' Every entry must parse as an integer.
             ints.AddRange(Array.ConvertAll(Of String, Integer)(strings, Function(str) Integer.Parse(str)))
             HSDBEnergy.SaveGraphLinks(Graph.ID, ints)
         Else
@@ -1801,9 +1806,10 @@ Class WebUIEnergyPageBuilder
                 CurrentDate = CurrentDate.AddDays(CurrentDate.DayOfWeek * (-1))
                 CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Month
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
+                CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Quarter
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
                 Select Case CurrentDate.Month
                     Case 2, 5, 8, 11
                         CurrentDate = CurrentDate.AddMonths(-1)
@@ -1813,8 +1819,9 @@ Class WebUIEnergyPageBuilder
                 End Select
                 CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
             Case eInterval.Year
-                CurrentDate = CurrentDate.AddDays(CurrentDate.Day * (-1))
-                CurrentDate = CurrentDate.AddMonths(CurrentDate.Month * (-1))
+                CurrentDate = CurrentDate.AddDays((CurrentDate.Day - 1) * (-1))
+                CurrentDate = CurrentDate.AddMonths((CurrentDate.Month - 1) * (-1))
+                CurrentDate = CurrentDate.ToString(defaultshortdatepattern)
         End Select
 
         Return CurrentDate

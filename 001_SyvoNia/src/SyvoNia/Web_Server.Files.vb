@@ -561,9 +561,7 @@ NOSEND:
                 'GetFormData: Content-Type: multipart/form-data; boundary=---------------------------232191731019225863391483953695
 
 
-                hdr_data = hdr_data.ToLower
-
-                If InStr(hdr_data, "multipart/form-data") Then
+                If InStr(hdr_data.ToLower, "multipart/form-data") Then
                     index = InStr(hdr_data, "=")
                     If Not index = 0 Then
                         boundary = Mid(hdr_data, index + 1)
@@ -587,7 +585,7 @@ NOSEND:
 
 
             If withouttrailer = 0 Then
-                parts = sFormData.Split(boundary)
+                parts = sFormData.Split(New String() {boundary}, StringSplitOptions.None)
             Else
                 asText = Mid(asText, withouttrailer)
                 parts = asText.Split(New String() {boundary}, StringSplitOptions.None)
@@ -632,7 +630,7 @@ NOSEND:
 
                 'boundary is \r\n--BOUNDARY-GUID-HERE
                 hdr_data = Mid(parts(index2), index3 + 4)
-                hdr_data = hdr_data.Replace(vbCrLf & "--", "")
+                If hdr_data.EndsWith(vbCrLf & "--") Then hdr_data = hdr_data.Substring(0, hdr_data.Length - 4)
 
                 If String.IsNullOrEmpty(hdr_data) Then hdr_data = ""
 
