@@ -44,8 +44,8 @@ Public Class TouchServerFixture
         hs.DeviceVSP_AddPair(LampRef, onPair)
         ' names are unique in the event list, which other tests share
         EventRef = hs.NewEventGetRef("Evening " & Port, "Touch", "")
-        ' the device executive carries device controls out, as the program's start has it
-        SyvoNia.Exec.InitExecThread()
+        ' the device executive carries device controls out, as the program's start has it (once: two would share its queue)
+        If SyvoNia.Exec.ExecQ Is Nothing Then SyvoNia.Exec.InitExecThread()
 
         SyvoNia.Global_Vars2.HST_Server = New Scheduler.VELBEVAN.HSTServer
         ' the listener starts on its own thread
