@@ -148,6 +148,13 @@ Public Class WebServerTests
         Dim code As Integer
         Assert.Equal(F.Css & vbLf, SyvoNia.Global_Utils.TextFileToString(Path.Combine(F.Root, "html", "css", "t.css"), True, code))
         Assert.Equal(200, code)
+        ' a picture over 1 MB, sent in chunks, while its writer still holds it open and lets others only read it
+        Using writer As New FileStream(Path.Combine(F.Root, "html", "big.jpg"), FileMode.Create)
+            writer.Write(Encoding.ASCII.GetBytes(New String("v"c, 1500000)), 0, 1500000)
+            writer.Flush()
+            Dim big As String = F.Get("/big.jpg")
+            Assert.Equal(1500000, big.Length - big.IndexOf(vbCrLf & vbCrLf) - 4)
+        End Using
 
         ' a file that is not there, in an install without an error page: its name comes back as text
         Dim errorPage As String = Path.Combine(F.Root, "html", "error.html")

@@ -317,7 +317,7 @@ SENDFILE:
                 Dim bytesread As Int32
 
                 SyncLock TCPFileLock
-                    Using fs As FileStream = New FileStream(content, FileMode.Open)
+                    Using fs As FileStream = New FileStream(content, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         bytesread = fs.Read(temp2, 0, 1000000)
                         While Not bytesread = 0
                             If bytesleft > 1000000 Then
