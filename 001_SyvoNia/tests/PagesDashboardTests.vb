@@ -70,6 +70,11 @@ Public Class PagesDashboardTests
             ServicesRoot.WaitFor(Function() Hs.DeviceValueEx(lamp) = 50, 5)
             Assert.Equal(50.0, Hs.DeviceValueEx(lamp))
 
+            ' a device set 30 days after its last change: the page's time since change is those 30 days
+            Hs.SetDeviceLastChange(lamp, Now.AddDays(-30))
+            SyvoNia.Global_Utils.SetDevValue(lamp, 0, True)
+            Assert.Contains(PostBack(Page, "dashboard.html", "action=ms_since_change&refs=" & lamp)("pageCommands"), Function(p) p(0) = "data" AndAlso p(1) Like "ms_since_change,259#######,")
+
             ' a user left out of the device's user list may not control it by its control use either
             Scheduler.Global_Utils.GetDeviceByRef(lamp).HSUserAccess = "guest"
             Assert.Contains({"popwarningmessage", "Error, controlling device, user does not have access to device"}, PostBack(Page, "dashboard.html", "action=control_device_by_controluse&ref=" & lamp & "&controluse=_Off&value=0")("pageCommands"))

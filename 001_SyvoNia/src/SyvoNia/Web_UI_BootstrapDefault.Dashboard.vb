@@ -159,7 +159,7 @@ Partial Public Class Web_UI_BootstrapDefault
 
                         End Try
                         If dv IsNot Nothing Then
-                            Dim ms As Integer = dv.HSTimeSinceChange.TotalMilliseconds
+                            Dim ms As Long = dv.HSTimeSinceChange.TotalMilliseconds
                             If ms <> 0 Then
                                 s &= ms.ToString & ","
                             End If
