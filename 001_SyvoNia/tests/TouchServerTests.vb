@@ -398,6 +398,13 @@ Public Class TouchServerTests
                 Dim status = c.Ask("COMMAND|62|playerstatus|2|1").Split("|"c)
                 Assert.Equal(20, status.Length)
                 Assert.Equal({"Live / Unplugged", "Side A/B", "Him/Her"}, status.Skip(4).Take(3))
+
+                ' enumerating the plugins again ends the poll timer of the player it replaces
+                Dim oldTimer = DirectCast(Scheduler.VELBEVAN.MusicTimers("K1_1"), Scheduler.VELBEVAN.clsMusicTimers).MTimer
+                Assert.StartsWith("63|2|2|", c.Ask("COMMAND|63|musiccount"))
+                Dim polled As New ManualResetEventSlim
+                AddHandler oldTimer.Elapsed, Sub() polled.Set()
+                Assert.False(polled.Wait(2500))
             End Using
         Finally
             Scheduler.PluginUtil.IOobjs.Remove("Radio0:")

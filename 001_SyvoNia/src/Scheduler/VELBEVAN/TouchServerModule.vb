@@ -1121,6 +1121,7 @@ Public Module Module1
                                     If MusicTimers.ContainsKey(myKey) Then
                                         Dim Timers As clsMusicTimers = New clsMusicTimers(NewStruct)
                                         Try
+                                            DirectCast(MusicTimers(myKey), clsMusicTimers).MTimer.Dispose()
                                             MusicTimers.Remove(myKey)
                                         Catch ex As Exception
 
