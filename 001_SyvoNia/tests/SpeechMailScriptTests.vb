@@ -242,6 +242,8 @@ Public Class SpeechMailScriptTests
             "public object Shout(object parm) { hs.WriteLog(""Script"", ""cs ran""); return parm.ToString().ToUpper(); }" & vbLf)
         Assert.Equal("abab", SyvoNia.Trigger.TriggerRunScript("calc.vb(""Twice"",""ab"")", False, 0, "", True))
         Assert.Equal("HI", SyvoNia.Trigger.TriggerRunScript("calc.cs(""Shout"",""hi"")", False, 0, "", True))
+        ' an immediate expression may be given with the "&N" prefix
+        Assert.Equal(3, CInt(SyvoNia.Trigger.TriggerRunScript("&N1+2", False, 0, "", True)))
     End Sub
 
     <Fact>

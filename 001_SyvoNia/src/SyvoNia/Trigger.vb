@@ -1212,7 +1212,7 @@ NEXTBLOCK2:
         If (scr.StartsWith("&") Or scr.StartsWith("&N")) And Not scr.TrimEnd.EndsWith(";") Then
             '& option is RUN & MAIN WITH: RETURN function
             Dim r As String
-            If scr.StartsWith("&n") Then
+            If scr.StartsWith("&n") Or scr.StartsWith("&N") Then
                 r = scr.Substring(2)
             Else
                 r = scr.Substring(1)
