@@ -278,12 +278,13 @@ Partial Module VR_Utilities
 
                 Case Else
 
-                    If IsANumber(parts(X), True) Then
+                    ' A number word before a date word, as in "twenty first", starts a two-word day.
+                    If IsANumber(parts(X), True) OrElse (X + 1 <= EndIndex AndAlso IsANumber(parts(X), False) AndAlso IsANumber(parts(X + 1), True)) Then
                         If X + 1 <= EndIndex Then
                             If IsANumber(parts(X + 1), True) Then
-                                ' Two number words are passed with the later word first, and X
-                                ' skips the second.
-                                DayDiff = WordToNumber(parts(X + 1) & " " & parts(X), True)
+                                ' Two number words are passed in spoken order, as WordToNumber reads
+                                ' them, and X skips the second.
+                                DayDiff = WordToNumber(parts(X) & " " & parts(X + 1), True)
                                 X = X + 1
                             Else
                                 DayDiff = WordToNumber(parts(X), True)
