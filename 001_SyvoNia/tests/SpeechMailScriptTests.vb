@@ -268,6 +268,7 @@ Public Class SpeechMailScriptTests
                        ("on december thirtieth at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
                        ("on the thirtieth of december at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 30, 19, 0, 0)),
                        ("on the thirty first of december at 7 p.m. turn on all the porch lights", New Date(Now.Year, 12, 31, 19, 0, 0)),
+                       ("on the fifteenth turn on all the porch lights", New Date(Now.Year, Now.Month, 15)),
                        ("in 24 hours turn on all the porch lights until tomorrow at 11 p.m.", Now.Date.AddDays(1).AddHours(23))}
             For Each old In Scheduler.Global_Vars2.EventManager.GetEvents().Where(Function(e) e.Name.StartsWith("porch Porch Light (Delayed Action)")).ToList
                 SyvoNia.Global_Vars2.hsiface.DeleteEventByRef(old.evRef)
