@@ -75,6 +75,8 @@ Public Class ServicesTests
             Dim before = db.GetGraphStat(SyvoNia.AlvoTra.EnergyDatabase.eGraphStat.Yesterday, meter.ToString)
             Assert.Equal(7.0, before.Keys(0))
             Assert.Equal(3, hs.Energy_GetArchiveData(meter, yesterday, today.AddDays(1)).Count)
+            ' the default rate's text to a number: a minus sign is kept
+            Assert.Equal(-1.5, CDbl(SyvoNia.Global_Utils.ToDouble("-1.5")))
 
             ' the default graph the new database is seeded with, drawn over the meter as the touch panels ask for it
             SyvoNia.Global_Vars.WebUIEnergyPage = New SyvoNia.WebUIEnergyPageBuilder("Energy")

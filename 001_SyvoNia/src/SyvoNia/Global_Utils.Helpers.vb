@@ -174,7 +174,7 @@ Partial Module Global_Utils
         Else
             separator = ci.NumberFormat.NumberDecimalSeparator
             For Each c As Char In aString.ToCharArray()
-                If Char.IsNumber(c) Then
+                If Char.IsNumber(c) OrElse c = "-"c Then
                     result &= CStr(c)
                 Else
                     result &= separator
